@@ -1,0 +1,8 @@
+Module StringClassExtension
+
+    Public Function IsNullOrWhiteSpace(aString As String) As Boolean
+        ' Text that holds only whitespace counts as empty, because it is trimmed first.
+        Return String.IsNullOrEmpty(aString.ToString().Trim())
+    End Function
+
+End Module

@@ -1,0 +1,12 @@
+namespace BeldeTra {
+    using ca.renvolia.EvriBex.RenvoliaTypes;
+
+    public static class ResponseCodeUtils {
+        /// <summary>
+        /// Returns the enum's numeric value as decimal text, not the member name.
+        /// </summary>
+        public static string GetValue(ResponseCodes code) {
+            return ((int)code).ToString();
+        }
+    }
+}
