@@ -490,7 +490,7 @@ namespace ZenbeVia
                                     cMsgProcessor(new MsgDataEvent(MsgDataEvent.MsgType.Status, string.Format("Expected to read {0} bytes, read zero", msgSize)));
                                 }
                             }
-                        } while (msgSize == 0 || memStream.ToArray().Length < msgSize);
+                        } while (numReceived > 0 && (msgSize == 0 || memStream.ToArray().Length < msgSize));
                         receivedMessage = Encoding.UTF8.GetString(memStream.ToArray());
                         string ResponseMessage = ProcessMessage(receivedMessage);
                         ResponseMessage = '\x2' + ResponseMessage + '\x3';

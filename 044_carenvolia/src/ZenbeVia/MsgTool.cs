@@ -1,4 +1,3 @@
-using POSConnect;
 
 namespace ZenbeVia
 {
