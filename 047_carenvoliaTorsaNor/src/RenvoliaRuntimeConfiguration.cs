@@ -4,7 +4,7 @@ using System.Data;
 using System.Data.SqlClient;
 
 using ca.renvolia.SynoRex;
-using ca.renvolia.SynoRex.GlobalProperties;
+using static ca.renvolia.SynoRex.GlobalProperties;
 using ca.renvolia.EvriBex.extensions;
 using ca.renvolia.torsanor;
 

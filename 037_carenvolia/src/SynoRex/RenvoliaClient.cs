@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Xml;
 using ca.renvolia.SynoRex.Finance;
-using ca.renvolia.SynoRex.SoftwareLicense;
 using ca.renvolia.EvriBex;
 
 namespace ca.renvolia.SynoRex

@@ -20,6 +20,24 @@ namespace ca.renvolia.SynoRex.Global
             UNDEFFINED = 0,
             CASHIER = 1,
             TABLEPAY = 2,
+            /// <summary>
+            /// The service's names: TablePay for table payments, Busy for a terminal taken by a
+            /// cashier (CRDB) transaction.
+            /// </summary>
+            TablePay = TABLEPAY,
+            Busy = CASHIER,
+        }
+
+        /// <summary>
+        /// The acked state of a stored transaction response (tblResponse.acked); 0 is not yet
+        /// acknowledged.
+        /// </summary>
+        public enum Acknowledge
+        {
+            Acknowledged = 1,
+            Voided = 2,
+            Reversed = 3,
+            Failed = 4
         }
     }
 }

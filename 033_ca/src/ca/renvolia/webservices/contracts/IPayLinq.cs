@@ -8,7 +8,6 @@ namespace ca.renvolia.webservices.contracts
     using ca.renvolia.SynoRex.Utility ; 
     using InvoiceStatuses = ca.renvolia.SynoRex.Finance.Invoice.InvoiceStatuses ; 
     using ClientTypes     = ca.renvolia.SynoRex.RenvoliaClient.ClientTypes ; 
-    using pTK = ca.renvolia.SynoRex.RenvoliaToolKit; 
 
     using System.Xml.Serialization ; 
     using System.ServiceModel ; 
