@@ -197,12 +197,11 @@ namespace Calmevik
         #region Private class methods
         /// <summary>
         /// Replaces every occurrence of the trimmed terminal auth key with "****" so URLs can be
-        /// logged. The text is returned unchanged when it is empty, when there is no custom value,
-        /// or when the key is blank.
+        /// logged. The text is returned unchanged when it is empty or when the key is blank.
         /// </summary>
         private string MaskAuthKey(string text)
         {
-            if (string.IsNullOrEmpty(text) || _request.CustomValue == null || string.IsNullOrEmpty(_request.CustomValue.TerminalAuthKey))
+            if (string.IsNullOrEmpty(text) || string.IsNullOrEmpty(_request.CustomValue.TerminalAuthKey))
             {
                 return text;
             }

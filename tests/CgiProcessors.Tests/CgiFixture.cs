@@ -1,0 +1,119 @@
+using System;
+using System.Collections.Generic;
+using System.Diagnostics;
+using System.IO;
+using System.Net;
+using System.Net.Sockets;
+using System.Threading;
+using Xunit;
+using ZenbeVia;
+using ZenbeVia.Tests;
+
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
+namespace CgiProcessors.Tests
+{
+    /// <summary>
+    /// Runs the cgi.html terminal stand-in in this process and each processor exe as the service
+    /// launches it (one '|' argument: port, ..., log level, terminals, flags, key=value pairs), and
+    /// sends requests to them as the service does.
+    /// </summary>
+    public sealed class CgiFixture : IDisposable
+    {
+        public readonly CgiTerminal.Terminal Terminal = new CgiTerminal.Terminal();
+        public readonly int TerminalPort = FreePort();
+        readonly Dictionary<string, int> _ports = new Dictionary<string, int>();
+        readonly List<Process> _processes = new List<Process>();
+        int _messageId = 100000;
+
+        public CgiFixture()
+        {
+            Terminal.Start(TerminalPort);
+            Start("005", "Calmevik");
+            Start("006", "SolmeTra");
+            Start("017", "GlobalCalmevikPATTZSeries");
+        }
+
+        public static int FreePort()
+        {
+            var listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            int port = ((IPEndPoint)listener.LocalEndpoint).Port;
+            listener.Stop();
+            return port;
+        }
+
+        /// <summary>Starts the processor once under <paramref name="key"/> and waits until it listens.</summary>
+        public void Start(string key, string exe, int flags = 3, string country = "USA")
+        {
+            if (_ports.ContainsKey(key))
+                return;
+            int port = FreePort();
+            string args = port + "|||||FALSE|TRUE|||0|127.0.0.1:" + TerminalPort + ":KEY-" + key + ":REG-" + key + ";|FALSE|FALSE|"
+                + flags + "|CountryCode=" + country + "|processorPort=" + port;
+            var process = Process.Start(new ProcessStartInfo(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, exe + ".exe"), "\"" + args + "\"")
+            {
+                UseShellExecute = false,
+                WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory,
+            });
+            _processes.Add(process);
+            for (DateTime until = DateTime.Now.AddSeconds(30); ; Thread.Sleep(100))
+            {
+                try
+                {
+                    using (var client = new TcpClient())
+                        client.Connect(IPAddress.Loopback, port);
+                    break;
+                }
+                catch (SocketException)
+                {
+                    if (process.HasExited || DateTime.Now > until)
+                        throw new InvalidOperationException(exe + " did not start");
+                }
+            }
+            _ports[key] = port;
+        }
+
+        /// <summary>Sends a ProcessorRequestParamCrDB request aimed at the stand-in and returns the RespInfo.</summary>
+        public string Send(string key, Action<ProcessorRequestParamCrDB> fill = null)
+        {
+            var request = new ProcessorRequestParamCrDB
+            {
+                MessageIdentifier = "00000008" + Interlocked.Increment(ref _messageId),
+                Action = "00",
+                Amount = "1250",
+                TransTO = "20000",
+                CompType = "127.0.0.1",
+                SerialPort = TerminalPort.ToString(),
+                CardType = "",
+            };
+            request.CustomValue.TerminalAuthKey = "KEY";
+            request.CustomValue.GprsID = "REG";
+            request.CustomValue.RegisterID = "REG";
+            if (fill != null)
+                fill(request);
+            return ProcessorTestClient.Send(_ports[key], request.SerializeRequest(), 30000);
+        }
+
+        public void Dispose()
+        {
+            foreach (Process process in _processes)
+            {
+                try
+                {
+                    process.Kill();
+                    process.WaitForExit(5000);
+                }
+                catch (InvalidOperationException)
+                {
+                }
+            }
+            Terminal.Stop();
+        }
+    }
+
+    [CollectionDefinition("cgi")]
+    public class CgiCollection : ICollectionFixture<CgiFixture>
+    {
+    }
+}
