@@ -52,6 +52,7 @@ namespace IngenicoNUA.classes
         public string reference_no { get; set; }
         public string retrieval_reference_no { get; set; }
         public string status { get; set; }
+        public string surcharge_amount { get; set; }
         public string terminal_id { get; set; }
         public string total_amount { get; set; }
         public string transaction_amount { get; set; }

@@ -1,0 +1,114 @@
+using System.Linq;
+using Xunit;
+
+namespace WsProcessors.Tests
+{
+    /// <summary>022 IngenicoNUA against the NUA-style terminal stand-in (ws://127.0.0.1:port/).</summary>
+    [Collection("ws")]
+    public class IngenicoNUATests
+    {
+        readonly WsFixture _ws;
+
+        public IngenicoNUATests(WsFixture ws)
+        {
+            _ws = ws;
+        }
+
+        [Fact]
+        public void Sale_IsApprovedForTheRequestedAmount()
+        {
+            var r = _ws.Send("nua", "00", "1234");
+            Assert.Equal("0", r.ResponseCode);
+            Assert.Equal("1234", r.ApprovedAmount);
+            Assert.Equal(6, r.AuthCode.Length);
+            Assert.Equal("VISA", r.CardType);
+            Assert.Equal("I", r.CardEntryMode);
+            Assert.NotEmpty(r.InvoiceNo);
+        }
+
+        [Fact]
+        public void Refund_IsApproved()
+        {
+            var r = _ws.Send("nua", "10", "2500");
+            Assert.Equal("0", r.ResponseCode);
+            Assert.Equal("2500", r.ApprovedAmount);
+        }
+
+        [Fact]
+        public void Void_SendsTheSaleReference_AndASecondVoidIsRefusedAsMissing()
+        {
+            var sale = _ws.Send("nua", "00", "4000");
+            var refNum = sale.TransactionReferenceNumber;
+
+            var voided = _ws.Send("nua", "30", "", q => q.VoidOrigTrxRefNumber = refNum);
+            Assert.Equal("0", voided.ResponseCode);
+            Assert.Equal("4000", voided.ApprovedAmount);
+
+            var again = _ws.Send("nua", "30", "", q => q.VoidOrigTrxRefNumber = refNum);
+            Assert.Equal("12", again.ResponseCode);
+        }
+
+        [Fact]
+        public void Settlement_ClosesTheBatch_ThenReportsItEmpty()
+        {
+            _ws.Send("nua", "00", "700");
+            var closed = _ws.Send("nua", "51", "");
+            Assert.Equal("0", closed.ResponseCode);
+            Assert.Equal("Approved", closed.Verbiage);
+
+            var empty = _ws.Send("nua", "51", "");
+            Assert.Equal("0", empty.ResponseCode);
+            Assert.Equal("Batch Empty", empty.Verbiage);
+        }
+
+        [Fact]
+        public void PrintReceipt_IsRequestedUnlessDisabledAtLaunch()
+        {
+            Assert.Equal("0", _ws.Send("nua", "00", "1111").ResponseCode);
+            Assert.Equal("0", _ws.Send("nua-noreceipt", "00", "2222").ResponseCode);
+
+            var log = _ws.TerminalLog();
+            Assert.Contains("\"print_receipt\":true", log.Last(l => l.Contains("NUA <- ") && l.Contains("\"value\":1111")));
+            Assert.DoesNotContain("print_receipt", log.Last(l => l.Contains("NUA <- ") && l.Contains("\"value\":2222")));
+        }
+
+        [Fact]
+        public void Decline_ComesFromTxnStatus()
+        {
+            var r = _ws.Send("nua", "00", "1051");
+            Assert.Equal("303", r.ResponseCode);
+            Assert.Equal("DECLINED", r.Verbiage);
+        }
+
+        [Fact]
+        public void ErrorEvents_MapCancelAndInputTimeout()
+        {
+            var cancelled = _ws.Send("nua", "00", "1052");
+            Assert.Equal("300", cancelled.ResponseCode);
+            Assert.Equal("Cancelled by user", cancelled.Verbiage);
+
+            Assert.Equal("305", _ws.Send("nua", "00", "1053").ResponseCode);
+        }
+
+        [Fact]
+        public void NoResult_IsTerminalNotResponding()
+        {
+            // TransTO under 2 s leaves no time to read the result.
+            Assert.Equal("314", _ws.Send("nua", "00", "1500", q => q.TransTO = "1500").ResponseCode);
+            // EBT sends a resource without txn_type, which the terminal refuses.
+            Assert.Equal("314", _ws.Send("nua", "00", "1500", q => q.IsEBT = true).ResponseCode);
+            // Nothing listens: four connect attempts fail.
+            var unreachable = _ws.Send("nua", "00", "1500", q => q.SerialPort = "1");
+            Assert.Equal("314", unreachable.ResponseCode);
+            Assert.Contains("Unable to communicate", unreachable.Verbiage);
+        }
+
+        [Fact]
+        public void UnsupportedAction_IsRefused()
+        {
+            var r = _ws.Send("nua", "17", "100");
+            Assert.Equal("-1", r.ResponseCode);
+            Assert.Equal("Unsupported functionality: 17", r.Verbiage);
+        }
+    }
+}
