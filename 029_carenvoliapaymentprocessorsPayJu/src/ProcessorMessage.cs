@@ -2,8 +2,6 @@
 
 using System;
 using System.Collections.Generic;
-using ca.renvolia.paymentprocessors.General;
-using ca.renvolia.paymentprocessors.General.Interfaces;
 
 #endregion
 #region "  Project      " // Ignore formatting

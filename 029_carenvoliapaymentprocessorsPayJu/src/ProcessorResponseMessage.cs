@@ -1,6 +1,5 @@
 using System;
 using System.Runtime.Serialization;
-using ca.renvolia.paymentprocessors.PayLTool.ExtensionMethods;
 using System.Runtime.Serialization.Json;
 using System.IO;
 using System.Text;

@@ -485,7 +485,7 @@ namespace ca.renvolia.paymentprocessors.PayJunction
             else
             {
                 // parse response and check on status
-                Int64 requestPaymentId = response.requestPaymentId;
+                Guid requestPaymentId = response.requestPaymentId;
 
                 // Polling uses the request ID from the first reply, not the later transaction ID.
                 endPoint = string.Format("https://{0}/smartterminals/requests/{1}", EndPoints.EndPointHostName, response.requestPaymentId);
@@ -542,7 +542,7 @@ namespace ca.renvolia.paymentprocessors.PayJunction
             else
             {
                 // parse response and check on status
-                Int64 requestPaymentId = response.requestPaymentId;
+                Guid requestPaymentId = response.requestPaymentId;
 
                 endPoint = string.Format("https://{0}/smartterminals/requests/{1}", EndPoints.EndPointHostName, response.requestPaymentId);
 

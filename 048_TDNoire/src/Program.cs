@@ -220,7 +220,7 @@ namespace TD_Noire
             ZenbeVia.ProcessorRequestParamCrDB params1 = new ZenbeVia.ProcessorRequestParamCrDB();
             // Parsed here, outside the try, so a malformed request escapes to the listener instead
             // of the empty-reply path.
-            params1 = params1.DeSerializeXMLRequest(MsgReq);
+            params1.DeSerializeXMLRequest(MsgReq);
 
             RequestProcessing ProcessReq = null;
             String respMsg = string.Empty;
