@@ -11,7 +11,55 @@ Public Class PayLLogger
       ErrorLog
       CommLog
       PATHWAY
+      ' Names used by the processors, each mapped onto one of the log files above.
+      [ERROR] = ErrorLog
+      ELOG = ErrorLog
+      APP_ERROR = ErrorLog
+      LOG_CRITICAL = ErrorLog
+      COMM = CommLog
+      FILE = DebugLog
+      ToFile = DebugLog
+      FILE_CONSOLE = DebugLog
+      DETAILEDFILE = DebugLog
+      APPEND = DebugLog
+      Both = DebugLog
+      ALWAYS = DebugLog
+      APP_NORM = DebugLog
+      ActivityLog = DebugLog
+      ProcessLog = DebugLog
+      LogFileWithOutErrorCode = DebugLog
+      DEBUG = DebugLog
+      LOG_DEBUG = DebugLog
+      TRACE = DebugLog
+      TraceLog = DebugLog
+      Verbose = DebugLog
+      INFO = DebugLog
+      INF = DebugLog
+      INFORMATION = DebugLog
+      LOG_TYPE_INFO = DebugLog
+      WARNING = DebugLog
    End Enum
+   Public Const LOG_LEVEL_DEBUG As LogType = LogType.DebugLog
+
+   ' Message levels for WriteCommMsg: a message is written when the configured level is at least its level.
+   Enum CommMsgType
+      COMM_TCPIP = 1
+   End Enum
+   Enum LogPriority
+      LOW = 1
+   End Enum
+   Enum PayLLogModule
+      Log_Device = 1
+   End Enum
+   Enum AppBehaviourEnum
+      OperationsAndErrorOnly = 1
+   End Enum
+   Enum LOGLEVEL
+      LOG_PACKET = 1
+   End Enum
+
+   ''' <summary>Set from the program's Debug setting; WriteDebugMsg writes to the debug log only while it is True.</summary>
+   Public Shared EnableDebugLogging As Boolean = False
 
    Public Shared Sub WriteLogHeaders(ByVal header As String)
       WriteLog(LogType.CommLog, header, True)
@@ -87,6 +135,7 @@ Public Class PayLLogger
    End Sub
 
    Public Shared Sub WriteDebugMsg(ByVal strMsg As String)
+      If EnableDebugLogging Then WriteLog(LogType.DebugLog, strMsg)
    End Sub
 
    Public Shared Sub WriteCommMsg(ByVal strMsg As String)
@@ -110,14 +159,26 @@ Public Class PayLLogger
          WriteLog(LogType.CommLog, strMsg)
       End If
    End Sub
+   Public Shared Sub WriteCommMsg(ByVal strMsg As String, ByVal intLogConfig As Integer)
+      WriteCommMsg(strMsg, intLogConfig, 1)
+   End Sub
+   Public Shared Sub WriteCommMsg(ByVal strMsg As String, ByVal intLogConfig As Integer, ByVal enumPriority As LogPriority)
+      WriteCommMsg(strMsg, intLogConfig, CInt(enumPriority))
+   End Sub
+   Public Shared Sub WriteCommMsg(ByVal strMsg As String, ByVal intLogConfig As Integer, ByVal enumLogType As LogType)
+      WriteCommMsg(strMsg, intLogConfig)
+   End Sub
+   Public Shared Sub WriteCommMsg(ByVal strMsg As String, ByVal enumConfig As AppBehaviourEnum, ByVal enumProgram As AppBehaviourEnum)
+      WriteCommMsg(strMsg, CInt(enumConfig), CInt(enumProgram))
+   End Sub
 
 
    Private Function GetLogPath() As String
       Dim strPath As String
       Try
-         strPath = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location) & "\Log"
+         strPath = Path.Combine(Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location), "Log")
       Catch ex As Exception
-         strPath = My.Computer.FileSystem.SpecialDirectories.Temp & "\Renvolia\Log"
+         strPath = Path.Combine(My.Computer.FileSystem.SpecialDirectories.Temp, "Renvolia", "Log")
       End Try
 
       Return strPath
@@ -385,3 +446,19 @@ Public NotInheritable Class clsLocalSecUtils
       End Try
    End Function
 End Class
+
+Public Class Tools
+   ''' <summary>Alignment modes of a receipt line, as FormatString(width, text, mode) takes them.</summary>
+   Public NotInheritable Class StringJustify
+      Public Const LEFT As Integer = 1
+      Public Const RIGHT As Integer = 2
+      Public Const CENTER As Integer = 3
+   End Class
+End Class
+
+Namespace Global.WelbeRioTool
+   ''' <summary>The logger under the name some programs use; PayLLogger does the work.</summary>
+   Public Class WelbeRioLogger
+      Inherits PayLTool.PayLLogger
+   End Class
+End Namespace
