@@ -153,7 +153,7 @@ namespace GiftCardUniversal
         /// </summary>
         private void Activate()
         {
-            GiftCardRequest giftCardRequest = CreateGiftCardRequest(GiftCardRequest.TransactionTypes.ACTIVATECARD);
+            GiftCardRequest giftCardRequest = CreateGiftCardRequest(GiftCardRequest.TransactionTypes.ACTIVATE);
             GiftCardResponse giftCardResult = Program.WebAPIClient.ProcessRequest(giftCardRequest);
             ParseResponse(giftCardResult);
         }
@@ -163,7 +163,7 @@ namespace GiftCardUniversal
         /// </summary>
         private void Balance()
         {
-            GiftCardRequest giftCardRequest = CreateGiftCardRequest(GiftCardRequest.TransactionTypes.GETBALANCE);
+            GiftCardRequest giftCardRequest = CreateGiftCardRequest(GiftCardRequest.TransactionTypes.BALANCE);
             GiftCardResponse giftCardResult = null;
 
             giftCardResult = Program.WebAPIClient.ProcessRequest(giftCardRequest);
@@ -175,7 +175,7 @@ namespace GiftCardUniversal
         /// </summary>
         private void CommitTrans()
         {
-            GiftCardRequest giftCardRequest = CreateGiftCardRequest(GiftCardRequest.TransactionTypes.COMMITTRANSACTION);
+            GiftCardRequest giftCardRequest = CreateGiftCardRequest(GiftCardRequest.TransactionTypes.COMMIT);
             GiftCardResponse giftCardResult = Program.WebAPIClient.ProcessRequest(giftCardRequest);
             ParseResponse(giftCardResult);
         }
@@ -246,7 +246,7 @@ namespace GiftCardUniversal
         /// </summary>
         private void Fund()
         {
-            GiftCardRequest giftCardRequest = CreateGiftCardRequest(GiftCardRequest.TransactionTypes.FUNDCARD);
+            GiftCardRequest giftCardRequest = CreateGiftCardRequest(GiftCardRequest.TransactionTypes.FUND);
             GiftCardResponse giftCardResult = Program.WebAPIClient.ProcessRequest(giftCardRequest);
             ParseResponse(giftCardResult);
         }
@@ -299,8 +299,7 @@ namespace GiftCardUniversal
         /// </summary>
         private void Redeem()
         {
-            // Redeem sends the ISSUE transaction type, and the pre-auth redeem below sends REDEEM.
-            GiftCardRequest giftCardRequest = CreateGiftCardRequest(GiftCardRequest.TransactionTypes.ISSUE);
+            GiftCardRequest giftCardRequest = CreateGiftCardRequest(GiftCardRequest.TransactionTypes.REDEEM);
             GiftCardResponse giftCardResult = Program.WebAPIClient.ProcessRequest(giftCardRequest);
             ParseResponse(giftCardResult);
         }
@@ -310,7 +309,7 @@ namespace GiftCardUniversal
         /// </summary>
         private void RedeemPreauth()
         {
-            GiftCardRequest giftCardRequest = CreateGiftCardRequest(GiftCardRequest.TransactionTypes.REDEEM);
+            GiftCardRequest giftCardRequest = CreateGiftCardRequest(GiftCardRequest.TransactionTypes.PREAUTH);
             GiftCardResponse giftCardResult = Program.WebAPIClient.ProcessRequest(giftCardRequest);
             ParseResponse(giftCardResult);
         }
@@ -320,7 +319,7 @@ namespace GiftCardUniversal
         /// </summary>
         private void RedeemPreauthCommit()
         {
-            GiftCardRequest giftCardRequest = CreateGiftCardRequest(GiftCardRequest.TransactionTypes.COMMITTRANSACTION);
+            GiftCardRequest giftCardRequest = CreateGiftCardRequest(GiftCardRequest.TransactionTypes.COMMIT);
             GiftCardResponse giftCardResult = Program.WebAPIClient.ProcessRequest(giftCardRequest);
             ParseResponse(giftCardResult);
         }
@@ -330,9 +329,8 @@ namespace GiftCardUniversal
         /// </summary>
         private void RedeemPreauthCancel()
         {
-            // A pre-auth cancel is sent as VOIDTRANSACTION, while action 30 (VoidTrans) sends
-            // REVERSAL.
-            GiftCardRequest giftCardRequest = CreateGiftCardRequest(GiftCardRequest.TransactionTypes.VOIDTRANSACTION);
+            // A pre-auth cancel is sent as VOID, while action 30 (VoidTrans) sends REVERSAL.
+            GiftCardRequest giftCardRequest = CreateGiftCardRequest(GiftCardRequest.TransactionTypes.VOID);
             GiftCardResponse giftCardResult = Program.WebAPIClient.ProcessRequest(giftCardRequest);
             ParseResponse(giftCardResult);
         }
@@ -352,7 +350,7 @@ namespace GiftCardUniversal
         /// </summary>
         private void TransInq()
         {
-            GiftCardRequest giftCardRequest = CreateGiftCardRequest(GiftCardRequest.TransactionTypes.GETTRANSACTIONHISTORY);
+            GiftCardRequest giftCardRequest = CreateGiftCardRequest(GiftCardRequest.TransactionTypes.TRANSACTION_HISTORY);
             GiftCardResponse giftCardResult = null;
 
             // History lookups send the client register ID in place of RegID and also set the card

@@ -69,40 +69,40 @@ namespace GiftCardUniversal
 				}
 				switch (request.TransactionType)
 				{
-					// RedeemPartial and RedeemWithVoid share the Redeem endpoint, so the gateway
+					// REDEEM and REDEEM_FORCED share the Redeem endpoint, so the gateway
 					// must tell them apart from the TransactionType carried in the body.
-					case GiftCardRequest.TransactionTypes.Activate:
+					case GiftCardRequest.TransactionTypes.ACTIVATE:
 						return Activate(request);
-					case GiftCardRequest.TransactionTypes.Balance:
+					case GiftCardRequest.TransactionTypes.BALANCE:
 						return Balance(request);
-					case GiftCardRequest.TransactionTypes.BalanceTransfer:
+					case GiftCardRequest.TransactionTypes.BALANCE_TRANSFER:
 						return BalanceTransfer(request);
-					case GiftCardRequest.TransactionTypes.CommitTransaction:
+					case GiftCardRequest.TransactionTypes.COMMIT:
 						return CommitTrans(request);
 					// These three types throw, and the outer catch logs the exception and returns
 					// "System Error - Please try again". The matching private methods below are
 					// not reached from this switch.
-					case GiftCardRequest.TransactionTypes.GiftCardOrderCommit:
+					case GiftCardRequest.TransactionTypes.GIFT_CARD_ORDER_COMMIT:
 						throw new NotSupportedException();
-					case GiftCardRequest.TransactionTypes.GiftCardOrderCreate:
+					case GiftCardRequest.TransactionTypes.GIFT_CARD_ORDER_CREATE:
 						throw new NotSupportedException();
-					case GiftCardRequest.TransactionTypes.Reversal:
+					case GiftCardRequest.TransactionTypes.REVERSAL:
 						throw new NotSupportedException();
-					case GiftCardRequest.TransactionTypes.Fund:
+					case GiftCardRequest.TransactionTypes.FUND:
 						return Fund(request);
-					case GiftCardRequest.TransactionTypes.RedeemAuth:
+					case GiftCardRequest.TransactionTypes.PREAUTH:
 						return RedeemAuth(request);
-					case GiftCardRequest.TransactionTypes.RedeemAuthCancel:
+					case GiftCardRequest.TransactionTypes.PREAUTH_CANCEL:
 						return RedeemAuthCancel(request);
-					case GiftCardRequest.TransactionTypes.RedeemAuthCommit:
+					case GiftCardRequest.TransactionTypes.PREAUTH_COMPLETE:
 						return RedeemAuthCommit(request);
-					case GiftCardRequest.TransactionTypes.RedeemPartial:
+					case GiftCardRequest.TransactionTypes.REDEEM:
 						return Redeem(request);
-					case GiftCardRequest.TransactionTypes.RedeemWithVoid:
+					case GiftCardRequest.TransactionTypes.REDEEM_FORCED:
 						return Redeem(request);
-					case GiftCardRequest.TransactionTypes.TransactionHistory:
+					case GiftCardRequest.TransactionTypes.TRANSACTION_HISTORY:
 						return TransactionHistory(request);
-					case GiftCardRequest.TransactionTypes.Void:
+					case GiftCardRequest.TransactionTypes.VOID:
 						return Void(request);
 					// An unrecognised TransactionType also ends as the generic system error.
 					default:
@@ -115,7 +115,7 @@ namespace GiftCardUniversal
 				// general catch below.
 				return new GiftCardResponse()
 				{
-					ResponseCode = GiftCardResponse.ResponseCodes.Error,
+					ResponseCode = GiftCardResponse.ResponseCodes.FAILED,
 					ResponseDetail = "Error communicating with host"
 				};
 			}
@@ -124,7 +124,7 @@ namespace GiftCardUniversal
 				PayLTool.PayLLogger.WriteLog(PayLTool.PayLLogger.LogType.ErrorLog, ex);
 				return new GiftCardResponse()
 				{
-					ResponseCode = GiftCardResponse.ResponseCodes.Error,
+					ResponseCode = GiftCardResponse.ResponseCodes.FAILED,
 					ResponseDetail = "System Error - Please try again"
 				};
 			}

@@ -40,7 +40,7 @@ namespace MirenoGiftV1 {
             try {
                 //처리할 요청 메시지
                 if(args.Length != 1) {
-                    PayLTool.PayLLogger.WriteLog(PayLTool.PayLLogger.LogType.Error, "Invalid launch parameter(1)");
+                    PayLTool.PayLLogger.WriteLog(PayLTool.PayLLogger.LogType.ERROR, "Invalid launch parameter(1)");
                     Environment.ExitCode = -1;
                     return;
                 }
@@ -49,7 +49,7 @@ namespace MirenoGiftV1 {
                 int lPort;
                 if(arrtParams.Length >= 3) {
                     if(false == int.TryParse(arrtParams[0], out lPort)) {
-                        PayLTool.PayLLogger.WriteLog(PayLTool.PayLLogger.LogType.Error, "Invalid local port value");
+                        PayLTool.PayLLogger.WriteLog(PayLTool.PayLLogger.LogType.ERROR, "Invalid local port value");
                         Environment.ExitCode = -1;
                         return;
                     }
@@ -64,7 +64,7 @@ namespace MirenoGiftV1 {
                         CardConversionLeadingNo = arrtParams[4];
                 }
                 else {
-                    PayLTool.PayLLogger.WriteLog(PayLTool.PayLLogger.LogType.Error, "Invalid launch parameter(2)");
+                    PayLTool.PayLLogger.WriteLog(PayLTool.PayLLogger.LogType.ERROR, "Invalid launch parameter(2)");
                     Environment.ExitCode = -1;
                     return;
                 }
@@ -79,7 +79,7 @@ namespace MirenoGiftV1 {
                 Environment.ExitCode = 0; //정상종료
             }
             catch(Exception ex) {
-                PayLTool.PayLLogger.WriteLog(PayLTool.PayLLogger.LogType.Error, ex);
+                PayLTool.PayLLogger.WriteLog(PayLTool.PayLLogger.LogType.ERROR, ex);
                 Environment.ExitCode = -1;
             }
         }
@@ -91,7 +91,7 @@ namespace MirenoGiftV1 {
                     break;
 
                 case ZenbeVia.MsgDataEvent.MsgType.Error:
-                    PayLTool.PayLLogger.WriteLog(PayLTool.PayLLogger.LogType.Error, e.MsgValue);
+                    PayLTool.PayLLogger.WriteLog(PayLTool.PayLLogger.LogType.ERROR, e.MsgValue);
                     break;
 
                 case ZenbeVia.MsgDataEvent.MsgType.Message:
@@ -111,7 +111,7 @@ namespace MirenoGiftV1 {
                 return cRequestProcessing.ProcessMessage(MsgReq);
             }
             catch(Exception ex) {
-                PayLTool.PayLLogger.WriteLog(PayLTool.PayLLogger.LogType.Error, ex);
+                PayLTool.PayLLogger.WriteLog(PayLTool.PayLLogger.LogType.ERROR, ex);
                 // A failed request is logged and answered with an empty string instead of ending
                 // the listener.
                 return "";

@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.ServiceModel;
 using ca.renvolia.paymentgateway.Models;
 using ca.renvolia.platforms.promo;
 

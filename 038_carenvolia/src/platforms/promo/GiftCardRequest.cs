@@ -35,7 +35,10 @@ namespace ca.renvolia.platforms.promo
 			REDEEM = 12,
 			REDEEM_FORCED = 13,
 			TRANSACTION_HISTORY = 14,
-			VOID = 15
+			VOID = 15,
+			REVERSAL = 16,
+			GIFT_CARD_ORDER_CREATE = 17,
+			GIFT_CARD_ORDER_COMMIT = 18
 		}
 
 		public SERVICEPROVIDERS ServiceProvider { get; set; }
