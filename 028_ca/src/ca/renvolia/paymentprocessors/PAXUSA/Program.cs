@@ -236,7 +236,9 @@ namespace ca.renvolia.paymentprocessors.PAXUSA
             // The folder needs at least three segments to drop, or RemoveAt throws. This runs from
             // a static field initializer, so that exception would surface as a type initialization
             // failure.
-            List<string> SCCPath = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location).Split(new string[] { "\\" }, StringSplitOptions.RemoveEmptyEntries).ToList();
+            // "/" is split on too, and the path is joined with the system's separator (Linux keeps its leading "/").
+            string exeFolder = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location);
+            List<string> SCCPath = exeFolder.Split(new string[] { "\\", "/" }, StringSplitOptions.RemoveEmptyEntries).ToList();
 
             for (int i = 1; i <= 3; i++)
                 SCCPath.RemoveAt(SCCPath.Count - 1);
@@ -244,7 +246,7 @@ namespace ca.renvolia.paymentprocessors.PAXUSA
             SCCPath.Add("Temp");
             SCCPath.Add("SigCapture");
 
-            return string.Join("\\", SCCPath);
+            return (exeFolder.StartsWith("/") ? "/" : string.Empty) + string.Join(Path.DirectorySeparatorChar.ToString(), SCCPath);
         }
 
         private static void RemoveClientToken(string TokenID)
