@@ -343,8 +343,9 @@ namespace TorvoTor
                 m_strctResp.MerchantID = responseMessage["merchantid"];
             }
 
-            // Runs for every action and reads TerminalReceipt, so a receipt must be set on every
-            // path.
+            // Runs for every action and reads both receipts; ping, void and log replies carry none.
+            m_strctResp.TerminalReceipt = m_strctResp.TerminalReceipt ?? string.Empty;
+            m_strctResp.MerchantReceipt = m_strctResp.MerchantReceipt ?? string.Empty;
             SetMidTidFromReceiptText();
 
             // For terminal logs, this replaces the merchant receipt with a header of the IDs

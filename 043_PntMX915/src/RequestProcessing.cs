@@ -636,7 +636,7 @@ namespace PntMX915
                 if (!boolGetResponse) return true;
                 // The reply wait uses the per-request transaction timeout, not the shorter ACK
                 // timeout used for sending.
-                m_objComm.ReceiveFrameData(ref strReceived, MSG_STX, MSG_ETX, timeOut: intTransTOMiliSec);
+                m_objComm.ReceiveFrameData(ref strReceived, MSG_STX, MSG_ETX, false, intTransTOMiliSec);
 
                 PayLLogger.WriteCommMsg("PntMX915.CommSendReceive: IP Address: " + m_strctReq.CompType + ":" + m_strctReq.SerialPort + " Mesage received: " + strReceived, m_intLogProc, PayLTool.PayLLogger.LogType.INF);
                 //Pasre the Bank Response Message Back.

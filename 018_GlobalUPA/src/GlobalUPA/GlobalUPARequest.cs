@@ -15,6 +15,17 @@ namespace GlobalUPA
     }
 
     /// <summary>
+    /// The command of a MSG: its name, the request and ECR ids, and its payload.
+    /// </summary>
+    public class requestCommandData
+    {
+        public string command;
+        public string requestId;
+        public string EcrId;
+        public requestData data = new requestData();
+    }
+
+    /// <summary>
     /// Command payload. Transaction and lodging start as null and are filled in only when the
     /// command needs them.
     /// </summary>
