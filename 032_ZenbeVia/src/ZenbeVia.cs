@@ -423,7 +423,7 @@ namespace ZenbeVia
             if (intStxPos >= 0 && intEtxPos > intStxPos)
             {
                 strMessage = Msg.ToString().Substring(intStxPos + 1, intEtxPos - intStxPos - 1);
-                MsgDataEvent objMessage = new MsgDataEvent(MsgDataEvent.MsgType.Data, strMessage) { ClientToken = m_strClientToken };
+                MsgDataEvent objMessage = new MsgDataEvent(strMessage.Contains("<" + ProcessorRuntimeConfigurationUpdate.__XMLROOTNODENAME) ? MsgDataEvent.MsgType.Configuration : MsgDataEvent.MsgType.Data, strMessage) { ClientToken = m_strClientToken };
                 m_cMsgProcessor(objMessage);
                 return objMessage.ResponseValue;
             } else
@@ -517,7 +517,7 @@ namespace ZenbeVia
             if (intStxPos >= 0 && intEtxPos > intStxPos)
             {
                 strMessage = Msg.ToString().Substring(intStxPos + 1, intEtxPos - intStxPos - 1);
-                MsgDataEvent objMessage = new MsgDataEvent(MsgDataEvent.MsgType.Data, strMessage) { ClientToken = this._clientToken };
+                MsgDataEvent objMessage = new MsgDataEvent(strMessage.Contains("<" + ProcessorRuntimeConfigurationUpdate.__XMLROOTNODENAME) ? MsgDataEvent.MsgType.Configuration : MsgDataEvent.MsgType.Data, strMessage) { ClientToken = this._clientToken };
                 this._messageProcessor(objMessage);
                 return objMessage.ResponseValue;
             }

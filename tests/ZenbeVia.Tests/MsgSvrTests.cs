@@ -32,6 +32,10 @@ namespace ZenbeVia.Tests
                         _requestToken = e.ClientToken;
                         e.ResponseValue = new ProcessorResponseParam { ResponseCode = "0", ApprovedAmount = request.Amount, Verbiage = "APPROVED " + request.Action }.SerializeResponse();
                         break;
+                    case MsgDataEvent.MsgType.Configuration:
+                        var update = new ProcessorRuntimeConfigurationUpdate { Xml = e.MsgValue };
+                        e.ResponseValue = "OFFLINE " + update.UseOfflineMode;
+                        break;
                     case MsgDataEvent.MsgType.CLOSE_CLIENT:
                         _disconnectedToken = e.ClientToken;
                         _disconnected.Set();
@@ -84,6 +88,13 @@ namespace ZenbeVia.Tests
             using (var ssl = new SslStream(client.GetStream(), false, (s, c, ch, e) => true))
                 ssl.AuthenticateAsClient("RenvoliaService", null, SslProtocols.Tls12, false);
             Assert.True(_disconnected.Wait(5000));
+        }
+
+        [Fact]
+        public void RuntimeConfigurationUpdateReachesTheConfigurationHandler()
+        {
+            var update = new ProcessorRuntimeConfigurationUpdate { UseOfflineMode = true };
+            Assert.Equal("OFFLINE True", ProcessorTestClient.Send(_port, update.Xml));
         }
 
         [Fact]
