@@ -27,6 +27,7 @@ namespace ca.renvolia.UNIO
         public enum ACTIONTYPES
         {
             Undefined = 0,
+            None = Undefined,
 
             AppConfiguration = 1,               // Configure application server.
             StartAppServiceRequest = 2,
@@ -181,6 +182,7 @@ namespace ca.renvolia.UNIO
             /// The Action was processed wit success, examine the response.
             /// </summary>
             OK = 0,
+            TRUE = OK,
 
             /// <summary>
             /// The Action indicated a canceled request.

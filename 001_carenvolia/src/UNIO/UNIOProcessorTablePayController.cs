@@ -2062,7 +2062,7 @@ namespace ca.renvolia.UNIO
                 TransactionUtilityRequest transRequest = new TransactionUtilityRequest();
                 transRequest.ActionType = TransactionUtilityRequest.ACTIONTYPES.POSTTRANSTOPOS;
                 transRequest.RenvoliaTransId = renvoliaTransId;
-                using (TcpClient client = new TcpClient("127.0.0.1", 32000))
+                using (TcpClient client = new TcpClient(TablePay.TablePayConnector._tablePayHostIpAddress.ToString(), TablePay.TablePayConnector._tablePayHostPort))
                 {
                     client.ReceiveTimeout = 1000;
                     client.SendTimeout = 1000;
@@ -2177,7 +2177,7 @@ namespace ca.renvolia.UNIO
             DateTime expireTime = DateTime.Now.AddMinutes(2);
             try
             {
-                using (TcpClient client = new TcpClient("127.0.0.1", 32000))
+                using (TcpClient client = new TcpClient(TablePay.TablePayConnector._tablePayHostIpAddress.ToString(), TablePay.TablePayConnector._tablePayHostPort))
                 {
                     client.ReceiveTimeout = 1000;
                     client.SendTimeout = 1000;

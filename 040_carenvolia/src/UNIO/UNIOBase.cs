@@ -22,11 +22,11 @@ namespace ca.renvolia.UNIO
         /// In the implementing class when log files have to be written, this method should be called to either raise
         /// the UnioLoggingRequest event, which the client assembly can subscribe to, and log messages wherever it chooses
         /// </summary>
-        internal virtual void RaiseUnioLogging(string message, bool isCommLog = false, bool isError = false)
+        internal virtual void RaiseUnioLogging(string message, bool RAISE_LOGS = false, bool LOG_IS_ERROR = false)
         {
             // The handler is read twice, so a subscriber removed between the check and the call
             // could leave it null.
-            if (OnUnioLoggingRequest != null) OnUnioLoggingRequest(message, isCommLog, isError);
+            if (OnUnioLoggingRequest != null) OnUnioLoggingRequest(message, RAISE_LOGS, LOG_IS_ERROR);
         }
         #endregion
     }

@@ -961,7 +961,7 @@ namespace ca.renvolia.paymentprocessors.Clover
             Program.__PAIRING_PIN = pairingCode;
 
             var pairingCodeMsg = new ZenbeVia.RenvoliaConfigurationUpdate();
-            pairingCodeMsg.Action = ZenbeVia.RenvoliaConfigurationUpdate.ACTION.UPDATE_CLOVER_PAIRING;
+            pairingCodeMsg.Action = ZenbeVia.RenvoliaConfigurationUpdate.ACTION.UpdatePairingCode;
             pairingCodeMsg.TerminalIpAddress = proc.__TERMINAL_IP;
             pairingCodeMsg.TerminalPairingCode = pairingCode;
 
@@ -995,7 +995,7 @@ namespace ca.renvolia.paymentprocessors.Clover
         public static void OnPairingSuccess(RequestProcessing proc, string pairingAuthToken)
         {
             var addPairingTokenMsg = new ZenbeVia.RenvoliaConfigurationUpdate();
-            addPairingTokenMsg.Action = ZenbeVia.RenvoliaConfigurationUpdate.ACTION.UPDATE_CLOVER_AUTH_TOKEN;
+            addPairingTokenMsg.Action = ZenbeVia.RenvoliaConfigurationUpdate.ACTION.TerminalPairingCodeUpdate;
             addPairingTokenMsg.TerminalIpAddress = proc.__TERMINAL_IP;
             addPairingTokenMsg.TerminalPairingCode = pairingAuthToken;
 
@@ -1027,7 +1027,7 @@ namespace ca.renvolia.paymentprocessors.Clover
             }
 
             var pairingCodeMsg = new ZenbeVia.RenvoliaConfigurationUpdate();
-            pairingCodeMsg.Action = ZenbeVia.RenvoliaConfigurationUpdate.ACTION.UPDATE_CLOVER_PAIRING;
+            pairingCodeMsg.Action = ZenbeVia.RenvoliaConfigurationUpdate.ACTION.UpdatePairingCode;
             pairingCodeMsg.TerminalIpAddress = proc.__TERMINAL_IP;
             pairingCodeMsg.TerminalPairingCode = String.Empty;
 

@@ -4,6 +4,7 @@ namespace ca.renvolia.TablePay {
     /// </summary>
     public enum ResultCodes {
         SUCCESS = 0,
+        None = SUCCESS,
         SUCCESS_ACKNOWLEDGEMENT = 1,
         SUCCESS_CHECKNOTSETTLED = 2,
         SUCCESS_CHECKSETTLED = 3,
