@@ -12,7 +12,6 @@ using System.ServiceProcess;
 using System.Configuration.Install;
 using System.Diagnostics;
 
-using PTLib;
 using PayLTool;
 
 namespace BeldeTra

@@ -362,11 +362,11 @@ namespace BeldeTra
                         return;
                     }
                 }
-                foreach (POS.POSTable table in response.tables)
+                foreach (ca.renvolia.POS.POSTable table in response.tables)
                 {
                     if (string.IsNullOrEmpty(TableNo) || (table.tableNumber == TableNo))
                     {
-                        foreach (POS.POSCheck check in table.checks)
+                        foreach (ca.renvolia.POS.POSCheck check in table.checks)
                         {
                             if (string.IsNullOrEmpty(ReceiptNo) || (check.number == ReceiptNo))
                             {
@@ -449,7 +449,7 @@ namespace BeldeTra
                 string strTableNo;
                 string strTableTotal;
                 double dblTableTotal;
-                foreach (POS.POSTable table in response.tables)
+                foreach (ca.renvolia.POS.POSTable table in response.tables)
                 {
                     strTableNo = string.Empty;
                     strTableTotal = string.Empty;
@@ -509,7 +509,7 @@ namespace BeldeTra
                     if (Terminal.TerminalID != null) GlobalParams.TerminalInUse.Remove(Terminal);
                     return false;
                 }
-                foreach (POS.POSTable table in response.tables)
+                foreach (ca.renvolia.POS.POSTable table in response.tables)
                 {
                     strTableNo = string.Empty;
                     strTableTotal = "";
@@ -568,11 +568,11 @@ namespace BeldeTra
                 string strCheckNo;
                 string strCheckTotal;
                 int intChecks = 0;
-                foreach (POS.POSTable table in response.tables) 
+                foreach (ca.renvolia.POS.POSTable table in response.tables) 
                 {
                     intChecks += table.checks.Count;
 
-                    foreach (POS.POSCheck check in table.checks)
+                    foreach (ca.renvolia.POS.POSCheck check in table.checks)
                     {
                         strCheckNo = string.Empty;
                         strCheckTotal = string.Empty;
@@ -634,9 +634,9 @@ namespace BeldeTra
                     if (Terminal.TerminalID != null) GlobalParams.TerminalInUse.Remove(Terminal);
                     return false;
                 }
-                foreach (POS.POSTable table in response.tables)
+                foreach (ca.renvolia.POS.POSTable table in response.tables)
                 {
-                    foreach (POS.POSCheck check in table.checks)
+                    foreach (ca.renvolia.POS.POSCheck check in table.checks)
                     {
                         strCheckNo = string.Empty;
                         strCheckTotal = "";

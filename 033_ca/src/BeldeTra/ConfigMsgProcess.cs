@@ -1,6 +1,5 @@
 using PayLComm;
 using ca.renvolia.SynoRex;
-using ca.renvolia.paylinq;
 using System;
 using System.Data;
 using ZenbeVia;

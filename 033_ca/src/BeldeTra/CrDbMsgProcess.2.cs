@@ -35,8 +35,8 @@ namespace BeldeTra
             respParam.CardTypePT = respParam.CardType;
 
 
-            // Approved is recognised by comparing against the enum name as text, so the reply must
-            // carry exactly that spelling. The message is then the processor's verbiage, or empty
+            // Approved is recognised by comparing against the approved code as text, so the reply must
+            // carry exactly that code ("0"). The message is then the processor's verbiage, or empty
             // when there is none.
             if (String.IsNullOrEmpty(respParam.ResponseCode) == false && respParam.ResponseCode == ResponseCodeParam.Approved.ToString())
             {

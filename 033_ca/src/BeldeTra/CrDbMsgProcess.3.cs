@@ -10,17 +10,11 @@ using System.Threading;
 using System.IO.Ports;
 using System.Security.Cryptography;
 using ca.renvolia.SynoRex;
-using ca.renvolia.SynoRex.New;
+using Global = ca.renvolia.SynoRex.Global;
 using ZenbeVia;
 using PayLComm;
-using Renvolia;
-using Renvolia.Templates.Chase;
-using Renvolia.Templates.Iris.V1;
 
-using ica.PaymentTreeToolBox;
 using BeldeTra.dtsPAYLinqSettingsTableAdapters;
-using BeldeTra.Models;
-using PAYLinqSvc;
 using PayLTool;
 using Newtonsoft.Json;
 
@@ -419,7 +413,7 @@ namespace BeldeTra
                     GlobalParams.UpdateTerminalLastUsedDate(crdbparam.TerminalID);
                 }
 
-                GlobalParams.SetTerminalUsageType(m_Request[0].terminal_no, TerminalUsageType:Global.GlobalEnums.TerminalUsageTypes.Busy);
+                GlobalParams.SetTerminalUsageType(m_Request[0].terminal_no, usageType: Global.GlobalEnums.TerminalUsageTypes.Busy);
                 ProcessCom.HostIP = "127.0.0.1";
                 ProcessCom.HostPort = platformSetup.PlatformPort;
                 routeOb = null; // Only if endpoint is special route

@@ -2,9 +2,7 @@ using System;
 using BeldeTra.dtsRequestResponeTableAdapters;
 using WelbeRioTool;
 
-using BeldeTra.Logs;
 
-using SynoRex;
 
 namespace BeldeTra
 {

@@ -4,7 +4,7 @@ using System.Data.SqlClient;
 using System.Net.Http;
 using System.Security.Cryptography.X509Certificates;
 using ZenbeVia;
-using ClientSettings;
+using static BeldeTra.ClientSettings;
 using PayLTool;
 using System.Linq.Expressions;
 

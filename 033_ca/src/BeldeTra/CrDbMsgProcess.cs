@@ -6,7 +6,6 @@ using ZenbeVia;
 using ca.renvolia.SynoRex;
 using BeldeTra;
 using PayLComm;
-using CreditCardExpress;
 
 namespace BeldeTra
 {

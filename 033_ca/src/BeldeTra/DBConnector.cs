@@ -5,7 +5,6 @@ namespace BeldeTra {
     using System.Data.SqlClient;
 
     using ca.renvolia.EvriBex.extensions;
-    using ca.renvolia.EvriBex.RenvoliaTypes;
     using ca.renvolia.TaxiPayCore.Accounting;
 
     /// <summary>

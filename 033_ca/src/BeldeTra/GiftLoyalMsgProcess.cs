@@ -5,11 +5,10 @@ using System.Linq;
 using BeldeTra.dtsOtherSettingsTableAdapters;
 using System.Data.SqlClient;
 using ca.renvolia.SynoRex;
-using ClientSettings;
+using static BeldeTra.ClientSettings;
 using System.IO;
 using System.Windows.Forms;
 using System.Diagnostics;
-using BeldeTra.RenvoliaLib;
 using System.Data;
 
 namespace BeldeTra
@@ -22,7 +21,7 @@ namespace BeldeTra
         #endregion
         #region "web service init"
         public ZenbeVia.ProcessorResponseParam ProcessorResponse { get; set; }
-        public PayL6000SvcTool.TCPClientReq RemoteClient { get; set; }
+        public TCPClientReq RemoteClient { get; set; }
         public ProcessorComm ProcessCom { get; set; }
         public event EventHandler<SubSystemComEvengArg> SubSystemMsgProcessingEvent;
 
@@ -653,7 +652,7 @@ namespace BeldeTra
                     dtReceptText.AddtblReceiptTextRow(CardType, "ENG", "Gift/Loyalty", "Loc#", "Reg#", "Term#", "Card#", "Provider Trn#", "Amount:",
                         "Balance:", "Link#", "Customer Copy", "NUL", "PURCHASE", "REFUND", "VOID", null, null, null, null, null, null, null, null, null
                         , null, null, null, null, null, null, null, null, null, null, null, null, null, null, null, null, null, null,
-                        null, null, null, null, null, null, null, null, null, null, "TRANSACTION RECORD", "TTQ", "CTQ", null, null, "DEMO MODE", "SEQ:", "", "", "ORIGINAL SALE", "Ref:", "CREDIT CARD", "DEBIT CARD", "Tip:",
+                        null, null, null, null, null, null, null, null, null, null, null, null, null, null, null, null, "TRANSACTION RECORD", "TTQ", "CTQ", null, null, "DEMO MODE", "SEQ:", "", "", "ORIGINAL SALE", "Ref:", "CREDIT CARD", "DEBIT CARD", "Tip:",
                         "Redeemed", "Balance", "Earned", "Pre-tax Sale", "VIP REWARDS SUMMARY", "CASH", "Batch:", "Declined", "CVD Resp ", "TC:", "TCD:", "", "", "", "Donation:", "Bank Resp:");
                 }
 
@@ -981,7 +980,7 @@ namespace BeldeTra
         /// </summary>
         protected virtual bool GetTerminalInfo(ref CRDBParam objCrDBSetup)
         {
-            ClientSettings.ClientSettings objCltSettings = new ClientSettings.ClientSettings();
+            ClientSettings objCltSettings = new ClientSettings();
 
             try
             {
@@ -996,7 +995,7 @@ namespace BeldeTra
                 }
 
             }
-            catch (ClientSettings.ClientSettings.ClientNotAuthorizedException ex)
+            catch (ClientSettings.ClientNotAuthorizedException ex)
             {
                 m_Response[0].resp_code = (int)GlobalConstant.m_ResponseCode.Failed_Client_Not_Authorized + "";
                 m_Response[0].resp_msg = ex.Message;

@@ -41,6 +41,8 @@ namespace BeldeTra
 
         public static PLicence PAYLLicence { get; set; }
         public static PAYLinqSettings PAYLSetup { get; set; }
+        /// <summary>The service settings under the name the receipt code uses.</summary>
+        public static PAYLinqSettings WELBERIOSetup { get { return PAYLSetup; } }
         public static TablePaySettings TABLEPAYSetup;
         public static TablePayTransSettings TABLEPAYTransSetup;
 

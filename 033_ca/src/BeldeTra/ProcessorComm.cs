@@ -194,7 +194,7 @@ namespace BeldeTra
 
                             Logger.WriteDebugLog(string.Format("Connected to processor (secure) at port {0}", m_PCServer.Port.ToString()));
 
-                            sslStream.ReadTimeout = 5000;
+                            sslStream.ReadTimeout = intTOInMiliSec;
                             sslStream.WriteTimeout = intTOInMiliSec;
 
                             var msg = "\x02" + strMsg + "\x03";

@@ -1,5 +1,4 @@
 using BeldeTra.Properties;
-using Renvolia.PlatformToolBox;
 using PayLTool;
 using System;
 using System.Configuration.Install;

@@ -6,7 +6,6 @@ using System.Net.Sockets;
 using System.Net;
 using System.Data.SqlClient;
 using System.IO;
-using PayLCommon;
 using System.Security.Cryptography;
 
 
@@ -41,6 +40,7 @@ namespace BeldeTra
         public int LogProc;  //PLMRPROD-103 RenvoliaOnlinePayment
         public int LogPtree;  //PLMRPROD-103 RenvoliaOnlinePayment
         public int logTablePay;
+        public int LogRalnefen;  // log level of the POS connectors (standard IP and file drop)
         public bool DuplicateCheck;
         public bool SupportPartialApproval;
 

@@ -1,5 +1,4 @@
 namespace BeldeTra {
-    using ca.renvolia.EvriBex.RenvoliaTypes;
 
     public static class ResponseCodeUtils {
         /// <summary>

@@ -11,7 +11,6 @@ using ZenbeVia;
 using PayLComm;
 using PayLTool;
 using ca.renvolia.SynoRex;
-using ClassLibrary = ca.renvolia.SynoRex.ClassLibrary;
 using System.Windows.Forms;
 using ca.renvolia.TablePay;
 

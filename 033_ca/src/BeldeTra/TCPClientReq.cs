@@ -15,7 +15,6 @@ using System.Net;
 using System.Configuration;
 using System.Threading;
 using System.Globalization;
-using ca.renvolia.TerminalDevices.CRDB;
 using PayLTool;
 using System.Data.SqlClient;
 using ca.renvolia.TablePay;
@@ -1479,13 +1478,13 @@ namespace BeldeTra
                 string qry;
                 switch (configUpdate.Action)
                 {
-                    case ZenbeVia.RenvoliaConfigurationUpdate.ACTION.SetMobileAppPairingCode:
+                    case ZenbeVia.RenvoliaConfigurationUpdate.ACTION.TerminalPairingCodeUpdate:
                         GetTerminalIDAndLocationIdByIPAddress(out terminalId, out locationId, configUpdate.TerminalIpAddress);
                         qry = $"IF ((select count(*) FROM tblTerminalKey WHERE terminal_id='{terminalId}') = 0) BEGIN INSERT INTO tblTerminalKey([terminal_id],[trans_counter],[key_1],[key_2],[count_inc],[AuthKey]) VALUES('{terminalId}',0,'','',0,'{SqlEscape(configUpdate.TerminalPairingCode)}') END ELSE BEGIN " +
                             $" UPDATE tblTerminalKey SET [AuthKey]='{SqlEscape(configUpdate.TerminalPairingCode)}' WHERE terminal_id='{terminalId}' END ";
                         DBServer.ExecuteNonQuery(qry);
                         break;
-                    case ZenbeVia.RenvoliaConfigurationUpdate.ACTION.SetAndroidDeviceConfigurationPairingCode:
+                    case ZenbeVia.RenvoliaConfigurationUpdate.ACTION.UpdatePairingCode:
                         GetTerminalIDAndLocationIdByIPAddress(out terminalId, out locationId, configUpdate.TerminalIpAddress);
                         if (configUpdate.TerminalPairingCode == string.Empty)
                         {
@@ -1499,7 +1498,7 @@ namespace BeldeTra
                             $" UPDATE tblTerminal SET [TerminalPairingCode]={configUpdate.TerminalPairingCode} WHERE terminal_id='{terminalId}' END ";
                         DBServer.ExecuteNonQuery(qry);
                         break;
-                    case ZenbeVia.RenvoliaConfigurationUpdate.ACTION.Reset:
+                    case ZenbeVia.RenvoliaConfigurationUpdate.ACTION.ClearPairingCodes:
                         qry = $"UPDATE tblTerminal SET [TerminalPairingCode] = NULL";
                         DBServer.ExecuteNonQuery(qry);
                         break;
@@ -3940,17 +3939,17 @@ namespace BeldeTra
                 if (!string.IsNullOrWhiteSpace(terminalId))
                 {
                     GlobalParams.UpdateTerminalLastUsedDate(terminalId: terminalId);
-                    GlobalParams.SetTerminalUsageType(terminalId: terminalId, usage: GlobalEnums.TerminalUsageTypes.TablePay);
+                    GlobalParams.SetTerminalUsageType(terminalId: terminalId, usageType: GlobalEnums.TerminalUsageTypes.TablePay);
                 }
                 else if (serialFound)
                 {
-                    GlobalParams.UpdateTerminalLastUsedDate(serial: request.TerminalSerialNumber);
-                    GlobalParams.SetTerminalUsageType(serial: request.TerminalSerialNumber, usage: GlobalEnums.TerminalUsageTypes.TablePay);
+                    GlobalParams.UpdateTerminalLastUsedDate(serialNumber: request.TerminalSerialNumber);
+                    GlobalParams.SetTerminalUsageType(serialNumber: request.TerminalSerialNumber, usageType: GlobalEnums.TerminalUsageTypes.TablePay);
                 }
                 else if (pathwayFound)
                 {
                     GlobalParams.UpdateTerminalLastUsedDate(pathwayId: pathwayId);
-                    GlobalParams.SetTerminalUsageType(parentId: terminalId, usage: GlobalEnums.TerminalUsageTypes.TablePay);
+                    GlobalParams.SetTerminalUsageType(pathwayId: pathwayId, usageType: GlobalEnums.TerminalUsageTypes.TablePay);
                 }
 
                 if (terminalSettingsChanged)

@@ -1,5 +1,4 @@
 using ca.renvolia.SynoRex;
-using BeldeTra.Models;
 using System;
 using System.ServiceModel;
 using System.ServiceModel.Description;

@@ -33,7 +33,7 @@ namespace BeldeTra
             // nothing is queued.
             if (!HasQueuedGiftCardPurchase(location, register)) throw new Exception(String.Format("No pending Gift Card(s) purchases for register {0}", register));
 
-            PayLLogger.WriteLog(PayLLogger.LogType.Info, String.Format("TransactionQueueController.CompleteQueuedGiftCardPurchase: Completing queued gift card purchase for location {0}, register {1}", location, register));
+            PayLLogger.WriteLog(PayLLogger.LogType.INFO, String.Format("TransactionQueueController.CompleteQueuedGiftCardPurchase: Completing queued gift card purchase for location {0}, register {1}", location, register));
             // Request type 10 with action type 00 marks a gift card purchase. This list is a
             // snapshot, so later queue changes do not affect this loop.
             List<QueuedTransaction> giftcards = GetQueuedTransactions(location, register, "10", "00");
@@ -66,7 +66,7 @@ namespace BeldeTra
 
                 if (client.Success)
                 {
-                    PayLLogger.WriteLog(PayLLogger.LogType.Info, String.Format("TransactionQueueController.CompleteQueuedGiftCardPurchase: Gift Card {0} processed for location {1}, register {2}", giftcard.CardNumber, location, register));
+                    PayLLogger.WriteLog(PayLLogger.LogType.INFO, String.Format("TransactionQueueController.CompleteQueuedGiftCardPurchase: Gift Card {0} processed for location {1}, register {2}", giftcard.CardNumber, location, register));
 
                     result.Result = true;
                     // The host transaction id is read from the client's request list after
@@ -78,7 +78,7 @@ namespace BeldeTra
                 }
                 else
                 {
-                    PayLLogger.WriteLog(PayLLogger.LogType.Info, String.Format("TransactionQueueController.CompleteQueuedGiftCardPurchase: Gift Card {0} failed for location {1}, register {2}", giftcard.CardNumber, location, register));
+                    PayLLogger.WriteLog(PayLLogger.LogType.INFO, String.Format("TransactionQueueController.CompleteQueuedGiftCardPurchase: Gift Card {0} failed for location {1}, register {2}", giftcard.CardNumber, location, register));
                     result.Result = false;
                 }
 
@@ -106,11 +106,11 @@ namespace BeldeTra
                     // acknowledgements or the clearing of the queue.
                     if (client.Success)
                     {
-                        PayLLogger.WriteLog(PayLLogger.LogType.Info, String.Format("TransactionQueueController.CompleteQueuedGiftCardPurchase: Gift Card {0} ACKed for location {1}, register {2}", result.CardNumber, location, register));
+                        PayLLogger.WriteLog(PayLLogger.LogType.INFO, String.Format("TransactionQueueController.CompleteQueuedGiftCardPurchase: Gift Card {0} ACKed for location {1}, register {2}", result.CardNumber, location, register));
                     }
                     else
                     {
-                        PayLLogger.WriteLog(PayLLogger.LogType.Info, String.Format("TransactionQueueController.CompleteQueuedGiftCardPurchase: Gift Card {0} ACK failed for location {1}, register {2}", result.CardNumber, location, register));
+                        PayLLogger.WriteLog(PayLLogger.LogType.INFO, String.Format("TransactionQueueController.CompleteQueuedGiftCardPurchase: Gift Card {0} ACK failed for location {1}, register {2}", result.CardNumber, location, register));
                     }
                 }
             }
@@ -155,7 +155,7 @@ namespace BeldeTra
             location = location.ToUpper();
             register = register.ToUpper();
 
-            PayLLogger.WriteLog(PayLLogger.LogType.Info, String.Format("TransactionQueueController.CompleteQueuedGiftCardRedemption: Completing queued gift card redemption for location {0}, register {1}", location, register));
+            PayLLogger.WriteLog(PayLLogger.LogType.INFO, String.Format("TransactionQueueController.CompleteQueuedGiftCardRedemption: Completing queued gift card redemption for location {0}, register {1}", location, register));
             // Completing a redemption sends nothing to the host. It only empties the register's
             // queue, including any other entries it holds.
             RemoveAllQueuedTransactions(location, register);

@@ -2,7 +2,6 @@ using System;
 using System.Linq;
 using BeldeTra.Properties;
 using BeldeTra.dtsRequestResponeTableAdapters;
-using Renvolia.PlatformToolBox;
 using PayLTool;
 using ZenbeVia;
 using System.Data.SqlClient;
@@ -104,7 +103,7 @@ namespace BeldeTra
         /// <param name="customerReceipt">Customer receipt to print</param>
         /// <param name="merchantReceipt">Merchant receipt to print</param>
         /// <returns>True if success. False if unknown exception.</returns>
-        internal static bool CompleteTransaction(ref string renvoliaTransId, string serverNumber, string tableNumber, string posTransId, string locationId, string registerId, string terminalId, int paymentAmount, ProcessorResponseParam paymentResponse, int receiptWidth, ref string customerReceipt, ref string merchantReceipt, Voucher voucher)
+        internal static bool CompleteTransaction(ref string renvoliaTransId, string serverNumber, string tableNumber, string posTransId, string locationId, string registerId, string terminalId, int paymentAmount, ProcessorResponseParam paymentResponse, int receiptWidth, ref string customerReceipt, ref string merchantReceipt, Voucher voucher = null)
         {
             // Use paylTransId if it was already valid, the terminal may have sent it...
             bool transactionExistsSentFromTerminal = !string.IsNullOrWhiteSpace(renvoliaTransId);

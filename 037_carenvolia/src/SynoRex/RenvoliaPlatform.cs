@@ -713,7 +713,10 @@ namespace ca.renvolia.SynoRex
         public enum TablePayHostLocales
         {
             LOCAL,
-            CLOUD
+            CLOUD,
+            NA,
+            INTERNATIONAL,
+            _10_23_4_or_later_tablepay
         }
 
         /// <summary>

@@ -196,7 +196,8 @@ namespace ca.renvolia.POS.ThirdPartyPOS
         {
             if(PIXEL_CONNNETION != null)
             {
-                Marshal.ReleaseComObject(PIXEL_CONNNETION);          
+                if (Marshal.IsComObject(PIXEL_CONNNETION))
+                    Marshal.ReleaseComObject(PIXEL_CONNNETION);          
                 PIXEL_CONNNETION = null;
             }
         }
@@ -281,7 +282,11 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                 while(true) {                
                     try
                     {
-                        PIXEL_CONNNETION = (IPixelPTE)Activator.CreateInstance(Type.GetTypeFromCLSID(new Guid("96F3DEDA-CD1E-48BA-A97C-6205CD6465D7")));
+                        Type pixelType = Type.GetTypeFromCLSID(new Guid("96F3DEDA-CD1E-48BA-A97C-6205CD6465D7"));
+                        if (Type.GetType("Mono.Runtime") != null) // no COM under Mono: the managed class registered for the CLSID (InprocServer32 Class and CodeBase, as regasm writes them)
+                            using (var inproc = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey(@"CLSID\{96F3DEDA-CD1E-48BA-A97C-6205CD6465D7}\InprocServer32"))
+                                pixelType = System.Reflection.Assembly.LoadFrom((string)inproc.GetValue("CodeBase")).GetType((string)inproc.GetValue("Class"), true);
+                        PIXEL_CONNNETION = (IPixelPTE)Activator.CreateInstance(pixelType);
                         CONNECT_FAIL_COUNT = 0;
                     }
                     catch (Exception)
@@ -722,7 +727,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                         this.RaiseAnnounceLogging(LogType.CommLog, $"Exception included gratuity ({ex.Message})");
                     }
 
-                    PaymentResponse payment = request.PaymentResponse;
+                    ZenbeVia.ProcessorResponseParam payment = request.PaymentResponse;
                     double amount = 0;
                     double tip = 0;
                     double surcharge = 0;

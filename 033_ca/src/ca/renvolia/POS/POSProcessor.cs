@@ -109,7 +109,7 @@ namespace ca.renvolia.POS
 
                 ((AbstractPOS)pPOS).OnAnnounceLogging += delegate(AbstractPOS.LogType logType, string message) {
                     if (BeldeTra.GlobalParams.POS_LOG_NATIVE_RESPONSES)
-                        PayLLogger.WriteLog(logType, message);
+                        PayLLogger.WriteLog((PayLLogger.LogType)logType, message);
                 };
                 POSResponse response = null;
 

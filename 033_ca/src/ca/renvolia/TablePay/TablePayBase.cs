@@ -24,6 +24,9 @@ namespace ca.renvolia.TablePay
       POSITOUCH = 5,
       RENVOLIA_ANDROID = 6,
 
+      UNKNOWN = UNDEFINED,
+      UNSPECIFIED = UNDEFINED,
+
     }
   }
 }

@@ -4,7 +4,6 @@ using Newtonsoft.Json;
 using ZenbeVia;
 using BeldeTra;
 using BeldeTra.Properties;
-using BeldeTra.TablePay;
 using PayLTool;
 using System;
 using System.Collections.Generic;
@@ -71,7 +70,7 @@ namespace ca.renvolia.TablePay
             bool result = true;
 
             dtsRequestRespone.tblResponseDataTable ds = new dtsRequestRespone.tblResponseDataTable();
-            dtsRequestResponeTableAdapters.tblResponseTableAdapter ta = new dtsRequestResponeTableAdapters.tblResponseTableAdapter();
+            BeldeTra.dtsRequestResponeTableAdapters.tblResponseTableAdapter ta = new BeldeTra.dtsRequestResponeTableAdapters.tblResponseTableAdapter();
 
             try
             {
@@ -416,11 +415,11 @@ namespace ca.renvolia.TablePay
                 custReceipt = custReceipt.Replace("$TRANSTYPE$", isFrench ? "           ACHAT" : "          PURCHASE");
 
                 // derive an approval code from the transaction id digits
-                int[] approvalCode = newRenvoliaTransId.ToCharArray().Reverse().Where((x, i) => (i % 2) == 1).Take(4).Select(i => Convert.ToInt32(i.ToString())).ToArray();
+                int[] approvalCode = newRenvoliaTransId.Reverse().Where((x, i) => (i % 2) == 1).Take(4).Select(i => Convert.ToInt32(i.ToString())).ToArray();
                 custReceipt = custReceipt.Replace("$APPROVALCODE$", "       " + approvalCode.Sum().ToString().PadLeft(2, '0') + string.Join<int>("", approvalCode));
             }
 
-            POS.POSRequest request = new POS.POSRequest(isLocalRequest: true);
+            POS.POSRequest request = new POS.POSRequest(responseRequired: true);
 
             // This request needs to ALWAYS expect a response (In this case we'll expect it to always be coming 
             // somewhere internally, it is not a terminal request)
@@ -860,7 +859,7 @@ namespace ca.renvolia.TablePay
             }
 
 
-            POS.POSRequest request = new POS.POSRequest(isLocalRequest: true);
+            POS.POSRequest request = new POS.POSRequest(responseRequired: true);
             request.Server = serverNumber;
             request.Table = tableNumber;
             request.Check = checkNumber;
@@ -1228,7 +1227,7 @@ namespace ca.renvolia.TablePay
         {
             try
             {
-                POS.POSRequest request = new POS.POSRequest(isLocalRequest: true);
+                POS.POSRequest request = new POS.POSRequest(responseRequired: true);
 
                 request.ResponseRequired = false;
                 request.Check = CheckNumber;

@@ -9,7 +9,6 @@ using System.Text.RegularExpressions;
 using System.Threading;
 using System.Xml;
 
-using PTLib;
 using ZenbeVia;
 
 namespace ca.renvolia.POS.ThirdPartyPOS
@@ -507,14 +506,14 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                         break;
 
                     case 1: //  Table is busy.
-                        ret.ErrorCode = (string)ResultCodes.ERROR_TABLENOTFOUND;
+                        ret.ErrorCode = ResultCodes.ERROR_TABLENOTFOUND;
                         break;
                 }
             }
             catch (Exception ex)
             {
                 RaiseAnnounceLogging(AbstractPOS.LogType.ErrorLog, "POS_POSitouch.ParseCheckPaymentResponse: Exception => " + ex.ToString());
-                ret.ErrorCode = (string)ResultCodes.ERROR_UNSPECIFIED;
+                ret.ErrorCode = ResultCodes.ERROR_UNSPECIFIED;
             }
 
             return ret;
@@ -668,15 +667,15 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                     // server".
                     if (!string.IsNullOrWhiteSpace(_request.Check) && !_request.Check.Equals("0"))
                     {
-                        ret.ErrorCode = (string)ResultCodes.ERROR_CHECKNOTFOUND;
+                        ret.ErrorCode = ResultCodes.ERROR_CHECKNOTFOUND;
                     }
                     else if (!string.IsNullOrWhiteSpace(_request.Table) && !_request.Table.Equals("0"))
                     {
-                        ret.ErrorCode = (string)ResultCodes.ERROR_TABLENOTFOUND;
+                        ret.ErrorCode = ResultCodes.ERROR_TABLENOTFOUND;
                     }
                     else
                     {
-                        ret.ErrorCode = (string)ResultCodes.ERROR_NOCHECKSFORSERVER;
+                        ret.ErrorCode = ResultCodes.ERROR_NOCHECKSFORSERVER;
                     }
                 }
             }
@@ -712,7 +711,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                     catch (Exception ex)
                     {
                         RaiseAnnounceLogging(AbstractPOS.LogType.ErrorLog, "POS_POSitouch.ParseResponse: Exception (Query) => " + ex.ToString());
-                        ret.ErrorCode = (string)ResultCodes.ERROR_UNSPECIFIED;
+                        ret.ErrorCode = ResultCodes.ERROR_UNSPECIFIED;
                     }
                     break;
 
@@ -724,7 +723,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                     catch (Exception ex)
                     {
                         RaiseAnnounceLogging(AbstractPOS.LogType.ErrorLog, "POS_POSitouch.ParseResponse: Exception (PostPaymentToPOS) => " + ex.ToString());
-                        ret.ErrorCode = (string)ResultCodes.ERROR_UNSPECIFIED;
+                        ret.ErrorCode = ResultCodes.ERROR_UNSPECIFIED;
                     }
                     break;
             }

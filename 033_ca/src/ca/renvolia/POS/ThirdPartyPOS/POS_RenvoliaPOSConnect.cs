@@ -6,7 +6,6 @@ using System.Net.Sockets;
 using System.Net;
 using System.Threading;
 using ZenbeVia;
-using PTLib;
 
 namespace ca.renvolia.POS.ThirdPartyPOS
 {
