@@ -99,7 +99,7 @@ namespace GlobalV2
 
                     MsgSvr cMsgListener = new MsgSvr() { PortToListen = localPort };
                     cMsgListener.MessageProcessor += cMsgListener_MessageProcessor;
-                    cMsgListener.Listen4Request(blnDbgMode: false);
+                    cMsgListener.Listen4Request(false);
 
                     Environment.ExitCode = 0;
      

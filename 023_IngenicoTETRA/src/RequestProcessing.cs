@@ -249,6 +249,7 @@ namespace IngenicoTETRA
 
                         // The ping reply maps to "0" when the terminal answers and "11" otherwise.
                         // SendPingTrans also sets 200 on failure, and the "11" here replaces it.
+                        InitComComponent();
                         if (SendPingTrans())
                         {
                             m_strctResp.ResponseCode = "0";
@@ -1187,7 +1188,7 @@ namespace IngenicoTETRA
                     m_strctResp.Verbiage = ParseError(_transactionStatus, strHostRespText);
                 }
 
-                else if (m_strctResp.TransStatus != "00" && m_strctResp.TransStatus != "01")
+                else if (!string.IsNullOrEmpty(m_strctResp.TransStatus) && m_strctResp.TransStatus != "00" && m_strctResp.TransStatus != "01")
                 {
                     m_strctResp.ResponseCode = m_strctResp.TransStatus;
                     // The response code is set from field 101 first, and MoveToFailure then runs
@@ -1687,6 +1688,7 @@ namespace IngenicoTETRA
             // once on stale completion or receiving state.
             _transactionState_ResponseComplete = false;
             _transactionState_ReceivingResponse = false;
+            _transactionState_ReceiveFailedBeginRecovery = false;
             _transactionState_RecoveringTransaction = true;
             // Recovery gets its own 8 s abort window from now. The expiration time still comes
             // from the original request, so recovery connect retries stop at the original
@@ -2293,8 +2295,7 @@ namespace IngenicoTETRA
                     m_strctResp.Verbiage = "Communication Error - Check if transaction completed on Payment Terminal";
 
                     // Marks the response complete so the waiting request thread exits.
-                    // ParseBankResponse is still reached and may overwrite the 304 code from the
-                    // status rules.
+                    // ParseBankResponse is still reached; with no status it keeps the 304 code.
                     _transactionState_ResponseComplete = true;
 
                     return;
