@@ -18,9 +18,6 @@ Public MustInherit Class PinPadTerminalComm
         Public UseLRC As Boolean
 
         Public Sub New(ByVal STX As Char?, ByVal ETX As Char?, ByVal data As String, ByVal useLRC As Boolean)
-            If STX.HasValue Xor ETX.HasValue Then
-                Throw New Exception("Both STX and ETX must be populated or set to nothing")
-            End If
             STXChar = STX
             ETXChar = ETX
             TXData = data
@@ -30,7 +27,8 @@ Public MustInherit Class PinPadTerminalComm
         Public ReadOnly Property DataToSendString() As String
             Get
                 Dim strFrame As String = TXData
-                If STXChar.HasValue Then strFrame = STXChar.Value & TXData & ETXChar.Value
+                If STXChar.HasValue Then strFrame = STXChar.Value & strFrame
+                If ETXChar.HasValue Then strFrame &= ETXChar.Value
                 If UseLRC Then
                     ' The LRC covers the data and ETX, not STX.
                     strFrame &= ChrW(GetLRC(If(ETXChar.HasValue, TXData & ETXChar.Value, TXData)))

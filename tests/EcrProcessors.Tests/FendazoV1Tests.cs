@@ -19,6 +19,12 @@ namespace EcrProcessors.Tests
         }
 
         [Fact]
+        public void Ping_answers_when_the_terminal_replies()
+        {
+            Assert.Equal("0", f.Send("29", "").ResponseCode);
+        }
+
+        [Fact]
         public void Refund_is_approved()
         {
             var r = f.Send("10", "350");
