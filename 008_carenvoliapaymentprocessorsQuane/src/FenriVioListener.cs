@@ -105,7 +105,7 @@ namespace ca.renvolia.paymentprocessors.Quanedor
                 default:
 
                     // The unsupported value is logged before the C03 reply is built.
-                    PayLLogger.WriteLog(PayLLogger.LogType.APP_ERROR, String.Format("Unsupported request received ({0})", requestMess.ElementsByName["73"]));
+                    PayLLogger.WriteLog(PayLLogger.LogType.APP_ERROR, String.Format("Unsupported request received ({0})", requestMess["73"]));
 
                     //send a timeout response
                     ProcessorMessage timeoutResponse = new ProcessorMessage();
@@ -200,6 +200,17 @@ namespace ca.renvolia.paymentprocessors.Quanedor
             }
 
             return pm;
+        }
+
+        // The terminal speaks TCP only (Main starts InitializeTcpListener); HTTP is not used.
+        internal override void ProcessHttpRequest(HttpListenerContext connection)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal override bool SendTablePayHttpResponseToTerminal(object response, HttpListenerContext connection)
+        {
+            throw new NotImplementedException();
         }
     }
 }

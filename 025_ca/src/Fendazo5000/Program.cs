@@ -8,7 +8,7 @@ using System.Windows.Forms;
 using System.Threading;
 using ca.renvolia.TablePay;
 using ca.renvolia.paymentprocessors.Fendazo;
-using ca.renvolia.SynoRex.RenvoliaPlatform;
+using static ca.renvolia.SynoRex.RenvoliaPlatform;
 using System.Net;
 using System.Text.RegularExpressions;
 using PayLTool;
@@ -214,6 +214,10 @@ namespace Fendazo5000
                         if (Int32.TryParse(_tablePayHostLocaleValue, out _locale))
                             _tablePayHostLocale = (TablePayHostLocales)_locale;
 
+                        // Both locales reach the service's TablePay host at the launch's tablepayhostip/tablepayhostport.
+                        TablePayConnector._tablePayHostIpAddress = IPAddress.Parse(_tablePayHostIp);
+                        TablePayConnector._tablePayHostPort = Convert.ToInt32(_tablePayHostPort);
+
                         switch (_tablePayHostLocale)
                         {
                             case TablePayHostLocales.CLOUD:
@@ -247,11 +251,9 @@ namespace Fendazo5000
                             case TablePayHostLocales.LOCAL:
                                 {
                                     _tablePayListener_Local = new FendazoConnector_Local();
-                                    TablePayConnector._tablePayHostIpAddress = IPAddress.Parse(_tablePayHostIp);
-                                    TablePayConnector._tablePayHostPort = Convert.ToInt32(_tablePayHostPort);
 
                                     // The listener binds on all interfaces. The host IP and port
-                                    // are set on TablePayConnector statics before this call.
+                                    // are set on TablePayConnector statics before the switch.
                                     _tablePayListener_Local.InitializeTcpListener(IPAddress.Any, Convert.ToInt32(_tablePayPort));
                                     _tablePayListener_Local.OnProcessFendazoTablePayRequest += new FendazoConnector_Local.ProcessFendazoTablePayRequest(_tablePayListener_Local_OnProcessFendazoTablePayRequest);
 

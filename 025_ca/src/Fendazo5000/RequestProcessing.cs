@@ -783,7 +783,7 @@ namespace Fendazo5000
             catch (Exception ex)
             {
                 PayLLogger.WriteLog(PayLLogger.LogType.Verbose, "Error procesing Response (see Error log)");
-                PayLLogger.WriteLog(PayLLogger.LogType.Error, "Exception processing Response => " + ex.ToString());
+                PayLLogger.WriteLog(PayLLogger.LogType.ERROR, "Exception processing Response => " + ex.ToString());
                 _renvoliaResponse.ResponseCode = "11";
                 _renvoliaResponse.Verbiage = ex.Message;
             }

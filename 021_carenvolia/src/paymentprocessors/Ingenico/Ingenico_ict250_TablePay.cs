@@ -141,6 +141,11 @@ namespace ca.renvolia.paymentprocessors.Ingenico
                             _tablePayListener.InitializeTcpListener(IPAddress.Any, Convert.ToInt32(tablePayRegisterPortNumberString));
                         }
                     }
+
+                    // The processor port: the service's card requests reach ProcessMessage through this handler.
+                    MsgSvr svr = new MsgSvr { PortToListen = localPort };
+                    svr.MessageProcessor += new EventHandler<MsgDataEvent>(cMsgListener_MessageProcessor);
+                    svr.Listen4Request(false);
                 }
                 else {
                     PayLLogger.WriteLog(PayLLogger.LogType.LOG_DEBUG, String.Format("Terminal Connections using SSL => {0}", _useSSLForTerminals.ToString()));

@@ -125,7 +125,7 @@ namespace ca.renvolia.paymentprocessors.Ingenico
 
                 return;
             }
-            catch (Exception ex) { PayLLogger.WriteLog(PayLLogger.LogType.Error, ex); }
+            catch (Exception ex) { PayLLogger.WriteLog(PayLLogger.LogType.ERROR, ex); }
             finally
             {
                 //Make sure active terminal requests are released even when crash occurs
@@ -150,7 +150,7 @@ namespace ca.renvolia.paymentprocessors.Ingenico
 
                     if (!sStream.IsAuthenticated)
                     {
-                        PayLLogger.WriteLog(PayLLogger.LogType.Error, "IngenicoPAT: Could not authenticate SSL stream.  Ensure SSL is enabled on terminal.");
+                        PayLLogger.WriteLog(PayLLogger.LogType.ERROR, "IngenicoPAT: Could not authenticate SSL stream.  Ensure SSL is enabled on terminal.");
                         return;
                     }
 
@@ -206,7 +206,7 @@ namespace ca.renvolia.paymentprocessors.Ingenico
 
                 return;
             }
-            catch (Exception ex) { PayLLogger.WriteLog(PayLLogger.LogType.Error, ex); }
+            catch (Exception ex) { PayLLogger.WriteLog(PayLLogger.LogType.ERROR, ex); }
             finally
             {
                 //Make sure active terminal requests are released even when crash occurs
@@ -282,7 +282,7 @@ namespace ca.renvolia.paymentprocessors.Ingenico
             }
             catch (Exception ex)
             {
-                PayLLogger.WriteLog(PayLLogger.LogType.Error, $"ReadProcessorRequest_NoSSL: Exception receiving Terminal Request => {ex.ToString()}");
+                PayLLogger.WriteLog(PayLLogger.LogType.ERROR, $"ReadProcessorRequest_NoSSL: Exception receiving Terminal Request => {ex.ToString()}");
             }
 
             //---# Check to see if there is a pending request from this terminal, and if so, wait no longer than 5 seconds for it to clear
@@ -334,7 +334,7 @@ namespace ca.renvolia.paymentprocessors.Ingenico
             }
             catch (Exception ex)
             {
-                PayLLogger.WriteLog(PayLLogger.LogType.Error, $"Exception receiving Terminal Request => {ex.ToString()}");
+                PayLLogger.WriteLog(PayLLogger.LogType.ERROR, $"Exception receiving Terminal Request => {ex.ToString()}");
             }
             
             //---# Check to see if there is a pending request from this terminal, and if so, wait no longer than 5 seconds for it to clear
@@ -484,6 +484,22 @@ namespace ca.renvolia.paymentprocessors.Ingenico
         private static bool VerifyServerCertificate(object sender, X509Certificate certificate, X509Chain chain, SslPolicyErrors sslPolicyErrors)
         {
             return true;
+        }
+
+        // The PAT terminal speaks TCP (plain or TLS) only; results go straight back through the Send* methods above.
+        internal override void ProcessHttpRequest(HttpListenerContext connection)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal override object ProcessTablePayResult(TablePayResponse response, object processorMessage)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal override bool SendTablePayHttpResponseToTerminal(object response, HttpListenerContext connection)
+        {
+            throw new NotImplementedException();
         }
 
         /// <summary>

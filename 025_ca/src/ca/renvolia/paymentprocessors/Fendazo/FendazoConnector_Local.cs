@@ -75,7 +75,7 @@ namespace ca.renvolia.paymentprocessors.Fendazo
             }
             catch (Exception ex)
             {
-                PayLLogger.WriteLog(PayLLogger.LogType.Error, ex);
+                PayLLogger.WriteLog(PayLLogger.LogType.ERROR, ex);
             }
         }
 
@@ -161,7 +161,7 @@ namespace ca.renvolia.paymentprocessors.Fendazo
                 }
             }
 
-            PayLLogger.WriteLog(PayLLogger.LogType.File, "RESPONSE TO TERMINAL => " + getTable.JSONData);
+            PayLLogger.WriteLog(PayLLogger.LogType.FILE, "RESPONSE TO TERMINAL => " + getTable.JSONData);
             connection.Client.Send(Encoding.ASCII.GetBytes(getTable.JSONData));
         }
 

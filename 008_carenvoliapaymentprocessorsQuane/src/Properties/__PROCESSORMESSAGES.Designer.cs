@@ -1,0 +1,27 @@
+namespace ca.renvolia.paymentprocessors.Quanedor.Properties {
+    /// <summary>
+    ///   A strongly-typed resource class, for looking up localized strings, etc.
+    /// </summary>
+    [global::System.CodeDom.Compiler.GeneratedCodeAttribute("System.Resources.Tools.StronglyTypedResourceBuilder", "4.0.0.0")]
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
+    [global::System.Runtime.CompilerServices.CompilerGeneratedAttribute()]
+    internal class __PROCESSORMESSAGES {
+        
+        private static global::System.Resources.ResourceManager resourceMan;
+        
+        internal __PROCESSORMESSAGES() {
+        }
+        
+        /// <summary>
+        ///   Returns the cached ResourceManager instance used by this class.
+        /// </summary>
+        internal static global::System.Resources.ResourceManager ResourceManager {
+            get {
+                if (object.ReferenceEquals(resourceMan, null)) {
+                    resourceMan = new global::System.Resources.ResourceManager("ca.renvolia.paymentprocessors.Quanedor.Properties.__PROCESSORMESSAGES", typeof(__PROCESSORMESSAGES).Assembly);
+                }
+                return resourceMan;
+            }
+        }
+    }
+}
