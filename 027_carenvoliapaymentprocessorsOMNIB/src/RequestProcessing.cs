@@ -7,7 +7,7 @@ using System.Text;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using ca.renvolia.paymentprocessors.OMNIBridge.classes;
-using ca.renvolia.SynoRex.RenvoliaPlatform;
+using static ca.renvolia.SynoRex.RenvoliaPlatform;
 
 namespace ca.renvolia.paymentprocessors.OMNIBridge
 {

@@ -161,6 +161,9 @@ public enum ResponseCodes {
     ExpirationDateInvalid,
     TablePay_SplitCheck = 500,
     RenvoliaConfigurationError = 800,
-    Unauthorized = 900
+    Unauthorized = 900,
+    // The names 027 uses for two of the codes above.
+    UnhandledException = GenericError,
+    UnableToConnectToService = CommunicationError
 }
 }

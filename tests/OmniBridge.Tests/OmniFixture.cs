@@ -1,0 +1,182 @@
+using System;
+using System.Collections.Generic;
+using System.Diagnostics;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Net.Sockets;
+using System.Text;
+using System.Threading;
+using System.Xml;
+using Xunit;
+using ZenbeVia;
+using ZenbeVia.Tests;
+
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
+namespace OmniBridge.Tests
+{
+    /// <summary>
+    /// Starts the stand-ins (Android terminal, PATHWAY relay on socket-service.example:443) and processor 027 twice as
+    /// the service launches it (one '|' argument): LOCAL and CLOUD, both with the TablePay relay aimed at a small
+    /// in-test service that answers TablePay requests. The CLOUD copy trusts the relay's certificate through a
+    /// private Mono store (cert-sync --user under its own XDG_CONFIG_HOME).
+    /// </summary>
+    public sealed class OmniFixture : IDisposable
+    {
+        static readonly string Bin = AppDomain.CurrentDomain.BaseDirectory;
+        public const string Exe = "ca.renvolia.paymentprocessors.OMNIBridge.exe";
+        readonly List<Process> _processes = new List<Process>();
+        readonly List<string> _relayLog = new List<string>();
+        readonly string _config = Path.Combine(Path.GetTempPath(), "omnibridge-" + Guid.NewGuid().ToString("N"));
+        readonly TcpListener _service = new TcpListener(IPAddress.Loopback, 0);
+        int _messageId = 500000;
+
+        public readonly int TerminalPort = FreePort(), LocalPort = FreePort(), CloudPort = FreePort(), PassthroughPort = FreePort();
+        public string LastServiceRequest;
+
+        public OmniFixture()
+        {
+            try
+            {
+                Start();
+            }
+            catch
+            {
+                Dispose();
+                throw;
+            }
+        }
+
+        void Start()
+        {
+            _service.Start();
+            new Thread(ServeTablePay) { IsBackground = true }.Start();
+            int servicePort = ((IPEndPoint)_service.LocalEndpoint).Port;
+
+            WaitForPort(Launch("android-terminal.exe", TerminalPort.ToString(), null), TerminalPort);
+            var relay = Launch("pathway-service.exe", "443 PW1,PW2", _relayLog);
+            for (DateTime until = DateTime.Now.AddSeconds(30); !RelayLog().Any(l => l.StartsWith("pathway-service listening")); Thread.Sleep(100))
+                if (relay.HasExited || DateTime.Now > until) throw new InvalidOperationException("pathway-service could not listen on 127.0.0.1:443");
+
+            var sync = new ProcessStartInfo("cert-sync", "--quiet --user \"" + Path.Combine(Bin, "socket-service.example.crt") + "\"") { UseShellExecute = false };
+            sync.EnvironmentVariables["XDG_CONFIG_HOME"] = _config;
+            using (var p = Process.Start(sync)) p.WaitForExit();
+
+            string common = "|||||FALSE|TRUE|||0||FALSE|FALSE|3|clientId=C1|enabletablepay=True|tablepayhostip=127.0.0.1|tablepayhostport=" + servicePort;
+            WaitForPort(Launch(Exe, "\"" + LocalPort + common + "|tablepayhostlocale=0|tablepayport=" + PassthroughPort + "\"", null), LocalPort);
+            WaitForPort(Launch(Exe, "\"" + CloudPort + common + "|tablepayhostlocale=1|tablepayport=" + FreePort() + "|location=L1|register=R1\"", null, _config), CloudPort);
+            for (DateTime until = DateTime.Now.AddSeconds(20); !RelayLog().Any(l => l.Contains("connected host C1/L1/R1")); Thread.Sleep(100))
+                if (DateTime.Now > until) throw new InvalidOperationException("the CLOUD processor did not connect to PATHWAY");
+        }
+
+        public static int FreePort()
+        {
+            var listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            int port = ((IPEndPoint)listener.LocalEndpoint).Port;
+            listener.Stop();
+            return port;
+        }
+
+        public string[] RelayLog()
+        {
+            lock (_relayLog) return _relayLog.ToArray();
+        }
+
+        Process Launch(string exe, string args, List<string> output, string xdgConfig = null)
+        {
+            var psi = new ProcessStartInfo("mono", "\"" + Path.Combine(Bin, exe) + "\" " + args)
+            {
+                UseShellExecute = false, WorkingDirectory = Bin, RedirectStandardOutput = true, RedirectStandardError = true,
+            };
+            if (xdgConfig != null)
+                psi.EnvironmentVariables["XDG_CONFIG_HOME"] = xdgConfig;
+            var process = Process.Start(psi);
+            process.OutputDataReceived += (s, e) => { if (e.Data != null && output != null) lock (output) output.Add(e.Data); };
+            process.ErrorDataReceived += (s, e) => { };
+            process.BeginOutputReadLine();
+            process.BeginErrorReadLine();
+            _processes.Add(process);
+            return process;
+        }
+
+        static void WaitForPort(Process process, int port)
+        {
+            for (DateTime until = DateTime.Now.AddSeconds(30); ; Thread.Sleep(100))
+            {
+                try
+                {
+                    using (new TcpClient("127.0.0.1", port)) return;
+                }
+                catch (SocketException)
+                {
+                    if (process.HasExited || DateTime.Now > until)
+                        throw new InvalidOperationException(process.StartInfo.Arguments + " did not start listening on " + port);
+                }
+            }
+        }
+
+        /// <summary>The service's side of a TablePay exchange: one XML request per connection, answered with a
+        /// TablePayResponse naming the table and request type it was asked about (ResponseCode 3 without a table).</summary>
+        void ServeTablePay()
+        {
+            while (true)
+            {
+                using (var client = _service.AcceptTcpClient())
+                {
+                    var stream = client.GetStream();
+                    var text = new StringBuilder();
+                    var buffer = new byte[4096];
+                    int n;
+                    while (!text.ToString().EndsWith("</TablePayRequest>") && (n = stream.Read(buffer, 0, buffer.Length)) > 0)
+                        text.Append(Encoding.UTF8.GetString(buffer, 0, n));
+                    LastServiceRequest = text.ToString();
+                    var doc = new XmlDocument();
+                    doc.LoadXml(LastServiceRequest);
+                    string table = doc.DocumentElement["Table"]?.InnerText, type = doc.DocumentElement["RequestType"]?.InnerText;
+                    string reply = "<TablePayResponse><SourceInterface>1</SourceInterface><ResponseCode>" + (table == null ? 3 : 0) +
+                        "</ResponseCode><ResponseText>table " + table + " request " + type + "</ResponseText></TablePayResponse>";
+                    byte[] bytes = Encoding.UTF8.GetBytes(reply);
+                    stream.Write(bytes, 0, bytes.Length);
+                }
+            }
+        }
+
+        /// <summary>Sends a ProcessorRequestParamCrDB to a processor as the service does and returns the parsed RespInfo.</summary>
+        public ProcessorResponseParam Send(int port, string action, string amount, Action<ProcessorRequestParamCrDB> fill = null)
+        {
+            var request = new ProcessorRequestParamCrDB
+            {
+                MessageIdentifier = "INV" + Interlocked.Increment(ref _messageId),
+                Action = action,
+                Amount = amount,
+                TransTO = "20000",
+                CompType = "127.0.0.1",
+                SerialPort = TerminalPort.ToString(),
+                PathwayId = "PW1",
+                CashierNumber = "7",
+            };
+            if (fill != null)
+                fill(request);
+            var response = new ProcessorResponseParam();
+            response.DeSerializeXMLResponse(ProcessorTestClient.Send(port, request.SerializeRequest(), 30000));
+            return response;
+        }
+
+        public void Dispose()
+        {
+            foreach (var process in _processes)
+            {
+                try { process.Kill(); process.WaitForExit(5000); } catch (InvalidOperationException) { }
+            }
+            _service.Stop();
+            try { Directory.Delete(_config, true); } catch (IOException) { }
+        }
+    }
+
+    [CollectionDefinition("omni")]
+    public class OmniCollection : ICollectionFixture<OmniFixture>
+    {
+    }
+}
