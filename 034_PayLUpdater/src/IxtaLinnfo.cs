@@ -43,7 +43,7 @@ namespace PayLUpdater
         {
             public string DllVersion;
             public string LastUpdTime;
-            public string PayLinqVersion;
+            public string TeldaRaVersion;
             public int MajorVersion;
             public int MinorVersion;
             public int Release;

@@ -136,7 +136,7 @@ namespace BelriRen
             }
             catch (Exception ex)
             {
-                PayLTool.PayLLogger.WriteLog(PayLTool.PayLLogger.LogType.Error, ex.Message);
+                PayLTool.PayLLogger.WriteLog(PayLTool.PayLLogger.LogType.ERROR, ex.Message);
                 strIniPath = Environment.CurrentDirectory + "\\Renvolia.ini";
             }
 
@@ -888,7 +888,7 @@ namespace BelriRen
 
         private void startCommPortListener()
         {
-            PayLTool.PayLLogger.WriteLog(PayLLogger.LogType.Debug, "Start Comm port listener.");
+            PayLTool.PayLLogger.WriteLog(PayLLogger.LogType.DEBUG, "Start Comm port listener.");
             SerialPort objSerial = null;
             TcpClient objClient = new TcpClient();
             string strData = string.Empty;
@@ -925,7 +925,7 @@ namespace BelriRen
                 objSerial = new SerialPort(m_strCommPort, 19200, Parity.Even, 7, StopBits.One);
                 objSerial.Open();
 
-                PayLTool.PayLLogger.WriteLog(PayLLogger.LogType.Debug, "Listen to Port: " + m_strCommPort);
+                PayLTool.PayLLogger.WriteLog(PayLLogger.LogType.DEBUG, "Listen to Port: " + m_strCommPort);
                 objClient.ReceiveTimeout = 600000;
                 objClient.SendTimeout = 600000;
 
@@ -948,7 +948,7 @@ namespace BelriRen
                 }
                 else
                 {
-                    PayLTool.PayLLogger.WriteLog(PayLLogger.LogType.Debug, "Local IP address not found.");
+                    PayLTool.PayLLogger.WriteLog(PayLLogger.LogType.DEBUG, "Local IP address not found.");
                     return;
                 }
 
@@ -991,7 +991,7 @@ namespace BelriRen
 
                             if (strData.Length > 0)
                             {
-                                PayLTool.PayLLogger.WriteLog(PayLLogger.LogType.Debug, "strData: " + strData);
+                                PayLTool.PayLLogger.WriteLog(PayLLogger.LogType.DEBUG, "strData: " + strData);
                                 bSend = ClientEncoding.GetBytes(strData);
 
                                 if (!objClient.Connected)
@@ -1023,7 +1023,7 @@ namespace BelriRen
                                     {
                                         do
                                         {
-                                            PayLTool.PayLLogger.WriteLog(PayLLogger.LogType.Debug, "StrData: " + strData);
+                                            PayLTool.PayLLogger.WriteLog(PayLLogger.LogType.DEBUG, "StrData: " + strData);
                                             intRecv = objClient.Client.Receive(bRecv);
                                             if (intRecv > 0)
                                             {
@@ -1032,7 +1032,7 @@ namespace BelriRen
                                         } while (intRecv > 0 && objClient.Client.Available > 0);
                                     }
 
-                                    PayLTool.PayLLogger.WriteLog(PayLLogger.LogType.Debug, "StrData: " + strData);
+                                    PayLTool.PayLLogger.WriteLog(PayLLogger.LogType.DEBUG, "StrData: " + strData);
                                     // Adds STX or ETX when missing, so the LRC below always covers
                                     // a full frame.
                                     if (strData.IndexOf(cSTX) == -1)
@@ -1089,7 +1089,7 @@ namespace BelriRen
                     // last strData, not from this frame.
                     objSerial.Write(System.Convert.ToString(cSTX) + "110" + System.Convert.ToString(cETX) + ClientEncoding.GetString( new byte[] { GetLRC(strData) }));
                 }
-                PayLTool.PayLLogger.WriteLog(PayLLogger.LogType.Error, e);
+                PayLTool.PayLLogger.WriteLog(PayLLogger.LogType.ERROR, e);
             }
             finally
             {

@@ -109,7 +109,7 @@ namespace BelriRen
             }
             catch (Exception ex)
             {
-                PayLLogger.WriteLog(PayLLogger.LogType.Error, ex.Message);
+                PayLLogger.WriteLog(PayLLogger.LogType.ERROR, ex.Message);
                 strFilePath1 = Environment.CurrentDirectory + @"\Renvolia.ini";
             }
 
@@ -793,7 +793,7 @@ namespace BelriRen
         private void startCommPortListener()
         {
 
-            PayLLogger.WriteLog(PayLLogger.LogType.Debug, "Start Comm port listener.");
+            PayLLogger.WriteLog(PayLLogger.LogType.DEBUG, "Start Comm port listener.");
             SerialPort objSerial = null;
             TcpClient objVPoSClient = new TcpClient();
             string strData = string.Empty;
@@ -816,7 +816,7 @@ namespace BelriRen
 
                 objSerial = new SerialPort(m_strCommPort, 19200, Parity.Even, 7, StopBits.One);
                 objSerial.Open();
-                PayLLogger.WriteLog(PayLLogger.LogType.Debug, "Listen to Port: " + m_strCommPort);
+                PayLLogger.WriteLog(PayLLogger.LogType.DEBUG, "Listen to Port: " + m_strCommPort);
 
                 objVPoSClient.ReceiveTimeout = 600000;//10 mins
                 objVPoSClient.SendTimeout = 600000;//10 mins
@@ -834,7 +834,7 @@ namespace BelriRen
                 if (strLocalIP != string.Empty) { objVPoSClient.Connect(strLocalIP, m_intSvrPort); }
                 else
                 {
-                    PayLLogger.WriteLog(PayLLogger.LogType.Debug, "Local IP address not found.");
+                    PayLLogger.WriteLog(PayLLogger.LogType.DEBUG, "Local IP address not found.");
                     return;
                 }
 
@@ -869,7 +869,7 @@ namespace BelriRen
                             //Send to Renvolia
                             if (strData.Length > 0)
                             {
-                                PayLLogger.WriteLog(PayLLogger.LogType.Debug, "strData: " + strData);
+                                PayLLogger.WriteLog(PayLLogger.LogType.DEBUG, "strData: " + strData);
                                 byteData = ClientEncoding.GetBytes(strData);
                                 if (!objVPoSClient.Connected) { objVPoSClient.Connect(strLocalIP, m_intSvrPort); }
                                 objVPoSClient.Client.Send(byteData);
@@ -890,13 +890,13 @@ namespace BelriRen
                                 {
                                     do
                                     {
-                                        PayLLogger.WriteLog(PayLLogger.LogType.Debug, "StrData: " + strData);
+                                        PayLLogger.WriteLog(PayLLogger.LogType.DEBUG, "StrData: " + strData);
                                         rcvBytes = objVPoSClient.Client.Receive(rcvBuffer);
                                         if (rcvBytes > 0) { strData += ClientEncoding.GetString(rcvBuffer, 0, rcvBytes); }
                                     } while (rcvBytes > 0 && objVPoSClient.Client.Available > 0);
                                 }
 
-                                PayLLogger.WriteLog(PayLLogger.LogType.Debug, "StrData: " + strData);
+                                PayLLogger.WriteLog(PayLLogger.LogType.DEBUG, "StrData: " + strData);
 
                                 if (strData.IndexOf(MSG_STX) == -1) { strData = Convert.ToString(MSG_STX) + strData; }
                                 if (strData.IndexOf(MSG_ETX) == -1) { strData = strData + Convert.ToString(MSG_ETX); }
@@ -923,7 +923,7 @@ namespace BelriRen
             {
                 boolHeartBeat = false;
                 if (objSerial.IsOpen) { objSerial.Write(Convert.ToString(MSG_STX) + "110" + Convert.ToString(MSG_ETX) + ClientEncoding.GetString(new byte[] { GetLRC(strData) })); }
-                PayLLogger.WriteLog(PayLLogger.LogType.Error, e);
+                PayLLogger.WriteLog(PayLLogger.LogType.ERROR, e);
             }
             finally
             {

@@ -57,7 +57,7 @@ namespace BelriRen
             }
             catch (Exception ex)
             {
-                PayLLogger.WriteLog(PayLLogger.LogType.Error, ex.Message);
+                PayLLogger.WriteLog(PayLLogger.LogType.ERROR, ex.Message);
                 strConfigPath = string.Format("{0}\\Renvolia.ini", Environment.CurrentDirectory);
             }
 
@@ -182,7 +182,7 @@ namespace BelriRen
             {
                 if (sMsg.Length <= 4)
                 {
-                    PayLLogger.WriteLog(PayLLogger.LogType.Error, "sMsg.Length > 4");
+                    PayLLogger.WriteLog(PayLLogger.LogType.ERROR, "sMsg.Length > 4");
                     sMsg = "216 " + m_strTransNo + " Incomplete data " + Environment.NewLine;
                     return PrepResult(sMsg);
                 }
@@ -201,7 +201,7 @@ namespace BelriRen
                 }
                 else if (sMsg.Substring(2, 2).Trim() == "19")
                 {
-                    PayLLogger.WriteLog(PayLLogger.LogType.Error, "Auto-respond to Tip request");
+                    PayLLogger.WriteLog(PayLLogger.LogType.ERROR, "Auto-respond to Tip request");
                     sMsg = GetTipResponse(sMsg);
                     return PrepResult(sMsg);
                 }
@@ -217,13 +217,13 @@ namespace BelriRen
                 }
                 else
                 {
-                    PayLLogger.WriteLog(PayLLogger.LogType.Error, string.Format("Unknown action type ({0})", sMsg.Substring(2, 2).Trim()));
+                    PayLLogger.WriteLog(PayLLogger.LogType.ERROR, string.Format("Unknown action type ({0})", sMsg.Substring(2, 2).Trim()));
                     sMsg = "216 " + m_strTransNo + " Unknown Action Type " + Environment.NewLine;
                     return PrepResult(sMsg);
                 }
                 if (mReq.Length < 11)
                 {
-                    PayLLogger.WriteLog(PayLLogger.LogType.Error, "strReq.Length < 10");
+                    PayLLogger.WriteLog(PayLLogger.LogType.ERROR, "strReq.Length < 10");
                     sMsg = "216 " + mReq[9].Trim() + " Incomplete data " + Environment.NewLine;
                     return PrepResult(sMsg);
                 }
@@ -255,7 +255,7 @@ namespace BelriRen
             }
             else
             {                
-                PayLLogger.WriteLog(PayLLogger.LogType.Error, "else");
+                PayLLogger.WriteLog(PayLLogger.LogType.ERROR, "else");
                 if (mReq.Length > 9)
                 {
                     sMsg = "216 " + mReq[9].Trim() + " Incomplete data " + Environment.NewLine;
@@ -349,7 +349,7 @@ namespace BelriRen
 
         private string ParseFiservGiftCardTrack(string cardNumber) 
         {
-            PayLLogger.WriteLog(PayLLogger.LogType.Info, "Parsing Fiserv gift card track data");
+            PayLLogger.WriteLog(PayLLogger.LogType.INFO, "Parsing Fiserv gift card track data");
             string accountNumber = cardNumber.Substring(0, cardNumber.IndexOf("=")).Trim(';');
             string track2 = cardNumber.Substring(cardNumber.IndexOf("=") + 1).Trim('?');
             string last8AcctNumber = accountNumber.Substring(7, 8);
@@ -383,7 +383,7 @@ namespace BelriRen
             string strEntryMod;
             string sMsg = string.Empty;
             bool isGiftTender = strCardCode == "GIFT";
-            PayLLogger.WriteLog(PayLLogger.LogType.Info, string.Format("Is Gift Card tender = ({0})", isGiftTender));
+            PayLLogger.WriteLog(PayLLogger.LogType.INFO, string.Format("Is Gift Card tender = ({0})", isGiftTender));
 
             if (string.IsNullOrEmpty(strTipAmt) || strTipAmt == "0")
             {
@@ -392,13 +392,13 @@ namespace BelriRen
             else
             {
                 strTermCardLabel = "3";
-                PayLLogger.WriteLog(PayLLogger.LogType.Info, string.Format("Tip returned ({0})", strTipAmt));
+                PayLLogger.WriteLog(PayLLogger.LogType.INFO, string.Format("Tip returned ({0})", strTipAmt));
             }
 
             if (isGiftTender && !string.IsNullOrEmpty(strGiftBalance))
             {
                 strGiftBalance = string.Format("{0:0.00}", Convert.ToDouble(strGiftBalance) / 100);
-                PayLLogger.WriteLog(PayLLogger.LogType.Info, string.Format("Gift Card Balance returned ({0})", strGiftBalance));
+                PayLLogger.WriteLog(PayLLogger.LogType.INFO, string.Format("Gift Card Balance returned ({0})", strGiftBalance));
             }
             else
             {

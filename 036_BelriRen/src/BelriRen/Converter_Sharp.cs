@@ -67,7 +67,7 @@ namespace BelriRen
             }
             catch (Exception ex)
             {
-                PayLLogger.WriteLog(PayLLogger.LogType.Error, ex.Message);
+                PayLLogger.WriteLog(PayLLogger.LogType.ERROR, ex.Message);
                 strConf = Environment.CurrentDirectory + @"\Renvolia.ini";
             }
 

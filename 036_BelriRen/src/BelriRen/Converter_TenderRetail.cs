@@ -55,7 +55,7 @@ namespace BelriRen
             catch (Exception ex)
             {
                 //Got a security error trying to build path to program data folder, log error and then use current path
-                WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.Error, ex.Message);
+                WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.ERROR, ex.Message);
 
                 fName = Environment.CurrentDirectory + "\\Renvolia.ini";
             }

@@ -56,7 +56,11 @@ namespace BelriRen
                     return;
                 }
 
-                ShowWindow(GetConsoleWindow(), SW_HIDE);
+                // kernel32/user32 exist only on Windows
+                if (Environment.OSVersion.Platform == PlatformID.Win32NT)
+                {
+                    ShowWindow(GetConsoleWindow(), SW_HIDE);
+                }
 
                 ReadSetting();
 
@@ -91,7 +95,7 @@ namespace BelriRen
             {
                 Console.WriteLine(ex.Message);
                 WelbeRioLogger.WriteDebugMsg(ex.Message);
-                WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.Error, ex.Message);
+                WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.ERROR, ex.Message);
                 Environment.ExitCode = -1;
             }
         }
@@ -119,7 +123,7 @@ namespace BelriRen
             catch (Exception ex)
             {
                 //Got a security error trying to build path to program data folder, log error and then use current path
-                WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.Error, ex.Message);
+                WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.ERROR, ex.Message);
 
                 fName = Environment.CurrentDirectory + "\\Renvolia.ini";
             }
@@ -167,7 +171,7 @@ namespace BelriRen
                 {
                     m_DateFormat = strDateFormat;
                     
-                    WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.Debug, "Date format override => " + strDateFormat);
+                    WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.DEBUG, "Date format override => " + strDateFormat);
                 }
 
                 string strTimeFormat = MsgTool.GetXMLTagValue(strConfigData, "TimeFormat");
@@ -175,7 +179,7 @@ namespace BelriRen
                 {
                     m_TimeFormat = strTimeFormat;
                     
-                    WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.Debug, "Time format override => " + strTimeFormat);
+                    WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.DEBUG, "Time format override => " + strTimeFormat);
                 }
                 #endregion
 
@@ -269,7 +273,7 @@ namespace BelriRen
 
                 default:
                     {
-                        WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.Error, "Invalid conversion type");
+                        WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.ERROR, "Invalid conversion type");
                         return null;
                     }
             }

@@ -2,7 +2,6 @@ using System;
 using System.Text;
 using System.Net.Sockets;
 using System.Security.Cryptography;
-using MsgSvr;
 using WelbeRioTool;
 using System.Security.Cryptography.X509Certificates;
 
@@ -33,7 +32,7 @@ namespace ZenbeVia
         private System.Timers.Timer _heartbeatTimer;
 
         #region "Constructors"
-        public MirenoSvcToProcessorComm(TcpClient objClient, raiseMsgToParent cMsgProcessor, string strStartMsgIndicator
+        public MirenoSvcToProcessorComm(TcpClient objClient, MsgSvr.raiseMsgToParent cMsgProcessor, string strStartMsgIndicator
             , string strEndMsgIndicator, string strRespStartMsgIndicator, string strRespEndMsgIndicator, Encoding encClientMsg, bool boolDisconnect, bool enableTCPHeartheat) {
             this.InitParam(objClient, cMsgProcessor, strStartMsgIndicator, strEndMsgIndicator, strRespStartMsgIndicator
             , strRespEndMsgIndicator, encClientMsg);
@@ -56,7 +55,7 @@ namespace ZenbeVia
             }
         }
 
-        public MirenoSvcToProcessorComm(X509Certificate2 sslCert, string sslPrototol, TcpClient objClient,raiseMsgToParent cMsgProcessor, string strStartMsgIndicator
+        public MirenoSvcToProcessorComm(X509Certificate2 sslCert, string sslPrototol, TcpClient objClient,MsgSvr.raiseMsgToParent cMsgProcessor, string strStartMsgIndicator
             , string strEndMsgIndicator, string strRespStartMsgIndicator, string strRespEndMsgIndicator, Encoding encClientMsg, bool enableTCPHeartheat) {
             m_bytRecData = new byte[READ_SIZE];
             m_strClientToken = DateTime.Now.ToString("HHmmssMMddyy");
@@ -96,7 +95,7 @@ namespace ZenbeVia
             }
         }
 
-        private void InitParam(TcpClient objClient, raiseMsgToParent cMsgProcessor, string strStartMsgIndicator
+        private void InitParam(TcpClient objClient, MsgSvr.raiseMsgToParent cMsgProcessor, string strStartMsgIndicator
             , string strEndMsgIndicator, string strRespStartMsgIndicator, string strRespEndMsgIndicator, Encoding encClientMsg)
         {
             m_cMsgProcessor = cMsgProcessor;
@@ -110,7 +109,7 @@ namespace ZenbeVia
             try
             {
                 m_strRemoteIP = objClient.Client.RemoteEndPoint.ToString().Substring(0, objClient.Client.RemoteEndPoint.ToString().IndexOf(":"));
-                WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.Debug, "IP: " + m_strRemoteIP + " m_strClientToken: " + m_strClientToken);
+                WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.DEBUG, "IP: " + m_strRemoteIP + " m_strClientToken: " + m_strClientToken);
             }
             catch
             {
@@ -129,7 +128,7 @@ namespace ZenbeVia
                     return;
                 }
 
-                WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.Debug, "ReceiveData");
+                WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.DEBUG, "ReceiveData");
 
                 int intRecCount = 0;
                 string strRecData = string.Empty;
@@ -225,7 +224,7 @@ namespace ZenbeVia
                     return;
                 }
 
-                WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.Debug, "ReceiveDataNoIndicator");
+                WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.DEBUG, "ReceiveDataNoIndicator");
                 int intRecCount = 0;
                 string strRecData = string.Empty;
                 TcpClient objClient = (TcpClient)ar.AsyncState;
@@ -283,13 +282,13 @@ namespace ZenbeVia
                     if (disconnect)
                     {
                         this.StopTcpHeartbeat();
-                        WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.Debug, "Disconnecting...");
+                        WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.DEBUG, "Disconnecting...");
 
                         // A response starting with 9 means we are being asked to reset EMV.
                         // In these cases, we want to leave the connection open
                         if (!string.IsNullOrEmpty(strResult) && !strResult.StartsWith("9"))
                         {
-                            WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.Debug, "Closing connection...");
+                            WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.DEBUG, "Closing connection...");
                             objClient.Client.Shutdown(SocketShutdown.Both);
 
                             new System.Threading.Thread(() =>
@@ -491,7 +490,7 @@ namespace ZenbeVia
         }
 
         private void StartTcpHeartbeat(object connection) {
-            WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.Info, "Converter Heartbeat started");
+            WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.INFO, "Converter Heartbeat started");
 
             _heartbeatTimer = new System.Timers.Timer(4500); // ping every 4.5 seconds
             _heartbeatTimer.AutoReset = true;
@@ -509,14 +508,14 @@ namespace ZenbeVia
                 _heartbeatTimer.Dispose();
                 _heartbeatTimer = null;
             } catch (Exception ex) {
-                WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.Error, String.Format("Exception stopping heartbeat => {0}", ex.ToString()));
+                WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.ERROR, String.Format("Exception stopping heartbeat => {0}", ex.ToString()));
             }
             WelbeRioLogger.WriteDebugMsg("Heartbeat stopped");
         }
 
         private void SendTcpHeartbeat(object connection) {
             if (connection == null) {
-                WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.Error, "Converter Heartbeat quitting, connection is null");
+                WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.ERROR, "Converter Heartbeat quitting, connection is null");
                 this._heartbeatTimer.Stop();
                 return;
             }
@@ -530,9 +529,9 @@ namespace ZenbeVia
                 else {
                     ((TcpClient)connection).Client.Send(hbData);
                 }
-                WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.Debug, String.Format("Heartbeat...{0}", (isSecureConnection ? " (SECURE)" : String.Empty)));
+                WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.DEBUG, String.Format("Heartbeat...{0}", (isSecureConnection ? " (SECURE)" : String.Empty)));
             } catch (Exception ex) {
-                WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.Error, String.Format("Converter Heartbeat quitting due to exception => {0}", ex.ToString()));
+                WelbeRioLogger.WriteLog(WelbeRioLogger.LogType.ERROR, String.Format("Converter Heartbeat quitting due to exception => {0}", ex.ToString()));
                 this._heartbeatTimer.Stop();
             }
         }

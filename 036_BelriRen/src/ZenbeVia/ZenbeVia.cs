@@ -389,7 +389,7 @@ namespace ZenbeVia
             }
             catch (Exception ep)
             {
-                PayLTool.PayLLogger.WriteLog(PayLTool.PayLLogger.LogType.Error, ep.Message);
+                PayLTool.PayLLogger.WriteLog(PayLTool.PayLLogger.LogType.ERROR, ep.Message);
                 strKeyToUse = System.Environment.CurrentDirectory + "\\Renvolia.ini";
             }
             // Without a config file, the heartbeat flags and IsPax stay false and _disconnect

@@ -479,7 +479,7 @@ namespace ca.renvolia.POSConnect
                     posResponse.ErrorMessage = "Timed out receiving request";
                     RaiseNotifyActivity("Timed out - received message is invalid, incomplete or corrupt");
                 }
-				else if (posRequest.TransactionCode == POSRequest.TransactionCodes.UndefinedTransactionCode)
+				else if (posRequest.TransactionCode == POSRequest.TransactionCodes.Undefined)
                 {
 					RaiseNotifyActivity(string.Format("Invalid Request XML: {0}", xmlPayload));
                     posResponse = POSResponse.GetCorruptMessageResponse();

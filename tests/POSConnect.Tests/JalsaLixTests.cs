@@ -1,0 +1,134 @@
+using System;
+using System.Linq;
+using Microsoft.Win32;
+using Xunit;
+using static POSConnect.Tests.PosConnectHost;
+
+namespace POSConnect.Tests
+{
+    /// <summary>POSConnect with POSCONNECT_INTERFACE JALSALIX against the JalsaLix stand-in, reached through its CLSID registration.</summary>
+    public class JalsaLixFixture : IDisposable
+    {
+        const string Key = @"CLSID\{96F3DEDA-CD1E-48BA-A97C-6205CD6465D7}\InprocServer32";
+        readonly object _previousCodeBase;
+        public readonly PosConnectHost Host;
+
+        public JalsaLixFixture()
+        {
+            using (var key = Registry.ClassesRoot.OpenSubKey(Key))
+                _previousCodeBase = key?.GetValue("CodeBase");
+            JalsaLixPOS.Registration.Register();
+            ca.renvolia.POS.ThirdPartyPOS.POS_JalsaLixPOS.CheckForJalsaLixPosProcess = false; // Program's /nocheckforpixelprocess
+            Host = new PosConnectHost("JALSALIX");
+        }
+
+        public void Dispose()
+        {
+            Host.Dispose();
+            if (_previousCodeBase == null)
+                Registry.ClassesRoot.DeleteSubKeyTree(@"CLSID\{96F3DEDA-CD1E-48BA-A97C-6205CD6465D7}", false);
+            else
+                using (var key = Registry.ClassesRoot.CreateSubKey(Key))
+                    key.SetValue("CodeBase", _previousCodeBase);
+        }
+    }
+
+    [Collection("POSConnect")]
+    public class JalsaLixTests : IClassFixture<JalsaLixFixture>
+    {
+        readonly PosConnectHost _host;
+
+        public JalsaLixTests(JalsaLixFixture fixture)
+        {
+            _host = fixture.Host;
+        }
+
+        [Fact]
+        public void CheckLookupByCheckNumberGivesItsTableAmountAndTax()
+        {
+            var response = _host.Send("<POSRequest><TransactionCode>ChecksByCheckNo</TransactionCode><Check>1001</Check></POSRequest>");
+            Assert.Equal(0, ErrorCode(response));
+            Assert.Equal(new[] { "1001" }, Checks(response).Keys);
+            Assert.Equal(4520, Checks(response)["1001"]);
+            Assert.Equal("520", (string)response.Element("Tables").Element("Table").Element("Checks").Element("Check").Element("TaxAmount"));
+            Assert.Equal("12", (string)response.Element("TableNumber"));
+        }
+
+        [Fact]
+        public void CheckLookupByServerKeepsOnlyTheServersOpenChecks()
+        {
+            var response = _host.Send("<POSRequest><TransactionCode>ChecksByServerNo</TransactionCode><Server>101</Server></POSRequest>");
+            Assert.Equal(0, ErrorCode(response));
+            Assert.Equal(new[] { "1001" }, Checks(response).Keys); // 1002 is BOB's, 1003 is locked at a station
+        }
+
+        [Fact]
+        public void CheckLookupByTableListsEveryCheckOfTheTable()
+        {
+            var response = _host.Send("<POSRequest><TransactionCode>ChecksByTable</TransactionCode><Table>12</Table></POSRequest>");
+            Assert.Equal(new[] { "1001", "1002" }, Checks(response).Keys);
+        }
+
+        [Fact]
+        public void TablesByCashierGroupsTheCashiersChecksByTable()
+        {
+            var response = _host.Send("<POSRequest><TransactionCode>TablesByCashier</TransactionCode><Server>102</Server></POSRequest>");
+            Assert.Equal(new[] { "12", "15" }, response.Element("Tables").Elements("Table").Select(t => (string)t.Element("Number")).OrderBy(n => n));
+        }
+
+        [Fact]
+        public void QueryCarriesTheEnforcedGratuity()
+        {
+            var check = _host.Send("<POSRequest><TransactionCode>Query</TransactionCode><Table>15</Table></POSRequest>").Descendants("Check").Single();
+            Assert.Equal("1004", (string)check.Element("Number"));
+            Assert.Equal("900", (string)check.Element("TipAmount"));
+            Assert.Equal("True", (string)check.Element("TipMandatory"));
+        }
+
+        [Fact]
+        public void CardPaymentReducesTheBalanceAndAnUnknownCardTypeIsRefused()
+        {
+            const string lookup = "<POSRequest><TransactionCode>ChecksByCheckNo</TransactionCode><Check>1002</Check></POSRequest>";
+            int before = Checks(_host.Send(lookup))["1002"];
+            Assert.Equal(0, ErrorCode(_host.Send(Payment("1002", "102", "12", 500, 100, "VISA", "A1"))));
+            Assert.Equal(before - 500, Checks(_host.Send(lookup))["1002"]);
+
+            Assert.Equal(600, ErrorCode(_host.Send(Payment("1002", "102", "12", 500, 0, "DINERS", "A2")))); // ERROR_UNKNOWNPAYMENTMETHOD
+            Assert.Equal(before - 500, Checks(_host.Send(lookup))["1002"]);
+        }
+
+        [Fact]
+        public void PaymentToALockedCheckIsRefused()
+        {
+            var response = _host.Send(Payment("1003", "101", "14", 3310, 0, "VISA", "L1"));
+            Assert.Equal(13, ErrorCode(response)); // ERROR_CHECKLOCKED
+        }
+
+        [Fact]
+        public void PaymentToAnUnknownCheckIsRefused()
+        {
+            Assert.Empty(Checks(_host.Send("<POSRequest><TransactionCode>ChecksByCheckNo</TransactionCode><Check>1099</Check></POSRequest>")));
+            Assert.NotEqual(0, ErrorCode(_host.Send(Payment("1099", "101", "12", 500, 0, "VISA", "U1"))));
+        }
+
+        [Fact]
+        public void CancelIsAcknowledged()
+        {
+            var response = _host.Send("<POSRequest><TransactionCode>CheckCancel</TransactionCode><Check>1001</Check></POSRequest>");
+            Assert.Equal(0, ErrorCode(response));
+            Assert.Equal("SUCCESS", (string)response.Element("Result"));
+        }
+
+        [Fact]
+        public void EmployeeLookupNamesTheServerAndRefusesUnknownOnes()
+        {
+            var check = _host.Send("<POSRequest><TransactionCode>ChecksByServerNo</TransactionCode><Server>101</Server></POSRequest>").Descendants("Check").First();
+            Assert.Equal("ALICE", (string)check.Element("EmployeeName"));
+            Assert.Equal("5", (string)check.Element("EmployeeId"));
+
+            Assert.Equal(30, ErrorCode(_host.Send("<POSRequest><TransactionCode>ChecksByServerNo</TransactionCode><Server>150</Server></POSRequest>"))); // ERROR_SERVERNOTFOUND
+            var driver = _host.Send("<POSRequest><TransactionCode>ChecksByServerNo</TransactionCode><Server>101</Server><Delivery>true</Delivery><DriverNumber>777</DriverNumber></POSRequest>");
+            Assert.Equal(30, ErrorCode(driver));
+        }
+    }
+}
