@@ -1,5 +1,4 @@
 Imports System.Net
-Imports System.Net.WebClient
 Imports System.Net.Sockets
 Imports System.IO
 Imports System.Text

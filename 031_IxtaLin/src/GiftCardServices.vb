@@ -235,7 +235,6 @@ Public Module GiftCardServices
         Dim _transRequest As New clsTransRequest
         _transRequest.RequestType = "98" 'Util type
         _transRequest.ActionType = "77" 'Action Type
-        _transRequest.IsQueued = True
         'Set the location
         _transRequest.Location = location.ToUpper
         'Set the provider

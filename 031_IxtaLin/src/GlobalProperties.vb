@@ -10,7 +10,7 @@ Public Module GlobalProperties
     ''' <remarks>
     ''' This value is for debugging purposes and should be left as ProgramData\Renvolia\Renvolia\Renvolia.ini.
     ''' </remarks>
-    Public ReadOnly __ConfigurationFileName As String = Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData) & "\\Renvolia\\Renvolia\\Renvolia.ini"
+    Public ReadOnly __ConfigurationFileName As String = IO.Path.Combine(Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData), "Renvolia", "Renvolia", "Renvolia.ini")
     ''' <summary>
     ''' Standalone = 0
     ''' Server = 1

@@ -648,6 +648,21 @@ Imports System.Xml
     ''' </summary>
     ''' <value></value>
     ''' <remarks></remarks>
+    ''' <summary>
+    ''' TransRespMsg and CardNo under the names that the C# hosts read.
+    ''' </summary>
+    Public ReadOnly Property TransVerbiage() As String
+        Get
+            Return TransRespMsg
+        End Get
+    End Property
+
+    Public ReadOnly Property TransCardNo() As String
+        Get
+            Return CardNo
+        End Get
+    End Property
+
     Public ReadOnly Property TransResponse() As String
         Get
             ' Not part of IIxtaLinnterface, so COM callers cannot read it.
@@ -3316,10 +3331,9 @@ next_lable:
         Dim strFilePath As String
 
         If String.IsNullOrEmpty(strRegCode) Then
-            ' VB does not treat backslash as an escape, so this path contains doubled separators,
-            ' which Windows path handling accepts. The ini file is read with GetXMLTagValue, so
-            ' its register entry is a tag and the match ignores case.
-            strFilePath = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\\Renvolia\\Renvolia\\Renvolia.ini"
+            ' The ini file is read with GetXMLTagValue, so its register entry is a tag and the
+            ' match ignores case.
+            strFilePath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Renvolia", "Renvolia", "Renvolia.ini")
             If File.Exists(strFilePath) Then
                 Try
                     Return GetXMLTagValue(File.ReadAllText(strFilePath), "register")
@@ -3338,7 +3352,7 @@ next_lable:
     End Function
 
     Private Function GetServerAddressPort() As Boolean
-        Dim strFilePath As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\\Renvolia\\Renvolia\\Renvolia.ini"
+        Dim strFilePath As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Renvolia", "Renvolia", "Renvolia.ini")
         Dim strXMLSettings As String
 
         If File.Exists(strFilePath) Then

@@ -54,6 +54,13 @@ Friend Class frmMsgBoxPro
         AllOptions = Integer.MaxValue
     End Enum
 
+    ''' <summary>
+    ''' Looks for enumGuiStyle that add no timeout effect: eOffice is the plain form as designed.
+    ''' </summary>
+    Enum MsgBoxGuiStyleEnum
+        eOffice = GUIStyle.None
+    End Enum
+
 #Region "  Constants  "
     Private Const BUTTON_GAP As Integer = 4         'Pixel gap between two buttons
     Private Const SCRN_EDGE_BORDER As Integer = 16        'Pixel gap between screen edge and buttons

@@ -159,34 +159,34 @@ Namespace ca.renvolia
         If _xml.ChildNodes.Count = 1 Then
           Dim _document As XmlNode = _xml.ChildNodes(0)
 
-          If _document.Attributes.Item("EnableQuanedorProcessorOptions") IsNot Nothing Then
-            EnableQuanedorProcessorOptions = Convert.ToBoolean(_document.Attributes.Item("EnableQuanedorProcessorOptions").Value)
+          If _document.Attributes("EnableQuanedorProcessorOptions") IsNot Nothing Then
+            EnableQuanedorProcessorOptions = Convert.ToBoolean(_document.Attributes("EnableQuanedorProcessorOptions").Value)
 
           End If
 
-          If _document.Attributes.Item("EnableGiftCardOptions") IsNot Nothing Then
-            EnableGiftCardOptions = Convert.ToBoolean(_document.Attributes.Item("EnableGiftCardOptions").Value)
+          If _document.Attributes("EnableGiftCardOptions") IsNot Nothing Then
+            EnableGiftCardOptions = Convert.ToBoolean(_document.Attributes("EnableGiftCardOptions").Value)
           End If
 
-          If _document.Attributes.Item("IsStandaloneInstall") IsNot Nothing Then
-            IsStandaloneInstall = Convert.ToBoolean(_document.Attributes.Item("IsStandaloneInstall").Value)
+          If _document.Attributes("IsStandaloneInstall") IsNot Nothing Then
+            IsStandaloneInstall = Convert.ToBoolean(_document.Attributes("IsStandaloneInstall").Value)
           End If
 
           ' The register id is read only when UseManualCardEntryMode is present, and the
           ' authorization number only when UseOfflineMode is present, matching how GetXml writes
           ' them in pairs.
-          If Not _document.Attributes.Item("UseManualCardEntryMode") Is Nothing Then
-            UseManualCardEntryMode = Convert.ToBoolean(_document.Attributes.Item("UseManualCardEntryMode").Value)
-            If (Not _document.Attributes.Item("ManualCardEntryModeForRegisterId") Is Nothing) Then
-              ManualCardEntryModeForRegisterId = _document.Attributes.Item("ManualCardEntryModeForRegisterId").Value
+          If Not _document.Attributes("UseManualCardEntryMode") Is Nothing Then
+            UseManualCardEntryMode = Convert.ToBoolean(_document.Attributes("UseManualCardEntryMode").Value)
+            If (Not _document.Attributes("ManualCardEntryModeForRegisterId") Is Nothing) Then
+              ManualCardEntryModeForRegisterId = _document.Attributes("ManualCardEntryModeForRegisterId").Value
 
             End If
           End If
 
-          If Not _document.Attributes.Item("UseOfflineMode") Is Nothing Then
-            UseOfflineMode = Convert.ToBoolean(_document.Attributes.Item("UseOfflineMode").Value)
-            If (Not _document.Attributes.Item("OfflineAuthorizationNumber") Is Nothing) Then
-              OfflineAuthorizationNumber = _document.Attributes.Item("OfflineAuthorizationNumber").Value
+          If Not _document.Attributes("UseOfflineMode") Is Nothing Then
+            UseOfflineMode = Convert.ToBoolean(_document.Attributes("UseOfflineMode").Value)
+            If (Not _document.Attributes("OfflineAuthorizationNumber") Is Nothing) Then
+              OfflineAuthorizationNumber = _document.Attributes("OfflineAuthorizationNumber").Value
 
             End If
           End If

@@ -1,0 +1,254 @@
+Imports System.Windows.Forms
+
+''' <summary>
+''' The POS-side jobs of clsIxtaLin and the controllers, against the service of a fresh
+''' installation (ServiceFixture). The installation holds no licence, so credit/debit, gift and
+''' loyalty requests come back refused; the tests check that refusal reaches the POS as the service
+''' gave it.
+''' </summary>
+<Collection("service")>
+Public Class IxtaLinJobsTests
+    Private Shared ReadOnly Host As String = "127.0.0.1"
+
+    Private Shared Function NewPos() As clsIxtaLin
+        Return New clsIxtaLin(Host, ServiceFixture.Port)
+    End Function
+
+    <Fact>
+    Public Sub CreditDebitJobsReachTheServiceAndCarryItsRefusal()
+        Dim pos As clsIxtaLin = NewPos()
+        ' provider list 99/00 and timeout 99/04 come first, then 00/00
+        pos.CRDBPurchase("1", "L1", "R1", 1001, 1250)
+        Assert.Equal("2", pos.TransRespCode)
+        Assert.Equal("Request not supported", pos.TransVerbiage)
+        Assert.NotEqual("", pos.PAYLinqTransId)
+        Dim purchaseId As String = pos.PAYLinqTransId
+
+        pos.CRDBRefund("1", "L1", "R1", "1002", 500)
+        Assert.Equal("2", pos.TransRespCode)
+        Assert.NotEqual(purchaseId, pos.PAYLinqTransId)
+
+        ' the look-up 00/22 is refused, so no void 00/30 follows
+        pos.CRDBVoid("1", "L1", "R1", 1003, purchaseId, 1250)
+        Assert.Equal("2", pos.TransRespCode)
+
+        pos.CRDBCloseCurrentBatch(True)
+        Assert.Equal("2", pos.TransRespCode)
+        pos.CRDBAutoCloseCurrentBatch(True)
+        Assert.Equal("2", pos.TransRespCode)
+    End Sub
+
+    <Fact>
+    Public Sub CreditDebitWithoutTheServiceSaysItIsNotRunning()
+        Dim probe As New System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim closedPort As Integer = CType(probe.LocalEndpoint, System.Net.IPEndPoint).Port
+        probe.Stop()
+
+        Dim pos As New clsIxtaLin(Host, closedPort)
+        pos.CRDBPurchase("1", "L1", "R1", 1004, 1250)
+        Assert.Equal("", pos.TransRespCode)
+        Assert.Equal("Renvolia service is not running or no Credit/Debit provider enabled", pos.TransVerbiage)
+    End Sub
+
+    <Fact>
+    Public Sub GiftLoyaltyAndVipJobsCarryTheRefusal()
+        Dim pos As clsIxtaLin = NewPos()
+        ' no gift provider is enabled without a licence: the fund stops after the provider list
+        pos.GiftCardFund("1", "L1", "R1", 2001, 2500, "PTREE", "6000123412341234")
+        Assert.Equal("4", pos.TransRespCode)
+        Assert.Equal("No gift provider available", pos.TransVerbiage)
+        pos.GiftCardRedeem("1", "L1", "R1", 2002, 1000, "PTREE", "6000123412341234")
+        Assert.Equal("No gift provider available", pos.TransVerbiage)
+
+        pos.GiftCardBalance("PTREE", "6000123412341234")
+        Assert.Equal("2", pos.TransRespCode)
+        pos.GiftCardVoid("1", "L1", "R1", 2003, "123", 1000)
+        Assert.Equal("2", pos.TransRespCode)
+        pos.LoyaltyCardBalance("PTREE", "5000")
+        Assert.Equal("2", pos.TransRespCode)
+        pos.LoyaltyTransVoid("1", "L1", "R1", 3003, "123", 100)
+        Assert.Equal("2", pos.TransRespCode)
+        ' VIP: last amount 00/57, then the balance 10/20, refused
+        pos.VIPCardRedeem("1", "L1", "R1", 4002, 1000, "PTREE", "29001")
+        Assert.Equal("2", pos.TransRespCode)
+    End Sub
+
+    <Fact>
+    Public Sub ANegativeAmountIsRefusedBeforeAnythingIsSent()
+        Dim pos As clsIxtaLin = NewPos()
+        pos.GiftCardFund("1", "L1", "R1", 2004, -500, "PTREE", "6000123412341234")
+        Assert.Equal("-1", pos.TransRespCode)
+        Assert.Equal("The amount passed is invalid", pos.TransVerbiage)
+        Assert.Equal("", pos.PAYLinqTransId)
+    End Sub
+
+    <Fact>
+    Public Sub TableJobsGetTheServicesAnswer()
+        Dim pos As clsIxtaLin = NewPos()
+        ' no platform of the fresh installation serves table pay
+        pos.TablePurchase("1", "T5", 77, 3000)
+        Assert.NotEqual("", pos.TransRespCode)
+        Assert.NotEqual("0", pos.TransRespCode)
+        Assert.NotEqual("", pos.PAYLinqTransId)
+        ' 30/22 (terminals in use) is answered the same way, so no table or terminal is offered
+        pos.TableTerminal("1")
+        Assert.NotEqual("", pos.TransRespCode)
+        Assert.NotEqual("0", pos.TransRespCode)
+    End Sub
+
+    <Fact>
+    Public Sub UtilityJobs()
+        Dim pos As clsIxtaLin = NewPos()
+        ' register DLL version 99/02
+        pos.Initialize()
+        Assert.Equal("0", pos.TransRespCode)
+        Assert.Equal("Success", pos.TransVerbiage)
+
+        ' commit (ACTION 40) and update POS transaction 98/23 of a transaction the service never approved
+        pos.CommitTrans("999999")
+        Assert.Equal("14", pos.TransRespCode)
+        Assert.Equal("Invalid transaction ID", pos.TransVerbiage)
+        pos.UpdatePOSTrans("999999", 555)
+        Assert.Equal("19", pos.TransRespCode)
+        Assert.Equal("Invalid transaction number", pos.TransVerbiage)
+    End Sub
+
+    <Fact>
+    Public Sub QueuedGiftCardPurchaseIsQueuedChangedAndRemoved()
+        Using answers As New DialogAnswerer(DialogResult.OK)
+            Assert.Empty(GiftCardServices.QueryQueuedGiftCardPurchase("L1", "R1", Host, ServiceFixture.Port).GiftCards)
+
+            Assert.True(GiftCardServices.QueuePurchaseGiftCard("L1", "R1", "6000111122223333", 2500))
+            Dim queued As GiftCard = GiftCardServices.QueryQueuedGiftCardPurchase("L1", "R1", Host, ServiceFixture.Port).GiftCards.Single()
+            Assert.Equal("6000111122223333", queued.CardNumber)
+            Assert.Equal(2500, CInt(queued.Amount))
+
+            Assert.True(GiftCardServices.QueuePurchaseModifyGiftCard("L1", "R1", "6000111122223333", 3000))
+            Assert.Equal(3000, CInt(GiftCardServices.QueryQueuedGiftCardPurchase("L1", "R1", Host, ServiceFixture.Port).GiftCards.Single().Amount))
+
+            Assert.True(GiftCardServices.QueuePurchaseRemoveGiftCard("L1", "R1", "6000111122223333", 3000))
+            Assert.Empty(GiftCardServices.QueryQueuedGiftCardPurchase("L1", "R1", Host, ServiceFixture.Port).GiftCards)
+            ' each queued change shows the service's answer to the cashier
+            Assert.Equal(New String() {"Complete"}, answers.Captions.Distinct().ToArray())
+        End Using
+    End Sub
+
+    ''' <summary>The register's own location and register (Renvolia.ini) serve the queue.</summary>
+    Private Shared Sub AtRegister(ByVal location As String, ByVal register As String, ByVal job As Action)
+        GlobalProperties.Location = location
+        GlobalProperties.Register = register
+        Try
+            job()
+        Finally
+            GlobalProperties.Location = String.Empty
+            GlobalProperties.Register = String.Empty
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub QueueGiftCardPurchaseTakesCardAndAmountFromItsDialog()
+        AtRegister("L3", "R3",
+            Sub()
+                Using answers As New DialogAnswerer(DialogResult.OK)
+                    answers.Fill = Sub(f)
+                                       Dim input As frmPurchaseGiftCardInput = TryCast(f, frmPurchaseGiftCardInput)
+                                       If input IsNot Nothing Then
+                                           input.CardNumber = "6000777788889999"
+                                           input.Amount = 4000
+                                       End If
+                                   End Sub
+                    GiftCardServices.QueueGiftCardPurchase()
+                    Dim queued As GiftCard = GiftCardServices.QueryQueuedGiftCardPurchase().GiftCards.Single()
+                    Assert.Equal("6000777788889999", queued.CardNumber)
+                    Assert.Equal(4000, CInt(queued.Amount))
+                    Assert.True(GiftCardServices.QueueCancelGiftCardPurchase())
+                    Assert.Empty(GiftCardServices.QueryQueuedGiftCardPurchase().GiftCards)
+                End Using
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub QueuedGiftCardRedemptionBlocksAFundUntilCancelled()
+        AtRegister("L2", "R2",
+            Sub()
+                Using answers As New DialogAnswerer(DialogResult.OK)
+                    Assert.True(GiftCardServices.QueueRedeemGiftCard("6000444455556666", 1500))
+                    Assert.Equal("6000444455556666", GiftCardServices.QueryQueuedGiftCardRedemption().CardNumber)
+
+                    Dim pos As clsIxtaLin = NewPos()
+                    pos.GiftCardFund("1", "L2", "R2", 2005, 2500, "PTREE", "6000123412341234")
+                    Assert.Equal("One or more Queued transactions exist", pos.TransVerbiage)
+
+                    Assert.True(GiftCardServices.QueueCancelGiftCardRedemption())
+                    Assert.Equal("", GiftCardServices.QueryQueuedGiftCardRedemption().CardNumber)
+                End Using
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub RuntimeConfigurationIsSetAndReadBack()
+        Dim update As New ProcessorRuntimeConfigurationUpdate()
+        update.SetTipAmount(2.5D)
+        Assert.Equal(True, RuntimeConfigurationController.SendRequestToRenvoliaService(update, True))
+        update = New ProcessorRuntimeConfigurationUpdate()
+        update.SetRefundAuthorizationCode("AB12")
+        Assert.Equal(True, RuntimeConfigurationController.SendRequestToRenvoliaService(update, True))
+        update = New ProcessorRuntimeConfigurationUpdate()
+        update.SetUseManualCardEntryMode(True)
+        Assert.Equal(True, RuntimeConfigurationController.SendRequestToRenvoliaService(update, True))
+
+        update = New ProcessorRuntimeConfigurationUpdate()
+        update.SetUseOfflineMode(True)
+        update.SetOfflineAuthorizationNumber("OFF1")
+        RuntimeConfigurationController.SendRequestToRenvoliaService(update, True)
+        Dim config As ProcessorRuntimeConfiguration = GetConfiguration()
+        Assert.True(config.UseOfflineMode)
+        Assert.Equal("OFF1", config.OfflineAuthorizationNumber)
+        Assert.True(config.UseManualCardEntryMode)
+
+        update = New ProcessorRuntimeConfigurationUpdate()
+        update.SetUseOfflineMode(False)
+        RuntimeConfigurationController.SendRequestToRenvoliaService(update, True)
+        Assert.False(GetConfiguration().UseOfflineMode)
+    End Sub
+
+    Private Shared Function GetConfiguration() As ProcessorRuntimeConfiguration
+        Dim request As New ProcessorRuntimeConfigurationUpdate()
+        request.SetGetConfiguration(True)
+        Return Assert.IsType(Of ProcessorRuntimeConfiguration)(RuntimeConfigurationController.SendRequestToRenvoliaService(request, True))
+    End Function
+
+    <Fact>
+    Public Sub TerminalAndTransactionQueries()
+        Dim request As New ProcessorRuntimeConfigurationUpdate()
+        request.SetGetTerminalIds(True)
+        Assert.Equal("T1", RuntimeConfigurationController.SendRequestToRenvoliaService(request, True))
+
+        ' batch totals 00/55 for that terminal, refused without a licence
+        request = New ProcessorRuntimeConfigurationUpdate()
+        request.SetCustomTransactionCommand("<TRANS><REQUEST_TYPE>00</REQUEST_TYPE><ACTION_TYPE>55</ACTION_TYPE><TERMINAL_NO>T1</TERMINAL_NO></TRANS>")
+        Dim totals As String = RuntimeConfigurationController.SendRequestToRenvoliaService(request, True)
+        Assert.Contains("<TransRespCode>2</TransRespCode>", totals)
+
+        request = New ProcessorRuntimeConfigurationUpdate()
+        request.SetGetLastReceiptForRegisterId("R9")
+        Assert.StartsWith("No receipt found", CStr(RuntimeConfigurationController.SendRequestToRenvoliaService(request, True)))
+
+        Dim pos As clsIxtaLin = NewPos()
+        pos.CRDBPurchase("1", "L9", "R9", 9001, 700)
+        Dim last As New TransactionDetail(TransactionServices.GetLastRenvoliaTransactionForLocationRegister("L9", "R9"))
+        Assert.Equal("R9", last.Register)
+        Assert.Equal("Purchase", last.TransType)
+        Assert.Equal(New TransactionDetail(TerminalServices.GetLastTerminalTransactionForLocationRegister("L9", "R9")).Register, "R9")
+
+        Assert.False(TransactionServices.VoidLastTerminalTransaction("L9", "R9", "AB12"))
+
+        ' close batch for this register: the service finds its terminal and is refused 00/51
+        AtRegister("1", "1", Sub()
+                                 Dim closed As String = TerminalServices.CloseBatch()
+                                 Assert.StartsWith("An error occured sending Batch Close", closed)
+                                 Assert.EndsWith("Request not supported", closed)
+                             End Sub)
+    End Sub
+End Class
