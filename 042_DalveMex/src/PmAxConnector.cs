@@ -17,7 +17,7 @@ namespace DalveMex
     /// </summary>
     [Serializable]
     [Export(typeof(IPaymentProcessor))]
-    class PmAxConnector : MirenoTenderProcessor
+    class PmAxConnector : MirenoTenderProcessor, IPaymentProcessor
     {
         //-----------------------------------------------------------------------------------------
         // Provides a list of properties that need to be stored but NOT shared among other terminals.
