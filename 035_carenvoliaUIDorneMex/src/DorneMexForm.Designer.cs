@@ -213,8 +213,11 @@ namespace ca.renvolia.UI.DorneMex
                 {
                     _suspendEvents = true;
                     _currentRuntimeConfiguration = (ProcessorRuntimeConfiguration)result;
-                    groupBox_QuanedorProcessorOptions.Visible = _currentRuntimeConfiguration.EnableQuanedorProcessorOptions;
-                    groupBox_GiftCards.Visible = _currentRuntimeConfiguration.EnableGiftCardOptions;
+                    if (groupBox_GiftCards != null)
+                    {
+                        groupBox_QuanedorProcessorOptions.Visible = _currentRuntimeConfiguration.EnableQuanedorProcessorOptions;
+                        groupBox_GiftCards.Visible = _currentRuntimeConfiguration.EnableGiftCardOptions;
+                    }
                     _quanedorProcessorOptions.CurrentRuntimeConfiguration = _currentRuntimeConfiguration;
                     _suspendEvents = false;
                 }
@@ -411,7 +414,7 @@ namespace ca.renvolia.UI.DorneMex
 
             ProcessorRuntimeConfigurationUpdate config = new ProcessorRuntimeConfigurationUpdate();
 
-            if(textBox_RegisterId.Visible)
+            if(textBox_RegisterId != null && textBox_RegisterId.Visible)
             {
                 config.SetGetLastReceiptForRegisterId(textBox_RegisterId.Text);
             }
@@ -707,7 +710,7 @@ namespace ca.renvolia.UI.DorneMex
 
             if (response != null && response is string && !string.IsNullOrWhiteSpace((string)response) && ((string)response).IndexOf(',') > 0)
             {
-                terminalIds = TerminalSelectionForm.SelectTerminals(this, (string)response);
+                terminalIds = frmTerminalSelection.SelectTerminals(this, (string)response);
             }
             else
             {
