@@ -113,6 +113,7 @@ namespace VelviVo
                     xdFull = new XmlDocument();
                     xdFull.XmlResolver = null;
                     xdFull.LoadXml(receipt);
+                    receipt = string.Empty;
 
                     xdList = xdFull.GetElementsByTagName("TransRespCode");
                     if (xdList.Count >= 1)
@@ -483,20 +484,20 @@ namespace VelviVo
             {
                 if (Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) != "")
                 {
-                    strPath = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) + "\\Renvolia\\Renvolia\\Renvolia.ini";
+                    strPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Renvolia", "Renvolia", "Renvolia.ini");
                     if (File.Exists(strPath) == false)
                     {
-                        strPath = System.Environment.CurrentDirectory + "\\Renvolia.ini";
+                        strPath = Path.Combine(System.Environment.CurrentDirectory, "Renvolia.ini");
                     }
                 }
                 else
                 {
-                    strPath = System.Environment.CurrentDirectory + "\\Renvolia.ini";
+                    strPath = Path.Combine(System.Environment.CurrentDirectory, "Renvolia.ini");
                 }
             }
             catch (Exception)
             {
-                strPath = System.Environment.CurrentDirectory + "\\Renvolia.ini";
+                strPath = Path.Combine(System.Environment.CurrentDirectory, "Renvolia.ini");
             }
 
             if (File.Exists(strPath))

@@ -292,7 +292,7 @@ namespace ca.renvolia.plugins.retailmanagementhero
 
             // A positive total or account payment is a sale. A zero or negative total is sent as a
             // refund.
-            if (transaction.Transaction_Total > 0 || transaction.AccountPayment_Amount > 0)
+            else if (transaction.Transaction_Total > 0 || transaction.AccountPayment_Amount > 0)
             {
                 Logger.WriteLog(Logger.LOG_TYPES.INFO, "RenvoliaTransactionController.ProcessTransaction: SALE " + (transaction.AccountPayment_Amount > 0 ? " (PAYMENT ON ACCOUNT)" : ""));
 

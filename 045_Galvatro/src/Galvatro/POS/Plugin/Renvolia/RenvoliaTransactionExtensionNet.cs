@@ -1346,8 +1346,8 @@ namespace Galvatro.POS.Plugin.Renvolia
             ParameterBlock inParamBlock = new ParameterBlock();
 
             inParamBlock["PluginName"] = kClassName;
-            inParamBlock.AddParameter("MessageType", (int)ParameterBlock.MessageType.Status);
-            inParamBlock.AddParameter("Destination", (int)ParameterBlock.DisplayDestination.Both);
+            inParamBlock.AddParameter("MessageType", (int)ParameterBlock.MessageType.Standard);
+            inParamBlock.AddParameter("Destination", (int)ParameterBlock.Destination.Both);
             inParamBlock.AddParameter("Message", inMessage);
             inParams = inParamBlock.FormatParametersToString();
             Log.LogInformation(String.Format("DisplayMessage inParams: {0}", inParams));
@@ -1364,7 +1364,7 @@ namespace Galvatro.POS.Plugin.Renvolia
             ParameterBlock.InputType inputType = ParameterBlock.InputType.Keyboard;
 
             inParamBlock.AddParameter("Message", "Please enter you name");
-            inParamBlock.AddParameter("PromptType", (int)ParameterBlock.PromptType.OkCancel);
+            inParamBlock.AddParameter("PromptType", (int)ParameterBlock.PromptType.Logical);
             inParamBlock.AddParameter("Min", 4 );
             inParamBlock.AddParameter("Max", 10 );
             inParamBlock["PluginName"] = kClassName;
@@ -1562,7 +1562,7 @@ namespace Galvatro.POS.Plugin.Renvolia
             string inParams, outParams;
             ParameterBlock inParamBlock = new ParameterBlock();
             inParamBlock["PluginName"] = kClassName;
-            inParamBlock.AddParameter("CardType", (int)ParameterBlock.CardType.CustomerCard);
+            inParamBlock.AddParameter("CardType", (int)ParameterBlock.CardType.Loyalty);
             inParamBlock["CardNumber"] = "1234567890";
             inParamBlock["LoyaltyType"] = "1";
 
