@@ -138,7 +138,7 @@ namespace SqlServerStandIn
             for (int i = 0; i < pars.Count; i++)
             {
                 Variable par = pars[i];
-                Variable arg = args.FirstOrDefault(a => a.Name.Equals(par.Name, StringComparison.OrdinalIgnoreCase))
+                Variable arg = args.FirstOrDefault(a => par.Name.Equals(a.Name, StringComparison.OrdinalIgnoreCase))
                                ?? (i < args.Count && string.IsNullOrEmpty(args[i].Name) ? args[i] : null);
                 Variable local = new Variable { Name = par.Name, Type = par.Type };
                 if (arg != null) local.Value = par.Type.Coerce(arg.Value);
@@ -610,6 +610,7 @@ namespace SqlServerStandIn
                         {
                             int end = i + 1;
                             if (d[end].IsOp("(")) end = Match(d, end); else if (d[end].IsOp("-")) end++;
+                            else if (end + 1 < d.Count && d[end + 1].IsOp("(")) end = Match(d, end + 1);   // DEFAULT GETDATE()
                             sb.Append(" DEFAULT (").Append(Translate(d.GetRange(i + 1, end - i), null, null)).Append(')');
                             i = end;
                             continue;
@@ -661,7 +662,7 @@ namespace SqlServerStandIn
                 foreach (List<Token> col in SplitTop(t.GetRange(i, t.Count - i), ","))
                 {
                     string create = CreateTable(new List<Token> { new Token { Kind = TokenKind.Word, Text = "x" }, new Token { Kind = TokenKind.Op, Text = "(" } }.Concat(col).Concat(new[] { new Token { Kind = TokenKind.Op, Text = ")" } }).ToList(), 0);
-                    string def = create.Substring(create.IndexOf('(') + 1).TrimEnd(')');
+                    string def = create.Substring(create.IndexOf('(') + 1, create.Length - create.IndexOf('(') - 2);
                     Server.Exec(db, "ALTER TABLE " + table + " ADD COLUMN " + def);
                 }
                 return;
@@ -847,8 +848,8 @@ namespace SqlServerStandIn
 
         string Translate(List<Token> t, Dictionary<string, Variable> vars, HashSet<string> used, List<TdsType> hints = null)
         {
+            if (hints != null && t.Count > 0 && t[0].Is("SELECT")) SelectHints(t, hints);   // the T-SQL types, before Rewrite turns them into SQLite's
             t = Rewrite(t, vars);
-            if (hints != null && t.Count > 0 && t[0].Is("SELECT")) SelectHints(t, hints);
             StringBuilder sb = new StringBuilder();
             for (int i = 0; i < t.Count; i++)
             {
@@ -1062,13 +1063,19 @@ namespace SqlServerStandIn
             }
         }
 
-        /// <summary>Column types that the statement itself gives (CAST, COUNT, SCOPE_IDENTITY), by select item.</summary>
-        static void SelectHints(List<Token> t, List<TdsType> hints)
+        /// <summary>Column types that the statement itself gives (CAST, CONVERT, COUNT, SCOPE_IDENTITY, MAX/MIN of a column), by select item.</summary>
+        void SelectHints(List<Token> t, List<TdsType> hints)
         {
             int from = FindTop(t, 1, "FROM");
             int end = from < 0 ? t.Count : from;
-            foreach (int lim in new[] { FindTop(t, 1, "LIMIT"), FindTop(t, 1, "WHERE"), FindTop(t, 1, "ORDER") }) if (lim >= 0 && lim < end) end = lim;
+            foreach (int lim in new[] { FindTop(t, 1, "WHERE"), FindTop(t, 1, "ORDER") }) if (lim >= 0 && lim < end) end = lim;
             int start = t.Count > 1 && t[1].Is("DISTINCT") ? 2 : 1;
+            if (start + 1 < t.Count && t[start].Is("TOP"))
+            {
+                start = t[start + 1].IsOp("(") ? Match(t, start + 1) + 1 : start + 2;
+                if (start < t.Count && t[start].Is("PERCENT")) start++;
+                if (start + 1 < t.Count && t[start].Is("WITH") && t[start + 1].Is("TIES")) start += 2;
+            }
             if (end <= start) return;
             foreach (List<Token> item in SplitTop(t.GetRange(start, end - start), ","))
             {
@@ -1085,8 +1092,25 @@ namespace SqlServerStandIn
                     int a = FindTop(e.GetRange(2, e.Count - 3), 0, "AS");
                     if (a >= 0) h = MapType(e.GetRange(a + 3, e.Count - a - 4));
                 }
+                else if (e.Count > 3 && (e[0].Is("CONVERT") || e[0].Is("TRY_CONVERT")) && e[1].IsOp("(") && Match(e, 1) == e.Count - 1)
+                    h = MapType(SplitTop(e.GetRange(2, e.Count - 3), ",")[0]);
+                else if (e.Count > 3 && (e[0].Is("MAX") || e[0].Is("MIN")) && e[1].IsOp("(") && Match(e, 1) == e.Count - 1 && e.Skip(2).Take(e.Count - 3).All(x => x.Kind == TokenKind.Word || x.IsOp(".")))
+                    h = ColumnType(t, e[e.Count - 2].Text);
                 hints.Add(h);
             }
+        }
+
+        /// <summary>The declared type of a column of a table that the query reads FROM or JOINs, or null.</summary>
+        TdsType ColumnType(List<Token> t, string column)
+        {
+            for (int i = 0; i + 1 < t.Count; i++)
+            {
+                if (!t[i].Is("FROM") && !t[i].Is("JOIN")) continue;
+                Token table = t[i + 1 + SchemaSkip(t, i + 1)];
+                string type = table.Kind == TokenKind.Word ? Server.Scalar(db, "SELECT type FROM pragma_table_info(@p0) WHERE name = @p1 COLLATE NOCASE", table.Text, column) as string : null;
+                if (type != null) return MapType(Tokenizer.Tokenize(type));
+            }
+            return null;
         }
 
         // ---------------------------------------------------------------- helpers
