@@ -2,7 +2,8 @@
 // (package ca.renvolia.paswt) and its pay-at-table app. Not the device: a small terminal of its own that speaks the
 // UNIO XML as the processor reads it and computes each answer from the request and its own journal.
 //
-// Wire: each message is 6 ASCII digits (the UTF-8 byte length) and a <UNIO> document.
+// Wire: each message is 6 ASCII digits (the UTF-8 byte length) and a <UNIO> document; the service's UNIO add-in
+// sends its Print as one unframed <UNIO> document, which is kept in Notices like the rest (what the terminal printed).
 //   - The terminal listens on its own port for the processor's notices (plain TCP, or TLS when the first byte is a
 //     TLS handshake; certificate: the UNIO pair of processor 001).
 //   - It calls the processor on the processor's UNIO port P (plain) or P + 10 (TLS, --tls), one message per
@@ -118,7 +119,8 @@ namespace UnioTerminal
                         ssl.AuthenticateAsServer(_certificate, false, SslProtocols.Tls12, false);
                         stream = ssl;
                     }
-                    message = ReadFrame(stream);
+                    // The service's UNIO add-in (Print) writes one unframed <UNIO> document.
+                    message = first[0] == (byte)'<' ? ReadUnframed(stream) : ReadFrame(stream);
                 }
             }
             catch (Exception ex)
@@ -141,6 +143,16 @@ namespace UnioTerminal
             int length = int.Parse(Encoding.ASCII.GetString(header));
             byte[] body = ReadExactly(stream, length);
             return body == null ? null : XElement.Parse(Encoding.UTF8.GetString(body));
+        }
+
+        static XElement ReadUnframed(Stream stream)
+        {
+            var text = new StringBuilder();
+            var buffer = new byte[4096];
+            int n;
+            while (text.ToString().IndexOf("</UNIO>", StringComparison.Ordinal) < 0 && (n = stream.Read(buffer, 0, buffer.Length)) > 0)
+                text.Append(Encoding.UTF8.GetString(buffer, 0, n));
+            return XElement.Parse(text.ToString());
         }
 
         static byte[] ReadExactly(Stream stream, int count)

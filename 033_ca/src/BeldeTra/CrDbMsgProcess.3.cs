@@ -187,9 +187,8 @@ namespace BeldeTra
                             //Get the last trans_no 
                             DataTable lastrecord = DBServer.RunSelectSQL(string.Format("SELECT TOP 1 [trans_no] FROM [tblResponse] WHERE [terminal_no]='{0}' ORDER BY [payl_trans_id] DESC", (m_Request[0].terminal_no ?? string.Empty).Replace("'", "''")));
                             // On this FDATA terminal a void or return is allowed only against the
-                            // terminal's most recent trans_no. The == here compares object
-                            // references against a string rather than values.
-                            if (!(lastrecord.Rows.Count != 0 && lastrecord.Rows[0][0] != DBNull.Value && lastrecord.Rows[0][0] == m_Request[0].trans_id_to_void))
+                            // terminal's most recent trans_no.
+                            if (!(lastrecord.Rows.Count != 0 && lastrecord.Rows[0][0] != DBNull.Value && Convert.ToString(lastrecord.Rows[0][0]) == m_Request[0].trans_id_to_void))
                             {
                                 m_Response[0].resp_code = "19";
                                 m_Response[0].resp_msg = "Void not supported for previous transactions";

@@ -403,6 +403,12 @@ namespace BeldeTra
                         // other installations are ignored. Reading MainModule on another process
                         // can throw, which is handled by the retry below.
                         List<Process> processes = Process.GetProcessesByName(Path.GetFileNameWithoutExtension(oPlatformInfo.FileName)).Where(x => x != null && x.MainModule.FileName.StartsWith(instanceInstallPath, StringComparison.InvariantCultureIgnoreCase)).ToList<Process>();
+                        // Under Mono a managed exe runs as the mono program: its command line names the exe.
+                        if (processes.Count == 0 && File.Exists("/proc/self/cmdline"))
+                        {
+                            string exePath = Path.Combine(instanceInstallPath, oPlatformInfo.FileName) + ".exe";
+                            processes = Process.GetProcesses().Where(x => { try { return File.ReadAllText("/proc/" + x.Id + "/cmdline").Contains(exePath); } catch (Exception) { return false; } }).ToList();
+                        }
                         if (processes.Count > 0)
                         {
                             /* same Renvolia process is already running for this Renvolia instance, do not launch a new one... */

@@ -235,8 +235,10 @@ namespace BeldeTra
             GlobalParams.PAYLSetup = setup;
 
             TablePaySettings tablePay = new TablePaySettings();
+            tablePay.Provider = string.Empty;
             tablePay.InterfaceType = Value(ext, "PT_INTERFACE");
             tablePay.InterfaceType_SubType = Value(ext, "PT_INTERFACE_SUB");
+            tablePay.InterfaceMessageType = Value(ext, "PT_INTERFACE_MSG", "1");
             tablePay.PosIP = Value(ext, "PT_INT_IP");
             tablePay.PosPort = IntValue(ext, "PT_INT_PORT", 0);
             tablePay.InterfaceFolder = Value(ext, "PT_STD_FD");
@@ -245,6 +247,12 @@ namespace BeldeTra
             IPAddress posConnectIp;
             tablePay.POSConnect_IPAddress = IPAddress.TryParse(Value(ext, "PT_POSCONNECT_IP"), out posConnectIp) ? posConnectIp : IPAddress.Loopback;
             tablePay.POSConnect_Port = IntValue(ext, "PT_POSCONNECT_PORT", 0);
+            tablePay.POSConnector_EnableSSL = BoolValue(ext, "PT_POSCONNECT_ENABLESSL");
+            tablePay.PullPort = IntValue(ext, "PT_PULL_PORT", 0);
+            tablePay.POSCheckQueryRequestPath = Value(ext, "PT_POSITOUCH_XML_CHECKREQUESTS");
+            tablePay.POSCheckQueryResponsePath = Value(ext, "PT_POSITOUCH_XML_CHECKRESPONSES");
+            tablePay.POSOrderRequestPath = Value(ext, "PT_POSITOUCH_XML_ORDERREQUESTS");
+            tablePay.POSOrderResponsePath = Value(ext, "PT_POSITOUCH_XML_ORDERRESPONSES");
             GlobalParams.TABLEPAYSetup = tablePay;
 
             Dictionary<string, ServiceTransCommittmentFlags> commit = new Dictionary<string, ServiceTransCommittmentFlags>();

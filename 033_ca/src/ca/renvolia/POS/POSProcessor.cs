@@ -94,6 +94,9 @@ namespace ca.renvolia.POS
                     case POS_STANDARDIP:
                         pPOS = new POS_StandardIP();
                         break;
+                    case POS_STANDARDFILEDROP:
+                        pPOS = new POS_StandardFileDrop();
+                        break;
                     // An unknown interface type is logged and answered with ERROR_FORMATTING
                     // without any POS being contacted.
                     default:

@@ -1465,8 +1465,7 @@ namespace ca.renvolia.TablePay
         {
             try
             {
-                string sSQL = string.Format(BeldeTra.__SQL_Statements.TERMINALS_SETLASTUSEDDATE, terminalId);
-                DBServer.ExecuteNonQuery(sSQL);
+                GlobalParams.UpdateTerminalLastUsedDate(terminalId: terminalId);
             }
             catch (Exception ex)
             {

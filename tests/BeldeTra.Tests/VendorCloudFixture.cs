@@ -1,0 +1,53 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using StandIns;
+
+namespace System.Runtime.CompilerServices
+{
+    [AttributeUsage(AttributeTargets.Method)]
+    sealed class ModuleInitializerAttribute : Attribute { }
+}
+
+namespace BeldeTra.Tests
+{
+    static class TrustStore
+    {
+        /// <summary>
+        /// Before any TLS in this process: a private Mono trust store (XDG_CONFIG_HOME) holding the vendor-cloud
+        /// stand-in's certificate, put there by cert-sync as on a machine that trusts it.
+        /// </summary>
+        [System.Runtime.CompilerServices.ModuleInitializer]
+        internal static void Setup()
+        {
+            string dir = Path.Combine(Path.GetTempPath(), "beldetra-trust-" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(dir);
+            ProcessStartInfo sync = new ProcessStartInfo("cert-sync", "--quiet --user \"" + Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "vendor-cloud.crt") + "\"") { UseShellExecute = false };
+            sync.EnvironmentVariables["XDG_CONFIG_HOME"] = dir;
+            using (Process p = Process.Start(sync)) p.WaitForExit(30000);
+            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", dir);
+            AppDomain.CurrentDomain.ProcessExit += (s, e) => { try { Directory.Delete(dir, true); } catch (IOException) { } };
+        }
+    }
+
+    /// <summary>
+    /// The vendor's cloud stand-in on port 443 of this machine (posting.vendor.example and services.vendor.example
+    /// are mapped to 127.0.0.1 in /etc/hosts); its certificate is trusted through TrustStore.
+    /// </summary>
+    public sealed class VendorCloudFixture : IDisposable
+    {
+        public const string ClientId = "C-4100";
+        public readonly VendorCloud Cloud = new VendorCloud(null, new[] { ClientId + "=FISERV" });
+        readonly MiniHttp server;
+
+        public VendorCloudFixture()
+        {
+            server = VendorCloud.Start(443, Cloud);
+        }
+
+        public void Dispose()
+        {
+            server.Dispose();
+        }
+    }
+}
