@@ -950,6 +950,26 @@ namespace SqlServerStandIn
                     continue;
                 }
                 if (x.Is("sysdatabases") || x.Is("sysobjects")) { o.Add(Word(Catalog(x.Text, "sys"))); continue; }
+                // ORDER BY ... OFFSET n ROWS [FETCH NEXT m ROWS ONLY]: LIMIT m (or -1) OFFSET n
+                if (x.Is("OFFSET"))
+                {
+                    int rows = i + 1;
+                    while (rows < t.Count && !t[rows].Is("ROWS") && !t[rows].Is("ROW")) rows++;
+                    if (rows < t.Count)
+                    {
+                        List<Token> skip = t.GetRange(i + 1, rows - i - 1), take = Tokenizer.Tokenize("-1");
+                        i = rows;
+                        if (i + 2 < t.Count && t[i + 1].Is("FETCH"))
+                        {
+                            int only = i + 3;
+                            while (only < t.Count && !t[only].Is("ONLY")) only++;
+                            take = t.GetRange(i + 3, only - i - 4);   // between NEXT|FIRST and ROWS
+                            i = only;
+                        }
+                        o.Add(Word("LIMIT")); o.AddRange(take); o.Add(Word("OFFSET")); o.AddRange(skip);
+                        continue;
+                    }
+                }
                 if (x.Is("SELECT") && i + 1 < t.Count && t[i + 1].Is("TOP"))
                 {
                     o.Add(x);

@@ -77,5 +77,22 @@ namespace SqlServer.Tests
                 Assert.Equal(restrictions, dr.GetString(2));
             }
         }
+
+        [Fact]
+        public void OffsetRowsSkipsTheFirstRowsOfTheOrder()
+        {
+            // As the TablePay transaction history pages its rows: ORDER BY ... OFFSET @startIndex ROWS.
+            for (int n = 1; n <= 3; n++) Exec("INSERT INTO tblAppInfo (clientId, configurationLevel) VALUES (@c, @n)", new SqlParameter("@c", "C" + n), new SqlParameter("@n", n));
+            using (SqlCommand cmd = new SqlCommand("SELECT clientId FROM tblAppInfo ORDER BY configurationLevel DESC OFFSET @startIndex ROWS", cnn))
+            {
+                cmd.Parameters.AddWithValue("@startIndex", 1);
+                using (SqlDataReader r = cmd.ExecuteReader())
+                {
+                    Assert.True(r.Read()); Assert.Equal("C2", r.GetString(0));
+                    Assert.True(r.Read()); Assert.Equal("C1", r.GetString(0));
+                    Assert.False(r.Read());
+                }
+            }
+        }
     }
 }
