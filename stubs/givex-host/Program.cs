@@ -41,10 +41,8 @@ namespace StandIns
         public GivexHost(int port, X509Certificate2 cert)
         {
             _cert = cert;
-            _listener = new TcpListener(IPAddress.Loopback, port);
-            _listener.Start();
+            _listener = TcpServer.Listen(port, Serve);
             Port = ((IPEndPoint)_listener.LocalEndpoint).Port;
-            new Thread(AcceptLoop) { IsBackground = true }.Start();
         }
 
         static void Main(string[] args)
@@ -54,16 +52,6 @@ namespace StandIns
             {
                 Console.WriteLine("Givex host stand-in on port " + host.Port);
                 Thread.Sleep(Timeout.Infinite);
-            }
-        }
-
-        void AcceptLoop()
-        {
-            while (true)
-            {
-                TcpClient client;
-                try { client = _listener.AcceptTcpClient(); } catch { return; }
-                ThreadPool.QueueUserWorkItem(_ => Serve(client));
             }
         }
 

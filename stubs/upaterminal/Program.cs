@@ -23,10 +23,10 @@ using System.Collections.Generic;
 using System.Globalization;
 using System.IO;
 using System.Linq;
-using System.Net;
 using System.Net.Sockets;
 using System.Text;
 using System.Threading;
+using StandIns;
 using Newtonsoft.Json.Linq;
 
 namespace UpaTerminal
@@ -57,17 +57,7 @@ namespace UpaTerminal
 
         public void Start(int port)
         {
-            _listener = new TcpListener(IPAddress.Loopback, port);
-            _listener.Start();
-            new Thread(() =>
-            {
-                while (true)
-                {
-                    TcpClient client;
-                    try { client = _listener.AcceptTcpClient(); } catch { return; }
-                    ThreadPool.QueueUserWorkItem(_ => Serve(client));
-                }
-            }) { IsBackground = true }.Start();
+            _listener = TcpServer.Listen(port, Serve);
         }
 
         public void Stop()

@@ -21,24 +21,11 @@ namespace WsTerminal
 
         public void Serve(WsConnection conn)
         {
-            string msg;
-            while ((msg = conn.Receive(120000)) != null)
-            {
-                Program.Log("NUA <- " + msg);
-                Handle(conn, msg);
-            }
+            conn.ServeRequests("NUA", request => Handle(conn, request));
         }
 
-        private void Handle(WsConnection conn, string msg)
+        private void Handle(WsConnection conn, JObject request)
         {
-            JObject request = null;
-            try
-            {
-                request = JObject.Parse(msg)["request"] as JObject;
-            }
-            catch (JsonException)
-            {
-            }
             var header = request?["header"] as JObject;
             var resource = request?["resource"] as JObject;
             if (header == null || resource == null || (string)header["endpoint"] != Endpoint)

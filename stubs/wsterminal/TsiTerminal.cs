@@ -24,24 +24,11 @@ namespace WsTerminal
 
         public void Serve(WsConnection conn)
         {
-            string msg;
-            while ((msg = conn.Receive(120000)) != null)
-            {
-                Program.Log("TSI <- " + msg);
-                Handle(conn, msg);
-            }
+            conn.ServeRequests("TSI", request => Handle(conn, request));
         }
 
-        private void Handle(WsConnection conn, string msg)
+        private void Handle(WsConnection conn, JObject request)
         {
-            JObject request = null;
-            try
-            {
-                request = JObject.Parse(msg)["request"] as JObject;
-            }
-            catch (JsonException)
-            {
-            }
             var resource = request?["resource"] as JObject;
             string flowId = (string)request?["flow_id"];
             int flow;
@@ -145,17 +132,10 @@ namespace WsTerminal
                 return;
             }
             Program.Log("TSI <- " + ack);
-            JObject ackObj = null;
-            try
-            {
-                ackObj = JObject.Parse(ack)["event_ack"] as JObject;
-            }
-            catch (JsonException)
-            {
-            }
+            JObject ackObj = WsConnection.Field(ack, "event_ack");
             if (ackObj == null)
             {
-                Handle(conn, ack);
+                Handle(conn, WsConnection.Field(ack, "request"));
             }
             else if ((int?)ackObj["flow_id"] != flow)
             {

@@ -1,10 +1,8 @@
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
-using System.IO;
-using System.Net;
-using System.Net.Sockets;
 using System.Threading;
+using PayLinq.Tests;
 using Xunit;
 using ZenbeVia;
 using ZenbeVia.Tests;
@@ -34,14 +32,7 @@ namespace CgiProcessors.Tests
             Start("017", "GlobalCalmevikPATTZSeries");
         }
 
-        public static int FreePort()
-        {
-            var listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            int port = ((IPEndPoint)listener.LocalEndpoint).Port;
-            listener.Stop();
-            return port;
-        }
+        public static int FreePort() { return ProcessorProcess.FreePort(); }
 
         /// <summary>Starts the processor once under <paramref name="key"/> and waits until it listens.</summary>
         public void Start(string key, string exe, int flags = 3, string country = "USA")
@@ -51,26 +42,7 @@ namespace CgiProcessors.Tests
             int port = FreePort();
             string args = port + "|||||FALSE|TRUE|||0|127.0.0.1:" + TerminalPort + ":KEY-" + key + ":REG-" + key + ";|FALSE|FALSE|"
                 + flags + "|CountryCode=" + country + "|processorPort=" + port;
-            var process = Process.Start(new ProcessStartInfo(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, exe + ".exe"), "\"" + args + "\"")
-            {
-                UseShellExecute = false,
-                WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory,
-            });
-            _processes.Add(process);
-            for (DateTime until = DateTime.Now.AddSeconds(30); ; Thread.Sleep(100))
-            {
-                try
-                {
-                    using (var client = new TcpClient())
-                        client.Connect(IPAddress.Loopback, port);
-                    break;
-                }
-                catch (SocketException)
-                {
-                    if (process.HasExited || DateTime.Now > until)
-                        throw new InvalidOperationException(exe + " did not start");
-                }
-            }
+            _processes.Add(ProcessorProcess.Start(exe + ".exe", "\"" + args + "\"", port));
             _ports[key] = port;
         }
 
@@ -97,17 +69,7 @@ namespace CgiProcessors.Tests
 
         public void Dispose()
         {
-            foreach (Process process in _processes)
-            {
-                try
-                {
-                    process.Kill();
-                    process.WaitForExit(5000);
-                }
-                catch (InvalidOperationException)
-                {
-                }
-            }
+            _processes.ForEach(ProcessorProcess.Stop);
             Terminal.Stop();
         }
     }

@@ -7,6 +7,7 @@ using System.Net.Sockets;
 using System.Text;
 using System.Text.RegularExpressions;
 using System.Threading;
+using PayLinq.Tests;
 
 namespace CloverProcessor.Tests
 {
@@ -16,40 +17,17 @@ namespace CloverProcessor.Tests
     /// </summary>
     public sealed class ProcessorHost : IDisposable
     {
-        internal static readonly string Bin = Path.GetDirectoryName(new Uri(typeof(ProcessorHost).Assembly.CodeBase).LocalPath);
+        internal static readonly string Bin = ProcessorProcess.Bin;
         readonly Process _process;
         public int Port { get; private set; }
 
         public ProcessorHost(Func<int, string> launchArgument, IDictionary<string, string> environment = null)
         {
             Port = FreePort();
-            var psi = new ProcessStartInfo("mono", "\"" + Path.Combine(Bin, "ca.renvolia.paymentprocessors.Clover.exe") + "\" \"" + launchArgument(Port) + "\"")
-            {
-                UseShellExecute = false, WorkingDirectory = Bin, RedirectStandardOutput = true, RedirectStandardError = true
-            };
-            if (environment != null)
-                foreach (var e in environment) psi.EnvironmentVariables[e.Key] = e.Value;
-            _process = Process.Start(psi);
-            _process.OutputDataReceived += (s, e) => { };
-            _process.ErrorDataReceived += (s, e) => { };
-            _process.BeginOutputReadLine();
-            _process.BeginErrorReadLine();
-            for (int i = 0; i < 200; i++)
-            {
-                try { using (new TcpClient("127.0.0.1", Port)) return; }
-                catch (SocketException) { if (_process.HasExited) break; Thread.Sleep(50); }
-            }
-            throw new InvalidOperationException("the processor did not start listening");
+            _process = ProcessorProcess.Start("ca.renvolia.paymentprocessors.Clover.exe", "\"" + launchArgument(Port) + "\"", Port, environment, line => { }, false, 10);
         }
 
-        public static int FreePort()
-        {
-            var l = new TcpListener(IPAddress.Loopback, 0);
-            l.Start();
-            int port = ((IPEndPoint)l.LocalEndpoint).Port;
-            l.Stop();
-            return port;
-        }
+        public static int FreePort() { return ProcessorProcess.FreePort(); }
 
         public string Send(string reqInfo) { return ZenbeVia.Tests.ProcessorTestClient.Send(Port, reqInfo, 60000); }
 
@@ -62,8 +40,7 @@ namespace CloverProcessor.Tests
 
         public void Dispose()
         {
-            try { if (!_process.HasExited) { _process.Kill(); _process.WaitForExit(5000); } } catch { }
-            _process.Dispose();
+            ProcessorProcess.Stop(_process);
         }
     }
 

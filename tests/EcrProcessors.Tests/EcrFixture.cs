@@ -1,10 +1,10 @@
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
-using System.IO;
 using System.Net;
 using System.Net.Sockets;
 using System.Threading;
+using PayLinq.Tests;
 using ZenbeVia;
 using ZenbeVia.Tests;
 
@@ -64,30 +64,8 @@ namespace EcrProcessors.Tests
 
         void Start(string exe, string args, int port)
         {
-            var process = Process.Start(new ProcessStartInfo(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, exe + ".exe"), args)
-            {
-                UseShellExecute = false,
-                RedirectStandardOutput = true,
-                WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory,
-                EnvironmentVariables = { { "PAYL_SERIAL_DEVICE", "tcp://127.0.0.1:{0}" } },
-            });
-            process.OutputDataReceived += (s, e) => { };
-            process.BeginOutputReadLine();
-            _processes.Add(process);
-            for (DateTime until = DateTime.Now.AddSeconds(30); ; Thread.Sleep(100))
-            {
-                try
-                {
-                    using (var client = new TcpClient())
-                        client.Connect(IPAddress.Loopback, port);
-                    return;
-                }
-                catch (SocketException)
-                {
-                    if (process.HasExited || DateTime.Now > until)
-                        throw new InvalidOperationException(exe + " did not start");
-                }
-            }
+            _processes.Add(ProcessorProcess.Start(exe + ".exe", args, port,
+                new Dictionary<string, string> { { "PAYL_SERIAL_DEVICE", "tcp://127.0.0.1:{0}" } }, line => { }));
         }
 
         /// <summary>Sends a request aimed at the stand-in (after <paramref name="fill"/>) and reads the RespInfo.</summary>
@@ -112,17 +90,7 @@ namespace EcrProcessors.Tests
 
         public void Dispose()
         {
-            foreach (Process process in _processes)
-            {
-                try
-                {
-                    process.Kill();
-                    process.WaitForExit(5000);
-                }
-                catch (InvalidOperationException)
-                {
-                }
-            }
+            _processes.ForEach(ProcessorProcess.Stop);
         }
     }
 

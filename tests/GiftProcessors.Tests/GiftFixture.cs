@@ -3,9 +3,9 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
 using System.Net;
-using System.Net.Sockets;
 using System.Security.Cryptography.X509Certificates;
 using System.Threading;
+using PayLinq.Tests;
 using Xunit;
 using ZenbeVia;
 using ZenbeVia.Tests;
@@ -21,12 +21,12 @@ namespace GiftProcessors.Tests
     /// </summary>
     public sealed class GiftFixture : IDisposable
     {
-        static readonly string Bin = AppDomain.CurrentDomain.BaseDirectory;
-        readonly string _trust = Path.Combine(Path.GetTempPath(), "giftproc-" + Guid.NewGuid().ToString("N"));
+        static readonly string Bin = ProcessorProcess.Bin;
+        readonly string _trust = ProcessorProcess.TrustStore("localhost.crt", "paymentgateway.crt");
         readonly Dictionary<string, int> _ports = new Dictionary<string, int>();
         readonly List<Process> _processes = new List<Process>();
         public readonly StandIns.GivexHost Givex = new StandIns.GivexHost(0, Certificate());
-        public readonly int CardServicePort = FreePort();
+        public readonly int CardServicePort = ProcessorProcess.FreePort();
         readonly System.ServiceModel.ServiceHost _cardService;
         /// <summary>The gateway at RenteDex.devprefs' address (library 038).</summary>
         readonly StandIns.MiniHttp _gateway = StandIns.GiftCardGateway.Start(47038, null, "KEY-038");
@@ -36,27 +36,12 @@ namespace GiftProcessors.Tests
 
         public GiftFixture()
         {
-            foreach (string crt in new[] { "localhost.crt", "paymentgateway.crt" })
-            {
-                var sync = new ProcessStartInfo("cert-sync", "--quiet --user \"" + Path.Combine(Bin, crt) + "\"") { UseShellExecute = false };
-                sync.EnvironmentVariables["XDG_CONFIG_HOME"] = _trust;
-                using (var p = Process.Start(sync)) p.WaitForExit();
-            }
             _cardService = StandIns.CardService.Start(CardServicePort);
         }
 
         public static X509Certificate2 Certificate()
         {
             return new X509Certificate2(Path.Combine(Bin, "localhost.pfx"), "stand-in");
-        }
-
-        public static int FreePort()
-        {
-            var listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            int port = ((IPEndPoint)listener.LocalEndpoint).Port;
-            listener.Stop();
-            return port;
         }
 
         /// <summary>Starts the gateway that processor 014 reaches at https://paymentgateway.example (port 443).</summary>
@@ -76,28 +61,9 @@ namespace GiftProcessors.Tests
             int port;
             if (_ports.TryGetValue(key ?? exe, out port))
                 return port;
-            port = FreePort();
-            var psi = new ProcessStartInfo("mono", "\"" + Path.Combine(Bin, exe + ".exe") + "\" \"" + port + "|" + fields + "\"")
-            {
-                UseShellExecute = false, WorkingDirectory = Bin,
-            };
-            psi.EnvironmentVariables["XDG_CONFIG_HOME"] = _trust;
-            var process = Process.Start(psi);
-            _processes.Add(process);
-            for (DateTime until = DateTime.Now.AddSeconds(30); ; Thread.Sleep(100))
-            {
-                try
-                {
-                    using (var client = new TcpClient())
-                        client.Connect(IPAddress.Loopback, port);
-                    break;
-                }
-                catch (SocketException)
-                {
-                    if (process.HasExited || DateTime.Now > until)
-                        throw new InvalidOperationException(exe + " did not start");
-                }
-            }
+            port = ProcessorProcess.FreePort();
+            _processes.Add(ProcessorProcess.Start(exe + ".exe", "\"" + port + "|" + fields + "\"", port,
+                new Dictionary<string, string> { { "XDG_CONFIG_HOME", _trust } }));
             return _ports[key ?? exe] = port;
         }
 
@@ -111,15 +77,12 @@ namespace GiftProcessors.Tests
 
         public void Dispose()
         {
-            foreach (Process process in _processes)
-            {
-                try { process.Kill(); process.WaitForExit(5000); } catch (InvalidOperationException) { }
-            }
+            _processes.ForEach(ProcessorProcess.Stop);
             Givex.Dispose();
             _cardService.Close();
             _gateway.Dispose();
             if (_gateway014 != null) _gateway014.Dispose();
-            try { Directory.Delete(_trust, true); } catch { }
+            ProcessorProcess.Delete(_trust);
         }
     }
 

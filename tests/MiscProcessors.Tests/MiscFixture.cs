@@ -1,10 +1,8 @@
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
-using System.IO;
-using System.Net;
-using System.Net.Sockets;
 using System.Threading;
+using PayLinq.Tests;
 using Xunit;
 using ZenbeVia;
 using ZenbeVia.Tests;
@@ -38,14 +36,7 @@ namespace MiscProcessors.Tests
             Mx.Start(TerminalPorts["PntMX915"]);
         }
 
-        public static int FreePort()
-        {
-            var listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            int port = ((IPEndPoint)listener.LocalEndpoint).Port;
-            listener.Stop();
-            return port;
-        }
+        public static int FreePort() { return ProcessorProcess.FreePort(); }
 
         /// <summary>Starts the processor exe once and waits until it listens.</summary>
         int Start(string exe)
@@ -55,26 +46,7 @@ namespace MiscProcessors.Tests
                 return port;
             port = FreePort();
             string args = port + "|||||FALSE|FALSE|||0||FALSE|FALSE|3|AllowCredit=True|AllowDebit=True";
-            var process = Process.Start(new ProcessStartInfo(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, exe + ".exe"), "\"" + args + "\"")
-            {
-                UseShellExecute = false,
-                WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory,
-            });
-            _processes.Add(process);
-            for (DateTime until = DateTime.Now.AddSeconds(30); ; Thread.Sleep(100))
-            {
-                try
-                {
-                    using (var client = new TcpClient())
-                        client.Connect(IPAddress.Loopback, port);
-                    break;
-                }
-                catch (SocketException)
-                {
-                    if (process.HasExited || DateTime.Now > until)
-                        throw new InvalidOperationException(exe + " did not start");
-                }
-            }
+            _processes.Add(ProcessorProcess.Start(exe + ".exe", "\"" + args + "\"", port));
             return _ports[exe] = port;
         }
 
@@ -102,17 +74,7 @@ namespace MiscProcessors.Tests
 
         public void Dispose()
         {
-            foreach (Process process in _processes)
-            {
-                try
-                {
-                    process.Kill();
-                    process.WaitForExit(5000);
-                }
-                catch (InvalidOperationException)
-                {
-                }
-            }
+            _processes.ForEach(ProcessorProcess.Stop);
             Torvo.Stop();
             Upa.Stop();
             Mx.Stop();

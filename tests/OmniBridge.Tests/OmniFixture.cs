@@ -1,13 +1,13 @@
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
-using System.IO;
 using System.Linq;
 using System.Net;
 using System.Net.Sockets;
 using System.Text;
 using System.Threading;
 using System.Xml;
+using PayLinq.Tests;
 using Xunit;
 using ZenbeVia;
 using ZenbeVia.Tests;
@@ -24,11 +24,10 @@ namespace OmniBridge.Tests
     /// </summary>
     public sealed class OmniFixture : IDisposable
     {
-        static readonly string Bin = AppDomain.CurrentDomain.BaseDirectory;
         public const string Exe = "ca.renvolia.paymentprocessors.OMNIBridge.exe";
         readonly List<Process> _processes = new List<Process>();
         readonly List<string> _relayLog = new List<string>();
-        readonly string _config = Path.Combine(Path.GetTempPath(), "omnibridge-" + Guid.NewGuid().ToString("N"));
+        readonly string _config = ProcessorProcess.TrustStore("socket-service.example.crt");
         readonly TcpListener _service = new TcpListener(IPAddress.Loopback, 0);
         int _messageId = 500000;
 
@@ -54,67 +53,32 @@ namespace OmniBridge.Tests
             new Thread(ServeTablePay) { IsBackground = true }.Start();
             int servicePort = ((IPEndPoint)_service.LocalEndpoint).Port;
 
-            WaitForPort(Launch("android-terminal.exe", TerminalPort.ToString(), null), TerminalPort);
-            var relay = Launch("pathway-service.exe", "443 PW1,PW2", _relayLog);
+            Launch("android-terminal.exe", TerminalPort.ToString(), TerminalPort, null);
+            var relay = Launch("pathway-service.exe", "443 PW1,PW2", 0, _relayLog);
             for (DateTime until = DateTime.Now.AddSeconds(30); !RelayLog().Any(l => l.StartsWith("pathway-service listening")); Thread.Sleep(100))
                 if (relay.HasExited || DateTime.Now > until) throw new InvalidOperationException("pathway-service could not listen on 127.0.0.1:443");
 
-            var sync = new ProcessStartInfo("cert-sync", "--quiet --user \"" + Path.Combine(Bin, "socket-service.example.crt") + "\"") { UseShellExecute = false };
-            sync.EnvironmentVariables["XDG_CONFIG_HOME"] = _config;
-            using (var p = Process.Start(sync)) p.WaitForExit();
-
             string common = "|||||FALSE|TRUE|||0||FALSE|FALSE|3|clientId=C1|enabletablepay=True|tablepayhostip=127.0.0.1|tablepayhostport=" + servicePort;
-            WaitForPort(Launch(Exe, "\"" + LocalPort + common + "|tablepayhostlocale=0|tablepayport=" + PassthroughPort + "\"", null), LocalPort);
-            WaitForPort(Launch(Exe, "\"" + CloudPort + common + "|tablepayhostlocale=1|tablepayport=" + FreePort() + "|location=L1|register=R1\"", null, _config), CloudPort);
+            Launch(Exe, "\"" + LocalPort + common + "|tablepayhostlocale=0|tablepayport=" + PassthroughPort + "\"", LocalPort, null);
+            Launch(Exe, "\"" + CloudPort + common + "|tablepayhostlocale=1|tablepayport=" + FreePort() + "|location=L1|register=R1\"", CloudPort, null, _config);
             for (DateTime until = DateTime.Now.AddSeconds(20); !RelayLog().Any(l => l.Contains("connected host C1/L1/R1")); Thread.Sleep(100))
                 if (DateTime.Now > until) throw new InvalidOperationException("the CLOUD processor did not connect to PATHWAY");
         }
 
-        public static int FreePort()
-        {
-            var listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            int port = ((IPEndPoint)listener.LocalEndpoint).Port;
-            listener.Stop();
-            return port;
-        }
+        public static int FreePort() { return ProcessorProcess.FreePort(); }
 
         public string[] RelayLog()
         {
             lock (_relayLog) return _relayLog.ToArray();
         }
 
-        Process Launch(string exe, string args, List<string> output, string xdgConfig = null)
+        /// <summary>Starts <paramref name="exe"/> and waits for <paramref name="port"/> (none for 0); output lines go to <paramref name="output"/>.</summary>
+        Process Launch(string exe, string args, int port, List<string> output, string xdgConfig = null)
         {
-            var psi = new ProcessStartInfo("mono", "\"" + Path.Combine(Bin, exe) + "\" " + args)
-            {
-                UseShellExecute = false, WorkingDirectory = Bin, RedirectStandardOutput = true, RedirectStandardError = true,
-            };
-            if (xdgConfig != null)
-                psi.EnvironmentVariables["XDG_CONFIG_HOME"] = xdgConfig;
-            var process = Process.Start(psi);
-            process.OutputDataReceived += (s, e) => { if (e.Data != null && output != null) lock (output) output.Add(e.Data); };
-            process.ErrorDataReceived += (s, e) => { };
-            process.BeginOutputReadLine();
-            process.BeginErrorReadLine();
+            var process = ProcessorProcess.Start(exe, args, port, xdgConfig == null ? null : new Dictionary<string, string> { { "XDG_CONFIG_HOME", xdgConfig } },
+                line => { if (output != null) lock (output) output.Add(line); });
             _processes.Add(process);
             return process;
-        }
-
-        static void WaitForPort(Process process, int port)
-        {
-            for (DateTime until = DateTime.Now.AddSeconds(30); ; Thread.Sleep(100))
-            {
-                try
-                {
-                    using (new TcpClient("127.0.0.1", port)) return;
-                }
-                catch (SocketException)
-                {
-                    if (process.HasExited || DateTime.Now > until)
-                        throw new InvalidOperationException(process.StartInfo.Arguments + " did not start listening on " + port);
-                }
-            }
         }
 
         /// <summary>The service's side of a TablePay exchange: one XML request per connection, answered with a
@@ -166,12 +130,9 @@ namespace OmniBridge.Tests
 
         public void Dispose()
         {
-            foreach (var process in _processes)
-            {
-                try { process.Kill(); process.WaitForExit(5000); } catch (InvalidOperationException) { }
-            }
+            _processes.ForEach(ProcessorProcess.Stop);
             _service.Stop();
-            try { Directory.Delete(_config, true); } catch (IOException) { }
+            ProcessorProcess.Delete(_config);
         }
     }
 

@@ -2,9 +2,8 @@ using System;
 using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
-using System.Net;
-using System.Net.Sockets;
 using System.Threading;
+using PayLinq.Tests;
 using Xunit;
 using ZenbeVia;
 using ZenbeVia.Tests;
@@ -20,13 +19,12 @@ namespace PaxProcessor.Tests
     /// </summary>
     public sealed class PaxFixture : IDisposable
     {
-        static readonly string Bin = AppDomain.CurrentDomain.BaseDirectory;
         readonly Dictionary<string, int> _ports = new Dictionary<string, int>();
         readonly List<Process> _processes = new List<Process>();
         int _messageId;
 
         /// <summary>Where the processor keeps signature files: three folders above its own, then Temp/SigCapture.</summary>
-        public static readonly string SigCapture = Path.GetFullPath(Path.Combine(Bin, "..", "..", "..", "Temp", "SigCapture"));
+        public static readonly string SigCapture = Path.GetFullPath(Path.Combine(ProcessorProcess.Bin, "..", "..", "..", "Temp", "SigCapture"));
 
         public PaxFixture()
         {
@@ -34,42 +32,17 @@ namespace PaxProcessor.Tests
             Start("pax-button1", "", "1");
             Start("pax-debit", "|AllowCredit=FALSE|AllowDebit=TRUE", "0");
             Start("pax-credit-tip", "|allowcredit=true|allowdebit=false|promptfortip=true", "0");
+            int i = 0;
             foreach (KeyValuePair<string, int> entry in _ports)
-                WaitForPort(entry.Value, entry.Key);
+                ProcessorProcess.WaitForPort(_processes[i++], entry.Value, entry.Key);
         }
 
         void Start(string key, string keyValues, string dialogButton)
         {
-            var listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            int port = ((IPEndPoint)listener.LocalEndpoint).Port;
-            listener.Stop();
-            var start = new ProcessStartInfo(Path.Combine(Bin, "ca.renvolia.paymentprocessors.PAXUSA.exe"), "\"" + port + "|||||FALSE|FALSE|||0||FALSE|FALSE|3" + keyValues + "\"")
-            {
-                UseShellExecute = false,
-                WorkingDirectory = Bin,
-            };
-            start.EnvironmentVariables["POSLINK_DIALOG_BUTTON"] = dialogButton;
-            _processes.Add(Process.Start(start));
+            int port = ProcessorProcess.FreePort();
+            _processes.Add(ProcessorProcess.Start("ca.renvolia.paymentprocessors.PAXUSA.exe", "\"" + port + "|||||FALSE|FALSE|||0||FALSE|FALSE|3" + keyValues + "\"", 0,
+                new Dictionary<string, string> { { "POSLINK_DIALOG_BUTTON", dialogButton } }));
             _ports[key] = port;
-        }
-
-        void WaitForPort(int port, string key)
-        {
-            for (DateTime until = DateTime.Now.AddSeconds(30); ; Thread.Sleep(100))
-            {
-                try
-                {
-                    using (var client = new TcpClient())
-                        client.Connect(IPAddress.Loopback, port);
-                    return;
-                }
-                catch (SocketException)
-                {
-                    if (DateTime.Now > until)
-                        throw new InvalidOperationException(key + " did not start");
-                }
-            }
         }
 
         /// <summary>Sends a ProcessorRequestParamCrDB request to the terminal at 127.0.0.1:<paramref name="terminalPort"/> and returns the parsed RespInfo.</summary>
@@ -95,17 +68,7 @@ namespace PaxProcessor.Tests
 
         public void Dispose()
         {
-            foreach (Process process in _processes)
-            {
-                try
-                {
-                    process.Kill();
-                    process.WaitForExit(5000);
-                }
-                catch (InvalidOperationException)
-                {
-                }
-            }
+            _processes.ForEach(ProcessorProcess.Stop);
             try
             {
                 Directory.Delete(Path.GetDirectoryName(SigCapture), true);

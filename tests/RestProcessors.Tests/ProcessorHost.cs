@@ -11,6 +11,7 @@ using System.Security.Cryptography.X509Certificates;
 using System.Text;
 using System.Text.RegularExpressions;
 using System.Threading;
+using PayLinq.Tests;
 
 namespace RestProcessors.Tests
 {
@@ -21,7 +22,6 @@ namespace RestProcessors.Tests
     /// </summary>
     public sealed class ProcessorHost : IDisposable
     {
-        static readonly string Bin = Path.GetDirectoryName(new Uri(typeof(ProcessorHost).Assembly.CodeBase).LocalPath);
         readonly Process _process;
         readonly string _config;
         public int Port { get; private set; }
@@ -29,44 +29,17 @@ namespace RestProcessors.Tests
         public ProcessorHost(string exe, Func<int, string> launchArgument, bool trustLocalhost = false)
         {
             Port = FreePort();
-            var psi = new ProcessStartInfo("mono", "\"" + Path.Combine(Bin, exe) + "\" \"" + launchArgument(Port) + "\"")
-            {
-                UseShellExecute = false, WorkingDirectory = Bin, RedirectStandardOutput = true, RedirectStandardError = true
-            };
-            if (trustLocalhost)
-            {
-                // A private Mono trust store that holds the stand-ins' localhost certificate.
-                _config = Path.Combine(Path.GetTempPath(), "restproc-" + Guid.NewGuid().ToString("N"));
-                var sync = new ProcessStartInfo("cert-sync", "--quiet --user \"" + Path.Combine(Bin, "localhost.crt") + "\"") { UseShellExecute = false };
-                sync.EnvironmentVariables["XDG_CONFIG_HOME"] = _config;
-                using (var p = Process.Start(sync)) p.WaitForExit();
-                psi.EnvironmentVariables["XDG_CONFIG_HOME"] = _config;
-            }
-            _process = Process.Start(psi);
-            _process.OutputDataReceived += (s, e) => { };
-            _process.ErrorDataReceived += (s, e) => { };
-            _process.BeginOutputReadLine();
-            _process.BeginErrorReadLine();
-            for (int i = 0; i < 200; i++)
-            {
-                try { using (new TcpClient("127.0.0.1", Port)) return; }
-                catch (SocketException) { if (_process.HasExited) break; Thread.Sleep(50); }
-            }
-            throw new InvalidOperationException(exe + " did not start listening");
+            if (trustLocalhost) // a private Mono trust store that holds the stand-ins' localhost certificate
+                _config = ProcessorProcess.TrustStore("localhost.crt");
+            _process = ProcessorProcess.Start(exe, "\"" + launchArgument(Port) + "\"", Port,
+                _config == null ? null : new System.Collections.Generic.Dictionary<string, string> { { "XDG_CONFIG_HOME", _config } }, line => { }, false, 10);
         }
 
-        public static int FreePort()
-        {
-            var l = new TcpListener(IPAddress.Loopback, 0);
-            l.Start();
-            int port = ((IPEndPoint)l.LocalEndpoint).Port;
-            l.Stop();
-            return port;
-        }
+        public static int FreePort() { return ProcessorProcess.FreePort(); }
 
         public static X509Certificate2 StandInCertificate()
         {
-            return new X509Certificate2(Path.Combine(Bin, "localhost.pfx"), "stand-in");
+            return new X509Certificate2(Path.Combine(ProcessorProcess.Bin, "localhost.pfx"), "stand-in");
         }
 
         static X509Certificate2 ClientCertificate()
@@ -115,9 +88,8 @@ namespace RestProcessors.Tests
 
         public void Dispose()
         {
-            try { if (!_process.HasExited) { _process.Kill(); _process.WaitForExit(5000); } } catch { }
-            _process.Dispose();
-            try { if (_config != null) Directory.Delete(_config, true); } catch { }
+            ProcessorProcess.Stop(_process);
+            ProcessorProcess.Delete(_config);
         }
     }
 }

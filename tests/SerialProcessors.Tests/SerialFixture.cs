@@ -2,9 +2,8 @@ using System;
 using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
-using System.Net;
-using System.Net.Sockets;
 using System.Threading;
+using PayLinq.Tests;
 using Xunit;
 using ZenbeVia;
 using ZenbeVia.Tests;
@@ -50,10 +49,7 @@ namespace SerialProcessors.Tests
         {
             for (;;)
             {
-                var listener = new TcpListener(IPAddress.Loopback, 0);
-                listener.Start();
-                int port = ((IPEndPoint)listener.LocalEndpoint).Port;
-                listener.Stop();
+                int port = ProcessorProcess.FreePort();
                 if (lastDigit < 0 || port % 10 == lastDigit)
                     return port;
             }
@@ -62,28 +58,8 @@ namespace SerialProcessors.Tests
         void Start(string key, string exe)
         {
             int port = FreePort();
-            var info = new ProcessStartInfo(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, exe + ".exe"), "\"" + port + "|||||FALSE|FALSE|||0||FALSE|FALSE|3\"")
-            {
-                UseShellExecute = false,
-                WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory,
-            };
-            info.EnvironmentVariables["PAYL_SERIAL_DEVICE"] = _device;
-            var process = Process.Start(info);
-            _processes.Add(process);
-            for (DateTime until = DateTime.Now.AddSeconds(30); ; Thread.Sleep(100))
-            {
-                try
-                {
-                    using (var client = new TcpClient())
-                        client.Connect(IPAddress.Loopback, port);
-                    break;
-                }
-                catch (SocketException)
-                {
-                    if (process.HasExited || DateTime.Now > until)
-                        throw new InvalidOperationException(exe + " did not start");
-                }
-            }
+            _processes.Add(ProcessorProcess.Start(exe + ".exe", "\"" + port + "|||||FALSE|FALSE|||0||FALSE|FALSE|3\"", port,
+                new Dictionary<string, string> { { "PAYL_SERIAL_DEVICE", _device } }));
             _ports[key] = port;
         }
 
@@ -99,17 +75,7 @@ namespace SerialProcessors.Tests
         public void Dispose()
         {
             _processes.Reverse();
-            foreach (Process process in _processes)
-            {
-                try
-                {
-                    process.Kill();
-                    process.WaitForExit(5000);
-                }
-                catch (InvalidOperationException)
-                {
-                }
-            }
+            _processes.ForEach(ProcessorProcess.Stop);
             Terminal.Stop();
             try { Directory.Delete(_dir, true); } catch (IOException) { }
         }

@@ -9,6 +9,7 @@ using System.Text;
 using System.Threading;
 using ca.renvolia.POS;
 using ca.renvolia.TablePay;
+using PayLinq.Tests;
 using Xunit;
 using ZenbeVia;
 using ZenbeVia.Tests;
@@ -23,55 +24,23 @@ namespace TablePayProcessors.Tests
     /// </summary>
     public sealed class Launched : IDisposable
     {
-        static readonly string Bin = Path.GetDirectoryName(new Uri(typeof(Launched).Assembly.CodeBase).LocalPath);
         readonly Process _process;
         readonly List<string> _lines = new List<string>();
 
         /// <summary>Starts <paramref name="exe"/> with <paramref name="arguments"/> as they are (a processor's '|' argument goes in quotes).</summary>
         public Launched(string exe, string arguments, int waitPort, string trustStore = null, int waitSeconds = 30)
         {
-            var psi = new ProcessStartInfo("mono", "\"" + Path.Combine(Bin, exe) + "\" " + arguments)
-            {
-                UseShellExecute = false, WorkingDirectory = Bin,
-                RedirectStandardInput = true, RedirectStandardOutput = true, RedirectStandardError = true
-            };
-            if (trustStore != null)
-                psi.EnvironmentVariables["XDG_CONFIG_HOME"] = trustStore;
-            _process = Process.Start(psi);
-            _process.OutputDataReceived += (s, e) => { if (e.Data != null) lock (_lines) { _lines.Add(e.Data); Monitor.PulseAll(_lines); } };
-            _process.ErrorDataReceived += (s, e) => { };
-            _process.BeginOutputReadLine();
-            _process.BeginErrorReadLine();
-            for (DateTime until = DateTime.Now.AddSeconds(waitSeconds); ; Thread.Sleep(50))
-            {
-                try { using (new TcpClient("127.0.0.1", waitPort)) return; }
-                catch (SocketException)
-                {
-                    if (!_process.HasExited && DateTime.Now <= until) continue;
-                    Dispose();
-                    throw new InvalidOperationException(exe + " did not start");
-                }
-            }
+            _process = ProcessorProcess.Start(exe, arguments, waitPort, trustStore == null ? null : new Dictionary<string, string> { { "XDG_CONFIG_HOME", trustStore } },
+                line => { lock (_lines) { _lines.Add(line); Monitor.PulseAll(_lines); } }, true, waitSeconds);
         }
 
         /// <summary>A private Mono trust store holding the stand-ins' localhost certificate (cert-sync); pass it to <see cref="Launched"/>.</summary>
         public static string TrustLocalhost()
         {
-            string store = Path.Combine(Path.GetTempPath(), "tablepay-" + Guid.NewGuid().ToString("N"));
-            var sync = new ProcessStartInfo("cert-sync", "--quiet --user \"" + Path.Combine(Bin, "localhost.crt") + "\"") { UseShellExecute = false };
-            sync.EnvironmentVariables["XDG_CONFIG_HOME"] = store;
-            using (var p = Process.Start(sync)) p.WaitForExit();
-            return store;
+            return ProcessorProcess.TrustStore("localhost.crt");
         }
 
-        public static int FreePort()
-        {
-            var l = new TcpListener(IPAddress.Loopback, 0);
-            l.Start();
-            int port = ((IPEndPoint)l.LocalEndpoint).Port;
-            l.Stop();
-            return port;
-        }
+        public static int FreePort() { return ProcessorProcess.FreePort(); }
 
         public string[] Lines()
         {
@@ -98,8 +67,7 @@ namespace TablePayProcessors.Tests
 
         public void Dispose()
         {
-            try { if (!_process.HasExited) { _process.Kill(); _process.WaitForExit(5000); } } catch (InvalidOperationException) { }
-            _process.Dispose();
+            ProcessorProcess.Stop(_process);
         }
     }
 

@@ -1,11 +1,9 @@
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
-using System.IO;
 using System.Linq;
-using System.Net;
-using System.Net.Sockets;
 using System.Threading;
+using PayLinq.Tests;
 using Xunit;
 using ZenbeVia;
 using ZenbeVia.Tests;
@@ -34,21 +32,11 @@ namespace WsProcessors.Tests
             Start("tsi", "TetraV2", "apiAuthKey=KEY");
         }
 
-        static int FreePort()
-        {
-            var listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            int port = ((IPEndPoint)listener.LocalEndpoint).Port;
-            listener.Stop();
-            return port;
-        }
-
         /// <summary>Starts another stand-in terminal (its own journal and last transaction) and returns its port.</summary>
         public int StartTerminal()
         {
-            int port = FreePort();
-            var process = Launch("wsterminal", port.ToString(), true);
-            WaitForPort(process, port, "wsterminal");
+            int port = ProcessorProcess.FreePort();
+            _processes.Add(ProcessorProcess.Start("wsterminal.exe", port.ToString(), port, null, line => { lock (_terminalLog) _terminalLog.Add(line); }));
             return port;
         }
 
@@ -60,48 +48,9 @@ namespace WsProcessors.Tests
 
         void Start(string key, string exe, string keyValues)
         {
-            int port = FreePort();
-            var process = Launch(exe, "\"" + port + "|||||FALSE|FALSE|||0||FALSE|FALSE|3|" + keyValues + "\"", false);
-            WaitForPort(process, port, exe);
+            int port = ProcessorProcess.FreePort();
+            _processes.Add(ProcessorProcess.Start(exe + ".exe", "\"" + port + "|||||FALSE|FALSE|||0||FALSE|FALSE|3|" + keyValues + "\"", port));
             _ports[key] = port;
-        }
-
-        Process Launch(string exe, string args, bool captureOutput)
-        {
-            var process = new Process
-            {
-                StartInfo = new ProcessStartInfo(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, exe + ".exe"), args)
-                {
-                    UseShellExecute = false,
-                    RedirectStandardOutput = captureOutput,
-                    WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory,
-                },
-            };
-            if (captureOutput)
-                process.OutputDataReceived += (s, e) => { if (e.Data != null) lock (_terminalLog) _terminalLog.Add(e.Data); };
-            process.Start();
-            if (captureOutput)
-                process.BeginOutputReadLine();
-            _processes.Add(process);
-            return process;
-        }
-
-        static void WaitForPort(Process process, int port, string name)
-        {
-            for (DateTime until = DateTime.Now.AddSeconds(30); ; Thread.Sleep(100))
-            {
-                try
-                {
-                    using (var client = new TcpClient())
-                        client.Connect(IPAddress.Loopback, port);
-                    return;
-                }
-                catch (SocketException)
-                {
-                    if (process.HasExited || DateTime.Now > until)
-                        throw new InvalidOperationException(name + " did not start");
-                }
-            }
         }
 
         /// <summary>Sends a ProcessorRequestParamCrDB request aimed at the stand-in and returns the parsed RespInfo.</summary>
@@ -127,17 +76,7 @@ namespace WsProcessors.Tests
 
         public void Dispose()
         {
-            foreach (Process process in _processes)
-            {
-                try
-                {
-                    process.Kill();
-                    process.WaitForExit(5000);
-                }
-                catch (InvalidOperationException)
-                {
-                }
-            }
+            _processes.ForEach(ProcessorProcess.Stop);
         }
     }
 
