@@ -7,6 +7,7 @@ using System.Reflection;
 using System.Text.RegularExpressions;
 using System.Threading;
 using BeldeTra;
+using PayLinq.Tests;
 using Xunit;
 
 namespace BeldeTra.Tests
@@ -135,33 +136,13 @@ namespace BeldeTra.Tests
     public sealed class StandInProcess : IDisposable
     {
         readonly Process process;
-        public readonly int Port;
+        public readonly int Port = ProcessorProcess.FreePort();
 
         public StandInProcess(string exe, Func<int, string> arguments)
         {
-            TcpListener probe = new TcpListener(IPAddress.Loopback, 0);
-            probe.Start();
-            Port = ((IPEndPoint)probe.LocalEndpoint).Port;
-            probe.Stop();
-            process = Process.Start(new ProcessStartInfo(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, exe + ".exe"), arguments(Port))
-            {
-                UseShellExecute = false,
-                RedirectStandardOutput = true,
-                WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory,
-            });
-            process.OutputDataReceived += (s, e) => { };
-            process.BeginOutputReadLine();
-            Assert.True(ServiceFixture.WaitFor(() =>
-            {
-                try { using (new TcpClient("127.0.0.1", Port)) return true; }
-                catch (SocketException) { return false; }
-            }, 15000), exe + " listens");
+            process = ProcessorProcess.Start(exe + ".exe", arguments(Port), Port, output: line => { });
         }
 
-        public void Dispose()
-        {
-            try { process.Kill(); } catch (InvalidOperationException) { }
-            process.Dispose();
-        }
+        public void Dispose() => ProcessorProcess.Stop(process);
     }
 }

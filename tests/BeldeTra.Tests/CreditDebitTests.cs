@@ -143,7 +143,7 @@ namespace BeldeTra.Tests
             try
             {
                 PAYLinqSettings settings = saved;
-                settings.CrDbTransTimeOut = 3000;
+                settings.CrDbTransTimeOut = 1500;
                 GlobalParams.PAYLSetup = settings;
                 DBServer.ExecuteNonQuery("UPDATE [tblTerminal] SET [port_number]=" + ((IPEndPoint)silent.LocalEndpoint).Port + " WHERE [terminal_id]='T1'");
                 Driven sale = Driver.CreditDebit("00", "<AMOUNT>700</AMOUNT>");
@@ -246,7 +246,7 @@ namespace BeldeTra.Tests
             try
             {
                 PAYLinqSettings settings = saved;
-                settings.CrDbTransTimeOut = 3000;
+                settings.CrDbTransTimeOut = 1500;
                 GlobalParams.PAYLSetup = settings;
                 using (TcpClient pos = new TcpClient("127.0.0.1", ((IPEndPoint)posSide.LocalEndpoint).Port))
                 using (TcpClient service = posSide.AcceptTcpClient())
@@ -267,6 +267,26 @@ namespace BeldeTra.Tests
                 GlobalParams.PAYLSetup = saved;
                 posSide.Stop();
             }
+        }
+    
+        [Fact]
+        public void CancelEndsTheProcessorWhichTheNextRequestLaunchesAgain()
+        {
+            RenvoliaPlatform platform = GlobalParams.Platforms[GlobalParams.DefaultCRDBProvider];
+            Func<bool> listening = () =>
+            {
+                try { using (new TcpClient("127.0.0.1", platform.PlatformPort)) return true; }
+                catch (SocketException) { return false; }
+            };
+            Driven cancel = Driver.CreditDebit("52", "");
+            Assert.Null(cancel.CrDb.Request);
+            Assert.True(ServiceFixture.WaitFor(() => !listening(), 5000), "the processor has ended");
+
+            GlobalParams.LaunchProviderProcessor(platform);   // as the next request does first
+            Assert.True(ServiceFixture.WaitFor(listening, 15000), "the processor runs again");
+            GlobalParams.LaunchProviderProcessor(platform);   // and once only
+            Assert.Single(GlobalParams.MonoHostedProcesses(platform.FileName));
+            Assert.Equal("0", Driver.CreditDebit("00", "<AMOUNT>1600</AMOUNT>").Tag("TransRespCode"));
         }
     }
 }

@@ -1,6 +1,5 @@
 using System;
-using System.Diagnostics;
-using System.IO;
+using PayLinq.Tests;
 using StandIns;
 
 namespace System.Runtime.CompilerServices
@@ -20,13 +19,9 @@ namespace BeldeTra.Tests
         [System.Runtime.CompilerServices.ModuleInitializer]
         internal static void Setup()
         {
-            string dir = Path.Combine(Path.GetTempPath(), "beldetra-trust-" + Guid.NewGuid().ToString("N"));
-            Directory.CreateDirectory(dir);
-            ProcessStartInfo sync = new ProcessStartInfo("cert-sync", "--quiet --user \"" + Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "vendor-cloud.crt") + "\"") { UseShellExecute = false };
-            sync.EnvironmentVariables["XDG_CONFIG_HOME"] = dir;
-            using (Process p = Process.Start(sync)) p.WaitForExit(30000);
-            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", dir);
-            AppDomain.CurrentDomain.ProcessExit += (s, e) => { try { Directory.Delete(dir, true); } catch (IOException) { } };
+            string store = ProcessorProcess.TrustStore("vendor-cloud.crt");
+            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", store);
+            AppDomain.CurrentDomain.ProcessExit += (s, e) => ProcessorProcess.Delete(store);
         }
     }
 

@@ -5,6 +5,7 @@ using System.Data.SqlClient;
 using System.Diagnostics;
 using System.Globalization;
 using System.IO;
+using System.Linq;
 using System.Net.Sockets;
 using System.Text;
 using ca.renvolia.SynoRex;
@@ -132,7 +133,7 @@ namespace BeldeTra
         private void CloseProcesser(RenvoliaPlatform platformToClose)
         {
             Logger.WriteDebugLog("shutting down external processor " + platformToClose.ID);
-            foreach (Process p in Process.GetProcessesByName(Path.GetFileNameWithoutExtension(platformToClose.FileName)))
+            foreach (Process p in Process.GetProcessesByName(Path.GetFileNameWithoutExtension(platformToClose.FileName)).Concat(GlobalParams.MonoHostedProcesses(platformToClose.FileName)))
             {
                 try
                 {

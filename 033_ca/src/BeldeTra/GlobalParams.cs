@@ -383,6 +383,17 @@ namespace BeldeTra
             }
         }
 
+        /// <summary>
+        /// The running copies of a processor program of this installation that Mono hosts: under Mono a managed exe
+        /// runs as the mono program, so Process.GetProcessesByName does not find it; its command line names the exe.
+        /// </summary>
+        internal static List<Process> MonoHostedProcesses(string fileName)
+        {
+            if (!File.Exists("/proc/self/cmdline")) return new List<Process>();
+            string exePath = Path.Combine(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), fileName) + ".exe";
+            return Process.GetProcesses().Where(x => { try { return File.ReadAllText("/proc/" + x.Id + "/cmdline").Contains(exePath); } catch (Exception) { return false; } }).ToList();
+        }
+
         internal static void LaunchProviderProcessor(RenvoliaPlatform oPlatformInfo)
         {
             string terminalinfo = string.Empty;
@@ -403,11 +414,9 @@ namespace BeldeTra
                         // other installations are ignored. Reading MainModule on another process
                         // can throw, which is handled by the retry below.
                         List<Process> processes = Process.GetProcessesByName(Path.GetFileNameWithoutExtension(oPlatformInfo.FileName)).Where(x => x != null && x.MainModule.FileName.StartsWith(instanceInstallPath, StringComparison.InvariantCultureIgnoreCase)).ToList<Process>();
-                        // Under Mono a managed exe runs as the mono program: its command line names the exe.
-                        if (processes.Count == 0 && File.Exists("/proc/self/cmdline"))
+                        if (processes.Count == 0)
                         {
-                            string exePath = Path.Combine(instanceInstallPath, oPlatformInfo.FileName) + ".exe";
-                            processes = Process.GetProcesses().Where(x => { try { return File.ReadAllText("/proc/" + x.Id + "/cmdline").Contains(exePath); } catch (Exception) { return false; } }).ToList();
+                            processes = MonoHostedProcesses(oPlatformInfo.FileName);
                         }
                         if (processes.Count > 0)
                         {
