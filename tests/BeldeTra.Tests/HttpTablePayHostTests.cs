@@ -58,8 +58,6 @@ namespace BeldeTra.Tests
                 "VALUES ('GLOBALPATT', 'Global PATT', 'GlobalCalmevikPATTZSeries', " + platformPort + ", " + httpPort + ", 2, 2, 1, 1, 0, '', '', '', '', 0, '', '', '', '', '', 0, 0, 0, 0)");
             PAYLinqSvc.LoadPlatforms();
             RenvoliaPlatform platform = GlobalParams.Platforms["GLOBALPATT"];
-            // The prompts the host asks for (nothing in tblPlatform or the loader fills them).
-            platform.PATTCashier = platform.PATTTable = platform.PATTCheck = true;
             // What PAYLinqSvc.StartService does for each platform.
             GlobalParams.LaunchProviderProcessor(platform);
             TablePayWebServiceHost.Listen4TerminalReq(platform);
@@ -133,6 +131,54 @@ namespace BeldeTra.Tests
             Assert.Contains("type=\"i\"", screens[3]);
             Assert.Contains("Unknown POS Interface", screens[3]);
             Assert.True(ServiceFixture.WaitFor(() => GlobalParams.TerminalInUse.Count == 0), "the terminal is free again");
+        }
+
+        [Fact]
+        public void TableIsChargedInCashAndTheReceiptPrintedOnTheTerminal()
+        {
+            TablePaySettings saved = GlobalParams.TABLEPAYSetup;
+            RestaurantPosStandIn.RestaurantPos pos = new RestaurantPosStandIn.RestaurantPos();
+            try
+            {
+                // No prompts (PT_REQ_* off); the POS has one open check (3002, table 21, 18.00); cash is the only payment type.
+                foreach (string name in new[] { "PT_REQ_CASHIER", "PT_REQ_TABLE", "PT_REQ_CHECK" })
+                    DBServer.ExecuteNonQuery("INSERT INTO [tblServicesExt] ([s_name], [s_value]) VALUES ('" + name + "', 'False')");
+                DBServer.ExecuteNonQuery("INSERT INTO [tblPaymentType] ([payment_code], [payment_desc]) VALUES ('CASH', 'Cash')");
+                PAYLinqSvc.LoadPlatforms();
+                Assert.False(GlobalParams.Platforms["GLOBALPATT"].PATTTable);
+                foreach (RestaurantPosStandIn.RestaurantPos.Check c in pos.Checks) c.Closed = c.Number != "3002";
+                TablePaySettings setup = GlobalParams.TABLEPAYSetup;
+                setup.InterfaceType = "PTREE";
+                setup.PosIP = "127.0.0.1";
+                setup.PosPort = pos.ServeTcp(0, pos.StandardIP);
+                // The charge's own request (30/15) names its terminal: kept as given on a PATT installation.
+                setup.PattType = "true";
+                GlobalParams.TABLEPAYSetup = setup;
+
+                Assert.Equal(200, Post("/RequestTransactionXML", "text/xml", "<request><clerk_id></clerk_id><table_num></table_num><ticket_num></ticket_num></request>"));
+                string[] screens = Screens(4);
+                Assert.True(screens.Length >= 4, "screens shown: " + string.Join(" | ", screens));
+                Assert.Contains("<UserChoice title=\"Table 21\" count=\"1\"><Choice>3002         18.00</Choice>", screens[0]);
+                Assert.Contains("Amount Due: 18.00", screens[1]);
+                Assert.Contains("Change Due: 0.00", screens[2]);
+                Assert.StartsWith("<- /cgi.html Printer=", screens[3]);
+                Assert.Contains("CASH SALE", screens[3]);
+                Assert.True(ServiceFixture.WaitFor(() => pos.Checks.Single(c => c.Number == "3002").Closed, 20000), "the payment is posted to the POS");
+                Assert.True(ServiceFixture.WaitFor(() => Convert.ToInt32(ServiceFixture.Scalar("SELECT COUNT(*) FROM [tblTablePurchase]")) == 0), "the paid check is no longer stored");
+                // Paid in full: the charge ends (the check is not offered again) and frees the terminal.
+                Assert.True(ServiceFixture.WaitFor(() => GlobalParams.TerminalInUse.Count == 0, 20000), "the terminal is free again");
+                Assert.Equal(4, Screens(4).Length);
+            }
+            finally
+            {
+                ServiceFixture.WaitFor(() => GlobalParams.TerminalInUse.Count == 0, 20000);
+                GlobalParams.TABLEPAYSetup = saved;
+                pos.Dispose();
+                DBServer.ExecuteNonQuery("DELETE FROM [tblServicesExt] WHERE [s_name] LIKE 'PT_REQ_%'");
+                DBServer.ExecuteNonQuery("DELETE FROM [tblPaymentType]");
+                DBServer.ExecuteNonQuery("DELETE FROM [tblTablePurchase]");
+                DBServer.ExecuteNonQuery("UPDATE [tblResponse] SET [acked]=1 WHERE [acked]=0");
+            }
         }
 
         [Fact]

@@ -91,6 +91,7 @@ namespace BeldeTra
             }
 
             GlobalParams.RenvoliaRuntimeConfiguration = new RenvoliaRuntimeConfiguration();
+            GlobalParams.TablePayChargeThread = new Dictionary<string, Thread>();
             LoadSettings();
             GlobalParams.LoadLocationStatusDetails();
             RefreshLicenceFromWebServices();
@@ -273,6 +274,7 @@ namespace BeldeTra
         /// <summary>The enabled rows of tblPlatform, each as a RenvoliaPlatform under its code.</summary>
         internal static void LoadPlatforms()
         {
+            Dictionary<string, string> ext = ReadServicesExt();
             Dictionary<string, RenvoliaPlatform> platforms = new Dictionary<string, RenvoliaPlatform>(StringComparer.OrdinalIgnoreCase);
             GlobalParams.CRDBPlatform = null;
             GlobalParams.TablePayPlatform = null;
@@ -305,6 +307,10 @@ namespace BeldeTra
                 p.PromptForTip = Convert.ToBoolean(row["prompt_for_tip"]);
                 p.TelephoneMailOrder = Convert.ToBoolean(row["telephone_mail_order"]);
                 p.TablePayHostLocale = (RenvoliaPlatform.TablePayHostLocales)Convert.ToInt32(row["tablepay_host_locale"]);
+                // The terminal prompts of the table-pay host (a missing setting asks, as the host reads it).
+                p.PATTCashier = !ext.ContainsKey("PT_REQ_CASHIER") || BoolValue(ext, "PT_REQ_CASHIER");
+                p.PATTTable = !ext.ContainsKey("PT_REQ_TABLE") || BoolValue(ext, "PT_REQ_TABLE");
+                p.PATTCheck = !ext.ContainsKey("PT_REQ_CHECK") || BoolValue(ext, "PT_REQ_CHECK");
                 p.Changed = false;
                 platforms[p.ID] = p;
 

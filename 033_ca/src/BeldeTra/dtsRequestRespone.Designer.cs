@@ -72,6 +72,8 @@ namespace BeldeTra
                 Columns.Add("IDB_MID", typeof(string));
                 Columns.Add("dataToParse", typeof(string));
                 Columns.Add("preAuthReference", typeof(string));
+                Columns.Add("receipt_no", typeof(string));
+                Columns.Add("CheckLabel", typeof(string));
             }
             public int Count { get { return Rows.Count; } }
             public tblRequestRow this[int index] { get { return (tblRequestRow)Rows[index]; } }

@@ -22,15 +22,16 @@ namespace BeldeTra
             public tblTablePurchaseDataTable()
             {
                 TableName = "tblTablePurchase";
+                // The charge reads a row by position too: [1] table, [2] check number, [3] balance.
+                Columns.Add("cashier_no", typeof(string));
+                Columns.Add("table_no", typeof(string));
+                Columns.Add("receipt_no", typeof(string));
+                Columns.Add("balance", typeof(decimal));
                 Columns.Add("proc_sequence", typeof(int));
                 Columns.Add("terminal_no", typeof(string));
                 Columns.Add("gprs_id", typeof(string));
                 Columns.Add("reg_code", typeof(string));
-                Columns.Add("cashier_no", typeof(string));
-                Columns.Add("table_no", typeof(string));
-                Columns.Add("receipt_no", typeof(string));
                 Columns.Add("CheckLabel", typeof(string));
-                Columns.Add("balance", typeof(decimal));
                 Columns["proc_sequence"].AutoIncrement = true; Columns["proc_sequence"].AutoIncrementSeed = -1; Columns["proc_sequence"].AutoIncrementStep = -1;
             }
             public int Count { get { return Rows.Count; } }
