@@ -297,105 +297,110 @@ namespace BeldeTra
             public tblResponseDataTable()
             {
                 TableName = "tblResponse";
-                Columns.Add("payl_trans_id", typeof(string));
-                Columns.Add("location", typeof(string));
-                Columns.Add("register", typeof(string));
-                Columns.Add("trans_no", typeof(int));
-                Columns.Add("request_type", typeof(string));
-                Columns.Add("action_type", typeof(string));
-                Columns.Add("req_trans_id", typeof(string));
-                Columns.Add("resp_code", typeof(string));
-                Columns.Add("resp_msg", typeof(string));
-                Columns.Add("payl_trn_time", typeof(global::System.DateTime));
-                Columns.Add("welberio_trans_id", typeof(string));
-                Columns.Add("welberio_trn_time", typeof(global::System.DateTime));
-                Columns.Add("provider", typeof(string));
-                Columns.Add("provider_trans_id", typeof(string));
-                Columns.Add("processed_amt", typeof(string));
-                Columns.Add("tip_amt", typeof(string));
-                Columns.Add("cashBack", typeof(string));
-                Columns.Add("surcharge", typeof(string));
-                Columns.Add("donation", typeof(string));
-                Columns.Add("g_card_balance", typeof(string));
-                Columns.Add("card_no", typeof(string));
-                Columns.Add("card_type", typeof(string));
-                Columns.Add("card_code", typeof(string));
-                Columns.Add("card_exp_dt", typeof(string));
-                Columns.Add("card_entry_mode", typeof(string));
-                Columns.Add("cust_card_desc", typeof(string));
-                Columns.Add("cust_name", typeof(string));
-                Columns.Add("cust_lang", typeof(string));
-                Columns.Add("cust_ref", typeof(string));
-                Columns.Add("cust_endorse", typeof(string));
-                Columns.Add("merch_endorse", typeof(string));
-                Columns.Add("account", typeof(string));
-                Columns.Add("acked", typeof(int));
-                Columns.Add("isPartialApproval", typeof(bool));
-                Columns.Add("Demo", typeof(bool));
-                Columns.Add("postedToPos", typeof(bool));
-                Columns.Add("status_dt", typeof(global::System.DateTime));
-                Columns.Add("setForReturn", typeof(bool));
-                Columns.Add("trans_date", typeof(string));
-                Columns.Add("trans_time", typeof(string));
-                Columns.Add("trans_code", typeof(string));
-                Columns.Add("trans_status", typeof(string));
-                Columns.Add("batch_no", typeof(string));
-                Columns.Add("invoice_no", typeof(string));
-                Columns.Add("sequenceNumber", typeof(string));
-                Columns.Add("trace", typeof(string));
-                Columns.Add("terminal_no", typeof(string));
-                Columns.Add("terminal_id", typeof(string));
-                Columns.Add("terminal_ref_no", typeof(string));
-                Columns.Add("tid", typeof(string));
-                Columns.Add("device_id", typeof(string));
-                Columns.Add("table_no", typeof(string));
-                Columns.Add("cashier", typeof(string));
-                Columns.Add("host_response_code", typeof(string));
-                Columns.Add("host_response_text", typeof(string));
-                Columns.Add("bankResponseCode", typeof(string));
-                Columns.Add("HostCardType", typeof(string));
-                Columns.Add("HostCardEntryCode", typeof(string));
-                Columns.Add("HostISOCode", typeof(string));
-                Columns.Add("HostStatusCust", typeof(string));
-                Columns.Add("HostStatusMerch", typeof(string));
-                Columns.Add("Currencycode", typeof(string));
-                Columns.Add("amt_currency_code", typeof(string));
-                Columns.Add("cvd_response", typeof(string));
-                Columns.Add("cvm_result", typeof(string));
-                Columns.Add("debit_rrn", typeof(string));
-                Columns.Add("merchantId", typeof(string));
-                Columns.Add("merchantName", typeof(string));
-                Columns.Add("transactionReferenceNumber", typeof(string));
-                Columns.Add("sig_req", typeof(string));
-                Columns.Add("signature_capture", typeof(string));
-                Columns.Add("mime_type", typeof(string));
-                Columns.Add("token", typeof(string));
-                Columns.Add("tokenexp", typeof(string));
-                Columns.Add("emv_ac", typeof(string));
-                Columns.Add("emv_ac_type", typeof(string));
-                Columns.Add("emv_aid", typeof(string));
-                Columns.Add("emv_aip", typeof(string));
-                Columns.Add("emv_app_label", typeof(string));
-                Columns.Add("emv_atc", typeof(string));
-                Columns.Add("emv_cmvr", typeof(string));
-                Columns.Add("emv_iacdf", typeof(string));
-                Columns.Add("emv_iacdn", typeof(string));
-                Columns.Add("emv_iacol", typeof(string));
-                Columns.Add("emv_iad", typeof(string));
-                Columns.Add("emv_name", typeof(string));
-                Columns.Add("emv_ps", typeof(string));
-                Columns.Add("emv_rfidctq", typeof(string));
-                Columns.Add("emv_rfidttq", typeof(string));
-                Columns.Add("emv_tc", typeof(string));
-                Columns.Add("emv_tcd", typeof(string));
-                Columns.Add("emv_tsi", typeof(string));
-                Columns.Add("emv_tvr", typeof(string));
-                Columns.Add("emv_upd", typeof(string));
-                Columns.Add("header", typeof(string));
-                Columns.Add("footer", typeof(string));
-                Columns.Add("recpt_customer", typeof(string));
-                Columns.Add("recpt_merchant", typeof(string));
-                Columns.Add("recpt_giftcard", typeof(string));
+                AddColumns(this);
+            }
+            /// <summary>The columns of tblResponse; tblResponseFail has the same ones.</summary>
+            internal static void AddColumns(DataTable table)
+            {
+                table.Columns.Add("payl_trans_id", typeof(string));
+                table.Columns.Add("location", typeof(string));
+                table.Columns.Add("register", typeof(string));
+                table.Columns.Add("trans_no", typeof(int));
+                table.Columns.Add("request_type", typeof(string));
+                table.Columns.Add("action_type", typeof(string));
+                table.Columns.Add("req_trans_id", typeof(string));
+                table.Columns.Add("resp_code", typeof(string));
+                table.Columns.Add("resp_msg", typeof(string));
+                table.Columns.Add("payl_trn_time", typeof(global::System.DateTime));
+                table.Columns.Add("welberio_trans_id", typeof(string));
+                table.Columns.Add("welberio_trn_time", typeof(global::System.DateTime));
+                table.Columns.Add("provider", typeof(string));
+                table.Columns.Add("provider_trans_id", typeof(string));
+                table.Columns.Add("processed_amt", typeof(string));
+                table.Columns.Add("tip_amt", typeof(string));
+                table.Columns.Add("cashBack", typeof(string));
+                table.Columns.Add("surcharge", typeof(string));
+                table.Columns.Add("donation", typeof(string));
+                table.Columns.Add("g_card_balance", typeof(string));
+                table.Columns.Add("card_no", typeof(string));
+                table.Columns.Add("card_type", typeof(string));
+                table.Columns.Add("card_code", typeof(string));
+                table.Columns.Add("card_exp_dt", typeof(string));
+                table.Columns.Add("card_entry_mode", typeof(string));
+                table.Columns.Add("cust_card_desc", typeof(string));
+                table.Columns.Add("cust_name", typeof(string));
+                table.Columns.Add("cust_lang", typeof(string));
+                table.Columns.Add("cust_ref", typeof(string));
+                table.Columns.Add("cust_endorse", typeof(string));
+                table.Columns.Add("merch_endorse", typeof(string));
+                table.Columns.Add("account", typeof(string));
+                table.Columns.Add("acked", typeof(int));
+                table.Columns.Add("isPartialApproval", typeof(bool));
+                table.Columns.Add("Demo", typeof(bool));
+                table.Columns.Add("postedToPos", typeof(bool));
+                table.Columns.Add("status_dt", typeof(global::System.DateTime));
+                table.Columns.Add("setForReturn", typeof(bool));
+                table.Columns.Add("trans_date", typeof(string));
+                table.Columns.Add("trans_time", typeof(string));
+                table.Columns.Add("trans_code", typeof(string));
+                table.Columns.Add("trans_status", typeof(string));
+                table.Columns.Add("batch_no", typeof(string));
+                table.Columns.Add("invoice_no", typeof(string));
+                table.Columns.Add("sequenceNumber", typeof(string));
+                table.Columns.Add("trace", typeof(string));
+                table.Columns.Add("terminal_no", typeof(string));
+                table.Columns.Add("terminal_id", typeof(string));
+                table.Columns.Add("terminal_ref_no", typeof(string));
+                table.Columns.Add("tid", typeof(string));
+                table.Columns.Add("device_id", typeof(string));
+                table.Columns.Add("table_no", typeof(string));
+                table.Columns.Add("cashier", typeof(string));
+                table.Columns.Add("host_response_code", typeof(string));
+                table.Columns.Add("host_response_text", typeof(string));
+                table.Columns.Add("bankResponseCode", typeof(string));
+                table.Columns.Add("HostCardType", typeof(string));
+                table.Columns.Add("HostCardEntryCode", typeof(string));
+                table.Columns.Add("HostISOCode", typeof(string));
+                table.Columns.Add("HostStatusCust", typeof(string));
+                table.Columns.Add("HostStatusMerch", typeof(string));
+                table.Columns.Add("Currencycode", typeof(string));
+                table.Columns.Add("amt_currency_code", typeof(string));
+                table.Columns.Add("cvd_response", typeof(string));
+                table.Columns.Add("cvm_result", typeof(string));
+                table.Columns.Add("debit_rrn", typeof(string));
+                table.Columns.Add("merchantId", typeof(string));
+                table.Columns.Add("merchantName", typeof(string));
+                table.Columns.Add("transactionReferenceNumber", typeof(string));
+                table.Columns.Add("sig_req", typeof(string));
+                table.Columns.Add("signature_capture", typeof(string));
+                table.Columns.Add("mime_type", typeof(string));
+                table.Columns.Add("token", typeof(string));
+                table.Columns.Add("tokenexp", typeof(string));
+                table.Columns.Add("emv_ac", typeof(string));
+                table.Columns.Add("emv_ac_type", typeof(string));
+                table.Columns.Add("emv_aid", typeof(string));
+                table.Columns.Add("emv_aip", typeof(string));
+                table.Columns.Add("emv_app_label", typeof(string));
+                table.Columns.Add("emv_atc", typeof(string));
+                table.Columns.Add("emv_cmvr", typeof(string));
+                table.Columns.Add("emv_iacdf", typeof(string));
+                table.Columns.Add("emv_iacdn", typeof(string));
+                table.Columns.Add("emv_iacol", typeof(string));
+                table.Columns.Add("emv_iad", typeof(string));
+                table.Columns.Add("emv_name", typeof(string));
+                table.Columns.Add("emv_ps", typeof(string));
+                table.Columns.Add("emv_rfidctq", typeof(string));
+                table.Columns.Add("emv_rfidttq", typeof(string));
+                table.Columns.Add("emv_tc", typeof(string));
+                table.Columns.Add("emv_tcd", typeof(string));
+                table.Columns.Add("emv_tsi", typeof(string));
+                table.Columns.Add("emv_tvr", typeof(string));
+                table.Columns.Add("emv_upd", typeof(string));
+                table.Columns.Add("header", typeof(string));
+                table.Columns.Add("footer", typeof(string));
+                table.Columns.Add("recpt_customer", typeof(string));
+                table.Columns.Add("recpt_merchant", typeof(string));
+                table.Columns.Add("recpt_giftcard", typeof(string));
             }
             public int Count { get { return Rows.Count; } }
             public tblResponseRow this[int index] { get { return (tblResponseRow)Rows[index]; } }
@@ -710,7 +715,7 @@ namespace BeldeTra
             {
                 object value = this[column];
                 if (value is DBNull && typeof(T) == typeof(string)) return default(T);
-                if (value is DBNull) throw new StrongTypingException("The value for column '" + column + "' in table 'tblResponse' is DBNull.");
+                if (value is DBNull) throw new StrongTypingException("The value for column '" + column + "' in table '" + Table.TableName + "' is DBNull.");
                 return (T)value;
             }
         }
@@ -722,207 +727,10 @@ namespace BeldeTra
             public tblResponseFailDataTable()
             {
                 TableName = "tblResponseFail";
-                Columns.Add("payl_trans_id", typeof(string));
-                Columns.Add("location", typeof(string));
-                Columns.Add("register", typeof(string));
-                Columns.Add("trans_no", typeof(int));
-                Columns.Add("request_type", typeof(string));
-                Columns.Add("action_type", typeof(string));
-                Columns.Add("req_trans_id", typeof(string));
-                Columns.Add("resp_code", typeof(string));
-                Columns.Add("resp_msg", typeof(string));
-                Columns.Add("payl_trn_time", typeof(global::System.DateTime));
-                Columns.Add("welberio_trans_id", typeof(string));
-                Columns.Add("welberio_trn_time", typeof(global::System.DateTime));
-                Columns.Add("provider", typeof(string));
-                Columns.Add("provider_trans_id", typeof(string));
-                Columns.Add("processed_amt", typeof(string));
-                Columns.Add("tip_amt", typeof(string));
-                Columns.Add("cashBack", typeof(string));
-                Columns.Add("surcharge", typeof(string));
-                Columns.Add("donation", typeof(string));
-                Columns.Add("g_card_balance", typeof(string));
-                Columns.Add("card_no", typeof(string));
-                Columns.Add("card_type", typeof(string));
-                Columns.Add("card_code", typeof(string));
-                Columns.Add("card_exp_dt", typeof(string));
-                Columns.Add("card_entry_mode", typeof(string));
-                Columns.Add("cust_card_desc", typeof(string));
-                Columns.Add("cust_name", typeof(string));
-                Columns.Add("cust_lang", typeof(string));
-                Columns.Add("cust_ref", typeof(string));
-                Columns.Add("cust_endorse", typeof(string));
-                Columns.Add("merch_endorse", typeof(string));
-                Columns.Add("account", typeof(string));
-                Columns.Add("acked", typeof(int));
-                Columns.Add("isPartialApproval", typeof(bool));
-                Columns.Add("Demo", typeof(bool));
-                Columns.Add("postedToPos", typeof(bool));
-                Columns.Add("status_dt", typeof(global::System.DateTime));
-                Columns.Add("setForReturn", typeof(bool));
-                Columns.Add("trans_date", typeof(string));
-                Columns.Add("trans_time", typeof(string));
-                Columns.Add("trans_code", typeof(string));
-                Columns.Add("trans_status", typeof(string));
-                Columns.Add("batch_no", typeof(string));
-                Columns.Add("invoice_no", typeof(string));
-                Columns.Add("sequenceNumber", typeof(string));
-                Columns.Add("trace", typeof(string));
-                Columns.Add("terminal_no", typeof(string));
-                Columns.Add("terminal_id", typeof(string));
-                Columns.Add("terminal_ref_no", typeof(string));
-                Columns.Add("tid", typeof(string));
-                Columns.Add("device_id", typeof(string));
-                Columns.Add("table_no", typeof(string));
-                Columns.Add("cashier", typeof(string));
-                Columns.Add("host_response_code", typeof(string));
-                Columns.Add("host_response_text", typeof(string));
-                Columns.Add("bankResponseCode", typeof(string));
-                Columns.Add("HostCardType", typeof(string));
-                Columns.Add("HostCardEntryCode", typeof(string));
-                Columns.Add("HostISOCode", typeof(string));
-                Columns.Add("HostStatusCust", typeof(string));
-                Columns.Add("HostStatusMerch", typeof(string));
-                Columns.Add("Currencycode", typeof(string));
-                Columns.Add("amt_currency_code", typeof(string));
-                Columns.Add("cvd_response", typeof(string));
-                Columns.Add("cvm_result", typeof(string));
-                Columns.Add("debit_rrn", typeof(string));
-                Columns.Add("merchantId", typeof(string));
-                Columns.Add("merchantName", typeof(string));
-                Columns.Add("transactionReferenceNumber", typeof(string));
-                Columns.Add("sig_req", typeof(string));
-                Columns.Add("signature_capture", typeof(string));
-                Columns.Add("mime_type", typeof(string));
-                Columns.Add("token", typeof(string));
-                Columns.Add("tokenexp", typeof(string));
-                Columns.Add("emv_ac", typeof(string));
-                Columns.Add("emv_ac_type", typeof(string));
-                Columns.Add("emv_aid", typeof(string));
-                Columns.Add("emv_aip", typeof(string));
-                Columns.Add("emv_app_label", typeof(string));
-                Columns.Add("emv_atc", typeof(string));
-                Columns.Add("emv_cmvr", typeof(string));
-                Columns.Add("emv_iacdf", typeof(string));
-                Columns.Add("emv_iacdn", typeof(string));
-                Columns.Add("emv_iacol", typeof(string));
-                Columns.Add("emv_iad", typeof(string));
-                Columns.Add("emv_name", typeof(string));
-                Columns.Add("emv_ps", typeof(string));
-                Columns.Add("emv_rfidctq", typeof(string));
-                Columns.Add("emv_rfidttq", typeof(string));
-                Columns.Add("emv_tc", typeof(string));
-                Columns.Add("emv_tcd", typeof(string));
-                Columns.Add("emv_tsi", typeof(string));
-                Columns.Add("emv_tvr", typeof(string));
-                Columns.Add("emv_upd", typeof(string));
-                Columns.Add("header", typeof(string));
-                Columns.Add("footer", typeof(string));
-                Columns.Add("recpt_customer", typeof(string));
-                Columns.Add("recpt_merchant", typeof(string));
-                Columns.Add("recpt_giftcard", typeof(string));
+                tblResponseDataTable.AddColumns(this);
             }
             public int Count { get { return Rows.Count; } }
             public tblResponseFailRow this[int index] { get { return (tblResponseFailRow)Rows[index]; } }
-            public DataColumn payl_trans_idColumn { get { return Columns["payl_trans_id"]; } }
-            public DataColumn locationColumn { get { return Columns["location"]; } }
-            public DataColumn registerColumn { get { return Columns["register"]; } }
-            public DataColumn trans_noColumn { get { return Columns["trans_no"]; } }
-            public DataColumn request_typeColumn { get { return Columns["request_type"]; } }
-            public DataColumn action_typeColumn { get { return Columns["action_type"]; } }
-            public DataColumn req_trans_idColumn { get { return Columns["req_trans_id"]; } }
-            public DataColumn resp_codeColumn { get { return Columns["resp_code"]; } }
-            public DataColumn resp_msgColumn { get { return Columns["resp_msg"]; } }
-            public DataColumn payl_trn_timeColumn { get { return Columns["payl_trn_time"]; } }
-            public DataColumn welberio_trans_idColumn { get { return Columns["welberio_trans_id"]; } }
-            public DataColumn welberio_trn_timeColumn { get { return Columns["welberio_trn_time"]; } }
-            public DataColumn providerColumn { get { return Columns["provider"]; } }
-            public DataColumn provider_trans_idColumn { get { return Columns["provider_trans_id"]; } }
-            public DataColumn processed_amtColumn { get { return Columns["processed_amt"]; } }
-            public DataColumn tip_amtColumn { get { return Columns["tip_amt"]; } }
-            public DataColumn cashBackColumn { get { return Columns["cashBack"]; } }
-            public DataColumn surchargeColumn { get { return Columns["surcharge"]; } }
-            public DataColumn donationColumn { get { return Columns["donation"]; } }
-            public DataColumn g_card_balanceColumn { get { return Columns["g_card_balance"]; } }
-            public DataColumn card_noColumn { get { return Columns["card_no"]; } }
-            public DataColumn card_typeColumn { get { return Columns["card_type"]; } }
-            public DataColumn card_codeColumn { get { return Columns["card_code"]; } }
-            public DataColumn card_exp_dtColumn { get { return Columns["card_exp_dt"]; } }
-            public DataColumn card_entry_modeColumn { get { return Columns["card_entry_mode"]; } }
-            public DataColumn cust_card_descColumn { get { return Columns["cust_card_desc"]; } }
-            public DataColumn cust_nameColumn { get { return Columns["cust_name"]; } }
-            public DataColumn cust_langColumn { get { return Columns["cust_lang"]; } }
-            public DataColumn cust_refColumn { get { return Columns["cust_ref"]; } }
-            public DataColumn cust_endorseColumn { get { return Columns["cust_endorse"]; } }
-            public DataColumn merch_endorseColumn { get { return Columns["merch_endorse"]; } }
-            public DataColumn accountColumn { get { return Columns["account"]; } }
-            public DataColumn ackedColumn { get { return Columns["acked"]; } }
-            public DataColumn isPartialApprovalColumn { get { return Columns["isPartialApproval"]; } }
-            public DataColumn DemoColumn { get { return Columns["Demo"]; } }
-            public DataColumn postedToPosColumn { get { return Columns["postedToPos"]; } }
-            public DataColumn status_dtColumn { get { return Columns["status_dt"]; } }
-            public DataColumn setForReturnColumn { get { return Columns["setForReturn"]; } }
-            public DataColumn trans_dateColumn { get { return Columns["trans_date"]; } }
-            public DataColumn trans_timeColumn { get { return Columns["trans_time"]; } }
-            public DataColumn trans_codeColumn { get { return Columns["trans_code"]; } }
-            public DataColumn trans_statusColumn { get { return Columns["trans_status"]; } }
-            public DataColumn batch_noColumn { get { return Columns["batch_no"]; } }
-            public DataColumn invoice_noColumn { get { return Columns["invoice_no"]; } }
-            public DataColumn sequenceNumberColumn { get { return Columns["sequenceNumber"]; } }
-            public DataColumn traceColumn { get { return Columns["trace"]; } }
-            public DataColumn terminal_noColumn { get { return Columns["terminal_no"]; } }
-            public DataColumn terminal_idColumn { get { return Columns["terminal_id"]; } }
-            public DataColumn terminal_ref_noColumn { get { return Columns["terminal_ref_no"]; } }
-            public DataColumn tidColumn { get { return Columns["tid"]; } }
-            public DataColumn device_idColumn { get { return Columns["device_id"]; } }
-            public DataColumn table_noColumn { get { return Columns["table_no"]; } }
-            public DataColumn cashierColumn { get { return Columns["cashier"]; } }
-            public DataColumn host_response_codeColumn { get { return Columns["host_response_code"]; } }
-            public DataColumn host_response_textColumn { get { return Columns["host_response_text"]; } }
-            public DataColumn bankResponseCodeColumn { get { return Columns["bankResponseCode"]; } }
-            public DataColumn HostCardTypeColumn { get { return Columns["HostCardType"]; } }
-            public DataColumn HostCardEntryCodeColumn { get { return Columns["HostCardEntryCode"]; } }
-            public DataColumn HostISOCodeColumn { get { return Columns["HostISOCode"]; } }
-            public DataColumn HostStatusCustColumn { get { return Columns["HostStatusCust"]; } }
-            public DataColumn HostStatusMerchColumn { get { return Columns["HostStatusMerch"]; } }
-            public DataColumn CurrencycodeColumn { get { return Columns["Currencycode"]; } }
-            public DataColumn amt_currency_codeColumn { get { return Columns["amt_currency_code"]; } }
-            public DataColumn cvd_responseColumn { get { return Columns["cvd_response"]; } }
-            public DataColumn cvm_resultColumn { get { return Columns["cvm_result"]; } }
-            public DataColumn debit_rrnColumn { get { return Columns["debit_rrn"]; } }
-            public DataColumn merchantIdColumn { get { return Columns["merchantId"]; } }
-            public DataColumn merchantNameColumn { get { return Columns["merchantName"]; } }
-            public DataColumn transactionReferenceNumberColumn { get { return Columns["transactionReferenceNumber"]; } }
-            public DataColumn sig_reqColumn { get { return Columns["sig_req"]; } }
-            public DataColumn signature_captureColumn { get { return Columns["signature_capture"]; } }
-            public DataColumn mime_typeColumn { get { return Columns["mime_type"]; } }
-            public DataColumn tokenColumn { get { return Columns["token"]; } }
-            public DataColumn tokenexpColumn { get { return Columns["tokenexp"]; } }
-            public DataColumn emv_acColumn { get { return Columns["emv_ac"]; } }
-            public DataColumn emv_ac_typeColumn { get { return Columns["emv_ac_type"]; } }
-            public DataColumn emv_aidColumn { get { return Columns["emv_aid"]; } }
-            public DataColumn emv_aipColumn { get { return Columns["emv_aip"]; } }
-            public DataColumn emv_app_labelColumn { get { return Columns["emv_app_label"]; } }
-            public DataColumn emv_atcColumn { get { return Columns["emv_atc"]; } }
-            public DataColumn emv_cmvrColumn { get { return Columns["emv_cmvr"]; } }
-            public DataColumn emv_iacdfColumn { get { return Columns["emv_iacdf"]; } }
-            public DataColumn emv_iacdnColumn { get { return Columns["emv_iacdn"]; } }
-            public DataColumn emv_iacolColumn { get { return Columns["emv_iacol"]; } }
-            public DataColumn emv_iadColumn { get { return Columns["emv_iad"]; } }
-            public DataColumn emv_nameColumn { get { return Columns["emv_name"]; } }
-            public DataColumn emv_psColumn { get { return Columns["emv_ps"]; } }
-            public DataColumn emv_rfidctqColumn { get { return Columns["emv_rfidctq"]; } }
-            public DataColumn emv_rfidttqColumn { get { return Columns["emv_rfidttq"]; } }
-            public DataColumn emv_tcColumn { get { return Columns["emv_tc"]; } }
-            public DataColumn emv_tcdColumn { get { return Columns["emv_tcd"]; } }
-            public DataColumn emv_tsiColumn { get { return Columns["emv_tsi"]; } }
-            public DataColumn emv_tvrColumn { get { return Columns["emv_tvr"]; } }
-            public DataColumn emv_updColumn { get { return Columns["emv_upd"]; } }
-            public DataColumn headerColumn { get { return Columns["header"]; } }
-            public DataColumn footerColumn { get { return Columns["footer"]; } }
-            public DataColumn recpt_customerColumn { get { return Columns["recpt_customer"]; } }
-            public DataColumn recpt_merchantColumn { get { return Columns["recpt_merchant"]; } }
-            public DataColumn recpt_giftcardColumn { get { return Columns["recpt_giftcard"]; } }
             public tblResponseFailRow NewtblResponseFailRow() { return (tblResponseFailRow)NewRow(); }
             public void AddtblResponseFailRow(tblResponseFailRow row) { Rows.Add(row); }
             protected override DataTable CreateInstance() { return new tblResponseFailDataTable(); }
@@ -930,214 +738,10 @@ namespace BeldeTra
             protected override Type GetRowType() { return typeof(tblResponseFailRow); }
         }
 
-        public partial class tblResponseFailRow : DataRow
+        /// <summary>A row of tblResponseFail: the columns and accessors of tblResponse.</summary>
+        public partial class tblResponseFailRow : tblResponseRow
         {
             internal tblResponseFailRow(DataRowBuilder builder) : base(builder) { }
-            public string payl_trans_id { get { return Get<string>("payl_trans_id"); } set { this["payl_trans_id"] = value; } }
-            public bool Ispayl_trans_idNull() { return IsNull("payl_trans_id"); } public void Setpayl_trans_idNull() { this["payl_trans_id"] = Convert.DBNull; }
-            public string location { get { return Get<string>("location"); } set { this["location"] = value; } }
-            public bool IslocationNull() { return IsNull("location"); } public void SetlocationNull() { this["location"] = Convert.DBNull; }
-            public string register { get { return Get<string>("register"); } set { this["register"] = value; } }
-            public bool IsregisterNull() { return IsNull("register"); } public void SetregisterNull() { this["register"] = Convert.DBNull; }
-            public int trans_no { get { return Get<int>("trans_no"); } set { this["trans_no"] = value; } }
-            public bool Istrans_noNull() { return IsNull("trans_no"); } public void Settrans_noNull() { this["trans_no"] = Convert.DBNull; }
-            public string request_type { get { return Get<string>("request_type"); } set { this["request_type"] = value; } }
-            public bool Isrequest_typeNull() { return IsNull("request_type"); } public void Setrequest_typeNull() { this["request_type"] = Convert.DBNull; }
-            public string action_type { get { return Get<string>("action_type"); } set { this["action_type"] = value; } }
-            public bool Isaction_typeNull() { return IsNull("action_type"); } public void Setaction_typeNull() { this["action_type"] = Convert.DBNull; }
-            public string req_trans_id { get { return Get<string>("req_trans_id"); } set { this["req_trans_id"] = value; } }
-            public bool Isreq_trans_idNull() { return IsNull("req_trans_id"); } public void Setreq_trans_idNull() { this["req_trans_id"] = Convert.DBNull; }
-            public string resp_code { get { return Get<string>("resp_code"); } set { this["resp_code"] = value; } }
-            public bool Isresp_codeNull() { return IsNull("resp_code"); } public void Setresp_codeNull() { this["resp_code"] = Convert.DBNull; }
-            public string resp_msg { get { return Get<string>("resp_msg"); } set { this["resp_msg"] = value; } }
-            public bool Isresp_msgNull() { return IsNull("resp_msg"); } public void Setresp_msgNull() { this["resp_msg"] = Convert.DBNull; }
-            public global::System.DateTime payl_trn_time { get { return Get<global::System.DateTime>("payl_trn_time"); } set { this["payl_trn_time"] = value; } }
-            public bool Ispayl_trn_timeNull() { return IsNull("payl_trn_time"); } public void Setpayl_trn_timeNull() { this["payl_trn_time"] = Convert.DBNull; }
-            public string welberio_trans_id { get { return Get<string>("welberio_trans_id"); } set { this["welberio_trans_id"] = value; } }
-            public bool Iswelberio_trans_idNull() { return IsNull("welberio_trans_id"); } public void Setwelberio_trans_idNull() { this["welberio_trans_id"] = Convert.DBNull; }
-            public global::System.DateTime welberio_trn_time { get { return Get<global::System.DateTime>("welberio_trn_time"); } set { this["welberio_trn_time"] = value; } }
-            public bool Iswelberio_trn_timeNull() { return IsNull("welberio_trn_time"); } public void Setwelberio_trn_timeNull() { this["welberio_trn_time"] = Convert.DBNull; }
-            public string provider { get { return Get<string>("provider"); } set { this["provider"] = value; } }
-            public bool IsproviderNull() { return IsNull("provider"); } public void SetproviderNull() { this["provider"] = Convert.DBNull; }
-            public string provider_trans_id { get { return Get<string>("provider_trans_id"); } set { this["provider_trans_id"] = value; } }
-            public bool Isprovider_trans_idNull() { return IsNull("provider_trans_id"); } public void Setprovider_trans_idNull() { this["provider_trans_id"] = Convert.DBNull; }
-            public string processed_amt { get { return Get<string>("processed_amt"); } set { this["processed_amt"] = value; } }
-            public bool Isprocessed_amtNull() { return IsNull("processed_amt"); } public void Setprocessed_amtNull() { this["processed_amt"] = Convert.DBNull; }
-            public string tip_amt { get { return Get<string>("tip_amt"); } set { this["tip_amt"] = value; } }
-            public bool Istip_amtNull() { return IsNull("tip_amt"); } public void Settip_amtNull() { this["tip_amt"] = Convert.DBNull; }
-            public string cashBack { get { return Get<string>("cashBack"); } set { this["cashBack"] = value; } }
-            public bool IscashBackNull() { return IsNull("cashBack"); } public void SetcashBackNull() { this["cashBack"] = Convert.DBNull; }
-            public string surcharge { get { return Get<string>("surcharge"); } set { this["surcharge"] = value; } }
-            public bool IssurchargeNull() { return IsNull("surcharge"); } public void SetsurchargeNull() { this["surcharge"] = Convert.DBNull; }
-            public string donation { get { return Get<string>("donation"); } set { this["donation"] = value; } }
-            public bool IsdonationNull() { return IsNull("donation"); } public void SetdonationNull() { this["donation"] = Convert.DBNull; }
-            public string g_card_balance { get { return Get<string>("g_card_balance"); } set { this["g_card_balance"] = value; } }
-            public bool Isg_card_balanceNull() { return IsNull("g_card_balance"); } public void Setg_card_balanceNull() { this["g_card_balance"] = Convert.DBNull; }
-            public string card_no { get { return Get<string>("card_no"); } set { this["card_no"] = value; } }
-            public bool Iscard_noNull() { return IsNull("card_no"); } public void Setcard_noNull() { this["card_no"] = Convert.DBNull; }
-            public string card_type { get { return Get<string>("card_type"); } set { this["card_type"] = value; } }
-            public bool Iscard_typeNull() { return IsNull("card_type"); } public void Setcard_typeNull() { this["card_type"] = Convert.DBNull; }
-            public string card_code { get { return Get<string>("card_code"); } set { this["card_code"] = value; } }
-            public bool Iscard_codeNull() { return IsNull("card_code"); } public void Setcard_codeNull() { this["card_code"] = Convert.DBNull; }
-            public string card_exp_dt { get { return Get<string>("card_exp_dt"); } set { this["card_exp_dt"] = value; } }
-            public bool Iscard_exp_dtNull() { return IsNull("card_exp_dt"); } public void Setcard_exp_dtNull() { this["card_exp_dt"] = Convert.DBNull; }
-            public string card_entry_mode { get { return Get<string>("card_entry_mode"); } set { this["card_entry_mode"] = value; } }
-            public bool Iscard_entry_modeNull() { return IsNull("card_entry_mode"); } public void Setcard_entry_modeNull() { this["card_entry_mode"] = Convert.DBNull; }
-            public string cust_card_desc { get { return Get<string>("cust_card_desc"); } set { this["cust_card_desc"] = value; } }
-            public bool Iscust_card_descNull() { return IsNull("cust_card_desc"); } public void Setcust_card_descNull() { this["cust_card_desc"] = Convert.DBNull; }
-            public string cust_name { get { return Get<string>("cust_name"); } set { this["cust_name"] = value; } }
-            public bool Iscust_nameNull() { return IsNull("cust_name"); } public void Setcust_nameNull() { this["cust_name"] = Convert.DBNull; }
-            public string cust_lang { get { return Get<string>("cust_lang"); } set { this["cust_lang"] = value; } }
-            public bool Iscust_langNull() { return IsNull("cust_lang"); } public void Setcust_langNull() { this["cust_lang"] = Convert.DBNull; }
-            public string cust_ref { get { return Get<string>("cust_ref"); } set { this["cust_ref"] = value; } }
-            public bool Iscust_refNull() { return IsNull("cust_ref"); } public void Setcust_refNull() { this["cust_ref"] = Convert.DBNull; }
-            public string cust_endorse { get { return Get<string>("cust_endorse"); } set { this["cust_endorse"] = value; } }
-            public bool Iscust_endorseNull() { return IsNull("cust_endorse"); } public void Setcust_endorseNull() { this["cust_endorse"] = Convert.DBNull; }
-            public string merch_endorse { get { return Get<string>("merch_endorse"); } set { this["merch_endorse"] = value; } }
-            public bool Ismerch_endorseNull() { return IsNull("merch_endorse"); } public void Setmerch_endorseNull() { this["merch_endorse"] = Convert.DBNull; }
-            public string account { get { return Get<string>("account"); } set { this["account"] = value; } }
-            public bool IsaccountNull() { return IsNull("account"); } public void SetaccountNull() { this["account"] = Convert.DBNull; }
-            public int acked { get { return Get<int>("acked"); } set { this["acked"] = value; } }
-            public bool IsackedNull() { return IsNull("acked"); } public void SetackedNull() { this["acked"] = Convert.DBNull; }
-            public bool isPartialApproval { get { return Get<bool>("isPartialApproval"); } set { this["isPartialApproval"] = value; } }
-            public bool IsisPartialApprovalNull() { return IsNull("isPartialApproval"); } public void SetisPartialApprovalNull() { this["isPartialApproval"] = Convert.DBNull; }
-            public bool Demo { get { return Get<bool>("Demo"); } set { this["Demo"] = value; } }
-            public bool IsDemoNull() { return IsNull("Demo"); } public void SetDemoNull() { this["Demo"] = Convert.DBNull; }
-            public bool postedToPos { get { return Get<bool>("postedToPos"); } set { this["postedToPos"] = value; } }
-            public bool IspostedToPosNull() { return IsNull("postedToPos"); } public void SetpostedToPosNull() { this["postedToPos"] = Convert.DBNull; }
-            public global::System.DateTime status_dt { get { return Get<global::System.DateTime>("status_dt"); } set { this["status_dt"] = value; } }
-            public bool Isstatus_dtNull() { return IsNull("status_dt"); } public void Setstatus_dtNull() { this["status_dt"] = Convert.DBNull; }
-            public bool setForReturn { get { return Get<bool>("setForReturn"); } set { this["setForReturn"] = value; } }
-            public bool IssetForReturnNull() { return IsNull("setForReturn"); } public void SetsetForReturnNull() { this["setForReturn"] = Convert.DBNull; }
-            public string trans_date { get { return Get<string>("trans_date"); } set { this["trans_date"] = value; } }
-            public bool Istrans_dateNull() { return IsNull("trans_date"); } public void Settrans_dateNull() { this["trans_date"] = Convert.DBNull; }
-            public string trans_time { get { return Get<string>("trans_time"); } set { this["trans_time"] = value; } }
-            public bool Istrans_timeNull() { return IsNull("trans_time"); } public void Settrans_timeNull() { this["trans_time"] = Convert.DBNull; }
-            public string trans_code { get { return Get<string>("trans_code"); } set { this["trans_code"] = value; } }
-            public bool Istrans_codeNull() { return IsNull("trans_code"); } public void Settrans_codeNull() { this["trans_code"] = Convert.DBNull; }
-            public string trans_status { get { return Get<string>("trans_status"); } set { this["trans_status"] = value; } }
-            public bool Istrans_statusNull() { return IsNull("trans_status"); } public void Settrans_statusNull() { this["trans_status"] = Convert.DBNull; }
-            public string batch_no { get { return Get<string>("batch_no"); } set { this["batch_no"] = value; } }
-            public bool Isbatch_noNull() { return IsNull("batch_no"); } public void Setbatch_noNull() { this["batch_no"] = Convert.DBNull; }
-            public string invoice_no { get { return Get<string>("invoice_no"); } set { this["invoice_no"] = value; } }
-            public bool Isinvoice_noNull() { return IsNull("invoice_no"); } public void Setinvoice_noNull() { this["invoice_no"] = Convert.DBNull; }
-            public string sequenceNumber { get { return Get<string>("sequenceNumber"); } set { this["sequenceNumber"] = value; } }
-            public bool IssequenceNumberNull() { return IsNull("sequenceNumber"); } public void SetsequenceNumberNull() { this["sequenceNumber"] = Convert.DBNull; }
-            public string trace { get { return Get<string>("trace"); } set { this["trace"] = value; } }
-            public bool IstraceNull() { return IsNull("trace"); } public void SettraceNull() { this["trace"] = Convert.DBNull; }
-            public string terminal_no { get { return Get<string>("terminal_no"); } set { this["terminal_no"] = value; } }
-            public bool Isterminal_noNull() { return IsNull("terminal_no"); } public void Setterminal_noNull() { this["terminal_no"] = Convert.DBNull; }
-            public string terminal_id { get { return Get<string>("terminal_id"); } set { this["terminal_id"] = value; } }
-            public bool Isterminal_idNull() { return IsNull("terminal_id"); } public void Setterminal_idNull() { this["terminal_id"] = Convert.DBNull; }
-            public string terminal_ref_no { get { return Get<string>("terminal_ref_no"); } set { this["terminal_ref_no"] = value; } }
-            public bool Isterminal_ref_noNull() { return IsNull("terminal_ref_no"); } public void Setterminal_ref_noNull() { this["terminal_ref_no"] = Convert.DBNull; }
-            public string tid { get { return Get<string>("tid"); } set { this["tid"] = value; } }
-            public bool IstidNull() { return IsNull("tid"); } public void SettidNull() { this["tid"] = Convert.DBNull; }
-            public string device_id { get { return Get<string>("device_id"); } set { this["device_id"] = value; } }
-            public bool Isdevice_idNull() { return IsNull("device_id"); } public void Setdevice_idNull() { this["device_id"] = Convert.DBNull; }
-            public string table_no { get { return Get<string>("table_no"); } set { this["table_no"] = value; } }
-            public bool Istable_noNull() { return IsNull("table_no"); } public void Settable_noNull() { this["table_no"] = Convert.DBNull; }
-            public string cashier { get { return Get<string>("cashier"); } set { this["cashier"] = value; } }
-            public bool IscashierNull() { return IsNull("cashier"); } public void SetcashierNull() { this["cashier"] = Convert.DBNull; }
-            public string host_response_code { get { return Get<string>("host_response_code"); } set { this["host_response_code"] = value; } }
-            public bool Ishost_response_codeNull() { return IsNull("host_response_code"); } public void Sethost_response_codeNull() { this["host_response_code"] = Convert.DBNull; }
-            public string host_response_text { get { return Get<string>("host_response_text"); } set { this["host_response_text"] = value; } }
-            public bool Ishost_response_textNull() { return IsNull("host_response_text"); } public void Sethost_response_textNull() { this["host_response_text"] = Convert.DBNull; }
-            public string bankResponseCode { get { return Get<string>("bankResponseCode"); } set { this["bankResponseCode"] = value; } }
-            public bool IsbankResponseCodeNull() { return IsNull("bankResponseCode"); } public void SetbankResponseCodeNull() { this["bankResponseCode"] = Convert.DBNull; }
-            public string HostCardType { get { return Get<string>("HostCardType"); } set { this["HostCardType"] = value; } }
-            public bool IsHostCardTypeNull() { return IsNull("HostCardType"); } public void SetHostCardTypeNull() { this["HostCardType"] = Convert.DBNull; }
-            public string HostCardEntryCode { get { return Get<string>("HostCardEntryCode"); } set { this["HostCardEntryCode"] = value; } }
-            public bool IsHostCardEntryCodeNull() { return IsNull("HostCardEntryCode"); } public void SetHostCardEntryCodeNull() { this["HostCardEntryCode"] = Convert.DBNull; }
-            public string HostISOCode { get { return Get<string>("HostISOCode"); } set { this["HostISOCode"] = value; } }
-            public bool IsHostISOCodeNull() { return IsNull("HostISOCode"); } public void SetHostISOCodeNull() { this["HostISOCode"] = Convert.DBNull; }
-            public string HostStatusCust { get { return Get<string>("HostStatusCust"); } set { this["HostStatusCust"] = value; } }
-            public bool IsHostStatusCustNull() { return IsNull("HostStatusCust"); } public void SetHostStatusCustNull() { this["HostStatusCust"] = Convert.DBNull; }
-            public string HostStatusMerch { get { return Get<string>("HostStatusMerch"); } set { this["HostStatusMerch"] = value; } }
-            public bool IsHostStatusMerchNull() { return IsNull("HostStatusMerch"); } public void SetHostStatusMerchNull() { this["HostStatusMerch"] = Convert.DBNull; }
-            public string Currencycode { get { return Get<string>("Currencycode"); } set { this["Currencycode"] = value; } }
-            public bool IsCurrencycodeNull() { return IsNull("Currencycode"); } public void SetCurrencycodeNull() { this["Currencycode"] = Convert.DBNull; }
-            public string amt_currency_code { get { return Get<string>("amt_currency_code"); } set { this["amt_currency_code"] = value; } }
-            public bool Isamt_currency_codeNull() { return IsNull("amt_currency_code"); } public void Setamt_currency_codeNull() { this["amt_currency_code"] = Convert.DBNull; }
-            public string cvd_response { get { return Get<string>("cvd_response"); } set { this["cvd_response"] = value; } }
-            public bool Iscvd_responseNull() { return IsNull("cvd_response"); } public void Setcvd_responseNull() { this["cvd_response"] = Convert.DBNull; }
-            public string cvm_result { get { return Get<string>("cvm_result"); } set { this["cvm_result"] = value; } }
-            public bool Iscvm_resultNull() { return IsNull("cvm_result"); } public void Setcvm_resultNull() { this["cvm_result"] = Convert.DBNull; }
-            public string debit_rrn { get { return Get<string>("debit_rrn"); } set { this["debit_rrn"] = value; } }
-            public bool Isdebit_rrnNull() { return IsNull("debit_rrn"); } public void Setdebit_rrnNull() { this["debit_rrn"] = Convert.DBNull; }
-            public string merchantId { get { return Get<string>("merchantId"); } set { this["merchantId"] = value; } }
-            public bool IsmerchantIdNull() { return IsNull("merchantId"); } public void SetmerchantIdNull() { this["merchantId"] = Convert.DBNull; }
-            public string merchantName { get { return Get<string>("merchantName"); } set { this["merchantName"] = value; } }
-            public bool IsmerchantNameNull() { return IsNull("merchantName"); } public void SetmerchantNameNull() { this["merchantName"] = Convert.DBNull; }
-            public string transactionReferenceNumber { get { return Get<string>("transactionReferenceNumber"); } set { this["transactionReferenceNumber"] = value; } }
-            public bool IstransactionReferenceNumberNull() { return IsNull("transactionReferenceNumber"); } public void SettransactionReferenceNumberNull() { this["transactionReferenceNumber"] = Convert.DBNull; }
-            public string sig_req { get { return Get<string>("sig_req"); } set { this["sig_req"] = value; } }
-            public bool Issig_reqNull() { return IsNull("sig_req"); } public void Setsig_reqNull() { this["sig_req"] = Convert.DBNull; }
-            public string signature_capture { get { return Get<string>("signature_capture"); } set { this["signature_capture"] = value; } }
-            public bool Issignature_captureNull() { return IsNull("signature_capture"); } public void Setsignature_captureNull() { this["signature_capture"] = Convert.DBNull; }
-            public string mime_type { get { return Get<string>("mime_type"); } set { this["mime_type"] = value; } }
-            public bool Ismime_typeNull() { return IsNull("mime_type"); } public void Setmime_typeNull() { this["mime_type"] = Convert.DBNull; }
-            public string token { get { return Get<string>("token"); } set { this["token"] = value; } }
-            public bool IstokenNull() { return IsNull("token"); } public void SettokenNull() { this["token"] = Convert.DBNull; }
-            public string tokenexp { get { return Get<string>("tokenexp"); } set { this["tokenexp"] = value; } }
-            public bool IstokenexpNull() { return IsNull("tokenexp"); } public void SettokenexpNull() { this["tokenexp"] = Convert.DBNull; }
-            public string emv_ac { get { return Get<string>("emv_ac"); } set { this["emv_ac"] = value; } }
-            public bool Isemv_acNull() { return IsNull("emv_ac"); } public void Setemv_acNull() { this["emv_ac"] = Convert.DBNull; }
-            public string emv_ac_type { get { return Get<string>("emv_ac_type"); } set { this["emv_ac_type"] = value; } }
-            public bool Isemv_ac_typeNull() { return IsNull("emv_ac_type"); } public void Setemv_ac_typeNull() { this["emv_ac_type"] = Convert.DBNull; }
-            public string emv_aid { get { return Get<string>("emv_aid"); } set { this["emv_aid"] = value; } }
-            public bool Isemv_aidNull() { return IsNull("emv_aid"); } public void Setemv_aidNull() { this["emv_aid"] = Convert.DBNull; }
-            public string emv_aip { get { return Get<string>("emv_aip"); } set { this["emv_aip"] = value; } }
-            public bool Isemv_aipNull() { return IsNull("emv_aip"); } public void Setemv_aipNull() { this["emv_aip"] = Convert.DBNull; }
-            public string emv_app_label { get { return Get<string>("emv_app_label"); } set { this["emv_app_label"] = value; } }
-            public bool Isemv_app_labelNull() { return IsNull("emv_app_label"); } public void Setemv_app_labelNull() { this["emv_app_label"] = Convert.DBNull; }
-            public string emv_atc { get { return Get<string>("emv_atc"); } set { this["emv_atc"] = value; } }
-            public bool Isemv_atcNull() { return IsNull("emv_atc"); } public void Setemv_atcNull() { this["emv_atc"] = Convert.DBNull; }
-            public string emv_cmvr { get { return Get<string>("emv_cmvr"); } set { this["emv_cmvr"] = value; } }
-            public bool Isemv_cmvrNull() { return IsNull("emv_cmvr"); } public void Setemv_cmvrNull() { this["emv_cmvr"] = Convert.DBNull; }
-            public string emv_iacdf { get { return Get<string>("emv_iacdf"); } set { this["emv_iacdf"] = value; } }
-            public bool Isemv_iacdfNull() { return IsNull("emv_iacdf"); } public void Setemv_iacdfNull() { this["emv_iacdf"] = Convert.DBNull; }
-            public string emv_iacdn { get { return Get<string>("emv_iacdn"); } set { this["emv_iacdn"] = value; } }
-            public bool Isemv_iacdnNull() { return IsNull("emv_iacdn"); } public void Setemv_iacdnNull() { this["emv_iacdn"] = Convert.DBNull; }
-            public string emv_iacol { get { return Get<string>("emv_iacol"); } set { this["emv_iacol"] = value; } }
-            public bool Isemv_iacolNull() { return IsNull("emv_iacol"); } public void Setemv_iacolNull() { this["emv_iacol"] = Convert.DBNull; }
-            public string emv_iad { get { return Get<string>("emv_iad"); } set { this["emv_iad"] = value; } }
-            public bool Isemv_iadNull() { return IsNull("emv_iad"); } public void Setemv_iadNull() { this["emv_iad"] = Convert.DBNull; }
-            public string emv_name { get { return Get<string>("emv_name"); } set { this["emv_name"] = value; } }
-            public bool Isemv_nameNull() { return IsNull("emv_name"); } public void Setemv_nameNull() { this["emv_name"] = Convert.DBNull; }
-            public string emv_ps { get { return Get<string>("emv_ps"); } set { this["emv_ps"] = value; } }
-            public bool Isemv_psNull() { return IsNull("emv_ps"); } public void Setemv_psNull() { this["emv_ps"] = Convert.DBNull; }
-            public string emv_rfidctq { get { return Get<string>("emv_rfidctq"); } set { this["emv_rfidctq"] = value; } }
-            public bool Isemv_rfidctqNull() { return IsNull("emv_rfidctq"); } public void Setemv_rfidctqNull() { this["emv_rfidctq"] = Convert.DBNull; }
-            public string emv_rfidttq { get { return Get<string>("emv_rfidttq"); } set { this["emv_rfidttq"] = value; } }
-            public bool Isemv_rfidttqNull() { return IsNull("emv_rfidttq"); } public void Setemv_rfidttqNull() { this["emv_rfidttq"] = Convert.DBNull; }
-            public string emv_tc { get { return Get<string>("emv_tc"); } set { this["emv_tc"] = value; } }
-            public bool Isemv_tcNull() { return IsNull("emv_tc"); } public void Setemv_tcNull() { this["emv_tc"] = Convert.DBNull; }
-            public string emv_tcd { get { return Get<string>("emv_tcd"); } set { this["emv_tcd"] = value; } }
-            public bool Isemv_tcdNull() { return IsNull("emv_tcd"); } public void Setemv_tcdNull() { this["emv_tcd"] = Convert.DBNull; }
-            public string emv_tsi { get { return Get<string>("emv_tsi"); } set { this["emv_tsi"] = value; } }
-            public bool Isemv_tsiNull() { return IsNull("emv_tsi"); } public void Setemv_tsiNull() { this["emv_tsi"] = Convert.DBNull; }
-            public string emv_tvr { get { return Get<string>("emv_tvr"); } set { this["emv_tvr"] = value; } }
-            public bool Isemv_tvrNull() { return IsNull("emv_tvr"); } public void Setemv_tvrNull() { this["emv_tvr"] = Convert.DBNull; }
-            public string emv_upd { get { return Get<string>("emv_upd"); } set { this["emv_upd"] = value; } }
-            public bool Isemv_updNull() { return IsNull("emv_upd"); } public void Setemv_updNull() { this["emv_upd"] = Convert.DBNull; }
-            public string header { get { return Get<string>("header"); } set { this["header"] = value; } }
-            public bool IsheaderNull() { return IsNull("header"); } public void SetheaderNull() { this["header"] = Convert.DBNull; }
-            public string footer { get { return Get<string>("footer"); } set { this["footer"] = value; } }
-            public bool IsfooterNull() { return IsNull("footer"); } public void SetfooterNull() { this["footer"] = Convert.DBNull; }
-            public string recpt_customer { get { return Get<string>("recpt_customer"); } set { this["recpt_customer"] = value; } }
-            public bool Isrecpt_customerNull() { return IsNull("recpt_customer"); } public void Setrecpt_customerNull() { this["recpt_customer"] = Convert.DBNull; }
-            public string recpt_merchant { get { return Get<string>("recpt_merchant"); } set { this["recpt_merchant"] = value; } }
-            public bool Isrecpt_merchantNull() { return IsNull("recpt_merchant"); } public void Setrecpt_merchantNull() { this["recpt_merchant"] = Convert.DBNull; }
-            public string recpt_giftcard { get { return Get<string>("recpt_giftcard"); } set { this["recpt_giftcard"] = value; } }
-            public bool Isrecpt_giftcardNull() { return IsNull("recpt_giftcard"); } public void Setrecpt_giftcardNull() { this["recpt_giftcard"] = Convert.DBNull; }
-            private T Get<T>(string column)
-            {
-                object value = this[column];
-                if (value is DBNull && typeof(T) == typeof(string)) return default(T);
-                if (value is DBNull) throw new StrongTypingException("The value for column '" + column + "' in table 'tblResponseFail' is DBNull.");
-                return (T)value;
-            }
         }
 
         public tblReceiptDataTable tblReceipt { get { return (tblReceiptDataTable)Tables["tblReceipt"]; } }
