@@ -17,6 +17,7 @@ namespace Calmevik
     class RequestProcessing : IDisposable
     {
         private bool _attemptRecovery;
+        private bool _noReply; // the last failed terminal call got no HTTP reply at all
         private ProcessorRequestParamCrDB _request = new ProcessorRequestParamCrDB();
         private ProcessorResponseParam _response = new ProcessorResponseParam();
         internal string _countryCode;
@@ -314,6 +315,7 @@ namespace Calmevik
                 {
                     _response.ResponseCode = "-1";
                     _response.Verbiage = wex.Message;
+                    _noReply = (wex.Response == null);
                     if (!isRecall && (wex.Response != null))
                     {
                         // A 403 counts as retryable only when it comes within 30 seconds of the
@@ -1276,11 +1278,11 @@ namespace Calmevik
             try
             {
                 // Any reply, even one that is not approved, counts as the terminal responding.
-                // Only an exception counts as not responding. A timeout does not throw here: it
-                // sets the recovery flag, so ProcessMessage also sends a status query after a ping
-                // that timed out.
+                // An exception, or a call that got no HTTP reply (a refused connection), counts as
+                // not responding. A timeout is left to the recovery flag it sets, so ProcessMessage
+                // also sends a status query after a ping that timed out.
                 CommSendReceive("GET", "index.html");
-                returnstatus = true;
+                returnstatus = !_noReply;
             }
             catch
             { }

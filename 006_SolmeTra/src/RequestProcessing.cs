@@ -22,6 +22,7 @@ namespace SolmeTra
         DateTime dtLastReqTime = DateTime.Now;
         internal string __CountryCode;
         bool bRetryReq;
+        bool bNoReply;  // the last failed terminal call got no HTTP reply at all
         string strPaymentType = "Card";
 
         public string TokenID { get; set; }
@@ -575,6 +576,7 @@ namespace SolmeTra
             {
                 m_strctResp.ResponseCode = "-1";
                 m_strctResp.Verbiage = webex.Message;
+                bNoReply = webex.Response == null;
 
                 if (webex.Response != null && ((HttpWebResponse) webex.Response).StatusCode == HttpStatusCode.Forbidden)
                 {
@@ -741,7 +743,7 @@ namespace SolmeTra
 			try
 			{
                 CommSendReceive("GET", "index.html");
-                bSuccess = true;
+                bSuccess = !bNoReply;
 			}
 			catch
 			{

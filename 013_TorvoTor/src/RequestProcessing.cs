@@ -125,15 +125,11 @@ namespace TorvoTor
                         break;
 
                     case "29":
-                        // The ping result is always true, and this code overwrites whatever
-                        // ParseProcessorResponse set.
+                        // A ping that got a reply answers "0" whatever ParseProcessorResponse set;
+                        // without one it keeps the "96" set there.
                         if (ProcessTransaction_Ping())
                         {
                             m_strctResp.ResponseCode = "0";
-                        }
-                        else
-                        {
-                            m_strctResp.ResponseCode = "11";
                         }
                         break;
 
@@ -469,7 +465,7 @@ namespace TorvoTor
             var responseMessage = ProcessTransactionRequest(pingMessage);
             ParseProcessorResponse(responseMessage);
 
-            return true;
+            return responseMessage != null;
         }
 
         private void ProcessTransaction_Purchase()

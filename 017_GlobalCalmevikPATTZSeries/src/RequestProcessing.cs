@@ -20,6 +20,7 @@ namespace GlobalCalmevikPATTZSeries
         private int intInitCommPort;
         private int intTransTOMiliSec;
         bool bRetryReq = false;
+        bool bNoReply = false;  // the last failed terminal call got no HTTP reply at all
         
         /// <summary>
         /// This function need to be coordinated with 3RPartner for request parsing and response formatting. 
@@ -68,10 +69,9 @@ namespace GlobalCalmevikPATTZSeries
                             ProcessVoid();
                             break;
                         case "29":
-                            // The ping returns false only when CommSendReceive throws. A
-                            // WebException, or an empty reply, is absorbed there, leaves "-1", and
-                            // still counts as success, after which the result is overwritten with
-                            // "0".
+                            // The ping returns false when CommSendReceive throws or gets no HTTP
+                            // reply. An empty reply or an HTTP error leaves "-1" there and still
+                            // counts as success, after which the result is overwritten with "0".
                             if (SendPingTrans() == false)
                             {
                                 break;
@@ -378,6 +378,7 @@ namespace GlobalCalmevikPATTZSeries
            {
                 m_strctResp.ResponseCode = "-1";
                 m_strctResp.Verbiage = e.Message;
+                bNoReply = e.Response == null;
                 // A 403 from the terminal that arrives less than 30 s after the previous request
                 // finished is treated as retryable. ProcessMessage then repeats the whole action
                 // once. Other HTTP errors and timeouts leave the "-1" result as the final answer.
@@ -528,7 +529,7 @@ namespace GlobalCalmevikPATTZSeries
             try
             {
                 CommSendReceive("GET", "index.html");
-                bValid = true;
+                bValid = !bNoReply;
             }
             catch
             { }

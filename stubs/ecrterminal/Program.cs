@@ -1,8 +1,10 @@
 // Stand-in for the FS-tagged ECR payment terminal reached over raw TCP (no STX/ETX/LRC on TCP), as
 // processors 011 ElavonV1, 016 GLBTABV1 and 020 GlobalV2 (model ECR, port P), 023 IngenicoTETRA
 // (model TETRA, port P+1) and 026 FendazoV1 (model FENDAZO, port P+2) read it.
-// Start: ecrterminal.exe [P=27450] [inputTimeoutMs=30000]. Port P+3 is the ECR model's serial line
-// (STX data ETX LRC frames, each answered ACK/NAK), reached as PAYL_SERIAL_DEVICE "tcp://127.0.0.1:{0}".
+// Start: ecrterminal.exe [P=27450] [inputTimeoutMs=30000] [dateForm=yyMMdd]. Port P+3 is the ECR
+// model's serial line (STX data ETX LRC frames, each answered ACK/NAK), reached as PAYL_SERIAL_DEVICE
+// "tcp://127.0.0.1:{0}". Tag 102 is today's date in dateForm: yyMMdd as 016, 020, 023 and 026 read it,
+// MMddyy as 011's terminal sends it.
 // Protocol: a request is "<2-digit command>" + FS + "<3-digit tag><value>"...; each reply frame is
 // "<2-digit status><flag>" + FS-separated tagged fields, written in one send, frames >= 350 ms apart.
 // DC1 (0x11) keep-alives are sent while the terminal works. "99x" frames are progress: "991" (no
@@ -56,11 +58,13 @@ namespace EcrTerminalStandIn
     {
         public const char FS = (char)0x1C, GS = (char)0x1D, RS = (char)0x1E, DC1 = (char)0x11, ACK = (char)0x06;
         public static int InputTimeoutMs = 30000;
+        public static string DateForm = "yyMMdd";
 
         static void Main(string[] args)
         {
             int port = args.Length > 0 ? int.Parse(args[0]) : 27450;
             if (args.Length > 1) InputTimeoutMs = int.Parse(args[1]);
+            if (args.Length > 2) DateForm = args[2];
             var terminals = Enum.GetValues(typeof(Model)).Cast<Model>().Select(m => new Terminal { Model = m }).ToList();
             for (int i = 0; i < 4; i++)
             {
@@ -430,7 +434,7 @@ namespace EcrTerminalStandIn
         }
 
         static string CardCode(string card) { return card == "DEBIT" ? "00" : card == "EBT" ? "11" : "01"; }
-        static string Date() { return "102" + DateTime.Now.ToString("yyMMdd"); }
+        static string Date() { return "102" + DateTime.Now.ToString(Program.DateForm); }
         static string Time() { return "103" + DateTime.Now.ToString("HHmmss"); }
     }
 }

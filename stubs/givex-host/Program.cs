@@ -6,8 +6,8 @@
 // Reply: "type FS msgId FS code FS ..."; code 0: transaction id "nnnnnnn:k", balance, expiry MMyy
 // (909: balance, points, expiry); other codes: FS message. Card balances and transactions are kept in memory.
 // Codes: 1 missing user or password; 2 card not active; 5 declined (an amount whose cents are 51);
-// 6 unknown or already voided transaction; 8 card already active (906 on an active card, the
-// processor then resends as 905); 9 insufficient funds; 30 invalid amount or message type.
+// 6 unknown or already voided transaction, or a reversal's own record; 8 card already active (906 on
+// an active card, the processor then resends as 905); 9 insufficient funds; 30 invalid amount or message type.
 // An amount whose cents are 98 is answered after 3 s (to try timeouts).
 // Start: mono givex-host.exe [port]   (default 47015; TLS with localhost.pfx beside the exe)
 using System;
@@ -122,7 +122,7 @@ namespace StandIns
                     case "907":
                     case "918":
                         string target = type == "907" ? (f.Length > 7 ? f[7] : "") : msgId;
-                        Trx original = _trx.Find(t => t.Card == card && !t.Voided && (t.Id.Split(':')[0] == target.Split(':')[0] || (type == "918" && t.MsgId == target)));
+                        Trx original = _trx.Find(t => t.Card == card && !t.Voided && t.Type != "918" && (t.Id.Split(':')[0] == target.Split(':')[0] || (type == "918" && t.MsgId == target)));
                         if (original == null)
                             return error(6, "Transaction not found");
                         change = original.Type == "901" ? original.Amount : -original.Amount;

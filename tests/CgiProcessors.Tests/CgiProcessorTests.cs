@@ -235,6 +235,9 @@ namespace CgiProcessors.Tests
             int closedPort = CgiFixture.FreePort();
             string reply = _fx.Send(p, r => { r.CardType = "CR"; r.SerialPort = closedPort.ToString(); });
             Assert.Equal("-1", T(reply, "ResponseCode"));
+            string ping = _fx.Send(p, r => { r.Action = "29"; r.SerialPort = closedPort.ToString(); });
+            Assert.Equal("-1", T(ping, "ResponseCode"));
+            Assert.Equal("The payment terminal is not responding.", T(ping, "Verbiage"));
         }
 
         [Theory]

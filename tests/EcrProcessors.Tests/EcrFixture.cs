@@ -27,11 +27,12 @@ namespace EcrProcessors.Tests
         int _messageId;
 
         /// <param name="model">0 ECR, 1 TETRA, 2 FENDAZO: the stand-in port offset.</param>
-        protected EcrFixture(string exe, int model, string keyValues)
+        /// <param name="dateForm">the form of the terminal's date (tag 102).</param>
+        protected EcrFixture(string exe, int model, string keyValues, string dateForm = "yyMMdd")
         {
             int basePort = FreePort(4);
             SerialLinePort = basePort + 3;
-            Start("ecrterminal", basePort + " " + InputTimeoutMs, basePort + model);
+            Start("ecrterminal", basePort + " " + InputTimeoutMs + " " + dateForm, basePort + model);
             TerminalPort = basePort + model;
             _port = FreePort(1);
             Start(exe, "\"" + _port + "|||||FALSE|FALSE|||0||FALSE|FALSE|3" + keyValues + "\"", _port);
@@ -94,7 +95,7 @@ namespace EcrProcessors.Tests
         }
     }
 
-    public class ElavonV1Fixture : EcrFixture { public ElavonV1Fixture() : base("ElavonV1", 0, "") { } }
+    public class ElavonV1Fixture : EcrFixture { public ElavonV1Fixture() : base("ElavonV1", 0, "", "MMddyy") { } }
     public class GLBTABV1Fixture : EcrFixture { public GLBTABV1Fixture() : base("GLBTABV1", 0, "") { } }
     public class GlobalV2Fixture : EcrFixture { public GlobalV2Fixture() : base("GlobalV2", 0, "|AllowCredit=True|AllowDebit=True") { } }
     public class IngenicoTETRAFixture : EcrFixture { public IngenicoTETRAFixture() : base("IngenicoTETRA", 1, "|useinvoicenumberfortransactions=true") { } }

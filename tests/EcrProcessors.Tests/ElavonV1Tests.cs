@@ -16,6 +16,7 @@ namespace EcrProcessors.Tests
             Assert.Equal("1250", r.ApprovedAmount);
             Assert.Equal("VISA", r.CardType);
             Assert.Matches("^[0-9]{6}$", r.AuthCode);
+            Assert.Equal(System.DateTime.Now.ToShortDateString(), r.TransDate);
         }
 
         [Fact]

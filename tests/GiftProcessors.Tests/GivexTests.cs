@@ -84,6 +84,7 @@ namespace GiftProcessors.Tests
             var reversal = Send("50", card, "4.00", r => r.VoidTransID = topUpId);
             Assert.Equal("0", reversal.ResponseCode);
             Assert.Equal("2000", reversal.CardBalance);
+            Assert.Equal("6", Send("50", card, "4.00", r => r.VoidTransID = topUpId).ResponseCode);
         }
 
         [Fact]

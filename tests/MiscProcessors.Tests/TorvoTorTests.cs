@@ -117,6 +117,7 @@ namespace MiscProcessors.Tests
             var r = _f.Send("TorvoTor", "00", "1298", q => q.TransTO = "1000");
             Assert.Equal("96", r.ResponseCode);
             Assert.Equal("Processing Error", r.Verbiage);
+            Assert.Equal("96", _f.Send("TorvoTor", "29", "0", q => q.SerialPort = MiscFixture.FreePort().ToString()).ResponseCode);
         }
     }
 }

@@ -27,6 +27,14 @@ namespace WsProcessors.Tests
         }
 
         [Fact]
+        public void EbtSale_SendsASaleOfTheAmount_InTheLaunchCurrency()
+        {
+            Assert.Equal("1500", _ws.Send("nua-noreceipt", "00", "1500", q => q.IsEBT = true).ApprovedAmount);
+            Assert.Contains("\"txn_type\":\"sale\",\"amount\":{\"transaction_amount\":{\"value\":1500,\"currency\":840}}",
+                _ws.TerminalLog().Last(l => l.Contains("NUA <- ")));
+        }
+
+        [Fact]
         public void Refund_IsApproved()
         {
             var r = _ws.Send("nua", "10", "2500");
@@ -95,8 +103,6 @@ namespace WsProcessors.Tests
         {
             // TransTO under 2 s leaves no time to read the result.
             Assert.Equal("314", _ws.Send("nua", "00", "1500", q => q.TransTO = "1500").ResponseCode);
-            // EBT sends a resource without txn_type, which the terminal refuses.
-            Assert.Equal("314", _ws.Send("nua", "00", "1500", q => q.IsEBT = true).ResponseCode);
             // Nothing listens: four connect attempts fail.
             var unreachable = _ws.Send("nua", "00", "1500", q => q.SerialPort = "1");
             Assert.Equal("314", unreachable.ResponseCode);

@@ -156,7 +156,7 @@ namespace IngenicoNUA
 
         private int GetCurrency()
         {
-            return 124;
+            return (int)Currency;
         }
 
         private string GetTxnType(IngenicoNUATransRequest.TXN_TYPES type)
@@ -797,17 +797,8 @@ namespace IngenicoNUA
 
         private void ProcessRequest_Purchase_EBT()
         {
-            try
-            {
-                IngenicoNUATransRequest ingenicoRequest = new IngenicoNUATransRequest();
-
-                ProcessRequest(_renvoliaRequest.CompType, int.Parse(_renvoliaRequest.SerialPort), ingenicoRequest);
-            }
-            catch (Exception ex)
-            {
-                _renvoliaResponse.ResponseCode = "-1";
-                _renvoliaResponse.Verbiage = ex.Message;
-            }
+            // The request has no EBT tender: the terminal reads the card and reports EBT in cust_card_type.
+            ProcessRequest_Purchase();
         }
 
         private void ProcessRequest_Refund()
@@ -841,17 +832,7 @@ namespace IngenicoNUA
 
         private void ProcessRequest_Refund_EBT()
         {
-            try
-            {
-                IngenicoNUATransRequest ingenicoRequest = new IngenicoNUATransRequest();
-
-                ProcessRequest(_renvoliaRequest.CompType, int.Parse(_renvoliaRequest.SerialPort), ingenicoRequest);
-            }
-            catch (Exception ex)
-            {
-                _renvoliaResponse.ResponseCode = "-1";
-                _renvoliaResponse.Verbiage = ex.Message;
-            }
+            ProcessRequest_Refund();
         }
 
         private void ProcessRequest_Void()
