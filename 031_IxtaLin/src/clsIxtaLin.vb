@@ -1733,7 +1733,7 @@ next_lable:
                 End If
 
                 ' Retrieve card info
-                LoyaltyCardNumber = RetrieveGiftLoyaltyCardNo("")
+                LoyaltyCardNumber = RetrieveGiftLoyaltyCardNo(CardID)
 
                 ' Get card balance info
                 LoyaltyCardBalance(Provider, LoyaltyCardNumber)
@@ -1766,12 +1766,35 @@ next_lable:
     End Sub
 
     ''' <summary>
-    ''' For  service requiring data inputs from cashier to perform Gift Card  balance inquiry
+    ''' For  service requiring data inputs from cashier to perform Loyalty Card  balance inquiry
     ''' </summary>
     ''' <param name="Provider">Optional Gift card provider code.  System will prompt for user to select if no provider is passed, if more than one provided code is enable.</param>
     ''' <param name="CardID">Optional Giftcard number.  System will prompt for data entry if no value is passed.</param>
     ''' <remarks></remarks>
     Public Sub LoyaltyCardInquiry(Optional ByVal Provider As String = "", Optional ByVal CardID As String = "") Implements IIxtaLinnterface.LoyaltyCardInquiry
+        Try
+            If Not IsIxtaLinnPostingMode() Then
+                If Provider = "" Then
+                    Provider = GetLoyaltyProvider()
+                    If IsNothing(Provider) Then Exit Sub
+                End If
+
+                ' Get card balance info
+                LoyaltyCardBalance(Provider, RetrieveGiftLoyaltyCardNo(CardID))
+                If Me.m_strTransRespCode <> "0" Then Exit Sub
+
+                If Not IsNumeric(Me.m_strCardBalance) Then m_strCardBalance = "0"
+
+                ' Balance-only dialog, as in GiftCardInquiry; nothing more is sent.
+                GetAmountToUse(CDec(Me.m_strCardBalance) / 100, 0, False, False, Me.m_strCardExpDt, True)
+            End If
+
+        Catch ex As ExceptionUserCancel
+            SetUserCancelVar()
+
+        Catch ex As Exception
+            SetExceptionResponse(ex)
+        End Try
     End Sub
 
     ' ''' <summary>
@@ -1802,7 +1825,7 @@ next_lable:
                 End If
 
                 ' Retrieve card info
-                LoyaltyCardNumber = RetrieveGiftLoyaltyCardNo("")
+                LoyaltyCardNumber = RetrieveGiftLoyaltyCardNo(CardID)
 
 
                 ' Get card balance info

@@ -74,6 +74,38 @@ Public Class IxtaLinJobsTests
         Assert.Equal("2", pos.TransRespCode)
     End Sub
 
+    ''' <summary>The requests that the service logged as received (its COMM log) while a job ran.</summary>
+    Private Shared Function ReceivedDuring(ByVal job As Action) As String()
+        Dim log As String = Path.Combine(ServiceFixture.InstallDir, "Log", "COMM_" & Date.Now.ToString("yyyy-MM-dd") & ".log")
+        Dim start As Long = If(File.Exists(log), New FileInfo(log).Length, 0)
+        job()
+        Using reader As New StreamReader(New FileStream(log, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+            reader.BaseStream.Seek(start, SeekOrigin.Begin)
+            Return reader.ReadToEnd().Split(ControlChars.Lf).Where(Function(l) l.Contains("ProcessMessage : ")).Select(Function(l) l.Substring(l.IndexOf("<TRANS>")).Trim()).ToArray()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub LoyaltyInquiryAsksTheBalanceOfTheCardGiven()
+        Dim pos As clsIxtaLin = NewPos()
+        Dim received As String() = ReceivedDuring(Sub() pos.LoyaltyCardInquiry("PTREE", "5002"))
+        Assert.Contains("<TRANS><REQUEST_TYPE>20</REQUEST_TYPE><ACTION_TYPE>20</ACTION_TYPE><PROVIDER>PTREE</PROVIDER><CARD_NO>5002</CARD_NO></TRANS>", received)
+        Assert.Equal("2", pos.TransRespCode)
+        Assert.Equal("Request not supported", pos.TransVerbiage)
+    End Sub
+
+    <Fact>
+    Public Sub LoyaltyFundSendsTheCardPassedWithoutAPrompt()
+        Using answers As New DialogAnswerer(DialogResult.Cancel)
+            Dim pos As clsIxtaLin = NewPos()
+            ' its balance 20/20 is refused, so the fund 20/00 does not follow
+            Dim received As String() = ReceivedDuring(Sub() pos.LoyaltyCardFund("1", "L1", "R1", 3001, 500, "PTREE", "5003"))
+            Assert.Contains("<TRANS><REQUEST_TYPE>20</REQUEST_TYPE><ACTION_TYPE>20</ACTION_TYPE><PROVIDER>PTREE</PROVIDER><CARD_NO>5003</CARD_NO></TRANS>", received)
+            Assert.Equal("2", pos.TransRespCode)
+            Assert.Empty(answers.Captions)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ANegativeAmountIsRefusedBeforeAnythingIsSent()
         Dim pos As clsIxtaLin = NewPos()
