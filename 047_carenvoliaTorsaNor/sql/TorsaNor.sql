@@ -27,7 +27,8 @@ GO
 IF OBJECT_ID(N'tblRegister') IS NULL
 CREATE TABLE tblRegister (
     reg_code NVARCHAR(50) NOT NULL PRIMARY KEY,
-    loc_id NVARCHAR(50) NULL
+    loc_id NVARCHAR(50) NULL,
+    isActive BIT NULL
 )
 GO
 

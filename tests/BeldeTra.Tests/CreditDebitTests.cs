@@ -110,6 +110,17 @@ namespace BeldeTra.Tests
         }
 
         [Fact]
+        public void CloseOfAllTerminalsRunsEachTerminalsCloseAndNamesItClosed()
+        {
+            Driver.CreditDebit("00", "<AMOUNT>1700</AMOUNT>");
+            Driver.CreditDebit("00", "<AMOUNT>1800</AMOUNT>");
+            Driven close = Driver.CreditDebit("51", "<TERMINAL_NO>ALL</TERMINAL_NO>");
+            Assert.Matches(@"^BATCH \d+ CLOSED, ([2-9]|\d\d+) TXN$", close.Tag("HostResponseMsg"));   // the terminal's settlement
+            Assert.Equal("0", close.Tag("TransRespCode"));
+            Assert.Equal("Closed: T1", close.Tag("TransRespMsg"));
+        }
+
+        [Fact]
         public void TipAdjustIsRefusedOutsideTheUSAAndUnknownActionsAreNotSent()
         {
             Driven tip = Driver.CreditDebit("05", "<ORIGINAL_TRANS_ID>1</ORIGINAL_TRANS_ID><TIP_AMT>200</TIP_AMT>");

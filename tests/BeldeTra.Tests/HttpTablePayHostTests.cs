@@ -143,16 +143,16 @@ namespace BeldeTra.Tests
                 // No prompts (PT_REQ_* off); the POS has one open check (3002, table 21, 18.00); cash is the only payment type.
                 foreach (string name in new[] { "PT_REQ_CASHIER", "PT_REQ_TABLE", "PT_REQ_CHECK" })
                     DBServer.ExecuteNonQuery("INSERT INTO [tblServicesExt] ([s_name], [s_value]) VALUES ('" + name + "', 'False')");
+                // The charge's own request (30/15) names its terminal: kept as given on a PATT installation.
+                DBServer.ExecuteNonQuery("INSERT INTO [tblServicesExt] ([s_name], [s_value]) VALUES ('PT_PATTTYPE', 'True')");
                 DBServer.ExecuteNonQuery("INSERT INTO [tblPaymentType] ([payment_code], [payment_desc]) VALUES ('CASH', 'Cash')");
-                PAYLinqSvc.LoadPlatforms();
+                PAYLinqSvc.LoadSettings();
                 Assert.False(GlobalParams.Platforms["GLOBALPATT"].PATTTable);
                 foreach (RestaurantPosStandIn.RestaurantPos.Check c in pos.Checks) c.Closed = c.Number != "3002";
                 TablePaySettings setup = GlobalParams.TABLEPAYSetup;
                 setup.InterfaceType = "PTREE";
                 setup.PosIP = "127.0.0.1";
                 setup.PosPort = pos.ServeTcp(0, pos.StandardIP);
-                // The charge's own request (30/15) names its terminal: kept as given on a PATT installation.
-                setup.PattType = "true";
                 GlobalParams.TABLEPAYSetup = setup;
 
                 Assert.Equal(200, Post("/RequestTransactionXML", "text/xml", "<request><clerk_id></clerk_id><table_num></table_num><ticket_num></ticket_num></request>"));
@@ -174,7 +174,7 @@ namespace BeldeTra.Tests
                 ServiceFixture.WaitFor(() => GlobalParams.TerminalInUse.Count == 0, 20000);
                 GlobalParams.TABLEPAYSetup = saved;
                 pos.Dispose();
-                DBServer.ExecuteNonQuery("DELETE FROM [tblServicesExt] WHERE [s_name] LIKE 'PT_REQ_%'");
+                DBServer.ExecuteNonQuery("DELETE FROM [tblServicesExt] WHERE [s_name] LIKE 'PT_REQ_%' OR [s_name]='PT_PATTTYPE'");
                 DBServer.ExecuteNonQuery("DELETE FROM [tblPaymentType]");
                 DBServer.ExecuteNonQuery("DELETE FROM [tblTablePurchase]");
                 DBServer.ExecuteNonQuery("UPDATE [tblResponse] SET [acked]=1 WHERE [acked]=0");

@@ -132,6 +132,24 @@ namespace BeldeTra.Tests
         }
 
         [Fact]
+        public void TransactionHistoryListsTheApprovedSalesOfTheServerAtTheRegister()
+        {
+            using (TerminalFixture terminal = new TerminalFixture())
+            {
+                DBServer.ExecuteNonQuery("UPDATE [tblTerminal] SET [port_number]=" + terminal.Terminal.Port + " WHERE [terminal_id]='T1'");
+                Driven first = Driver.CreditDebit("00", "<AMOUNT>1410</AMOUNT><CASHIER>11</CASHIER>");
+                Driven second = Driver.CreditDebit("00", "<AMOUNT>1420</AMOUNT><CASHIER>11</CASHIER>");
+                DBServer.ExecuteNonQuery("UPDATE [tblResponse] SET [acked]=1 WHERE [acked]=0");
+                Assert.Equal("0", second.Tag("TransRespCode"));
+
+                string history = Ask(Request(40, "<Server>11</Server>"));
+                Assert.Equal("0", Tag(history, "ResponseCode"));
+                Assert.Contains(first.Request.payl_trans_id, history);
+                Assert.Contains(second.Request.payl_trans_id, history);
+            }
+        }
+
+        [Fact]
         public void SuspendedPaymentsQueueClearingAndSurveysAreKept()
         {
             using (TablePayScope scope = new TablePayScope("PTREE"))

@@ -21,7 +21,7 @@ namespace BeldeTra.Tests
         {
             DBServer.ExecuteNonQuery("DELETE FROM [tblTerminal] WHERE [terminal_id]='TAXI1'");
             DBServer.ExecuteNonQuery("DELETE FROM [tblTaxiPayDriver] WHERE [driverNumber]='D100'");
-            DBServer.ExecuteNonQuery("DELETE FROM [tblRegister] WHERE [reg_code]='PLATE9'");
+            DBServer.ExecuteNonQuery("DELETE FROM [tblRegister] WHERE [reg_code] IN ('PLATE9', 'TAXI1')");
         }
 
         static string Tag(string reply, string tag)
@@ -40,7 +40,7 @@ namespace BeldeTra.Tests
         [Fact]
         public void ConfigurationUpdateReadsThePlateRegister()
         {
-            DBServer.ExecuteNonQuery("INSERT INTO tblRegister (reg_code, loc_id, reg_desc, ext_TaxiPay, integrationType) VALUES ('PLATE9', '1', 'Cab 9', 1, 1)");
+            DBServer.ExecuteNonQuery("INSERT INTO tblRegister (reg_code, loc_id, reg_desc, ext_TaxiPay, integrationType) VALUES ('PLATE9', '1', 'Cab 9', 'FLEET=9;SIGNINREQUIRED=TRUE', 1)");
             string reply = Send("<CONFIGURATIONUPDATEREQUEST><PLATEID>PLATE9</PLATEID></CONFIGURATIONUPDATEREQUEST>");
             Assert.Equal("1", Tag(reply, "RESULT"));
             Assert.Equal("1", Tag(reply, "INTEGRATIONTYPE"));
@@ -78,6 +78,21 @@ namespace BeldeTra.Tests
 
             string again = Send("<TERMINALREGISTRATIONREQUEST><ACTIVATIONCODE>ACT-77</ACTIVATIONCODE><IMEI>1</IMEI></TERMINALREGISTRATIONREQUEST>", "SN-OTHER");
             Assert.Equal("Invalid Activation Code", Tag(again, "RESULTMESSAGE"));
+        }
+
+        [Fact]
+        public void RegistrationAndConfigurationUpdateTakeDriverSignInFromThePlateSettings()
+        {
+            DBServer.ExecuteNonQuery("INSERT INTO tblTerminal (terminal_id, locationId, ethernet_ip, port_number, comm_type, term_status, isDeleted, createdOn, taxiPayActivationCode) VALUES ('TAXI1', '1', '10.0.0.9', 0, 'ETHERNET', 'ON', 0, GETDATE(), 'ACT-78')");
+            DBServer.ExecuteNonQuery("INSERT INTO tblRegister (reg_code, loc_id, reg_desc, ext_TaxiPay, integrationType) VALUES ('TAXI1', '1', 'Cab 1', 'FLEET=1;SIGNINREQUIRED=TRUE', 1)");
+            string registered = Send("<TERMINALREGISTRATIONREQUEST><ACTIVATIONCODE>ACT-78</ACTIVATIONCODE><IMEI>1</IMEI></TERMINALREGISTRATIONREQUEST>", "SN-TAXI-2");
+            Assert.Equal("True", Tag(registered, "DRIVERSIGNINREQUIRED"));
+            Assert.Equal("True", Tag(Send("<CONFIGURATIONUPDATEREQUEST><PLATEID>TAXI1</PLATEID></CONFIGURATIONUPDATEREQUEST>"), "DRIVERSIGNINREQUIRED"));
+
+            DBServer.ExecuteNonQuery("UPDATE tblRegister SET ext_TaxiPay = 'FLEET=1;SIGNINREQUIRED=FALSE' WHERE reg_code = 'TAXI1'");
+            DBServer.ExecuteNonQuery("UPDATE tblTerminal SET taxiPayActivationCode = 'ACT-79' WHERE terminal_id = 'TAXI1'");
+            Assert.Null(Tag(Send("<TERMINALREGISTRATIONREQUEST><ACTIVATIONCODE>ACT-79</ACTIVATIONCODE><IMEI>1</IMEI></TERMINALREGISTRATIONREQUEST>", "SN-TAXI-2"), "DRIVERSIGNINREQUIRED"));
+            Assert.Equal("False", Tag(Send("<CONFIGURATIONUPDATEREQUEST><PLATEID>TAXI1</PLATEID></CONFIGURATIONUPDATEREQUEST>"), "DRIVERSIGNINREQUIRED"));
         }
 
         [Fact]

@@ -6,8 +6,6 @@ using System.Diagnostics;
 using System.Globalization;
 using System.IO;
 using System.Linq;
-using System.Net.Sockets;
-using System.Text;
 using ca.renvolia.SynoRex;
 
 namespace BeldeTra
@@ -95,8 +93,9 @@ namespace BeldeTra
         }
 
         /// <summary>
-        /// Sends the close action for each active terminal to the service's own POS port, as a POS
-        /// would, and answers with the terminals whose close was approved or refused.
+        /// Runs the close action (51 or 58) of each active terminal through ProcessMsgRequest, as a
+        /// single terminal's close runs, and answers with the terminals whose close was approved or
+        /// refused; the last close's details (batch, host text, receipts) stay in the response.
         /// </summary>
         private void CloseEveryTerminal(RenvoliaPlatform platform, string action)
         {
@@ -105,19 +104,12 @@ namespace BeldeTra
             foreach (DataRow row in DBServer.RunSelectSQL("SELECT [terminal_id] FROM [tblTerminal] WHERE [isDeleted]=0").Rows)
             {
                 string terminal = Convert.ToString(row[0]);
-                string request = string.Format("<TRANS><REQUEST_TYPE>00</REQUEST_TYPE><ACTION_TYPE>{0}</ACTION_TYPE><TERMINAL_NO>{1}</TERMINAL_NO><LOCATION>{2}</LOCATION><REGISTER>{3}</REGISTER><REQ_TRANS_ID>{4}</REQ_TRANS_ID></TRANS>",
-                    action, System.Security.SecurityElement.Escape(terminal), System.Security.SecurityElement.Escape(m_Request[0].location), System.Security.SecurityElement.Escape(m_Request[0].register), m_Request[0].req_trans_id);
                 try
                 {
-                    using (TcpClient client = new TcpClient("127.0.0.1", GlobalParams.PAYLSetup.PortID))
-                    {
-                        client.ReceiveTimeout = GlobalParams.PAYLSetup.CrDbTransTimeOut;
-                        client.Client.Send(Encoding.ASCII.GetBytes(request));
-                        byte[] buffer = new byte[32767];
-                        int bytes = client.Client.Receive(buffer);
-                        string reply = Encoding.ASCII.GetString(buffer, 0, bytes);
-                        (ZenbeVia.MsgTool.GetXMLTagValue(reply, "resp_code") == "0" ? closed : failed).Add(terminal);
-                    }
+                    m_Request[0].terminal_no = terminal;
+                    m_Response[0].resp_code = ((int)RESP_CODE.SYS_ERROR).ToString();   // each close answers with its own code
+                    ProcessMsgRequest();
+                    (m_Response[0].resp_code == "0" ? closed : failed).Add(terminal);
                 }
                 catch (Exception ex)
                 {

@@ -107,7 +107,9 @@ namespace BeldeTra
             foreach (RenvoliaPlatform platform in GlobalParams.Platforms.Values)
             {
                 GlobalParams.LaunchProviderProcessor(platform);
-                if (platform.PlatformEnabled.TablePay && platform.TablePayPort > 0)
+                // Only the cgi.html terminals' processors (005, 006, 017, by the program launched) leave tablepay_port to this HTTP
+                // host; the other TablePay processors (008, 021, 025, 027, 001) are launched to listen on it themselves.
+                if (platform.PlatformEnabled.TablePay && platform.TablePayPort > 0 && new[] { "Calmevik", "SolmeTra", "GlobalCalmevikPATTZSeries" }.Contains(platform.FileName, StringComparer.OrdinalIgnoreCase))
                 {
                     TablePayWebServiceHost.Listen4TerminalReq(platform);
                 }
@@ -222,7 +224,7 @@ namespace BeldeTra
             setup.CrDbTransTimeOut = IntValue(ext, "PL_CRDB_TIMEOUT", 120000);
             setup.GiftLoyaltyTransTimeOut = IntValue(ext, "PL_GIFT_TIMEOUT", 60000);
             setup.AutoUpdateTime = TimeSpan.TryParse(Value(ext, "PL_MAINT_TIME"), out TimeSpan maintenance) ? maintenance : TimeSpan.Zero;
-            setup.Country = Value(ext, "PT_COUNTRY", "CA");
+            setup.Country = Value(ext, "PT_COUNTRY", "CAN");
             setup.LogProc = IntValue(ext, "PT_LOG_COMM", 0);
             setup.LogPtree = IntValue(ext, "PT_LOG_PTREE", 0);
             setup.logTablePay = IntValue(ext, "PT_LOG_TABLEPAY", 0);
@@ -254,6 +256,19 @@ namespace BeldeTra
             tablePay.POSCheckQueryResponsePath = Value(ext, "PT_POSITOUCH_XML_CHECKRESPONSES");
             tablePay.POSOrderRequestPath = Value(ext, "PT_POSITOUCH_XML_ORDERREQUESTS");
             tablePay.POSOrderResponsePath = Value(ext, "PT_POSITOUCH_XML_ORDERRESPONSES");
+            // PT_ + the field's name in capitals; a missing row leaves the field as it was (false, 0, null).
+            tablePay.PattType = BoolValue(ext, "PT_PATTTYPE").ToString();
+            tablePay.ExpressCheckEnabled = BoolValue(ext, "PT_EXPRESSCHECKENABLED");
+            tablePay.ExpressCheckServerLength = IntValue(ext, "PT_EXPRESSCHECKSERVERLENGTH", 0);
+            tablePay.CheckSubstitionEnabled = BoolValue(ext, "PT_CHECKSUBSTITIONENABLED");
+            tablePay.CheckSubstitionType = Value(ext, "PT_CHECKSUBSTITIONTYPE", null);
+            tablePay.CheckSubstitionServerNumber = Value(ext, "PT_CHECKSUBSTITIONSERVERNUMBER", null);
+            tablePay.POSSupportsGetReceipt = BoolValue(ext, "PT_POSSUPPORTSGETRECEIPT");
+            tablePay.POSAutoCloseCompletedChecks = BoolValue(ext, "PT_POSAUTOCLOSECOMPLETEDCHECKS");
+            tablePay.AutoCloseDeliveryOrder = BoolValue(ext, "PT_AUTOCLOSEDELIVERYORDER");
+            tablePay.POSReprintNumberOfReceipts = IntValue(ext, "PT_POSREPRINTNUMBEROFRECEIPTS", 0);
+            tablePay.POSConnect_LegacySupport = BoolValue(ext, "PT_POSCONNECT_LEGACYSUPPORT");
+            tablePay.ResponseFolder = Value(ext, "PT_RESPONSEFOLDER", null);
             GlobalParams.TABLEPAYSetup = tablePay;
 
             Dictionary<string, ServiceTransCommittmentFlags> commit = new Dictionary<string, ServiceTransCommittmentFlags>();

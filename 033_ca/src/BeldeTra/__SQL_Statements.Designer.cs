@@ -38,7 +38,7 @@ namespace BeldeTra {
             get { return ResourceManager.GetString("TAXIPAY_AUTHENTICATEDRIVER", resourceCulture); }
         }
 
-        /// <summary>Looks up a localized string similar to SELECT r.integrationType, CAST(r.ext_TaxiPay AS INT) AS driv.</summary>
+        /// <summary>Looks up a localized string similar to SELECT r.integrationType, CASE WHEN CHARINDEX(&apos;SIGNINREQUIRE.</summary>
         internal static string TAXIPAY_GETMOBILEAPPCONFIGURATION {
             get { return ResourceManager.GetString("TAXIPAY_GETMOBILEAPPCONFIGURATION", resourceCulture); }
         }

@@ -146,7 +146,7 @@ namespace BeldeTra
                 Columns.Add("reg_code", typeof(string));
                 Columns.Add("loc_id", typeof(string));
                 Columns.Add("reg_desc", typeof(string));
-                Columns.Add("ext_TaxiPay", typeof(bool));
+                Columns.Add("ext_TaxiPay", typeof(string));
             }
             public int Count { get { return Rows.Count; } }
             public tblRegisterRow this[int index] { get { return (tblRegisterRow)Rows[index]; } }
@@ -170,7 +170,7 @@ namespace BeldeTra
             public bool Isloc_idNull() { return IsNull("loc_id"); } public void Setloc_idNull() { this["loc_id"] = Convert.DBNull; }
             public string reg_desc { get { return Get<string>("reg_desc"); } set { this["reg_desc"] = value; } }
             public bool Isreg_descNull() { return IsNull("reg_desc"); } public void Setreg_descNull() { this["reg_desc"] = Convert.DBNull; }
-            public bool ext_TaxiPay { get { return Get<bool>("ext_TaxiPay"); } set { this["ext_TaxiPay"] = value; } }
+            public string ext_TaxiPay { get { return Get<string>("ext_TaxiPay"); } set { this["ext_TaxiPay"] = value; } }
             public bool Isext_TaxiPayNull() { return IsNull("ext_TaxiPay"); } public void Setext_TaxiPayNull() { this["ext_TaxiPay"] = Convert.DBNull; }
             private T Get<T>(string column)
             {
@@ -199,7 +199,7 @@ namespace BeldeTra.dtsPAYLinqSettingsTableAdapters
     }
     public partial class tblRegisterTableAdapter : TypedTableAdapter
     {
-        public tblRegisterTableAdapter() : base("tblRegister", "SELECT [reg_code], [loc_id], [reg_desc], [ext_TaxiPay] FROM [tblRegister]", new System.Collections.Generic.Dictionary<string, SqlDbType> { {"reg_code", SqlDbType.NVarChar}, {"loc_id", SqlDbType.NVarChar}, {"reg_desc", SqlDbType.NVarChar}, {"ext_TaxiPay", SqlDbType.Bit} }, new[] { "reg_code" }, "") { }
+        public tblRegisterTableAdapter() : base("tblRegister", "SELECT [reg_code], [loc_id], [reg_desc], [ext_TaxiPay] FROM [tblRegister]", new System.Collections.Generic.Dictionary<string, SqlDbType> { {"reg_code", SqlDbType.NVarChar}, {"loc_id", SqlDbType.NVarChar}, {"reg_desc", SqlDbType.NVarChar}, {"ext_TaxiPay", SqlDbType.NVarChar} }, new[] { "reg_code" }, "") { }
         public virtual int Fill(dtsPAYLinqSettings.tblRegisterDataTable dataTable) { return FillBy(dataTable, SelectSql); }
         public virtual dtsPAYLinqSettings.tblRegisterDataTable GetData() { dtsPAYLinqSettings.tblRegisterDataTable dataTable = new dtsPAYLinqSettings.tblRegisterDataTable(); FillBy(dataTable, SelectSql); return dataTable; }
         public virtual int GetLocRegByIP(dtsPAYLinqSettings.tblRegisterDataTable dataTable, string ethernet_ip) { return FillBy(dataTable, "SELECT r.reg_code, r.loc_id, r.reg_desc, r.ext_TaxiPay FROM tblRegister r JOIN tblRegisterTerminal rt ON r.reg_code = rt.reg_code JOIN tblTerminal t ON rt.terminal_id = t.terminal_id WHERE t.ethernet_ip = @ethernet_ip", "@ethernet_ip", ethernet_ip); }
