@@ -157,7 +157,7 @@ namespace ca.renvolia.paymentprocessors.Quanedor
         /// <summary>
         /// Table Pay requests have no client session, so they are processed with an empty token.
         /// </summary>
-        private static string _tablePayListener_OnProcessNativeTransaction(string data)
+        internal static string _tablePayListener_OnProcessNativeTransaction(string data)
         {
             return ProcessMessage(data, string.Empty);
         }

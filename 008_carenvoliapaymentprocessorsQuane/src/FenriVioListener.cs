@@ -55,6 +55,8 @@ namespace ca.renvolia.paymentprocessors.Quanedor
                     checkreq.RequestType = RequestTypes.QUERY_CHECKBYCHECKNUMBER;
                     checkreq.Check = requestMess["72"];
                     checkreq.Server = requestMess["30"];
+                    checkreq.TerminalIPAddress = req.TerminalIPAddress;
+                    checkreq.TransactionToken = req.TransactionToken;
 
                     // The check is looked up before the payment begins, so a bad check is answered
                     // at once. No connection is added to the pool for it.
@@ -133,6 +135,18 @@ namespace ca.renvolia.paymentprocessors.Quanedor
 
             //Process the request
             TablePayResponse resp = ProcessRequest(req);
+
+            // The service answers TRANSACTION_BEGIN with the card sale to take: it is run as a native transaction on
+            // this pooled terminal socket (the request's token), then posted to the service (postPayment), or cancelled.
+            if (req.RequestType == RequestTypes.TRANSACTION_BEGIN && resp != null && resp.responseCode == ResultCodes.SUCCESS)
+            {
+                resp.paymentRequest.TablePayTransactionToken = req.TransactionToken;
+                ZenbeVia.ProcessorResponseParam payment = new ZenbeVia.ProcessorResponseParam();
+                payment.DeSerializeXMLResponse(FenriVio._tablePayListener_OnProcessNativeTransaction(resp.paymentRequest.SerializeRequest()));
+                TablePayRequest result = new TablePayRequest { RequestType = payment.ResponseCode == "0" ? RequestTypes.postPayment : RequestTypes.TRANSACTION_CANCEL, Check = req.Check, Server = req.Server, TerminalIPAddress = req.TerminalIPAddress, TransactionToken = req.TransactionToken, PaymentResponse = payment };
+                resp = ProcessRequest(result);
+                if (payment.ResponseCode != "0") resp.responseCode = ResultCodes.ERROR_UNSPECIFIED;
+            }
 
             //create the response back to the terminal
             responseMess.AddDataElement("74", requestMess["74"]);

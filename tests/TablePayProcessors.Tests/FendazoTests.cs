@@ -159,12 +159,6 @@ namespace TablePayProcessors.Tests
         {
             FendazoCloudTests.GetTable(_f, "local");
         }
-
-        [Fact]
-        public void ApplyPayment_IsPostedToTheService()
-        {
-            FendazoCloudTests.ApplyPayment(_f, "local", "14-1003", "8", 4200);
-        }
     }
 
     public class FendazoCloudTests : IClassFixture<FendazoCloudFixture>

@@ -9,6 +9,8 @@ using System.Text;
 using System.Threading;
 using ca.renvolia.POS;
 using ca.renvolia.TablePay;
+using RequestTypes = ca.renvolia.TablePay.RequestTypes;
+using ResultCodes = ca.renvolia.TablePay.ResultCodes;
 using PayLinq.Tests;
 using Xunit;
 using ZenbeVia;
@@ -72,13 +74,13 @@ namespace TablePayProcessors.Tests
     }
 
     /// <summary>
-    /// IN-TEST STAND-IN for the service's (033) TablePay host, which is not ready yet: the TCP peer at
-    /// "tablepayhostip:tablepayhostport" that the processors' TablePayConnector sends TablePayRequest
-    /// XML to. It answers as 033's TablePayProcessor.ProcessRequest does, computed from a small table/check
-    /// list: check queries (not found, settled, not assigned to the server, else the check), table and
-    /// server queries, TRANSACTION_BEGIN (SUCCESS with the payment request), ADMIN_CLOSEBATCH (a request
-    /// with action 51 and the TablePay transaction token sent to the processor port, as 033's BatchClose
-    /// does) and postPayment (the paid amount taken off the check's balance).
+    /// In-test peer in the place of the service's (033) TablePay host, for what the service with restaurant-pos can't give
+    /// here (pay at table through the service itself: ServiceTablePayTests): the TCP peer at "tablepayhostip:tablepayhostport"
+    /// that the processors' TablePayConnector sends TablePayRequest XML to. It answers as 033's TablePayProcessor.ProcessRequest
+    /// does, computed from a small table/check list with states restaurant-pos doesn't keep: check queries (not found,
+    /// settled, not assigned to the server, else the check), table and server queries, ADMIN_CLOSEBATCH (a request with
+    /// action 51 and the TablePay transaction token sent to the processor port, as 033's BatchClose does) and postPayment
+    /// (the paid amount taken off the check's balance; 025's cloud side).
     /// </summary>
     public sealed class TablePayHostPeer : IDisposable
     {
@@ -86,8 +88,6 @@ namespace TablePayProcessors.Tests
         public readonly int Port;
         public int ProcessorPort;
         public readonly List<TablePayRequest> Requests = new List<TablePayRequest>();
-        /// <summary>Called for TRANSACTION_BEGIN after the check is found, while the terminal waits (the service's payment on that token).</summary>
-        public Func<TablePayRequest, POSCheck, ProcessorResponseParam> OnBegin;
         public readonly List<POSTable> Tables = new List<POSTable>
         {
             Table("12", "7", Check("1001", "12", "7", 2500), Check("1002", "12", "7", 1800, 1800)),
@@ -175,16 +175,6 @@ namespace TablePayProcessors.Tests
                 response.responseCode = checks.Count > 0 ? ResultCodes.SUCCESS : ResultCodes.ERROR_NOCHECKSFORSERVER;
                 foreach (var g in checks.GroupBy(c => c.tableNumber))
                     response.tables.Add(Table(g.Key, g.First().server, g.ToArray()));
-            }
-            if (request.RequestType == RequestTypes.TRANSACTION_BEGIN && response.responseCode == ResultCodes.SUCCESS)
-            {
-                response.tables.Clear();
-                response.paymentRequest.Action = "00";
-                response.paymentRequest.Amount = checks[0].balance.ToString();
-                response.paymentRequest.InvoiceNumber = checks[0].number;
-                response.paymentRequest.CashierNumber = request.Server;
-                if (OnBegin != null && OnBegin(request, checks[0]).ResponseCode != "0")
-                    response.responseCode = ResultCodes.ERROR_TRANSACTIONFAILED;
             }
             return response;
         }

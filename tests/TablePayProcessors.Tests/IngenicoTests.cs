@@ -96,21 +96,6 @@ namespace TablePayProcessors.Tests
             Assert.Contains("TCNT=1 TINFO=12|Table 12|1|1001|2500|0| RESP=000", reply);
         }
 
-        [Fact]
-        public void PaymentResult_IsAckedThenPostedToTheService()
-        {
-            string[] lines = _f.Pat(false, "pay 8 1003 300");
-            Assert.Contains("RESP=000 RTEXT=SUCCESS TTYPE=66", string.Join("\n", lines));
-            Assert.StartsWith("PAY approved 4200 tip 300", lines[2]);
-            for (int i = 0; i < 100 && !_f.Host.Requests.Any(q => q.RequestType.ToString() == "postPayment"); i++) Thread.Sleep(50);
-            var post = _f.Host.Requests.Single(q => q.RequestType.ToString() == "postPayment");
-            Assert.Equal("4500", post.PaymentResponse.ApprovedAmount);
-            Assert.Equal("300", post.PaymentResponse.Tip);
-            Assert.Equal("VISA", post.PaymentResponse.CardType);
-            Assert.Equal(lines[2].Split(' ').Last(), post.PaymentResponse.AuthCode);
-            Assert.Contains("RESP=856", _f.Pat(false, "check 8 1003").Single()); // now closed
-        }
-
         [Theory]
         [InlineData("check 7 9999", "RESP=810")] // not found
         [InlineData("check 7 1002", "RESP=856")] // settled

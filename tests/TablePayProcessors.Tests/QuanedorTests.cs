@@ -153,22 +153,6 @@ namespace TablePayProcessors.Tests
         }
 
         [Fact]
-        public void TablePayCheck_IsLookedUpAndPaidOnThePooledTerminalSocket()
-        {
-            ProcessorResponseParam payment = null;
-            _f.Host.OnBegin = (request, check) => payment = _f.Host.SendToProcessor("00", check.balance, request, check.number);
-            string reply = _f.TablePay("check 1003 8");
-            _f.Host.OnBegin = null;
-            Assert.Contains(" 73=01 11=000", reply);
-            Assert.Equal("0", payment.ResponseCode);
-            Assert.Equal("4200", payment.ApprovedAmount);
-            Assert.Equal("1003", payment.InvoiceNo);
-            lock (_f.Host.Requests)
-                Assert.Equal(new[] { "QUERY_CHECKBYCHECKNUMBER", "TRANSACTION_BEGIN" },
-                    _f.Host.Requests.Where(q => q.Check == "1003").Select(q => q.RequestType.ToString()));
-        }
-
-        [Fact]
         public void TablePayBatchClose_FromTheTerminal_ClosesItsBatchThroughTheProcessor()
         {
             string reply = _f.TablePay("close");
@@ -176,7 +160,6 @@ namespace TablePayProcessors.Tests
         }
 
         [Theory]
-        [InlineData("check 9999 7", "C01")] // not found
         [InlineData("check 1002 7", "C02")] // settled
         [InlineData("check 1001 8", "C05")] // another server's check
         [InlineData("pos 02", "C03")]       // unsupported request

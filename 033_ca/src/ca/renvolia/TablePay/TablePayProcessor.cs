@@ -1419,6 +1419,8 @@ namespace ca.renvolia.TablePay
                 r.paymentRequest.RenvoliaTransactionId = crdbRequest.PayLTransId;
                 r.paymentRequest.AllowSplit = queuedCheck.AllowSplit;
                 r.paymentRequest.IsTablePayTransaction = true;
+                // Online unless the runtime configuration is offline, as CrDbMsgProcess sends the card requests it builds.
+                r.paymentRequest.IsOnline = !PAYLinqSvc.m_RuntimeConfiguration.IsOffline;
 
                 r.responseCode = ResultCodes.SUCCESS;
 
