@@ -10,6 +10,9 @@ using BeldeTra;
 using PayLinq.Tests;
 using Xunit;
 
+// The console's reprint test (DorneMex.Tests) begins its sale here too.
+[assembly: System.Runtime.CompilerServices.InternalsVisibleTo("DorneMex.Tests")]
+
 namespace BeldeTra.Tests
 {
     /// <summary>

@@ -108,13 +108,11 @@ namespace DorneMex.Tests
         {
             using (new AtRegister("1", "1"))
             {
-                List<string> seen = Run(null, "/closebatch", "/autoclosebatch", "/reprintlasttrans");
+                List<string> seen = Run(null, "/closebatch", "/autoclosebatch");
                 Assert.StartsWith("An error occured sending Batch Close", seen[0]);
                 Assert.EndsWith("Request not supported", seen[0]);
                 Assert.Equal("Batch close failed" + Environment.NewLine + "Request not supported", seen[1]);
-                // no printer here
-                Assert.Equal("Could not print last receipt.  Please ensure last transaction is valid.", seen[2]);
-                Assert.Equal(3, seen.Count);
+                Assert.Equal(2, seen.Count);
             }
         }
 
