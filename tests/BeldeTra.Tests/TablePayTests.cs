@@ -146,6 +146,8 @@ namespace BeldeTra.Tests
                 Assert.Equal("0", Tag(history, "ResponseCode"));
                 Assert.Contains(first.Request.payl_trans_id, history);
                 Assert.Contains(second.Request.payl_trans_id, history);
+                Assert.Matches("<TOTALTRANSACTIONS>[2-9]", history);
+                Assert.DoesNotContain("TD=\"0\"", history);
             }
         }
 
