@@ -83,21 +83,21 @@ namespace BeldeTra
         /// <summary>Action 51 for terminal ALL: closes the batch of every terminal.</summary>
         private void CloseAllTerminal(RenvoliaPlatform platform)
         {
-            CloseEveryTerminal(platform, "51");
+            CloseEveryTerminal();
         }
 
         /// <summary>Action 58 for terminal ALL: the automatic close of every terminal.</summary>
         private void AutoCloseAllTerminal(RenvoliaPlatform platform)
         {
-            CloseEveryTerminal(platform, "58");
+            CloseEveryTerminal();
         }
 
         /// <summary>
-        /// Runs the close action (51 or 58) of each active terminal through ProcessMsgRequest, as a
+        /// Runs the request's close action (51 or 58) for each active terminal through ProcessMsgRequest, as a
         /// single terminal's close runs, and answers with the terminals whose close was approved or
         /// refused; the last close's details (batch, host text, receipts) stay in the response.
         /// </summary>
-        private void CloseEveryTerminal(RenvoliaPlatform platform, string action)
+        private void CloseEveryTerminal()
         {
             List<string> closed = new List<string>();
             List<string> failed = new List<string>();
