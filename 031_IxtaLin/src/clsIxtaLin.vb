@@ -1982,7 +1982,8 @@ next_lable:
                     If IsNothing(Provider) Then Exit Sub
                 End If
 
-                ' Repeats the card prompt until the number starts with 29.
+                ' Repeats the card prompt until the number starts with 29. A passed card that doesn't is
+                ' replaced by the prompt after the warning.
                 While True
                     ' Retrieve card info
 
@@ -1996,6 +1997,7 @@ next_lable:
                         Exit While
                     Else
                         MsgBox("VIP Reward Cards start with 29.  Please enter a valid VIP Reward Card number", MsgBoxStyle.OkOnly, "VIP Rewards")
+                        CardID = ""
                     End If
                 End While
 
@@ -2101,6 +2103,7 @@ next_lable:
                         Exit While
                     Else
                         MsgBox("VIP Reward Cards start with 29.  Please enter a valid VIP Reward Card number", MsgBoxStyle.OkOnly, "VIP Rewards")
+                        CardID = ""
                     End If
                 End While
 

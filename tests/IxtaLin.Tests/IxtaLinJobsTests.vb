@@ -107,6 +107,37 @@ Public Class IxtaLinJobsTests
     End Sub
 
     <Fact>
+    Public Sub VipRedeemWithAPassedCardNotStartingWith29PromptsForTheCard()
+        Dim pos As clsIxtaLin = NewPos()
+        Dim received As String() = Nothing
+        Dim captions As List(Of String) = Nothing
+        ' On a thread of its own, so that a warning repeated without end fails the test, not hangs it.
+        Dim job As New Threading.Thread(
+            Sub()
+                Using answers As New DialogAnswerer(DialogResult.OK)
+                    answers.Fill = Sub(f)
+                                       Dim cardNo As Control() = f.Controls.Find("txt_card_no", True)
+                                       If cardNo.Length > 0 Then
+                                           cardNo(0).Text = "2900555566667777"
+                                           CType(f.Controls.Find("cmd_ok", True)(0), Button).PerformClick()
+                                       End If
+                                   End Sub
+                    received = ReceivedDuring(Sub() pos.VIPCardRedeem("7", "1", "1", 7105, 500, "PTREE", "6299000011112222"))
+                    captions = answers.Captions
+                End Using
+            End Sub) With {.IsBackground = True}
+        job.Start()
+        Assert.True(job.Join(60000), "the call did not return")
+        ' the warning once, then the card prompt
+        Assert.Equal(2, captions.Count)
+        Assert.Equal("VIP Rewards", captions(0))
+        ' (no gift provider is enabled without a licence, so the balance goes with an empty one)
+        Assert.Contains("<TRANS><REQUEST_TYPE>10</REQUEST_TYPE><ACTION_TYPE>20</ACTION_TYPE><PROVIDER></PROVIDER><CARD_NO>2900555566667777</CARD_NO></TRANS>", received)
+        Assert.DoesNotContain(received, Function(r) r.Contains("6299000011112222"))
+        Assert.Equal("2", pos.TransRespCode)
+    End Sub
+
+    <Fact>
     Public Sub ANegativeAmountIsRefusedBeforeAnythingIsSent()
         Dim pos As clsIxtaLin = NewPos()
         pos.GiftCardFund("1", "L1", "R1", 2004, -500, "PTREE", "6000123412341234")
