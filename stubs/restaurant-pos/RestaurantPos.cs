@@ -82,6 +82,12 @@ namespace RestaurantPosStandIn
         /// <summary>handler answers one request per connection; session answers each request of a connection in turn.</summary>
         int ServeTcp(int port, Func<string, string> handler, Func<string, string> session)
         {
+            return Listen(port, client => { if (session != null) Session(client, session); else Exchange(client, handler); });
+        }
+
+        /// <summary>Listens on port (0: a free one) and serves each connection on the thread pool; returns the port.</summary>
+        int Listen(int port, Action<TcpClient> serve)
+        {
             TcpListener listener = new TcpListener(IPAddress.Loopback, port);
             listener.Start();
             listeners.Add(listener);
@@ -91,7 +97,7 @@ namespace RestaurantPosStandIn
                 {
                     TcpClient client;
                     try { client = listener.AcceptTcpClient(); } catch (Exception) { return; }
-                    ThreadPool.QueueUserWorkItem(_ => { if (session != null) Session(client, session); else Exchange(client, handler); });
+                    ThreadPool.QueueUserWorkItem(_ => serve(client));
                 }
             }) { IsBackground = true }.Start();
             return ((IPEndPoint)listener.LocalEndpoint).Port;
@@ -162,41 +168,29 @@ namespace RestaurantPosStandIn
         /// <summary>The Ingenico PAT interface: one length-prefixed request per connection, over TLS when certificate is set.</summary>
         public int ServePat(int port, System.Security.Cryptography.X509Certificates.X509Certificate2 certificate)
         {
-            TcpListener listener = new TcpListener(IPAddress.Loopback, port);
-            listener.Start();
-            listeners.Add(listener);
-            new Thread(() =>
+            return Listen(port, client =>
             {
-                while (!stopping)
+                using (client)
                 {
-                    TcpClient client;
-                    try { client = listener.AcceptTcpClient(); } catch (Exception) { return; }
-                    ThreadPool.QueueUserWorkItem(_ =>
+                    try
                     {
-                        using (client)
+                        Stream stream = client.GetStream();
+                        if (certificate != null)
                         {
-                            try
-                            {
-                                Stream stream = client.GetStream();
-                                if (certificate != null)
-                                {
-                                    System.Net.Security.SslStream ssl = new System.Net.Security.SslStream(stream, false, (a, b, c, d) => true);
-                                    ssl.AuthenticateAsServer(certificate, false, System.Security.Authentication.SslProtocols.Tls12 | System.Security.Authentication.SslProtocols.Tls11 | System.Security.Authentication.SslProtocols.Tls, false);
-                                    stream = ssl;
-                                }
-                                int length = int.Parse(Encoding.ASCII.GetString(ReadExactly(stream, 5)));
-                                string reply = Pat(Encoding.UTF8.GetString(ReadExactly(stream, length)));
-                                byte[] body = Encoding.UTF8.GetBytes(reply.Length.ToString().PadLeft(5, '0') + reply);
-                                stream.Write(body, 0, body.Length);
-                                stream.Flush();
-                                Thread.Sleep(200);
-                            }
-                            catch (Exception ex) { lock (Log) Log.Add("error " + ex.Message); }
+                            System.Net.Security.SslStream ssl = new System.Net.Security.SslStream(stream, false, (a, b, c, d) => true);
+                            ssl.AuthenticateAsServer(certificate, false, System.Security.Authentication.SslProtocols.Tls12 | System.Security.Authentication.SslProtocols.Tls11 | System.Security.Authentication.SslProtocols.Tls, false);
+                            stream = ssl;
                         }
-                    });
+                        int length = int.Parse(Encoding.ASCII.GetString(ReadExactly(stream, 5)));
+                        string reply = Pat(Encoding.UTF8.GetString(ReadExactly(stream, length)));
+                        byte[] body = Encoding.UTF8.GetBytes(reply.Length.ToString().PadLeft(5, '0') + reply);
+                        stream.Write(body, 0, body.Length);
+                        stream.Flush();
+                        Thread.Sleep(200);
+                    }
+                    catch (Exception ex) { lock (Log) Log.Add("error " + ex.Message); }
                 }
-            }) { IsBackground = true }.Start();
-            return ((IPEndPoint)listener.LocalEndpoint).Port;
+            });
         }
 
         static byte[] ReadExactly(Stream stream, int count)
