@@ -73,6 +73,7 @@ namespace ca.renvolia.UNIO
                 _tcpListener = new TcpListener(IPAddress.Any, _tcpListenerPort);
                 _tcpListener.Start();
                 _unioLoggerListenerThread = new Thread(TCP_ListenForLogginRequests);
+                _unioLoggerListenerThread.IsBackground = true;
                 _unioLoggerListenerThread.Start();
             }
             catch (Exception ex)
@@ -117,6 +118,9 @@ namespace ca.renvolia.UNIO
                     textToWrite = Encoding.UTF8.GetString(tcpStream.ToArray());
                 }
             }
+            catch (SocketException)
+            {
+            }
             finally
             {
                 if (textToWrite.Length > 0) { WriteLog(textToWrite); }
@@ -125,13 +129,17 @@ namespace ca.renvolia.UNIO
 
         private async void WriteLog(string text)
         {
-            string textToWrite = DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss tt  ") + text;
-            if (!textToWrite.EndsWith(Environment.NewLine)) { textToWrite += Environment.NewLine; }
-            using (FileStream fs = new FileStream(LogFilename, FileMode.Append, FileAccess.Write, FileShare.ReadWrite, 4096, useAsync: true))
+            try
             {
-                Byte[] encodedText = Encoding.Unicode.GetBytes(textToWrite);
-                await fs.WriteAsync(encodedText, 0, encodedText.Length);
-            };
+                string textToWrite = DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss tt  ") + text;
+                if (!textToWrite.EndsWith(Environment.NewLine)) { textToWrite += Environment.NewLine; }
+                using (FileStream fs = new FileStream(LogFilename, FileMode.Append, FileAccess.Write, FileShare.ReadWrite, 4096, useAsync: true))
+                {
+                    Byte[] encodedText = Encoding.Unicode.GetBytes(textToWrite);
+                    await fs.WriteAsync(encodedText, 0, encodedText.Length);
+                };
+            }
+            catch { }
         }
     }
 }
