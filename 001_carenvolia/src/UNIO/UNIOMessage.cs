@@ -2051,6 +2051,9 @@ namespace ca.renvolia.UNIO
 
                     foreach (XmlNode node in doc[__XMLROOTNODENAME].ChildNodes)
                     {
+                        if (node.Name == "FORMAT")
+                            continue;
+
                         // Paragraphs are added to those already in the list.
                         Paragraphs.Add(new Paragraph() { XML = node.OuterXml });
                     }
