@@ -1346,7 +1346,11 @@ namespace ca.renvolia.UNIO
             builder.PaymentResponse.CardType = "CASH";
             builder.PaymentResponse.HostCardType = "CASH";
             bool printCustomerReceipt = true;
-            bool.TryParse(request.FormResults.FirstOrDefault(x => x.Key.Equals("PRINTCUSTOMERRECEIPT")).Value, out printCustomerReceipt);
+            bool parsedPrintCustomerReceipt;
+            if (bool.TryParse(request.FormResults.FirstOrDefault(x => x.Key.Equals("PRINTCUSTOMERRECEIPT")).Value, out parsedPrintCustomerReceipt))
+            {
+                printCustomerReceipt = parsedPrintCustomerReceipt;
+            }
             builder.PaymentResponse.PrintReceipt = printCustomerReceipt;
 
             App_ProcessPostPayment(request, ref builder, ref response);
