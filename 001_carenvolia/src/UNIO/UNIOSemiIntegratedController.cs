@@ -31,7 +31,7 @@ namespace ca.renvolia.UNIO {
             public UNIOMessage UNIORequest;
             public UNIOMessage UNIOResponse;
             public string TerminalIp = string.Empty;
-            public bool Complete;
+            public volatile bool Complete;
         }
 
         #endregion Members
@@ -97,17 +97,21 @@ namespace ca.renvolia.UNIO {
         /// </summary>
         internal void ProcessTransactionRequest(ref ZenbeVia.ProcessorRequestParamCrDB transRequest, ref ZenbeVia.ProcessorResponseParam transResponse)
         {
+            SemiIntegratedTransaction transaction = null;
             try
             {
-                SemiIntegratedTransaction transaction = new SemiIntegratedTransaction();
+                transaction = new SemiIntegratedTransaction();
                 transaction.TransRequest = transRequest;
                 transaction.TransResponse = transResponse;
                 transaction.UNIORequest = new UNIOMessage();
                 // The pool is keyed on CompType, which also serves as the terminal address. A
                 // second request for the same terminal while one is pending throws here on the
-                // duplicate key, and the caller gets code -1. The finally block then removes the
-                // first request's entry.
-                _transactionPool.Add(transRequest.CompType, transaction);
+                // duplicate key, and the caller gets code -1. The finally block leaves the first
+                // request's entry in place.
+                lock (_transactionPool)
+                {
+                    _transactionPool.Add(transRequest.CompType, transaction);
+                }
 
                 // AppId MUST be a GUID
                 transaction.UNIORequest.AppId = __APP_ID;
@@ -161,7 +165,10 @@ namespace ca.renvolia.UNIO {
                 {
                     transResponse.ResponseCode = "-1";
                     transResponse.Verbiage = "Communication timeout with Terminal";
-                    _transactionPool.Remove(transRequest.CompType);
+                    lock (_transactionPool)
+                    {
+                        _transactionPool.Remove(transRequest.CompType);
+                    }
                     return;
                 }
 
@@ -175,25 +182,32 @@ namespace ca.renvolia.UNIO {
                 {
                     if (!waitingOnNotification)
                     {
-                        if (!_transactionPool.ContainsKey(transRequest.CompType))
+                        if (!ContainsPending(transRequest.CompType))
                         {
                             waitingOnNotification = true;
                         }
                         else
                         {
                             // This branch cannot fire inside the loop, because the loop already
-                            // stops at timeout. Reaching the limit leaves the response codes as
-                            // they were.
+                            // stops at timeout. Reaching the limit is handled after the loop.
                             if (DateTime.Now > timeout.AddSeconds(5))
                             {
                                 transResponse.ResponseCode = "-1";
                                 transResponse.Verbiage = "Communication timeout with Terminal";
-                                _transactionPool.Remove(transRequest.CompType);
+                                lock (_transactionPool)
+                                {
+                                    _transactionPool.Remove(transRequest.CompType);
+                                }
                                 break;
                             }
                         }
                     }
                     Thread.Sleep(500);
+                }
+                if (!transaction.Complete)
+                {
+                    transResponse.ResponseCode = "-1";
+                    transResponse.Verbiage = "Communication timeout with Terminal";
                 }
             }
             catch (Exception ex)
@@ -205,11 +219,15 @@ namespace ca.renvolia.UNIO {
             }
             finally
             {
-                // Removes the entry on every exit path, so a late terminal result finds no entry
-                // and is ignored.
-                if (_transactionPool.ContainsKey(transRequest.CompType))
+                // Removes this request's entry on every exit path, so a late terminal result finds
+                // no entry and is ignored.
+                lock (_transactionPool)
                 {
-                    _transactionPool.Remove(transRequest.CompType);
+                    SemiIntegratedTransaction pending;
+                    if (_transactionPool.TryGetValue(transRequest.CompType, out pending) && pending == transaction)
+                    {
+                        _transactionPool.Remove(transRequest.CompType);
+                    }
                 }
             }
         }
@@ -223,7 +241,12 @@ namespace ca.renvolia.UNIO {
             SemiIntegratedTransaction trans;
             // A result with no pending request leaves response untouched, so no RESET action is
             // set.
-            if (!_transactionPool.TryGetValue(request.TerminalIPAddress, out trans) || trans == null)
+            bool found;
+            lock (_transactionPool)
+            {
+                found = _transactionPool.TryGetValue(request.TerminalIPAddress, out trans);
+            }
+            if (!found || trans == null)
             {
                 return;
             }
@@ -353,6 +376,14 @@ namespace ca.renvolia.UNIO {
 
             // All transactions wait for this flag before they timeout after 130 seconds
             trans.Complete = true;
+        }
+
+        private bool ContainsPending(string key)
+        {
+            lock (_transactionPool)
+            {
+                return _transactionPool.ContainsKey(key);
+            }
         }
 
         #endregion Methods
