@@ -94,6 +94,7 @@ namespace ca.renvolia.paymentprocessors.Clover
                 // Converts the raw xml string to a strongly typed object
                 PayLTool.PayLLogger.WriteDebugMsg(String.Format("CLOVER: Received message for processing => {0}", Parameters));
                 m_strctReq.DeSerializeXMLRequest(Parameters);
+                m_strctResp = new ZenbeVia.ProcessorResponseParam();
                 m_strctResp.CardType = String.Empty;
 
                 // Get transaction timeout (default set already)
@@ -104,9 +105,9 @@ namespace ca.renvolia.paymentprocessors.Clover
 
                 if (!Program._unioCashierEnabled)
                 {
-                    // The auth key is stored under the IP from the previous request, because
-                    // __TERMINAL_IP is only refreshed in InitializeConnection, which runs just
-                    // below. On the first call the key is the empty string.
+                    // The terminal IP is taken from this request first, so the auth key is
+                    // stored under the terminal that InitializeConnection connects to below.
+                    __TERMINAL_IP = m_strctReq.CompType;
                     if (!String.IsNullOrWhiteSpace(m_strctReq.CustomValue.TerminalAuthKey))
                     {
                         if (!Program.__PAIRING_AUTH_KEYS.ContainsKey(__TERMINAL_IP))
@@ -408,6 +409,10 @@ namespace ca.renvolia.paymentprocessors.Clover
         {
             this.__TERMINAL_IP = m_strctReq.CompType;
 
+            if (this.__CONNECTOR != null && this.__LISTENER != null)
+            {
+                this.__CONNECTOR.RemoveCloverConnectorListener(this.__LISTENER);
+            }
             this.__CONNECTOR = this.GetConnector();
             this.__LISTENER = this.GetListener(this.__CONNECTOR);
 
