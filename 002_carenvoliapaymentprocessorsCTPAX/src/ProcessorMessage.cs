@@ -173,7 +173,7 @@ namespace ca.renvolia.paymentprocessors.CT.PAX {
 		}
 		public string OperatorID {
 			get { return this._operatorID; }
-			set { this._operatorID = (value.Trim().Length > 8 ? value.Trim().Substring(8) : value).PadLeft(8, '0'); }
+			set { this._operatorID = (value.Trim().Length > 8 ? value.Trim().Substring(0, 8) : value).PadLeft(8, '0'); }
 		}
 		public string OriginalAmount {
 			get { return this._originalAmount; }
