@@ -240,11 +240,11 @@ namespace ca.renvolia.paymentprocessors.CT.PAX
             {
                 // Only ReturnCode "00" takes the approved path. Every field copy below is guarded,
                 // because the terminal may leave fields blank. Fields that are used without a
-                // guard (amount, invoiceNumber, accountType, cardType, trxDate, trxTime) throw on
+                // guard (amount, invoiceNumber, cardType, trxDate, trxTime) throw on
                 // null and fall into the catch, which turns the whole reply into a decline.
                 if (result.ReturnCode == "00")
                 {
-                    if (!String.IsNullOrEmpty(result.accountType.Trim())) //get account 
+                    if (!String.IsNullOrWhiteSpace(result.accountType)) //get account 
                         m_strctResp.Account = ParseAccountType(result.accountType);
                     // Leading zeros are stripped, so "000001250" becomes "1250". An all-zero
                     // amount becomes an empty string, not "0".
