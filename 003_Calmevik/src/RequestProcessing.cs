@@ -26,6 +26,7 @@ namespace Calmevik
         private int intInitCommPort;
         private int intTransTOMiliSec;
         private bool bRetryReq = false;
+        private bool bCommError = false;
         /// <summary>
         /// This persists across calls on the same instance. A Credit or Debit choice made during a
         /// purchase is reused by later refunds and voids. A menu answer other than Credit or Debit
@@ -458,13 +459,11 @@ namespace Calmevik
                     {
                         PayLLogger.WriteCommMsg("empty string");
                         message = string.Empty;
-                        // The body is read in 1024-char blocks. Trim removes the '\0' padding left
-                        // in a partly filled last block, and also any whitespace at block edges.
-                        while (sr.Peek() >= 0)
+                        // The body is read in blocks of up to 1024 chars until the stream ends.
+                        int intRead;
+                        while ((intRead = sr.Read(chrSeparator, 0, chrSeparator.Length)) > 0)
                         {
-                            chrSeparator = new char[1024];
-                            sr.Read(chrSeparator, 0, chrSeparator.Length);
-                            message = message + new string(chrSeparator).Trim();
+                            message = message + new string(chrSeparator, 0, intRead);
                         }
                     }
                 }
@@ -505,6 +504,11 @@ namespace Calmevik
                         bRetryReq = true;
                     }
                 }
+                if (ex.Response != null)
+                {
+                    ex.Response.Close();
+                }
+                bCommError = true;
             }
             catch
             {
@@ -662,16 +666,17 @@ namespace Calmevik
         }
 
         /// <summary>
-        /// Fetches index.html to check the terminal answers. Because CommSendReceive absorbs
-        /// WebExceptions itself, only other exceptions make this return false.
+        /// Fetches index.html to check the terminal answers. A WebException absorbed by
+        /// CommSendReceive, or any other exception, makes this return false.
         /// </summary>
         private bool SendPingTrans()
         {
             bool bPingResult = false;
             try
             {
+                bCommError = false;
                 CommSendReceive("GET", "index.html");
-                bPingResult = true;
+                bPingResult = !bCommError;
             }
             catch
             {
@@ -964,8 +969,8 @@ namespace Calmevik
             }
         }
         /// <summary>
-        /// Only Message "Success" sets ResponseCode "0" and the choice. Any other reply leaves
-        /// ResponseCode and MenuChoice as they were before the call.
+        /// Only Message "Success" sets ResponseCode "0" and the choice. Any other reply sets
+        /// ResponseCode "-1" and clears MenuChoice.
         /// </summary>
         private void ParseMenuResponse(string strRespData)
         {
@@ -988,6 +993,12 @@ namespace Calmevik
                     {
                         m_strctResp.MenuChoice = MsgTool.GetXMLTagValue(strRespData, "UserInput", "");
                     }
+                }
+                else
+                {
+                    m_strctResp.ResponseCode = "-1";
+                    m_strctResp.Verbiage = szResultCode;
+                    m_strctResp.MenuChoice = string.Empty;
                 }
             }
             catch

@@ -329,6 +329,10 @@ namespace Calmevik
                         }
                     }
                 }
+                if (wex.Response != null)
+                {
+                    wex.Response.Close();
+                }
             }
             catch (Exception ex)
             {
@@ -474,6 +478,7 @@ namespace Calmevik
                             _retryRequest = true;
                         }
                     }
+                    wex.Response.Close();
                 }
             }
             catch
@@ -808,8 +813,8 @@ namespace Calmevik
                 {
                     throw new Exception("No valid response received");
                 }
-                // Only "Success" sets a code. Any other reply leaves _response as it was, so a
-                // menu that is not answered does not itself mark a failure.
+                // Only "Success" sets code "0" and the choice. Any other reply sets code "-1" and
+                // clears the choice.
                 if (MsgTool.GetXMLTagValue(strRespData, "Message", "") == "Success")
                 {
                     _response.ResponseCode = "0";
@@ -820,6 +825,12 @@ namespace Calmevik
                     {
                         _response.MenuChoice = MsgTool.GetXMLTagValue(strRespData, "UserInput", "");
                     }
+                }
+                else
+                {
+                    _response.ResponseCode = "-1";
+                    _response.Verbiage = MsgTool.GetXMLTagValue(strRespData, "Message", "");
+                    _response.MenuChoice = string.Empty;
                 }
             }
             catch
@@ -1260,6 +1271,7 @@ namespace Calmevik
                             _retryRequest = true;
                         }
                     }
+                    wex.Response.Close();
                 }
             }
             catch

@@ -584,6 +584,8 @@ namespace SolmeTra
                     if (DateTime.Now.Subtract(dtLastReqTime).TotalSeconds < 30)
                         bRetryReq = true;
                 }
+                if (webex.Response != null)
+                    webex.Response.Close();
             }
 			catch
 			{
@@ -666,6 +668,8 @@ namespace SolmeTra
                     if (DateTime.Now.Subtract(dtLastReqTime).TotalSeconds < 30)
                         bRetryReq = true;
                 }
+                if (webex.Response != null)
+                    webex.Response.Close();
             }
             catch
             {
@@ -728,6 +732,8 @@ namespace SolmeTra
                     if (DateTime.Now.Subtract(dtLastReqTime).TotalSeconds < 30)
                         bRetryReq = true;
                 }
+                if (webex.Response != null)
+                    webex.Response.Close();
             }
             catch
             {
@@ -999,6 +1005,12 @@ namespace SolmeTra
                     {
                         m_strctResp.MenuChoice = MsgTool.GetXMLTagValue(strRespData, "UserInput", "");
                     }
+                }
+                else
+                {
+                    m_strctResp.ResponseCode = "-1";
+                    m_strctResp.Verbiage = "Terminal request failed. Received: " + strMessage;
+                    m_strctResp.MenuChoice = string.Empty;
                 }
             }
             catch

@@ -385,6 +385,8 @@ namespace GlobalCalmevikPATTZSeries
                 if ((e.Response != null) && ((HttpWebResponse)e.Response).StatusCode == HttpStatusCode.Forbidden)
                     if (DateTime.Now.Subtract(dtLastReqTime).TotalSeconds < 30)
                         bRetryReq = true;
+                if (e.Response != null)
+                    e.Response.Close();
             }
             catch
             {
@@ -454,6 +456,8 @@ namespace GlobalCalmevikPATTZSeries
                 if ((e.Response != null) && ((HttpWebResponse)e.Response).StatusCode == HttpStatusCode.Forbidden)
                     if (DateTime.Now.Subtract(dtLastReqTime).TotalSeconds < 30)
                         bRetryReq = true;
+                if (e.Response != null)
+                    e.Response.Close();
             }
             catch
             {
@@ -513,6 +517,8 @@ namespace GlobalCalmevikPATTZSeries
                 if ((e.Response != null) && ((HttpWebResponse)e.Response).StatusCode == HttpStatusCode.Forbidden)
                     if (DateTime.Now.Subtract(dtLastReqTime).TotalSeconds < 30)
                         bRetryReq = true;
+                if (e.Response != null)
+                    e.Response.Close();
             }
             catch
             {
@@ -669,8 +675,8 @@ namespace GlobalCalmevikPATTZSeries
                     throw new Exception("No valid response received");
                 }
 
-                // Only a Message of "Success" sets a result code. Any other reply leaves the
-                // response code as it was before the call.
+                // Only a Message of "Success" sets code "0" and the choice. Any other reply sets
+                // code "-1" and clears the choice.
                 if (MsgTool.GetXMLTagValue(strRespData, "Message", "") == "Success")
                 {
                     m_strctResp.ResponseCode = "0";
@@ -679,6 +685,12 @@ namespace GlobalCalmevikPATTZSeries
                     // code falls back to the other tag when the first is empty.
                     if (m_strctResp.MenuChoice == "")
                         m_strctResp.MenuChoice = MsgTool.GetXMLTagValue(strRespData, "UserInput", "");
+                }
+                else
+                {
+                    m_strctResp.ResponseCode = "-1";
+                    m_strctResp.Verbiage = MsgTool.GetXMLTagValue(strRespData, "Message", "");
+                    m_strctResp.MenuChoice = string.Empty;
                 }
             }
             catch
