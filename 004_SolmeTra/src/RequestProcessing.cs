@@ -27,6 +27,7 @@ namespace SolmeTra
         int intInitCommPort;
         int intTransTOMiliSec;
         bool bRetryReq = false;
+        bool bCommError = false;
 
         public string ProcessMessage(string Parameters)
         {
@@ -494,6 +495,7 @@ namespace SolmeTra
             {
                 m_strctResp.ResponseCode = "-1";
                 m_strctResp.Verbiage = ex.Message;
+                bCommError = true;
 
                 // A 403 arriving within 30 s of the previous request marks the message for a
                 // single delayed retry in ProcessMessage.
@@ -503,6 +505,10 @@ namespace SolmeTra
                     {
                         bRetryReq = true;
                     }
+                }
+                if (ex.Response != null)
+                {
+                    ex.Response.Close();
                 }
             }
             catch
@@ -698,8 +704,9 @@ namespace SolmeTra
             bool bTranResult = false;
             try
             {
+                bCommError = false;
                 CommSendReceive("GET", "index.html");
-                bTranResult = true;
+                bTranResult = !bCommError;
             }
             catch
             {
@@ -1027,8 +1034,8 @@ namespace SolmeTra
                     throw new Exception("No valid response received");
                 }
 
-                // Only a "Success" message updates the response. Any other reply leaves
-                // ResponseCode and MenuChoice as they were.
+                // Only a "Success" message updates the response. Any other reply sets
+                // ResponseCode to -1 and clears MenuChoice.
                 if (MsgTool.GetXMLTagValue(strRespData, "Message", "") == "Success")
                 {
                     m_strctResp.ResponseCode = "0";
@@ -1040,6 +1047,12 @@ namespace SolmeTra
                     {
                         m_strctResp.MenuChoice = MsgTool.GetXMLTagValue(strRespData, "UserInput", "");
                     }
+                }
+                else
+                {
+                    m_strctResp.ResponseCode = "-1";
+                    m_strctResp.Verbiage = "Terminal request failed. Received: " + MsgTool.GetXMLTagValue(strRespData, "Message", "");
+                    m_strctResp.MenuChoice = string.Empty;
                 }
             }
             catch
