@@ -141,8 +141,8 @@ namespace Calmevik
 		}
 
         /// <summary>
-        /// An empty or null token disposes every session. Any other token disposes only the
-        /// matching sessions. Both paths then clear the whole list, and disposal errors are
+        /// An empty or null token disposes every session and clears the whole list. Any other
+        /// token disposes and removes only the matching sessions. Disposal errors are
         /// swallowed.
         /// </summary>
         static void RemoveClientToken(string TokenID)
@@ -170,14 +170,14 @@ namespace Calmevik
                     {
                         try
                         {
-                            for (int index = 0; index < m_oClientTokensInstance.Count; index++)
+                            for (int index = m_oClientTokensInstance.Count - 1; index >= 0; index--)
                             {
                                 if (((RequestProcessing)m_oClientTokensInstance[index]).TokenID == TokenID)
                                 {
                                     ((RequestProcessing)m_oClientTokensInstance[index]).Dispose();
+                                    m_oClientTokensInstance.RemoveAt(index);
                                 }
                             }
-                            m_oClientTokensInstance.Clear();
                         }
                         catch
                         {
