@@ -106,9 +106,12 @@ namespace SolmeTra
                     //only change the default "USA" if a value is actually present.
                     m_strCountryCode = strCountryCode;
                 }
-                // Indices 7 and 10 are read without a length check, so a launch string with fewer
-                // than 11 fields throws here and is logged by the outer catch with exit code -1.
-                SetTerminalOptions(arrArgs[7], arrArgs[10]);
+                // Indices 7 and 10 are read only when present; a launch string with fewer
+                // than 11 fields skips the terminal options.
+                if (arrArgs.Length >= 11)
+                {
+                    SetTerminalOptions(arrArgs[7], arrArgs[10]);
+                }
 
                 MsgSvr cMsgListener = new MsgSvr();
                 cMsgListener.PortToListen = intLPort;
@@ -193,20 +196,19 @@ namespace SolmeTra
                     {
                         try
                         {
-                            for (int i = 0; i < m_oClientTokensInstance.Count; i++)
+                            for (int i = m_oClientTokensInstance.Count - 1; i >= 0; i--)
                             {
                                 //EndPoint is used as token id, so the same instance is used whenever the endpoint is the same.
                                 if (((RequestProcessing)m_oClientTokensInstance[i]).TokenID == TokenID)
                                 {
                                     ((RequestProcessing)m_oClientTokensInstance[i]).Dispose();
+                                    m_oClientTokensInstance.RemoveAt(i);
                                 }
                             }
 
 
-                            // The whole list is cleared after a single-token disconnect, so
-                            // instances kept for other tokens are dropped from the list without
-                            // being disposed.
-                            m_oClientTokensInstance.Clear();
+                            // Only the instances of the disconnected token are removed; instances
+                            // kept for other tokens stay in the list.
                         }
                         catch
                         {
