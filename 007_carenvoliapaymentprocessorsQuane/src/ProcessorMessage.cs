@@ -290,15 +290,18 @@ namespace ca.renvolia.paymentprocessors.Quanedor
         }
 
         /// <summary>
-        /// Undeclared identifiers all map to the empty name, so a second one makes Dictionary.Add
-        /// throw ArgumentException.
+        /// Undeclared identifiers have no declared name, so they are keyed by their raw
+        /// identifier instead.
         /// </summary>
         private Dictionary<string, string> GetElementsByName()
         {
             var result = new Dictionary<string, string>();
 
             foreach (var element in _dataElements)
-                result.Add(DataElementTypes.GetDataElementNameByValue(element.Key), element.Value);
+            {
+                var name = DataElementTypes.GetDataElementNameByValue(element.Key);
+                result.Add(string.IsNullOrEmpty(name) ? element.Key : name, element.Value);
+            }
 
             return result;
         }

@@ -327,9 +327,7 @@ namespace ca.renvolia.paymentprocessors.Quanedor
         }
 
         /// <summary>
-        /// Ids with no matching constant all map to the empty string as their name. A second such
-        /// id makes Dictionary.Add throw ArgumentException, as would two ids that resolve to the
-        /// same name.
+        /// Ids with no matching constant have no name, so they are keyed by their raw id instead.
         /// </summary>
         Dictionary<string, string> GetElementsByName()
         {
@@ -337,7 +335,8 @@ namespace ca.renvolia.paymentprocessors.Quanedor
 
             foreach (var item in _dataElements)
             {
-                elementsByName.Add(DataElementTypes.GetDataElementNameByValue(item.Key), item.Value);
+                string name = DataElementTypes.GetDataElementNameByValue(item.Key);
+                elementsByName.Add(string.IsNullOrEmpty(name) ? item.Key : name, item.Value);
             }
 
             return elementsByName;
