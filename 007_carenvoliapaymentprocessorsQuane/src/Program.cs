@@ -160,18 +160,17 @@ namespace ca.renvolia.paymentprocessors.Quanedor
                     {
                         try
                         {
-                            for (int i = 0; i < m_oClientTokensInstance.Count; i++)
+                            for (int i = m_oClientTokensInstance.Count - 1; i >= 0; i--)
                             {
                                 if (((RequestProcessing)m_oClientTokensInstance[i]).TokenID == TokenID)
                                 {
                                     ((RequestProcessing)m_oClientTokensInstance[i]).Dispose();
+                                    m_oClientTokensInstance.RemoveAt(i);
                                 }
                             }
 
-                            // The whole list is cleared after disposing the matching entries, so
-                            // entries with other tokens are dropped from the list without being
-                            // disposed.
-                            m_oClientTokensInstance.Clear();
+                            // Only the matching entries are disposed and removed, so entries with
+                            // other tokens stay tracked.
                         }
                         catch { }
                     }
@@ -265,7 +264,7 @@ namespace ca.renvolia.paymentprocessors.Quanedor
                 // value keeps its current state.
                 var config = new ProcessorRuntimeConfigurationUpdate(configurationXml);
                 if (config.HasUseOfflineUpdate)
-                    _isOnline = ((ProcessorRuntimeConfiguration)(config)).UseOfflineMode;
+                    _isOnline = !((ProcessorRuntimeConfiguration)(config)).UseOfflineMode;
 
                 if (config.HasUseManualCardEntryModeUpdate)
                     _manualTransaction = ((ProcessorRuntimeConfiguration)(config)).UseManualCardEntryMode;
