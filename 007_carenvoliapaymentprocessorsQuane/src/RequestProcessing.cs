@@ -68,6 +68,7 @@ namespace ca.renvolia.paymentprocessors.Quanedor
                         this.m_strctResp.Verbiage = "The payment terminal is not responding";
                         return this.WriteTransResult();
                     }
+                    throw;
                 }
                 // A counter supplied by the caller replaces the shared service request number used
                 // for every message sent in this call. A non-numeric value throws and is reported
@@ -211,8 +212,7 @@ namespace ca.renvolia.paymentprocessors.Quanedor
         /// <summary>
         /// Copies reply fields into the response. A null reply means the exchange threw, and is
         /// reported as "2" / "Processing Error". When waitForTerm is true, the terminal is pinged
-        /// every 250 ms with no upper limit until it answers successfully, so this call blocks for
-        /// as long as the terminal stays busy or unreachable.
+        /// every 250 ms until it answers successfully or the transaction timeout has elapsed.
         /// </summary>
         private void ParseProcessorResponse(ProcessorMessage responseMessage, bool waitForTerm = true)
         {
@@ -225,7 +225,8 @@ namespace ca.renvolia.paymentprocessors.Quanedor
             {
                 if (waitForTerm)
                 {
-                    while (true)
+                    DateTime pingDeadline = DateTime.Now.AddMilliseconds(this.intTransTOMilliSec);
+                    while (DateTime.Now < pingDeadline)
                     {
                         try
                         {
@@ -240,11 +241,11 @@ namespace ca.renvolia.paymentprocessors.Quanedor
                         Thread.Sleep(250);
                     }
                 }
-                // The result is discarded. A value in field 82 that isn't a valid date throws,
-                // which ProcessMessage reports as "-1".
+                // The result is discarded. A value in field 82 that isn't a valid date is ignored.
                 if (!string.IsNullOrWhiteSpace(responseMessage["82"]))
                 {
-                    DateTime.Parse(responseMessage["82"]);
+                    DateTime field82Date;
+                    DateTime.TryParse(responseMessage["82"], out field82Date);
                 }
                 // For transaction types "03", "11" and "24", field 01 and field 02 are added
                 // together as integers, giving a combined approved amount. For example, "1000" +
@@ -742,6 +743,7 @@ namespace ca.renvolia.paymentprocessors.Quanedor
                 {
                     this.InitComComponent();
                 }
+                this.m_tcpClient.Client.ReceiveTimeout = this.intTransTOMilliSec;
                 this.m_tcpClient.Client.Send(buffer);
                 ProcessorMessage message2 = new ProcessorMessage();
                 bool flag = false;
