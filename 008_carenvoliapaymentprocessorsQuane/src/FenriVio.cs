@@ -214,16 +214,16 @@ namespace ca.renvolia.paymentprocessors.Quanedor
                     {
                         try
                         {
-                            for (int i = 0; i < m_oClientTokensInstance.Count; i++)
+                            for (int i = m_oClientTokensInstance.Count - 1; i >= 0; i--)
                             {
-                                // Processors whose token matches are disposed. Afterwards the
-                                // whole list is cleared in either branch.
+                                // Processors whose token matches are disposed and no longer
+                                // tracked; those of other clients are kept.
                                 if (((RequestProcessing)m_oClientTokensInstance[i]).TokenID == TokenID)
                                 {
                                     ((RequestProcessing)m_oClientTokensInstance[i]).Dispose();
+                                    m_oClientTokensInstance.RemoveAt(i);
                                 }
                             }
-                            m_oClientTokensInstance.Clear();
                         }
                         catch
                         { }
@@ -265,12 +265,12 @@ namespace ca.renvolia.paymentprocessors.Quanedor
             string strRespMsg = string.Empty;
             RequestProcessing oControl = null;
 
-            ProcessorRequestParamCrDB param = new ProcessorRequestParamCrDB();
-            // The request is parsed before any processor is created.
-            param.DeSerializeXMLRequest(MsgReq);
-
             try
             {
+                ProcessorRequestParamCrDB param = new ProcessorRequestParamCrDB();
+                // The request is parsed before any processor is created.
+                param.DeSerializeXMLRequest(MsgReq);
+
                 if (oControl == null)
                 {
                     oControl = new RequestProcessing();
@@ -321,7 +321,7 @@ namespace ca.renvolia.paymentprocessors.Quanedor
 
                 if (runtimeConfigurationUpdate.HasUseOfflineUpdate)
                 {
-                    _isOnline = runtimeConfigurationUpdate.UseOfflineMode;
+                    _isOnline = !runtimeConfigurationUpdate.UseOfflineMode;
                 }
 
                 if (runtimeConfigurationUpdate.HasUseManualCardEntryModeUpdate)
