@@ -80,6 +80,9 @@ namespace ca.renvolia.paymentprocessors.Quanedor
                             case ResultCodes.ERROR_CHECKSETTLED:
                                 responseMess.AddDataElement("11", "C02");
                                 break;
+                            default:
+                                responseMess.AddDataElement("11", "C03");
+                                break;
                         }
 
                         byte[] responseByteArray = responseMess.ToByteArray(true);
