@@ -72,7 +72,7 @@ namespace ca.renvolia.paymentprocessors.Quanedor
 				catch (SocketException ex)
 				{
 					// Only a connect timeout returns 200 at this point. Other socket errors from
-					// connecting are swallowed here, and processing continues.
+					// connecting go to the outer handler.
 					if (ex.ErrorCode == 10060        // (WSAETIMEDOUT) could not connect within timeout
 						   && ex.SocketErrorCode == SocketError.TimedOut)
 					{
@@ -80,6 +80,7 @@ namespace ca.renvolia.paymentprocessors.Quanedor
 						m_strctResp.Verbiage = "The payment terminal is not responding";
 						return WriteTransResult();
 					}
+					throw;
 				}
 
 				// A counter supplied by the caller overwrites the static request number shared by
@@ -243,7 +244,8 @@ namespace ca.renvolia.paymentprocessors.Quanedor
 
 			if (!string.IsNullOrWhiteSpace(responseMessage["82"]))
 			{
-				DateTime rd = DateTime.Parse(responseMessage["82"]);
+				DateTime rd;
+				DateTime.TryParse(responseMessage["82"], out rd);
 			}
 
 			// For tip transaction types 03, 11 and 24, the approved amount is the sale plus the
@@ -826,6 +828,7 @@ namespace ca.renvolia.paymentprocessors.Quanedor
 					MemoryStream ms = new MemoryStream();
 					byte[] rcvBuffer = new byte[SPSI_MAX_PACKET_LEN];
 					int i = 0;
+					m_tcpClient.Client.ReceiveTimeout = intTransTOMilliSec;
 					// A single read may hold only part of a reply. Reading continues while the
 					// socket reports buffered data, and stops on a zero-byte read, which means the
 					// peer closed the connection.
