@@ -150,14 +150,14 @@ namespace MirenoCrDb
                     {
                         try
                         {
-                            for (int i = 0; i < m_oClientTokensInstance.Count; i++)
+                            for (int i = m_oClientTokensInstance.Count - 1; i >= 0; i--)
                             {
                                 if (((RequestProcessing)m_oClientTokensInstance[i]).TokenID == TokenID)
                                 {
                                     ((RequestProcessing)m_oClientTokensInstance[i]).Dispose();
+                                    m_oClientTokensInstance.RemoveAt(i);
                                 }
                             }
-                            m_oClientTokensInstance.Clear();
                         }
                         catch { }
                     }
