@@ -211,6 +211,11 @@ namespace ElavonV1
             catch (Exception ex)
             {
                 PayLLogger.WriteLog(PayLLogger.LogType.ALWAYS, ex);
+                if (oReqPorcessing != null && oReqPorcessing.TokenID == "-1")
+                {
+                    m_oClientTokensInstance.Remove(oReqPorcessing);
+                    try { oReqPorcessing.Dispose(); } catch { }
+                }
                 // Any failure returns an empty string rather than a serialized response.
                 return "";
             }
