@@ -61,6 +61,7 @@ namespace ElavonV1
                         m_strctResp.Verbiage = "The payment terminal is not responding";
                         return WriteTransResult();
                     }
+                    throw;
                 }
                 switch (m_strctReq.Action)
                 {
@@ -344,7 +345,7 @@ namespace ElavonV1
             string strREcData = "";
             try
             {
-                PinPadTerminalComm.TXPackageParam objTransParam = new PinPadTerminalComm.TXPackageParam(this.MSG_STX, this.MSG_ETX, "000010", true);
+                PinPadTerminalComm.TXPackageParam objTransParam = new PinPadTerminalComm.TXPackageParam(this.MSG_STX, this.MSG_ETX, "000010", m_strctReq.CompType == "SERIAL");
                 try
                 {
                     this.m_objComm.SendData(objTransParam, 1000);
@@ -353,7 +354,7 @@ namespace ElavonV1
                 {
                 }
 
-                this.m_objComm.ReceiveFrameData(ref strREcData, MSG_STX, MSG_ETX, true, 3000, 200);
+                this.m_objComm.ReceiveFrameData(ref strREcData, MSG_STX, MSG_ETX, m_strctReq.CompType == "SERIAL", 3000, 200);
                 // The one-second pause after a good reply gives the terminal time before the next
                 // command.
                 if (strREcData != null && strREcData.Length > 2 && strREcData.Substring(0, 2) == "30")
