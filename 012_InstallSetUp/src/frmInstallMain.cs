@@ -487,7 +487,7 @@ namespace InstallSetUp
                         false);
 
                 // Only a string value equal to "1" counts as installed.
-                return (key != null && key.GetValue("Installed") != null && (string)key.GetValue("Installed") == "1");
+                return (key != null && key.GetValue("Installed") != null && (key.GetValue("Installed") as string) == "1");
             }
             finally
             {
