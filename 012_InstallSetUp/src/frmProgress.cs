@@ -28,6 +28,7 @@ namespace InstallSetUp
             // about 10 seconds.
             tmrProgressUpdate = new System.Timers.Timer(100);
             tmrProgressUpdate.Elapsed += new ElapsedEventHandler(tmrProgressUpdate_Elapsed);
+            tmrProgressUpdate.SynchronizingObject = this;
             tmrProgressUpdate.Start();
         }
 
