@@ -299,9 +299,9 @@ namespace TorvoTor
 
             foreach (var dataElement in _dataElements)
             {
-                // Two unknown keys both map to an empty name, and Dictionary.Add then throws on
-                // the duplicate.
-                dataElements.Add(ProcessorMessage.DataElementTypes.GetDataElementNameByValue(dataElement.Key), dataElement.Value);
+                // Two unknown keys both map to an empty name, and the later value then replaces
+                // the earlier one.
+                dataElements[ProcessorMessage.DataElementTypes.GetDataElementNameByValue(dataElement.Key)] = dataElement.Value;
             }
 
             return dataElements;
