@@ -132,8 +132,8 @@ namespace TorvoTor
 
         /// <summary>
         /// With an empty token, every tracked handler is disposed. Otherwise only handlers whose
-        /// TokenID matches are disposed, but the list is cleared in both cases, so non-matching
-        /// handlers are dropped without Dispose. Errors during disposal are swallowed.
+        /// TokenID matches are disposed and removed from the list, while non-matching handlers
+        /// are kept. Errors during disposal are swallowed.
         /// </summary>
         private static void RemoveClientToken(string TokenID)
         {
@@ -159,14 +159,14 @@ namespace TorvoTor
                     {
                         try
                         {
-                            for (int intLoopIndex = 0; intLoopIndex < m_oClientTokensInstance.Count; intLoopIndex++)
+                            for (int intLoopIndex = m_oClientTokensInstance.Count - 1; intLoopIndex >= 0; intLoopIndex--)
                             {
                                 if (((RequestProcessing)m_oClientTokensInstance[intLoopIndex]).TokenID == TokenID)
                                 {
                                     ((RequestProcessing)m_oClientTokensInstance[intLoopIndex]).Dispose();
+                                    m_oClientTokensInstance.RemoveAt(intLoopIndex);
                                 }
                             }
-                            m_oClientTokensInstance.Clear();
                         }
                         catch
                         {
@@ -202,10 +202,6 @@ namespace TorvoTor
         private static string ProcessMessage(string MsgReq, String ClientTokenID)
         {
             string MsgRes = string.Empty;
-
-            // The request is deserialized once here before the handler runs, and the result is
-            // discarded. An exception thrown by this call is not caught by the handler below.
-            new ProcessorRequestParamCrDB().DeSerializeXMLRequest(MsgReq);
 
             RequestProcessing oClienToken = null;
             try
@@ -257,8 +253,8 @@ namespace TorvoTor
 
                 if (configurationUpdate.HasUseOfflineUpdate)
                 {
-                    // The value of UseOfflineMode is stored directly in _isOnline.
-                    _isOnline = ((ProcessorRuntimeConfiguration)configurationUpdate).UseOfflineMode;
+                    // The inverse of UseOfflineMode is stored in _isOnline.
+                    _isOnline = !((ProcessorRuntimeConfiguration)configurationUpdate).UseOfflineMode;
                 }
 
                 if (configurationUpdate.HasUseManualCardEntryModeUpdate)
