@@ -198,7 +198,7 @@ namespace GiftCardUniversal
 
             double transDblAmount = 0.0;
 
-            if (double.TryParse(_processorRequest.Amount, out transDblAmount))
+            if (!int.TryParse(_processorRequest.Amount, out transAmount) && double.TryParse(_processorRequest.Amount, out transDblAmount))
                 giftCardRequest.Amount = Convert.ToInt32(transDblAmount * 100);
             
 
@@ -360,6 +360,12 @@ namespace GiftCardUniversal
 
             giftCardResult = Program.WebAPIClient.ProcessRequest(giftCardRequest);
 
+            if (giftCardResult.ResponseCode != 0)
+            {
+                ParseResponse(giftCardResult);
+                return;
+            }
+
             // Each history record becomes one transRec element. The amount goes from cents to
             // currency, so 1250 becomes 12.5, and IsVoided is written as 1 or 0.
             string transList = String.Concat(giftCardResult.TransactionHistory.Select(
@@ -368,7 +374,7 @@ namespace GiftCardUniversal
                          String.Format("transDtTm=\"{0}\" transVoided=\"{1}\"/>", trans.TransDate.ToString("yyyy-MM-dd HH:mm:ss zzz"), Convert.ToInt32(trans.IsVoided))
            ));
 
-            // The response code is set to 0 without checking the host response code, and the
+            // The response code is set to 0 once the host response code is zero, and the
             // history XML is returned in Verbiage.
             _processorResponse.ResponseCode = "0";
             _processorResponse.CardBalance  = giftCardResult.Balance.ToString();
