@@ -26,6 +26,8 @@ namespace GiftCardUniversal
 
 		private string _apiUrl = "https://paymentgateway.example";
 
+		private static readonly HttpClientHandler _sharedHandler = new HttpClientHandler();
+
 
 		public WebAPIClient()
 		{
@@ -232,12 +234,12 @@ namespace GiftCardUniversal
 		}
 
 		/// <summary>
-		/// A new HttpClient is built on every read of ApiClient, so each call gets fresh headers
-		/// and its own connection handling. The client is never disposed here.
+		/// A new HttpClient is built on every read of ApiClient, so each call gets fresh headers.
+		/// All clients share one handler and its connections, which the clients never dispose.
 		/// </summary>
 		private HttpClient GetApiClient()
 		{
-			HttpClient client = new HttpClient();
+			HttpClient client = new HttpClient(_sharedHandler, false);
 
 			client.DefaultRequestHeaders.Accept.Clear();
 			client.DefaultRequestHeaders.Accept.Add(new MediaTypeWithQualityHeaderValue("application/json"));
