@@ -159,15 +159,15 @@ namespace GLBTABV1
                         {
                             for (i = 0; i < m_oClientTokensInstance.Count; i++)
                             {
-                                // Only matching entries are disposed, but the Clear below empties
-                                // the whole list, so other clients lose their processor without it
-                                // being disposed.
+                                // Only matching entries are disposed and removed; other clients
+                                // keep their processor.
                                 if (((RequestProcessing)m_oClientTokensInstance[i]).TokenID == TokenID)
                                 {
                                     ((RequestProcessing)m_oClientTokensInstance[i]).Dispose();
+                                    m_oClientTokensInstance.RemoveAt(i);
+                                    i--;
                                 }
                             }
-                            m_oClientTokensInstance.Clear();
                         }
                         catch
                         {
