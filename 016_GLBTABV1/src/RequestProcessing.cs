@@ -58,7 +58,7 @@ namespace GLBTABV1
                 m_strctReq.DeSerializeXMLRequest(Parameters);
                 // The processor is reused across requests from one client, so fields set by the
                 // last reply carry over unless reset here.
-                m_strctResp.CardType = string.Empty;//tmp
+                m_strctResp = new ProcessorResponseParam();
 
                 //Get comm timeout value  
                 if(!int.TryParse(m_strctReq.TransTO, out intTransTOMiliSec))
@@ -69,15 +69,14 @@ namespace GLBTABV1
                 //Initialize Comm Component Object
                 try
                 {
-                    // Opens a new connection on every request; the previous m_objComm is replaced
-                    // without being disposed here.
+                    // Opens a new connection on every request; the previous m_objComm is disposed
+                    // before it is replaced.
                     InitComComponent();
                 }
                 catch (SocketException ex)
                 {
                     // 10060 is the Winsock connection timeout; only that case is answered at once,
-                    // any other socket error drops through and the action runs with no working
-                    // connection.
+                    // any other socket error is passed on to the outer handler.
                     if (ex.ErrorCode == 10060)
                     {
                         if (ex.SocketErrorCode == SocketError.TimedOut)
@@ -87,6 +86,7 @@ namespace GLBTABV1
                             return WriteTransResult();
                         }
                     } 
+                    throw;
                 }
                 //Process transaction Type
                 switch (m_strctReq.Action)
@@ -149,6 +149,11 @@ namespace GLBTABV1
         /// </summary>
         private void InitComComponent()
         {
+            if (m_objComm != null)
+            {
+                m_objComm.Dispose();
+                m_objComm = null;
+            }
             // CompType is either "SERIAL" or, for TCP, the host to connect to; SerialPort holds
             // the COM number or the TCP port.
             if (m_strctReq.CompType == "SERIAL")
