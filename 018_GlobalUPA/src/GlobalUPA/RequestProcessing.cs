@@ -160,10 +160,10 @@ namespace GlobalUPA
                 receipt.data.EcrId = getECRID();
                 receipt.data.data.transaction = new requestTransaction();
                 // Amount arrives in cents. For example, 1234 becomes "12.34".
-                receipt.data.data.transaction.baseAmount = (Convert.ToDecimal(m_strctReq.Amount) / 100).ToString(("0.00"));
+                receipt.data.data.transaction.baseAmount = (Convert.ToDecimal(m_strctReq.Amount) / 100).ToString(("0.00"), System.Globalization.CultureInfo.InvariantCulture);
                 if (string.IsNullOrEmpty(m_strctReq.TipAmount) == false)
                 {
-                    receipt.data.data.transaction.tipAmount = (Convert.ToDecimal(m_strctReq.TipAmount) / 100).ToString(("0.00"));
+                    receipt.data.data.transaction.tipAmount = (Convert.ToDecimal(m_strctReq.TipAmount) / 100).ToString(("0.00"), System.Globalization.CultureInfo.InvariantCulture);
                 }
 
                 // Tax handling on the terminal is turned off for every sale.
@@ -193,7 +193,7 @@ namespace GlobalUPA
 
                 receipt.data.data.transaction = new requestTransaction();
                 // Refund sends totalAmount, while sale sends baseAmount and tipAmount.
-                receipt.data.data.transaction.totalAmount = douTransAmount.ToString(("0.00"));
+                receipt.data.data.transaction.totalAmount = douTransAmount.ToString(("0.00"), System.Globalization.CultureInfo.InvariantCulture);
 
                 CommSendReceive(receipt);
             }
@@ -272,10 +272,13 @@ namespace GlobalUPA
                 endTime = DateTime.Now.AddMilliseconds(intTransTOMiliSec);
                 bool isReadyReceived = false;
 
-                // The deadline is only checked between reads. Receive blocks, so a silent terminal
-                // can hold this loop past endTime.
+                // The deadline is checked between reads, and each read first waits briefly for
+                // data, so a silent terminal cannot hold this loop past endTime.
                 while (isReadyReceived == false && DateTime.Now <= endTime)
                 {
+                    // Wait up to 50 ms for data so the deadline is rechecked while the terminal is silent.
+                    if (!m_tcpClient.Client.Poll(50000, SelectMode.SelectRead))
+                        continue;
 
                     // read all the data available on the port.... 
                     // We need a memey stream for the while loop
@@ -299,32 +302,34 @@ namespace GlobalUPA
                     }
                     while (DataSizeReceived != 0 && m_tcpClient.Client.Available > 0);
 
-                    // Bytes are decoded as UTF-7, and the frame checks below compare against the
+                    // Bytes are decoded as UTF-8, and the frame checks below compare against the
                     // same decoding, so the STX and ETX tests stay consistent with each other.
-                    response = response + Encoding.UTF7.GetString(memeyStream.ToArray());
+                    response = response + Encoding.UTF8.GetString(memeyStream.ToArray());
 
                     if (memeyStream.ToArray().Count() == 0)
                     {
                         Thread.Sleep(50);
                     }
 
-                    // Only a buffer that ends exactly in ETX is handled. If two frames arrive
-                    // together, only the JSON of the whole buffer is tried, and it fails to
-                    // deserialize and is dropped.
-                    if (response.EndsWith(Encoding.UTF7.GetString(GlobalUPAConstants.ETX)))
+                    // Every complete frame ending in ETX is handled in turn, so frames that arrive
+                    // together are split apart and a partial frame waits for the next read.
+                    string strEtx = Encoding.UTF8.GetString(GlobalUPAConstants.ETX);
+                    while (response.Contains(strEtx))
                     {
+                        string strRemainder = response.Substring(response.IndexOf(strEtx, StringComparison.Ordinal) + strEtx.Length);
+                        response = response.Substring(0, response.Length - strRemainder.Length);
                         WelbeRioLogger.WriteCommMsg(("GlobalUPA.CommSendReceive: IP Address: " + m_strctReq.CompType + ":" + m_strctReq.SerialPort + " Message received: " + response), m_intLogProc, (int)WelbeRioLogger.LOGLEVEL.LOG_PACKET);
 
                         try
                         {
                             // Strip the STX/ETX framing before decoding the message
-                            if (response.StartsWith(Encoding.UTF7.GetString(GlobalUPAConstants.STX)))
+                            if (response.StartsWith(Encoding.UTF8.GetString(GlobalUPAConstants.STX)))
                             {
-                                response = response.Substring(Encoding.UTF7.GetString(GlobalUPAConstants.STX).Length);
+                                response = response.Substring(Encoding.UTF8.GetString(GlobalUPAConstants.STX).Length);
                             }
-                            if (response.EndsWith(Encoding.UTF7.GetString(GlobalUPAConstants.ETX)))
+                            if (response.EndsWith(Encoding.UTF8.GetString(GlobalUPAConstants.ETX)))
                             {
-                                response = response.Substring(0, response.Length - Encoding.UTF7.GetString(GlobalUPAConstants.ETX).Length);
+                                response = response.Substring(0, response.Length - Encoding.UTF8.GetString(GlobalUPAConstants.ETX).Length);
                             }
 
                             parsedResponse = JsonConvert.DeserializeObject<GlobalUPAResponse>(response);
@@ -354,14 +359,14 @@ namespace GlobalUPA
                             {
                                 //We don't do anything in the case of an ACK Response.
                                 parsedResponse = null;
-                                // This clearing has the same effect as the reset after the try
+                                // This clearing is superseded by the reset after the try
                                 // block, which runs for every decoded frame.
                                 response = string.Empty;
                             }
                             else if (parsedResponse.message == "READY")
                             {
                                 isReadyReceived = true;
-                                // Leaves the read loop. READY is the only way an exchange counts
+                                // Leaves the frame loop, and the read loop then ends. READY is the only way an exchange counts
                                 // as finished; a result without READY still ends as a timeout
                                 // below.
                                 break;
@@ -371,9 +376,9 @@ namespace GlobalUPA
                         {
                             // Messages that cannot be decoded are ignored; keep waiting.
                         }
-                        // The buffer is cleared after every complete frame, whether it was handled
-                        // or not, so the next frame starts empty.
-                        response = string.Empty;
+                        // After every complete frame, whether it was handled or not, the buffer
+                        // keeps only what followed it, so the next frame starts clean.
+                        response = strRemainder;
                     }
                 }
 
@@ -421,7 +426,7 @@ namespace GlobalUPA
                     // The result of TryParseExact is ignored. On failure date stays at
                     // DateTime.MinValue, giving "01/01/0001" and "00:00".
                     DateTime.TryParseExact(response.data.data.host.respDateTime, 
-                        new string[] { "MM/dd/yy h:mm tt", "MM/dd/yy hh:mm tt" }, null, System.Globalization.DateTimeStyles.None, out date);
+                        new string[] { "MM/dd/yy h:mm tt", "MM/dd/yy hh:mm tt" }, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, out date);
                     m_strctResp.TransDate = date.ToString("dd/MM/yyyy"); ;
                     m_strctResp.TransTime = date.ToString("HH:mm");
 
@@ -440,15 +445,15 @@ namespace GlobalUPA
                     // Amounts come back in units and are returned in cents. For example, "12.34"
                     // becomes "1234".
                     if (string.IsNullOrEmpty(response.data.data.host.tipAmount) == false)
-                        m_strctResp.Tip = (Convert.ToDecimal(response.data.data.host.tipAmount) * 100).ToString("0");
+                        m_strctResp.Tip = (Convert.ToDecimal(response.data.data.host.tipAmount, System.Globalization.CultureInfo.InvariantCulture) * 100).ToString("0");
                     if (string.IsNullOrEmpty(response.data.data.host.cashbackAmount) == false)
-                        m_strctResp.CashBack = (Convert.ToDecimal(response.data.data.host.cashbackAmount) * 100).ToString("0");
+                        m_strctResp.CashBack = (Convert.ToDecimal(response.data.data.host.cashbackAmount, System.Globalization.CultureInfo.InvariantCulture) * 100).ToString("0");
                     if (string.IsNullOrEmpty(response.data.data.host.surcharge) == false)
-                        m_strctResp.Surcharge = (Convert.ToDecimal(response.data.data.host.surcharge) * 100).ToString("0");
+                        m_strctResp.Surcharge = (Convert.ToDecimal(response.data.data.host.surcharge, System.Globalization.CultureInfo.InvariantCulture) * 100).ToString("0");
                     if (string.IsNullOrEmpty(response.data.data.host.totalAmount) == false)
-                        m_strctResp.ApprovedAmount = (Convert.ToDecimal(response.data.data.host.totalAmount) * 100).ToString("0");
+                        m_strctResp.ApprovedAmount = (Convert.ToDecimal(response.data.data.host.totalAmount, System.Globalization.CultureInfo.InvariantCulture) * 100).ToString("0");
                     if (string.IsNullOrEmpty(response.data.data.host.totalAmount) == false)
-                        m_strctResp.ApprovedAmount = (Convert.ToDecimal(response.data.data.host.totalAmount) * 100).ToString("0");
+                        m_strctResp.ApprovedAmount = (Convert.ToDecimal(response.data.data.host.totalAmount, System.Globalization.CultureInfo.InvariantCulture) * 100).ToString("0");
                     if (string.IsNullOrEmpty(response.data.data.host.referenceNumber) == false)
                         m_strctResp.TermRefNo = response.data.data.host.referenceNumber;
                     if (string.IsNullOrEmpty(response.data.data.payment.invoiceNbr) == false)
