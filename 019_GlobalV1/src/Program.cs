@@ -138,7 +138,7 @@ namespace GlobalV1
 
         /// <summary>
         /// An empty or null TokenID disposes every instance. Otherwise only instances with a
-        /// matching token are disposed, but in both cases the whole list is cleared afterwards.
+        /// matching token are disposed and removed from the list.
         /// </summary>
         private static void RemoveClientToken(string TokenID)
         {
@@ -168,9 +168,10 @@ namespace GlobalV1
                                 if (((RequestProcessing)m_oClientTokensInstance[i]).TokenID == TokenID)
                                 {
                                     ((RequestProcessing)m_oClientTokensInstance[i]).Dispose();
+                                    m_oClientTokensInstance.RemoveAt(i);
+                                    i--;
                                 }
                             }
-                            m_oClientTokensInstance.Clear();
                         }
                         catch { }
                     }
