@@ -166,15 +166,15 @@ namespace GlobalV2
                     {
                         try
                         {
-                            for (int x = 0; x < m_oClientTokensInstance.Count; x++)
+                            for (int x = m_oClientTokensInstance.Count - 1; x >= 0; x--)
                             {
                                 if (((RequestProcessing)m_oClientTokensInstance[x]).TokenID == TokenID)
                                 {
                                     //--Dispose the RequestProcessing Instance (destroy class handle)
                                     ((RequestProcessing)m_oClientTokensInstance[x]).Dispose();
+                                    m_oClientTokensInstance.RemoveAt(x);
                                 }
                             }
-                            m_oClientTokensInstance.Clear();
                         }
                         catch { }
                     }
