@@ -62,6 +62,7 @@ namespace GlobalV2
                         this.m_strctResp.Verbiage = "The payment terminal is not responding";
                         return WriteTransResult();
                     }
+                    throw;
                 }
 
                 switch (this.m_strctReq.Action)
@@ -450,7 +451,7 @@ namespace GlobalV2
                             ) 
                     {
                         //Move to next transaction type export information(e.g., from Debit to Credit, Amex to Visa/MC), and receive bank transaction progress infomation in credit mode.
-                        Array.Resize(ref arrbankResponses, arrbankResponses.Length);
+                        Array.Resize(ref arrbankResponses, arrbankResponses.Length + 1);
 
                         strctTranParam = new PinPadTerminalComm.TXPackageParam(this.MSG_STX, this.MSG_ETX, "990"
                            , this.m_strctReq.CompType == "SERIAL" ? true : false); 
