@@ -232,12 +232,15 @@ namespace ca.renvolia.TablePay
                         responseText = Ingenico_PAT_ResponseCodes.StatusCodeText("601");
                         return "601";
 
-                    // Any unlisted code, including SUCCESS_ACKNOWLEDGEMENT and the 400-series
-                    // codes, returns "0" while responseText holds the text for 101. The returned
-                    // code and its text therefore differ.
+                    case ((int)ResultCodes.SUCCESS_ACKNOWLEDGEMENT):
+                        responseText = Ingenico_PAT_ResponseCodes.StatusCodeText("0");
+                        return "0"; // = ACCEPTED
+
+                    // Any other unlisted code, including the 400-series codes, returns "101"
+                    // with the matching text for 101.
                     default:
                         responseText = Ingenico_PAT_ResponseCodes.StatusCodeText("101");
-                        return "0";
+                        return "101";
                 }
             }
         }
