@@ -15,10 +15,9 @@ namespace ca.renvolia.paymentprocessors.Ingenico
       GET_DEPARTMENT_AND_TABLE = 2,
       APPLY_PAYMENT = 3,
       /// <summary>
-      /// CLOSE_TABLE shares the value 3 with APPLY_PAYMENT, so converting 3 back to this enum
-      /// cannot tell the two apart, and ToString may return either name.
+      /// CLOSE_TABLE has its own value, 4, distinct from APPLY_PAYMENT.
       /// </summary>
-      CLOSE_TABLE = 3,
+      CLOSE_TABLE = 4,
       PRINT_CHECK = 5,
       SETTLEMENT = 6,
       POLLING = 7

@@ -11,15 +11,15 @@ namespace ca.renvolia.paymentprocessors.Ingenico
         #region Enums
 
         /// <summary>
-        /// CLOSE_TABLE is pinned to 3, the value APPLY_PAYMENT also gets by counting up from 2.
-        /// PRINT_CHECK restarts at 5, so SETTLEMENT is 6 and POLLING is 7.
+        /// CLOSE_TABLE has its own value, 4, distinct from APPLY_PAYMENT (3).
+        /// PRINT_CHECK is 5, so SETTLEMENT is 6 and POLLING is 7.
         /// </summary>
         public enum MESSAGE_TYPES
         {
             GET_TABLES = 1,
             GET_DEPARTMENT_AND_TABLE,
             APPLY_PAYMENT,
-            CLOSE_TABLE = 3,
+            CLOSE_TABLE = 4,
             PRINT_CHECK = 5,
             SETTLEMENT,
             POLLING
