@@ -351,9 +351,24 @@ namespace ca.renvolia.paymentprocessors.Ingenico
             ParseMessage(MessageTools.Decode(msg));
         }
 
+        internal static string MaskPaymentInfo(string msg)
+        {
+            int start = msg.IndexOf("<PINFO>", StringComparison.OrdinalIgnoreCase);
+            while (start >= 0)
+            {
+                start += 7;
+                int end = msg.IndexOf('<', start);
+                if (end < 0)
+                    end = msg.Length;
+                msg = msg.Substring(0, start) + "***" + msg.Substring(end);
+                start = msg.IndexOf("<PINFO>", start, StringComparison.OrdinalIgnoreCase);
+            }
+            return msg;
+        }
+
         internal void ParseMessage(string msg)
         {
-            PayLLogger.WriteCommMsg("Message from Terminal: " + msg);
+            PayLLogger.WriteCommMsg("Message from Terminal: " + MaskPaymentInfo(msg));
             // Outer length prefix; it is skipped, not checked. A message shorter than four
             // characters, or a non-numeric prefix, throws here.
             int len = Convert.ToInt32(msg.Substring(0, 4));

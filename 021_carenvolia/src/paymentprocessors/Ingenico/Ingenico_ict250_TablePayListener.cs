@@ -330,7 +330,7 @@ namespace ca.renvolia.paymentprocessors.Ingenico
                 request = new IngenicoProcessorRequest(msg);
                 readableTerminalMessage = IngenicoProcessorMessageBase.MessageTools.Decode(request_copy);
 
-                PayLLogger.WriteCommMsg($"TERMINAL REQUEST => {readableTerminalMessage}");
+                PayLLogger.WriteCommMsg($"TERMINAL REQUEST => {IngenicoProcessorRequest.MaskPaymentInfo(readableTerminalMessage)}");
             }
             catch (Exception ex)
             {
