@@ -199,10 +199,8 @@ namespace ca.renvolia.paymentprocessors.Ingenico
         }
 
         /// <summary>
-        /// An empty TokenID disposes every tracked processor. Otherwise only processors with a
-        /// matching token are disposed, but in both cases the whole list is cleared afterwards. A
-        /// cast or Dispose failure stops the loop, and the inner catch swallows it, so Clear is
-        /// skipped.
+        /// An empty TokenID disposes every tracked processor and clears the list. Otherwise only
+        /// processors with a matching token are disposed and removed; other clients' stay tracked.
         /// </summary>
         private static void RemoveClientToken(string TokenID)
         {
@@ -226,15 +224,14 @@ namespace ca.renvolia.paymentprocessors.Ingenico
                     else {
                         try
                         {
-                            for (int i = 0; i < m_oClientTokensInstance.Count; i++)
+                            for (int i = m_oClientTokensInstance.Count - 1; i >= 0; i--)
                             {
                                 if (((RequestProcessing)m_oClientTokensInstance[i]).TokenID == TokenID)
                                 {
                                     ((RequestProcessing)m_oClientTokensInstance[i]).Dispose();
+                                    m_oClientTokensInstance.RemoveAt(i);
                                 }
                             }
-
-                            m_oClientTokensInstance.Clear();
                         }
                         catch { }
                     }
@@ -318,9 +315,9 @@ namespace ca.renvolia.paymentprocessors.Ingenico
                 ProcessorRuntimeConfigurationUpdate configuration =
                     new ProcessorRuntimeConfigurationUpdate(configurationXml);
 
-                // The UseOfflineMode value is stored into _isOnline as it is, with no inversion.
+                // The UseOfflineMode value is stored into _isOnline inverted.
                 if (configuration.HasUseOfflineUpdate)
-                    _isOnline = configuration.UseOfflineMode;
+                    _isOnline = !configuration.UseOfflineMode;
 
                 if (configuration.HasUseManualCardEntryModeUpdate)
                     _manualTransaction = configuration.UseManualCardEntryMode;
