@@ -368,8 +368,6 @@ namespace IngenicoNUA
                     return ResponseCodeUtils.GetValue(ResponseCodes.ProviderGenError);
                 case
                     IngenicoNUATransResponse.STATUSES.partially_approved:
-                case
-                    IngenicoNUATransResponse.STATUSES.last_message_not_available:
                     _renvoliaResponse.Verbiage = "Partial Approval";
                     return ResponseCodeUtils.GetValue(ResponseCodes.Success);
                 case
@@ -378,6 +376,7 @@ namespace IngenicoNUA
                     IngenicoNUATransResponse.STATUSES.progress:
                     _renvoliaResponse.Verbiage = "Timeout on Pinpad";
                     return ResponseCodeUtils.GetValue(ResponseCodes.TimeoutWaitingForinput);
+                case IngenicoNUATransResponse.STATUSES.last_message_not_available:
                 case IngenicoNUATransResponse.STATUSES.transaction_record_not_found:
                     _renvoliaResponse.Verbiage = "Transaction Not Found";
                     return ResponseCodeUtils.GetValue(ResponseCodes.TransactionNotCompleted);
@@ -561,6 +560,7 @@ namespace IngenicoNUA
                         // TransTO under 2000 gives a deadline that has already passed, so no
                         // message is read.
                         DateTime messageTimeout = DateTime.Now.AddMilliseconds(_transactionTimeoutInMilliseconds - 2000);
+                        cancellationToken.CancelAfter(Math.Max(0, _transactionTimeoutInMilliseconds - 2000));
 
                         while (connection.State == WebSocketState.Open
                             && !isTransactionComplete
@@ -576,7 +576,16 @@ namespace IngenicoNUA
                                 // A message longer than 1024 bytes arrives over several reads and
                                 // is joined in messageData before parsing.
                                 var responseBuffer = new byte[1024];
-                                var result = connection.ReceiveAsync(new ArraySegment<byte>(responseBuffer), cancellationToken.Token).Result;
+                                WebSocketReceiveResult result;
+                                try
+                                {
+                                    result = connection.ReceiveAsync(new ArraySegment<byte>(responseBuffer), cancellationToken.Token).Result;
+                                }
+                                catch (AggregateException) when (cancellationToken.IsCancellationRequested)
+                                {
+                                    transactionTimedOut = true;
+                                    break;
+                                }
                                 messageData.Write(responseBuffer, 0, result.Count);
 
                                 if (result.EndOfMessage)
