@@ -171,12 +171,14 @@ namespace IngenicoTETRA
                     {
                         try
                         {
-                            for (int i = 0; i < m_oClientTokensInstance.Count; i++)
+                            for (int i = m_oClientTokensInstance.Count - 1; i >= 0; i--)
                             {
                                 if (((RequestProcessing)m_oClientTokensInstance[i]).TokenID == TokenID)
+                                {
                                     ((RequestProcessing)m_oClientTokensInstance[i]).Dispose();
+                                    m_oClientTokensInstance.RemoveAt(i);
+                                }
                             }
-                            m_oClientTokensInstance.Clear();
                         }
                         catch (Exception) { }
                     }
