@@ -137,8 +137,8 @@ namespace TetraV2
             }
         }
         /// <summary>
-        /// A non-empty token disposes only matching processors, yet the whole list is cleared
-        /// afterwards, so other clients' processors drop out of tracking without being disposed.
+        /// A non-empty token disposes and removes only matching processors; other clients'
+        /// processors stay tracked.
         /// </summary>
         private static void RemoveClientToken(string tokenID)
         {
@@ -162,14 +162,14 @@ namespace TetraV2
                     {
                         try
                         {
-                            for (int index = 0; index < m_oClientTokensInstance.Count; index++)
+                            for (int index = m_oClientTokensInstance.Count - 1; index >= 0; index--)
                             {
                                 if (((RequestProcessor)m_oClientTokensInstance[index]).TokenID == tokenID)
                                 {
                                     ((RequestProcessor)m_oClientTokensInstance[index]).Dispose();
+                                    m_oClientTokensInstance.RemoveAt(index);
                                 }
                             }
-                            m_oClientTokensInstance.Clear();
                         }
                         catch { }
                     }
