@@ -89,9 +89,13 @@ namespace TetraV2
                 return false;
             }
 
-            // Enum.Parse is case-sensitive here and throws on a status not in STATUSES, so a new
-            // terminal status string raises an exception rather than returning false.
-            STATUSES status = (STATUSES)(Enum.Parse(typeof(STATUSES), this.@event.Resource.results[0].status));
+            // Enum.TryParse is case-sensitive here; a missing status or one not in STATUSES
+            // returns false.
+            STATUSES status;
+            if (!Enum.TryParse(this.@event.Resource.results[0].status, out status))
+            {
+                return false;
+            }
             switch (status)
             {
                 case STATUSES.approved:
@@ -129,8 +133,12 @@ namespace TetraV2
                 return false;
             }
 
-            // Throws on any status string outside STATUSES; only a null status is guarded.
-            STATUSES status = (STATUSES)(Enum.Parse(typeof(STATUSES), this.@event.Resource.status));
+            // Any status string outside STATUSES returns false.
+            STATUSES status;
+            if (!Enum.TryParse(this.@event.Resource.status, out status))
+            {
+                return false;
+            }
             switch (status)
             {
                 // Only these five statuses count as a terminal fault; declines, cancels and
