@@ -424,6 +424,7 @@ namespace Fendazo5000
 
                             // Each pass reads a 2-byte length and then up to that many body bytes.
                             // A single Receive can return fewer bytes than asked for.
+                            m_objComm.Client.ReceiveTimeout = Math.Max(1, (int)(dtTimeoutTime - DateTime.Now).TotalMilliseconds);
                             m_objComm.Client.Receive(lenbuffer, lenbuffer.Length, SocketFlags.None);
                             if (jsonResponseString == string.Empty)
                             {
@@ -440,6 +441,15 @@ namespace Fendazo5000
 
                             byte[] resp = new byte[nextReadLength];
                             int nObjReady = m_objComm.Client.Receive(resp, resp.Length, SocketFlags.None);
+                            while (nObjReady > 0 && nObjReady < resp.Length)
+                            {
+                                int nMore = m_objComm.Client.Receive(resp, nObjReady, resp.Length - nObjReady, SocketFlags.None);
+                                if (nMore <= 0)
+                                {
+                                    break;
+                                }
+                                nObjReady += nMore;
+                            }
 
 
                             if (nObjReady > 0)
@@ -736,9 +746,6 @@ namespace Fendazo5000
                             _renvoliaResponse.CashBack = response.Data.Payment.cashback.ToString();
                             _renvoliaResponse.ApprovedAmount = response.Data.Payment.ApprovedAmount.ToString();
                             _renvoliaResponse.Surcharge = response.Data.Payment.surcharge.ToString();
-                            // This overwrites the cashback amount set a few lines above with the
-                            // tender type.
-                            _renvoliaResponse.CashBack = response.Data.Payment.TenderType;
                             _renvoliaResponse.Tip = response.Data.Payment.tipAmount.ToString();
 
                             if (response.Data.Payment.Card != null)
