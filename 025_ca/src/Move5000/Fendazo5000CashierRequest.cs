@@ -73,7 +73,7 @@ namespace Move5000
             {
                 ((JObject)jsonMessage["data"]).Add(new JProperty("safAllowed", SAFAllowed));
             }
-            ((JObject)jsonMessage["data"]["order"]).Add(new JProperty("orderId", RequestId));
+            ((JObject)jsonMessage["data"]["order"]).Add(new JProperty("orderId", OrderId));
             ((JObject)jsonMessage["data"]["order"]).Add(new JProperty("totalAmount", TotalAmount));
             ((JObject)jsonMessage["data"]["order"]).Add(new JProperty("preTaxAmount", preTaxAmount.ToString()));
             return JsonConvert.SerializeObject(jsonMessage);
