@@ -591,7 +591,7 @@ namespace ca.renvolia.TablePay
                     foreach (XmlNode prcNode in doc[__XMLROOTNODENAME]["PaymentResponseCollection"].ChildNodes)  //assume always children
                     {
                         ProcessorResponseParam prc = new ProcessorResponseParam();
-                        prc.DeSerializeXMLResponse(prcNode.InnerXml);
+                        prc.DeSerializeXMLResponse(prcNode.OuterXml);
                         PaymentResponseCollection.Add(prc);
                     }
                 }
