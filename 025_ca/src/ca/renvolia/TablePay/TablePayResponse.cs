@@ -185,9 +185,9 @@ namespace ca.renvolia.TablePay
             if (!string.IsNullOrWhiteSpace(SourceResponseCode)) theMessage[__XMLROOTNODENAME].AppendChild(theMessage.CreateElement("SourceResponseCode")).InnerText = SourceResponseCode;
             if (!string.IsNullOrWhiteSpace(SourceResponseText)) theMessage[__XMLROOTNODENAME].AppendChild(theMessage.CreateElement("SourceResponseText")).InnerText = SourceResponseText;
             if (supportsTipOnlyPayments == true) theMessage[__XMLROOTNODENAME].AppendChild(theMessage.CreateElement("supportsTipOnlyPayments")).InnerText = supportsTipOnlyPayments.ToString();
-            // Only positive amounts are written, and the cast drops the fraction before writing.
-            // For example, 12.75 is written as "12", and the load reads back 12.
-            if (amountPaid > 0) theMessage[__XMLROOTNODENAME].AppendChild(theMessage.CreateElement("AmountPaid")).InnerText = ((int)amountPaid).ToString();
+            // Only positive amounts are written, and the fraction is kept.
+            // For example, 12.75 is written as "12.75", and the load reads back 12.75.
+            if (amountPaid > 0) theMessage[__XMLROOTNODENAME].AppendChild(theMessage.CreateElement("AmountPaid")).InnerText = amountPaid.ToString();
             if (checks.Count > 0)
             {
                 theMessage[__XMLROOTNODENAME].AppendChild(theMessage.CreateElement("Checks"));
