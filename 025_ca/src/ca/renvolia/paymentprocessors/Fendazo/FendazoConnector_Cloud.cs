@@ -61,6 +61,7 @@ namespace ca.renvolia.paymentprocessors.Fendazo
         private static Thread _requestListenerThread = null;
         private static bool _shutdown = false;
         private static System.Timers.Timer _keepAliveTimer = null;
+        private static readonly object _writeLock = new object();
 
         internal static string CloudHostAddress
         {
@@ -87,8 +88,11 @@ namespace ca.renvolia.paymentprocessors.Fendazo
                 // The echo id is recorded as a known request, but echo replies are dropped in
                 // PreprocessRequest before any token lookup.
                 _requestTokens.Add(echo.RequestId, new RequestStateToken() { RequestId = echo.RequestId });
-                _cloudSslStream.Write(GetMessageBytesWithHeader(echo.JSONData));
-                _cloudSslStream.Flush();
+                lock (_writeLock)
+                {
+                    _cloudSslStream.Write(GetMessageBytesWithHeader(echo.JSONData));
+                    _cloudSslStream.Flush();
+                }
                 
             }
             catch (Exception ex)
@@ -222,14 +226,14 @@ namespace ca.renvolia.paymentprocessors.Fendazo
 
                 // Interpret message size
                 byte[] messageHeader = new byte[2];
-                _cloudSslStream.Read(messageHeader, 0, messageHeader.Length);
+                ReadFully(messageHeader);
                 // The 2-byte length prefix is big-endian. It is reversed because BitConverter
                 // reads little-endian on Windows. For example, bytes 0x01 0x2C give 300.
                 int messageLength = BitConverter.ToInt16(messageHeader.Reverse().ToArray(), 0);
 
                 // Receive message
                 byte[] inResponseBuffer = new byte[messageLength];
-                _cloudSslStream.Read(inResponseBuffer, 0, inResponseBuffer.Length);
+                ReadFully(inResponseBuffer);
                 string inResponse = ASCIIEncoding.ASCII.GetString(inResponseBuffer);
                 CloudAuthenticationResponse authResponse = new CloudAuthenticationResponse();
                 authResponse.JSONData = inResponse;
@@ -259,6 +263,21 @@ namespace ca.renvolia.paymentprocessors.Fendazo
             messageBuilder.Insert(0, messageHeader[0]);
             messageBuilder.Insert(1, messageHeader[1]);
             return messageBuilder.ToArray();
+        }
+
+        private int ReadFully(byte[] buffer)
+        {
+            int total = 0;
+            while (total < buffer.Length)
+            {
+                int n = _cloudSslStream.Read(buffer, total, buffer.Length - total);
+                if (n <= 0)
+                {
+                    break;
+                }
+                total += n;
+            }
+            return total;
         }
 
         private void InitKeepAlive()
@@ -296,15 +315,15 @@ namespace ca.renvolia.paymentprocessors.Fendazo
                 {
                     byte[] header = new byte[2];
 
-                    _cloudSslStream.Read(header, 0, header.Length);
+                    ReadFully(header);
                     int messageSize = BitConverter.ToInt16(header.Reverse().ToArray(), 0);
 
                     // A zero-length or negative header, or a dropped socket, skips the body read.
                     if (messageSize > 0 && _cloudConnection.Connected)
                     {
                         byte[] inResponseBuffer = new byte[messageSize];
-                        int bytesRead = _cloudSslStream.Read(inResponseBuffer, 0, inResponseBuffer.Length);
-                        if (bytesRead > 0)
+                        int bytesRead = ReadFully(inResponseBuffer);
+                        if (bytesRead == inResponseBuffer.Length)
                         {
                             string newRequest = ASCIIEncoding.ASCII.GetString(inResponseBuffer);
                             PreprocessRequest(newRequest);
@@ -372,8 +391,11 @@ namespace ca.renvolia.paymentprocessors.Fendazo
                     string jsonResponse = RaiseProcessFendazoTablePayRequest(request);
                     byte[] outResponseBuffer = GetMessageBytesWithHeader(jsonResponse);
                     PayLLogger.WriteLog(PayLLogger.LogType.ERROR, "(ID: " + requestId + ") RESPONSE SENT => " + jsonResponse);
-                    _cloudSslStream.Write(outResponseBuffer);
-                    _cloudSslStream.Flush();
+                    lock (_writeLock)
+                    {
+                        _cloudSslStream.Write(outResponseBuffer);
+                        _cloudSslStream.Flush();
+                    }
                 }
                 catch (Exception ex)
                 {
