@@ -71,6 +71,7 @@ namespace ca.renvolia.paymentprocessors.Fendazo
 
         private static RequestTokens                                                        _requestTokens = new RequestTokens();
         private static bool _shutdown = false;
+        private static readonly object _writeLock = new object();
 
         #region Keep Alive
                                                                                             // KEEP THE CONNECTION ALIVE
@@ -103,8 +104,11 @@ namespace ca.renvolia.paymentprocessors.Fendazo
                     RequestId = request.RequestId
                 });
 
-                _cloudSslStream.Write(GetMessageBytesWithHeader(request.JSONData));
-                _cloudSslStream.Flush();
+                lock (_writeLock)
+                {
+                    _cloudSslStream.Write(GetMessageBytesWithHeader(request.JSONData));
+                    _cloudSslStream.Flush();
+                }
             }
             catch(Exception ex)
             {
@@ -335,7 +339,20 @@ namespace ca.renvolia.paymentprocessors.Fendazo
         
         private void ReceiveRequest(IAsyncResult result)
         {
-            int            n = _cloudSslStream.EndRead(result);
+            int            n;
+            try
+            {
+                n = _cloudSslStream.EndRead(result);
+                if (n == 1)
+                    n += _cloudSslStream.Read((byte[])result.AsyncState, 1, 1);
+            }
+            catch (Exception)
+            {
+                return;
+            }
+
+            if (n < 2)
+                return;
   
             string strData = string.Empty;
             byte[] buffer = (byte[])result.AsyncState;
@@ -417,8 +434,11 @@ namespace ca.renvolia.paymentprocessors.Fendazo
 
                 PayLTool.PayLLogger.WriteLog(PayLTool.PayLLogger.LogType.INFORMATION, $"(ID: {requestId}) RESPONSE SENT => " + jsonResponse);
 
-                _cloudSslStream.Write(messageBytes);
-                _cloudSslStream.Flush();
+                lock (_writeLock)
+                {
+                    _cloudSslStream.Write(messageBytes);
+                    _cloudSslStream.Flush();
+                }
             }
             catch (Exception ex)
             {
