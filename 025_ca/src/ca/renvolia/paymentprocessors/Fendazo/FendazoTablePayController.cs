@@ -161,7 +161,7 @@ namespace ca.renvolia.paymentprocessors.Fendazo
                                         getTableResponse.Table.MasterCheck.CheckName = !String.IsNullOrWhiteSpace(check.label) ? check.label : check.number.ToString();
                                         getTableResponse.Table.MasterCheck.Gratuity = (int)(check.tipAmount);
                                         getTableResponse.Table.MasterCheck.PreTaxAmount = (int)(check.amount - check.taxAmount);
-                                        getTableResponse.Table.MasterCheck.RemainingAmount = (int)(check.amount);
+                                        getTableResponse.Table.MasterCheck.RemainingAmount = (int)(check.balance);
                                         getTableResponse.Table.MasterCheck.TotalAmount = (int)(check.amount);
                                     }
                                 }
