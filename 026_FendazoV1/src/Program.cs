@@ -143,12 +143,12 @@ namespace FendazoV1
 
         /// <summary>
         /// Dispose the request processors of a client, or of all clients when no token is given,
-        /// and clear the list
+        /// and remove them from the list
         /// </summary>
         static void RemoveClientToken(string TokenID)
         {
-            // Once any matching processor is disposed, the whole list is cleared, including
-            // entries for other tokens.
+            // For a given token, only the processors of that token are disposed and removed from
+            // the list.
             try
             {
                 if (m_oClientTokensInstance.Count > 0)
@@ -176,9 +176,10 @@ namespace FendazoV1
                                 if (((RequestProcessing)m_oClientTokensInstance[i]).TokenID == TokenID)
                                 {
                                     ((RequestProcessing)m_oClientTokensInstance[i]).Dispose();
+                                    m_oClientTokensInstance.RemoveAt(i);
+                                    i--;
                                 }
                             }
-                            m_oClientTokensInstance.Clear();
                         }
                         catch { }
                     }
@@ -199,15 +200,14 @@ namespace FendazoV1
         /// <returns></returns>
         static string ProcessMessage(string MsgReq, string ClientTokenID)
         {
-            // This result is thrown away. If the XML is malformed, the exception is raised here,
-            // outside the try block below. It therefore reaches the listener instead of being
-            // logged.
-            new ProcessorRequestParamCrDB().DeSerializeXMLRequest(MsgReq);
             RequestProcessing oRequestProcessing = null;
             string strToken = string.Empty;
 
             try
             {
+                // This result is thrown away. If the XML is malformed, the exception is raised
+                // here and logged below.
+                new ProcessorRequestParamCrDB().DeSerializeXMLRequest(MsgReq);
                 if (oRequestProcessing == null)
                 {
                     // Each message gets a new processor, which opens its own terminal connection.
