@@ -71,8 +71,8 @@ namespace FendazoV1
                 }
                 catch (SocketException ex)
                 {
-                    // 10060 is the Winsock connection timeout. Other socket errors fall through to
-                    // the outer catch. Any exception from setup other than a timeout reaches the
+                    // 10060 is the Winsock connection timeout. Other socket errors are reported
+                    // as -1 with the error message. Any other exception from setup reaches the
                     // outer handlers.
                     if (ex.ErrorCode == 10060 && ex.SocketErrorCode == SocketError.TimedOut)
                     {
@@ -85,6 +85,10 @@ namespace FendazoV1
 
                         return WriteTransResult();
                     }
+
+                    m_strctResp.ResponseCode = "-1";
+                    m_strctResp.Verbiage = ex.Message;
+                    return WriteTransResult();
                 }
 
 
@@ -296,8 +300,8 @@ namespace FendazoV1
 
                 if (!boolGetResponse) return;
 
-                // Holds the frames of the reply. Only the last slot is written, so each new frame
-                // replaces the one before it.
+                // Holds the frames of the reply. Only the last slot is written, and a new slot is
+                // added after each non-final frame.
                 string[] resps = new string[] { "" };
                 while (true)
                 {
@@ -328,9 +332,8 @@ namespace FendazoV1
                         if (ParseFinalResponse(ref resps))
                             break;
 
-                        // Resizing to the current length changes nothing, so the next frame still
-                        // overwrites the same slot.
-                        Array.Resize(ref resps, resps.Length);
+                        // Add a slot so the next frame is kept after this one.
+                        Array.Resize(ref resps, resps.Length + 1);
 
                         TXPackage = new PinPadTerminalComm.TXPackageParam(MSG_STX, MSG_ETX, "990", m_strctReq.CompType == "SERIAL");
                         PayLLogger.WriteCommMsg($"Fendazo.CommSendReceive: IP Address: {m_strctReq.CompType}:{m_strctReq.SerialPort}" +
@@ -524,8 +527,7 @@ namespace FendazoV1
         }
 
         /// <summary>
-        /// Status 18 is not in this list, so its text from ParseError is never used through this
-        /// path.
+        /// Statuses in this list take their text from ParseError.
         /// </summary>
         bool TransStatusIsNotComplete(string strStatus)
         {
@@ -537,6 +539,7 @@ namespace FendazoV1
                     strStatus == "15" ||
                     strStatus == "16" ||
                     strStatus == "17" ||
+                    strStatus == "18" ||
                     strStatus == "19" ||
                     strStatus == "20" ||
                     strStatus == "21" ||
