@@ -378,8 +378,9 @@ namespace ca.renvolia.paymentprocessors.OMNIBridge
                 }
 
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                PayLLogger.WriteLog(PayLLogger.LogType.FILE, $"Error processing PATHWAY message: {ex.ToString()}");
             }
         }
 
