@@ -160,7 +160,7 @@ namespace ca.renvolia.paymentprocessors.OMNIBridge
                 // Get the timeout value from the ReqInfo
                 System.Xml.XmlDocument doc = new System.Xml.XmlDocument();
                 doc.LoadXml(request);
-                int.TryParse(doc["ReqInfo"]["TransTO"].InnerText, out intTransTOMilliSec);
+                if (int.TryParse(doc["ReqInfo"]["TransTO"].InnerText, out int parsedTransTO)) intTransTOMilliSec = parsedTransTO;
             }
             catch (Exception)
             {
@@ -350,7 +350,7 @@ namespace ca.renvolia.paymentprocessors.OMNIBridge
             }
 
             // Remove it from the collection if it's a timeout
-            if (DateTime.Now >= timeout)
+            if (!_responseReceived)
             {
                 PayLTool.PayLLogger.WriteCommMsg("Timed out waiting for PATHWAY terminal response");
                 m_strctResp.ResponseCode = ((int)BeldeTra.ResponseCodes.TransactionNotCompleted).ToString();
