@@ -112,6 +112,7 @@ namespace ca.renvolia.paymentprocessors.OMNIBridge
 
             int retryAttempts = 2;
             bool responseReceived = false;
+            bool requestSent = false;
 
             do
             {
@@ -125,6 +126,7 @@ namespace ca.renvolia.paymentprocessors.OMNIBridge
                         // send the request from Tablepay to the payment service
                         PayLLogger.WriteCommMsg($"Relaying request to Service => {Encoding.UTF8.GetString(request)}");
                         client.Client.Send(request);
+                        requestSent = true;
 
                         PayLLogger.WriteCommMsg("Relay complete, waiting for response");
                         MemoryStream response = new MemoryStream();
@@ -156,7 +158,7 @@ namespace ca.renvolia.paymentprocessors.OMNIBridge
                                 }
                             }
 
-                            responseReceived = Encoding.UTF8.GetString(response.ToArray()).EndsWith(tag);
+                            responseReceived = !string.IsNullOrEmpty(tag) && Encoding.UTF8.GetString(response.ToArray()).EndsWith(tag);
                         }
                         // End data recv loop
 
@@ -192,6 +194,10 @@ namespace ca.renvolia.paymentprocessors.OMNIBridge
                 catch (Exception ex)
                 {
                     retryAttempts--;
+                    if (requestSent)
+                    {
+                        retryAttempts = 0;
+                    }
                     PayLLogger.WriteCommMsg($"RelayRequest: EXCEPTION => {ex.ToString()}");
                 }
             } while (retryAttempts > 0 && !responseReceived);
