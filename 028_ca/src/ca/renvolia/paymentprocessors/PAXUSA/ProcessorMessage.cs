@@ -102,7 +102,7 @@ namespace ca.renvolia.paymentprocessors.PAXUSA
         internal const int PAX_PaymentTransType_CONVERT = 40;
         internal const int PAX_PaymentTransType_INCREMENTALAUTH = 41;
         internal const int PAX_PaymentTransType_BALANCEWITHLOCK = 42;
-        internal const int PAX_PaymentTransType_REDEMPTIONWITHUNLOCK = 53;
+        internal const int PAX_PaymentTransType_REDEMPTIONWITHUNLOCK = 43;
         internal const int PAX_PaymentTransType_REWARDS = 44;
         internal const int PAX_PaymentTransType_REENTER = 45;
         #endregion
