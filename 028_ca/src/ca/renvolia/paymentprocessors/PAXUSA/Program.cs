@@ -273,14 +273,14 @@ namespace ca.renvolia.paymentprocessors.PAXUSA
 
                     try
                     {
-                        for (int intCount = 0; intCount < m_oClientTokensInstance.Count; intCount++)
+                        for (int intCount = m_oClientTokensInstance.Count - 1; intCount >= 0; intCount--)
                         {
                             if (((RequestProcessing)m_oClientTokensInstance[intCount]).TokenID == TokenID)
                             {
                                 ((RequestProcessing)m_oClientTokensInstance[intCount]).Dispose();
+                                m_oClientTokensInstance.RemoveAt(intCount);
                             }
                         }
-                        m_oClientTokensInstance.Clear();
                     }
                     catch { }
                 }
