@@ -612,7 +612,7 @@ namespace ca.renvolia.paymentprocessors.PAXUSA
                     var parsedData = ParseExtData(response.ExtData);
 
                     // Result codes 000000, 000001 and 000002 all go down the approved path.
-                    // ParseResponseCode then marks every one of them as a partial approval.
+                    // ParseResponseCode then marks 000001 and 000002 as partial approvals.
                     if (response.ResultCode == "000000" || response.ResultCode == "000001" || response.ResultCode == "000002")
                     {
                         ParseResponseCode(response);
@@ -815,7 +815,8 @@ namespace ca.renvolia.paymentprocessors.PAXUSA
             }
             catch (Exception ex)
             {
-
+                m_strctResp.ResponseCode = "200";
+                m_strctResp.Verbiage = "Processing Error";
             }
         }
 
@@ -860,7 +861,7 @@ namespace ca.renvolia.paymentprocessors.PAXUSA
                 case "000002":
                     m_strctResp.ResponseCode = BeldeTra.ResponseCodeUtils.GetValue(BeldeTra.ResponseCodes.Success);
                     m_strctResp.RenvoliaResponseCode = BeldeTra.ResponseCodeUtils.GetValue(BeldeTra.ResponseCodes.Success);
-                    m_strctResp.IsPartialApproval = true;
+                    m_strctResp.IsPartialApproval = result.ResultCode != "000000";
                     break;
 
                 case "000100":
