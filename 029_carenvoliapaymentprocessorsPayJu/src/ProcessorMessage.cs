@@ -2,6 +2,7 @@
 
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 
 #endregion
 #region "  Project      " // Ignore formatting
@@ -475,7 +476,7 @@ namespace ca.renvolia.paymentprocessors.PayJunction
             return new List<KeyValuePair<string, string>>()
             {
                 new KeyValuePair<string, string>("terminalId", TerminalID.ToString()),
-                new KeyValuePair<string, string>("amountBase", AmountBase.ToString("0.00").ToString())
+                new KeyValuePair<string, string>("amountBase", AmountBase.ToString("0.00", CultureInfo.InvariantCulture).ToString())
             };
         }
 
@@ -488,7 +489,7 @@ namespace ca.renvolia.paymentprocessors.PayJunction
             return new List<KeyValuePair<string, string>>()
             {
                 new KeyValuePair<string, string>("terminalId", TerminalID.ToString()),
-                new KeyValuePair<string, string>("amountBase", AmountBase.ToString("0.00").ToString()),
+                new KeyValuePair<string, string>("amountBase", AmountBase.ToString("0.00", CultureInfo.InvariantCulture).ToString()),
                 new KeyValuePair<string, string>("action", PAYJUNCTION_ACTION_REFUND)
             };
         }
@@ -610,7 +611,7 @@ namespace ca.renvolia.paymentprocessors.PayJunction
         /// </summary>
         public static string GetEndPoint(string endpoint)
         {
-            return string.Format(endpoint, EndPointHostName);
+            return string.Format(endpoint, EndPointHostName, "{1}", "{2}");
         }
     }
 }

@@ -214,7 +214,7 @@ namespace ca.renvolia.paymentprocessors.PayJunction
                     m_strctResp.RenvoliaResponseCode = "0";
                     m_strctResp.ResponseCode = "0";
 
-                    m_strctResp.ApprovedAmount = (Convert.ToDouble(result.amountBase) * 100).ToString();
+                    m_strctResp.ApprovedAmount = (Convert.ToDouble(result.amountBase, CultureInfo.InvariantCulture) * 100).ToString();
 
                     if (!string.IsNullOrWhiteSpace(result.response.processor.approvalCode))
                     {
@@ -260,14 +260,14 @@ namespace ca.renvolia.paymentprocessors.PayJunction
 
                     if(!string.IsNullOrWhiteSpace(result.amountSurcharge))
                     {
-                        m_strctResp.Surcharge = (Convert.ToDouble(result.amountSurcharge) * 100).ToString();
+                        m_strctResp.Surcharge = (Convert.ToDouble(result.amountSurcharge, CultureInfo.InvariantCulture) * 100).ToString();
                     }
 
                     if (!string.IsNullOrWhiteSpace(result.amountTip))
                     {
                         // When both surcharge and tip are present, the tip amount is written last
                         // and is the one kept.
-                        m_strctResp.Surcharge = (Convert.ToDouble(result.amountTip) * 100).ToString();
+                        m_strctResp.Surcharge = (Convert.ToDouble(result.amountTip, CultureInfo.InvariantCulture) * 100).ToString();
                     }
 
                     m_strctResp.Verbiage = result.response.message;
@@ -290,7 +290,7 @@ namespace ca.renvolia.paymentprocessors.PayJunction
                     // mapped one.
                     m_strctResp.ResponseCode = result.response.code;
                    
-                    m_strctResp.ApprovedAmount = (Convert.ToDouble(result.amountBase) * 100).ToString();
+                    m_strctResp.ApprovedAmount = (Convert.ToDouble(result.amountBase, CultureInfo.InvariantCulture) * 100).ToString();
 
                     if (!string.IsNullOrWhiteSpace(result.response.processor.approvalCode))
                     {
@@ -332,12 +332,12 @@ namespace ca.renvolia.paymentprocessors.PayJunction
 
                     if (!string.IsNullOrWhiteSpace(result.amountSurcharge))
                     {
-                        m_strctResp.Surcharge = (Convert.ToDouble(result.amountSurcharge) * 100).ToString();
+                        m_strctResp.Surcharge = (Convert.ToDouble(result.amountSurcharge, CultureInfo.InvariantCulture) * 100).ToString();
                     }
 
                     if (!string.IsNullOrWhiteSpace(result.amountTip))
                     {
-                        m_strctResp.Surcharge = (Convert.ToDouble(result.amountTip) * 100).ToString();
+                        m_strctResp.Surcharge = (Convert.ToDouble(result.amountTip, CultureInfo.InvariantCulture) * 100).ToString();
                     }
                     m_strctResp.Verbiage = result.response.message;
 
