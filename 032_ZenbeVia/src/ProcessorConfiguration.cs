@@ -684,6 +684,14 @@ namespace ZenbeVia
                     CloseBatchForTerminalId.ToString();
             }
 
+            if (HasCloseBatchForAllTerminals)
+            {
+                xmlDoc[__XMLROOTNODENAME].Attributes.Append(xmlDoc.CreateAttribute(
+                                                              __PARAMETER_CLOSEBATCHFORALLTERMINALS));
+                xmlDoc[__XMLROOTNODENAME].Attributes[__PARAMETER_CLOSEBATCHFORALLTERMINALS].Value =
+                    HasCloseBatchForAllTerminals.ToString();
+            }
+
             if (HasGetConfiguration)
             {
                 xmlDoc[__XMLROOTNODENAME].Attributes.Append(xmlDoc.CreateAttribute(__PARAMETER_GETCONFIGURATION));
@@ -698,7 +706,7 @@ namespace ZenbeVia
                     GetTerminalIds.ToString();
             }
 
-            if (HasGetLastReceipt)
+            if (HasGetLastReceipt || HasLastReceiptForRegisterId)
             {
                 xmlDoc[__XMLROOTNODENAME].Attributes.Append(xmlDoc.CreateAttribute(
                     __PARAMETER_LASTRECEIPTFORREGISTERID));
@@ -748,6 +756,35 @@ namespace ZenbeVia
                                                               __PARAMETER_REFUNDAUTHORIZATIONCODE));
                 xmlDoc[__XMLROOTNODENAME].Attributes[__PARAMETER_REFUNDAUTHORIZATIONCODE].Value =
                     RefundAuthorizationCode;
+            }
+
+            if (HasGetLastRenvoliaTransaction)
+            {
+                xmlDoc[__XMLROOTNODENAME].Attributes.Append(xmlDoc.CreateAttribute(
+                                                              __PARAMETER_GETLASTRENVOLIATRANSACTION));
+                xmlDoc[__XMLROOTNODENAME].Attributes[__PARAMETER_GETLASTRENVOLIATRANSACTION].Value =
+                    HasGetLastRenvoliaTransaction.ToString();
+            }
+
+            if (HasGetLastTerminalTransaction)
+            {
+                xmlDoc[__XMLROOTNODENAME].Attributes.Append(xmlDoc.CreateAttribute(
+                                                              __PARAMETER_GETLASTTERMINALTRANSACTION));
+                xmlDoc[__XMLROOTNODENAME].Attributes[__PARAMETER_GETLASTTERMINALTRANSACTION].Value =
+                    HasGetLastTerminalTransaction.ToString();
+            }
+
+            // LocationId and RegisterId have no Has flag and are written whenever non-blank.
+            if (string.IsNullOrWhiteSpace(LocationId) == false)
+            {
+                xmlDoc[__XMLROOTNODENAME].Attributes.Append(xmlDoc.CreateAttribute(__PARAMETER_LOCATIONID));
+                xmlDoc[__XMLROOTNODENAME].Attributes[__PARAMETER_LOCATIONID].Value = LocationId;
+            }
+
+            if (string.IsNullOrWhiteSpace(RegisterId) == false)
+            {
+                xmlDoc[__XMLROOTNODENAME].Attributes.Append(xmlDoc.CreateAttribute(__PARAMETER_REGISTERID));
+                xmlDoc[__XMLROOTNODENAME].Attributes[__PARAMETER_REGISTERID].Value = RegisterId;
             }
 
             // TerminalId has no Has flag and is written whenever it is non-blank, whichever
@@ -832,6 +869,13 @@ namespace ZenbeVia
                 {
                     SetCloseBatchForTerminalId(
                         xmlDoc[__XMLROOTNODENAME].Attributes[__PARAMETER_CLOSEBATCHFORTERMINALID].Value);
+                }
+
+                if (xmlDoc[__XMLROOTNODENAME].Attributes[__PARAMETER_CLOSEBATCHFORALLTERMINALS] != null)
+                {
+                    HasCloseBatchForAllTerminals =
+                        Convert.ToBoolean(
+                            xmlDoc[__XMLROOTNODENAME].Attributes[__PARAMETER_CLOSEBATCHFORALLTERMINALS].Value);
                 }
 
                 if (xmlDoc[__XMLROOTNODENAME].Attributes[__PARAMETER_GETCONFIGURATION] != null)
