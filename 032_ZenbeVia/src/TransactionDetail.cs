@@ -119,6 +119,7 @@ namespace ZenbeVia
             }
             catch
             {
+                throw;
             }
         }
     }
