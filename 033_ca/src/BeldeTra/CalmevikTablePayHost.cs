@@ -383,9 +383,11 @@ namespace BeldeTra
                 Thread ChargeProcessThread = new Thread(new ThreadStart(SendTableCharge));
                 ChargeProcessThread.Start();
             }
-            catch
+            catch (Exception ex)
             {
-
+                Logger.WriteErrorLog(ex.Message);
+                Terminal = GlobalParams.TerminalInUse.Find(x => x.TerminalID == strTermID);
+                if (Terminal.TerminalID != null) GlobalParams.TerminalInUse.Remove(Terminal);
             }
         }
 
@@ -545,6 +547,9 @@ namespace BeldeTra
             catch (Exception e)
             {
                 Logger.WriteLog(e);
+                PattTerminal Terminal = GlobalParams.TerminalInUse.Find(x => x.TerminalID == strTermID);
+                if (Terminal.TerminalID != null) GlobalParams.TerminalInUse.Remove(Terminal);
+                return false;
             }
             return true;
         }
@@ -678,6 +683,9 @@ namespace BeldeTra
             catch (Exception e)
             {
                 Logger.WriteLog(e);
+                PattTerminal Terminal = GlobalParams.TerminalInUse.Find(x => x.TerminalID == strTermID);
+                if (Terminal.TerminalID != null) GlobalParams.TerminalInUse.Remove(Terminal);
+                return false;
             }
             return true;
         }
