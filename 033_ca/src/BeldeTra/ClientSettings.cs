@@ -145,7 +145,7 @@ namespace BeldeTra
           }
           else if ( oDT[0].comm_type == "DYNAMIC")
           {
-            if (!String.IsNullOrEmpty(oDT[0].ethernet_ip))
+            if (!oDT[0].Isethernet_ipNull() && !String.IsNullOrEmpty(oDT[0].ethernet_ip))
             {
               StructTerm.TermIP = oDT[0].ethernet_ip;
               StructTerm.DeviceCommType = MiscCommProp.PinPadCommType.PP_TYPE_ETHERNET;
