@@ -683,11 +683,10 @@ namespace BeldeTra
                     }
                     else if (tblResp.Rows.Count >= 1)
                     {
-                        // The id is placed in the filter without quotes, so it is matched as a
-                        // number. A non-numeric id such as "NA" makes Select throw, and that
-                        // exception is not caught here. When the current link is among the matches
-                        // it is kept. Otherwise the first match replaces it.
-                        if (tblResp.Select("payl_trans_id = " + m_Request[0].trans_id_to_void).Length == 0) // search unsuccessfull, use new key
+                        // The id is placed in the filter as a quoted string literal, so a
+                        // non-numeric id such as "NA" simply finds no match. When the current link
+                        // is among the matches it is kept. Otherwise the first match replaces it.
+                        if (tblResp.Select("payl_trans_id = '" + EscapeSqlValue(m_Request[0].trans_id_to_void) + "'").Length == 0) // search unsuccessfull, use new key
                         {
                             if (m_Request[0].trans_id_to_void != tblResp[0].payl_trans_id)
                             {
