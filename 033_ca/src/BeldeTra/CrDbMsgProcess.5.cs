@@ -68,12 +68,10 @@ namespace BeldeTra
                     templateReceiptWidth = defaultReceiptWidth;
                 }
 
-                // Select maps each line to a bool and does not filter, so Count() is the number of
-                // lines. Split always returns at least one element, so this condition is true for
-                // any recpt_customer that is not null or empty. In practice the template build
-                // runs every time.
-                if (string.IsNullOrEmpty(m_Response[0].recpt_customer) ||
-                    m_Response[0].recpt_customer.Split(new string[] { "\r\n" }, StringSplitOptions.None).Select(x => x.Length > templateReceiptWidth).Count() > 0)
+                // The template build runs when there is no customer receipt, when it holds only a
+                // gift card message, or when any of its lines is wider than the template width.
+                if (string.IsNullOrEmpty(m_Response[0].recpt_customer) || isGiftCard ||
+                    m_Response[0].recpt_customer.Split(new string[] { "\r\n" }, StringSplitOptions.None).Any(x => x.Length > templateReceiptWidth))
                 {
                     // The final argument selects the copy: false builds the merchant receipt and
                     // true builds the customer receipt.
@@ -414,18 +412,17 @@ namespace BeldeTra
                     merchrecp = merchrecp + t.FormatString(receiptWidth, sRecpDate, sRecpTime, "") + "\r\n";
                     custrecp = custrecp + t.FormatString(receiptWidth, sRecpDate, sRecpTime, "") + "\r\n";
 
-                    // The merchant copy shows the full card number. The customer copy keeps the
-                    // last 4 digits and masks the rest with X at the same length; for example, a
-                    // 16-digit number prints as 12 X characters then the last 4. Numbers of 4
-                    // digits or fewer are not printed at all.
+                    // Both copies keep the last 4 digits and mask the rest with X at the same
+                    // length; for example, a 16-digit number prints as 12 X characters then the
+                    // last 4. Numbers of 4 digits or fewer are not printed at all.
                     if (!m_Response[0].IsHostCardEntryCodeNull() && (m_Response[0].card_no.Length > 4))
                     {
-                        merchrecp = merchrecp + t.FormatString(receiptWidth, dtRecp[0].card_no + " " + m_Response[0].card_no, m_Response[0].HostCardEntryCode, "") + "\r\n";
+                        merchrecp = merchrecp + t.FormatString(receiptWidth, dtRecp[0].card_no + " " + m_Response[0].card_no.Substring(m_Response[0].card_no.Length - 4).PadLeft(m_Response[0].card_no.Length, 'X'), m_Response[0].HostCardEntryCode, "") + "\r\n";
                         custrecp = custrecp + t.FormatString(receiptWidth, dtCustRecpText[0].card_no + " " + m_Response[0].card_no.Substring(m_Response[0].card_no.Length - 4).PadLeft(m_Response[0].card_no.Length, 'X'), m_Response[0].HostCardEntryCode, "") + "\r\n";
                     }
                     else if (!string.IsNullOrWhiteSpace(m_Response[0].card_no) && (m_Response[0].card_no.Length > 4))
                     {
-                        merchrecp = merchrecp + t.FormatString(receiptWidth, dtRecp[0].card_no + " " + m_Response[0].card_no, FormattedRecpSide.Left) + "\r\n";
+                        merchrecp = merchrecp + t.FormatString(receiptWidth, dtRecp[0].card_no + " " + m_Response[0].card_no.Substring(m_Response[0].card_no.Length - 4).PadLeft(m_Response[0].card_no.Length, 'X'), FormattedRecpSide.Left) + "\r\n";
                         custrecp = custrecp + t.FormatString(receiptWidth, dtCustRecpText[0].card_no + " " + m_Response[0].card_no.Substring(m_Response[0].card_no.Length - 4).PadLeft(m_Response[0].card_no.Length, 'X'), FormattedRecpSide.Left) + "\r\n";
                     }
 
