@@ -89,7 +89,7 @@ namespace BeldeTra
                 // Otherwise the Split/Select/Count test decides.
                 if (String.IsNullOrEmpty(m_Response[0].recpt_customer) ||
                     m_Response[0].recpt_customer.Split(new string[] { "\r\n" }, StringSplitOptions.None)
-                    .Select(x => x.Length > effectiveReceiptWidth).Count() > 0)
+                    .Where(x => x.Length > effectiveReceiptWidth).Count() > 0)
                 {
 
                     String strTempMerchant, strTest;
@@ -349,19 +349,19 @@ namespace BeldeTra
                     // card_no must have at least 4 characters, or Substring throws and the whole
                     // fallback is abandoned. This masked copy keeps only the last 4 digits, padded
                     // back to full length with X. Example: "4111111111111111" becomes
-                    // "XXXXXXXXXXXX1111". The other copy prints card_no as received.
+                    // "XXXXXXXXXXXX1111". Both copies print this masked form.
                     if (!m_Response[0].Iscard_noNull())
                     {
                         // When present, the host entry code is right-aligned on the card line.
                         if (!m_Response[0].IsHostCardEntryCodeNull())
                         {
                             strTempMerchant += tool.FormatString(38, dtblRs[0].card_no + " " + m_Response[0].card_no.Substring(m_Response[0].card_no.Length - 4).PadLeft(m_Response[0].card_no.Length, 'X'), m_Response[0].HostCardEntryCode, "") + "\r\n";
-                            strTempCust += tool.FormatString(38, dtblRsEn[0].card_no + " " + m_Response[0].card_no, m_Response[0].HostCardEntryCode, "") + "\r\n";
+                            strTempCust += tool.FormatString(38, dtblRsEn[0].card_no + " " + m_Response[0].card_no.Substring(m_Response[0].card_no.Length - 4).PadLeft(m_Response[0].card_no.Length, 'X'), m_Response[0].HostCardEntryCode, "") + "\r\n";
                         }
                         else
                         {
                             strTempMerchant += tool.FormatString(38, dtblRs[0].card_no + " " + m_Response[0].card_no.Substring(m_Response[0].card_no.Length - 4).PadLeft(m_Response[0].card_no.Length, 'X'), PayLTool.Tools.StringJustify.LEFT) + "\r\n";
-                            strTempCust += tool.FormatString(38, dtblRsEn[0].card_no + " " + m_Response[0].card_no, PayLTool.Tools.StringJustify.LEFT) + "\r\n";
+                            strTempCust += tool.FormatString(38, dtblRsEn[0].card_no + " " + m_Response[0].card_no.Substring(m_Response[0].card_no.Length - 4).PadLeft(m_Response[0].card_no.Length, 'X'), PayLTool.Tools.StringJustify.LEFT) + "\r\n";
                         }
                     }
                     strText = string.Empty;

@@ -222,9 +222,9 @@ namespace BeldeTra
                     {
                         if (!String.IsNullOrEmpty(response.HostCardEntryCode))
                         {
-                            MerchReceipt += MyTool.FormatString(38, ReceiptsText[0].card_no + " " + response.CardNo, response.HostCardEntryCode, "") + "\r\n";
-                            // The customer copy keeps only the last 4 digits and pads with X to
-                            // the full length. Example: a 16-digit number shows 12 X's followed by
+                            MerchReceipt += MyTool.FormatString(38, ReceiptsText[0].card_no + " " + response.CardNo.Substring(response.CardNo.Length - 4).PadLeft(response.CardNo.Length, 'X'), response.HostCardEntryCode, "") + "\r\n";
+                            // Both copies keep only the last 4 digits and pad with X to the
+                            // full length. Example: a 16-digit number shows 12 X's followed by
                             // its last 4 digits. Substring throws if CardNo has fewer than 4
                             // characters, and the catch then ends receipt building.
                             CustReceipt += MyTool.FormatString(38, ReceiptsTextCust[0].card_no + " " + response.CardNo.Substring(response.CardNo.Length - 4).PadLeft(response.CardNo.Length, 'X'),
@@ -232,7 +232,7 @@ namespace BeldeTra
                         }
                         else
                         {
-                            MerchReceipt += MyTool.FormatString(38, ReceiptsText[0].card_no + " " + response.CardNo, 1) + "\r\n";
+                            MerchReceipt += MyTool.FormatString(38, ReceiptsText[0].card_no + " " + response.CardNo.Substring(response.CardNo.Length - 4).PadLeft(response.CardNo.Length, 'X'), 1) + "\r\n";
                             CustReceipt += MyTool.FormatString(38, ReceiptsTextCust[0].card_no + " " + response.CardNo.Substring(response.CardNo.Length - 4).PadLeft(response.CardNo.Length, 'X'), 1)
                                             + "\r\n";
                         }
