@@ -51,7 +51,8 @@ namespace BeldeTra
             bool alignLeftLabels = false;
             if (xTagElements["RECEIPT"].Attributes["WIDTH"] != null)
             {
-                int.TryParse(xTagElements["RECEIPT"].Attributes["WIDTH"].Value, out receiptWidth);
+                if (!int.TryParse(xTagElements["RECEIPT"].Attributes["WIDTH"].Value, out receiptWidth))
+                    receiptWidth = 38;
             }
             if (xTagElements["RECEIPT"].Attributes["ALIGNLEFTLABELS"] != null)
             {
@@ -86,6 +87,9 @@ namespace BeldeTra
                 while (processingLineQueue.Count > 0)
                 {
                     XmlNode templateProcessQueue = processingLineQueue.Dequeue();
+
+                    if (templateProcessQueue.Attributes == null || templateProcessQueue.Attributes["TAG"] == null)
+                        continue;
 
                     string xmlFragmentName = (templateProcessQueue.Attributes["TAG"].InnerText ?? string.Empty).ToString();
 
@@ -223,7 +227,8 @@ namespace BeldeTra
                             case "F":
                                 // F ignores the split pieces. It prints the label on the left and
                                 // the whole value flush right across the full width.
-                                receiptLine += xmlFragmentLabel.PadRight(receiptWidth - xmlFragmentValue.Length, ' ') + xmlFragmentValue;
+                                if (i == 0)
+                                    receiptLine += xmlFragmentLabel.PadRight(Math.Max(0, receiptWidth - xmlFragmentValue.Length), ' ') + xmlFragmentValue;
                                 break;
                             case "X":
                                 // X starts with two line breaks, then a 12-column label followed
