@@ -1333,7 +1333,7 @@ namespace BeldeTra
                             {
                                 result.Add("DONATIONAMT", new ReceiptFragment(activeReceiptText[0].donation, donationAmount.ToString("c")));
                             }
-                            else if (PrintTipLine)
+                            if (PrintTipLine)
                             {
                                 result.Add("TIPLINE", new ReceiptFragment(activeReceiptText[0].tip, "X"));
                                 result.Add("TOTALLINE", new ReceiptFragment(activeReceiptText[0].total, "X"));
