@@ -135,9 +135,9 @@ namespace BeldeTra
 
         internal void LoadXml(String xml)
         {
-            // Any failure while loading is swallowed, and the fields already read before the
-            // failing one keep their new values, so a bad AMOUNT or token can leave the object
-            // half loaded with no sign to the caller.
+            // Any failure while loading is passed on to the caller, and the fields already read
+            // before the failing one keep their new values, so a bad AMOUNT or token leaves the
+            // object half loaded and it should not be used after the exception.
             try
             {
                 XmlDocument xmlDoc = new XmlDocument();
@@ -233,6 +233,7 @@ namespace BeldeTra
             }
             catch(Exception)
             {
+                throw;
             }
         }
 
