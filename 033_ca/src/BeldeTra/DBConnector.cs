@@ -8,8 +8,8 @@ namespace BeldeTra {
     using ca.renvolia.TaxiPayCore.Accounting;
 
     /// <summary>
-    /// Every method opens its connection from DBServer.DBCnn inside a using block, and logs and
-    /// swallows any exception instead of passing it to the caller.
+    /// Every method opens its connection from DBServer.DBCnn inside a using block, and logs any
+    /// exception. All methods but SuspendPayment swallow it instead of passing it to the caller.
     /// </summary>
     internal class DBConnector {
 
@@ -180,9 +180,10 @@ namespace BeldeTra {
                 }
             }
             catch(Exception ex) {
-                // A failed insert is only logged, and the caller gets no signal that the payment
-                // was not suspended.
+                // A failed insert is logged and then passed on to the caller, so the payment is
+                // not taken as suspended.
                 PayLTool.PayLLogger.WriteLog(PayLTool.PayLLogger.LogType.ERROR, "DBConnector.SuspendPayment => " + ex.ToString());
+                throw;
             }
         }
 
