@@ -2,6 +2,8 @@ using System;
 using System.Configuration;
 using System.Data;
 using System.Data.SqlClient;
+using System.Linq;
+using System.Text.RegularExpressions;
 using ca.renvolia.SynoRex;
 
 namespace BeldeTra
@@ -134,7 +136,8 @@ namespace BeldeTra
                             cmd.Parameters.AddRange(sqlParams);
                         }
                         cmd.CommandText = strSQL;
-                        retVal = cmd.ExecuteNonQuery();
+                        try { retVal = cmd.ExecuteNonQuery(); }
+                        finally { cmd.Parameters.Clear(); }
                     }
                     cnn.Close();
                 }
@@ -144,10 +147,9 @@ namespace BeldeTra
                 ExtendedException exEx = new ExtendedException("Extended exception", ex, exHandler);
                 if (exEx.CanRetry)
                 {
-                    // The retry passes null instead of sqlParams, so a parameterised statement is
-                    // sent again without its parameters. The originals also stay attached to the
-                    // disposed command.
-                    return ExecuteNonQuery(strSQL, null);
+                    // The retry passes the same parameters; they were detached from the
+                    // previous command so they can be added again.
+                    return ExecuteNonQuery(strSQL, sqlParams);
                 }
                 else throw;
             }
@@ -156,8 +158,8 @@ namespace BeldeTra
         }
 
         /// <summary>
-        /// Splits a script on "--GO--" when that marker is present, otherwise on plain "GO". The
-        /// plain split also cuts any GO found inside identifiers or text. Returns false on the
+        /// Splits a script on "--GO--" when that marker is present, otherwise on lines holding only
+        /// "GO". Returns false on the
         /// first failing batch, with no retry; earlier batches stay applied.
         /// </summary>
         internal static bool ExecuteSQLScript(string sql)
@@ -169,7 +171,8 @@ namespace BeldeTra
             }
             else 
             {
-                commands = sql.Split(new string[] { "GO" }, StringSplitOptions.RemoveEmptyEntries);
+                commands = Regex.Split(sql, @"^[ \t]*GO[ \t]*\r?$", RegexOptions.Multiline)
+                    .Where(c => !string.IsNullOrWhiteSpace(c)).ToArray();
             }
             
             using (SqlConnection cnn = DBCnn)
