@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.ComponentModel;
 using System.Xml;
+using System.Globalization;
 using PayLTool;
 
 namespace BeldeTra
@@ -215,7 +216,7 @@ namespace BeldeTra
             XmlDocument dataXml = new XmlDocument();
             dataXml.AppendChild(dataXml.CreateElement(__XMLROOTNODENAME));
             dataXml[__XMLROOTNODENAME].AppendChild(dataXml.CreateElement(__ELEMENT_AMOUNT));
-            dataXml[__XMLROOTNODENAME][__ELEMENT_AMOUNT].InnerText                          = Amount.ToString();
+            dataXml[__XMLROOTNODENAME][__ELEMENT_AMOUNT].InnerText                          = Amount.ToString("R", CultureInfo.InvariantCulture);
             dataXml[__XMLROOTNODENAME].AppendChild(dataXml.CreateElement(__ELEMENT_CARDNUMBER));
             dataXml[__XMLROOTNODENAME][__ELEMENT_CARDNUMBER].InnerText                      = CardNumber;
             dataXml[__XMLROOTNODENAME].AppendChild(dataXml.CreateElement(__ELEMENT_EXPIRATIONDATE));
@@ -241,7 +242,7 @@ namespace BeldeTra
 
                 if (dataXml[__XMLROOTNODENAME][__ELEMENT_AMOUNT] != null)
                 {
-                    Amount = Convert.ToDouble(dataXml[__XMLROOTNODENAME][__ELEMENT_AMOUNT].InnerText);
+                    Amount = Convert.ToDouble(dataXml[__XMLROOTNODENAME][__ELEMENT_AMOUNT].InnerText, CultureInfo.InvariantCulture);
                 }
 
                 if (dataXml[__XMLROOTNODENAME][__ELEMENT_CARDNUMBER] != null)
