@@ -120,6 +120,8 @@ namespace BeldeTra
                     {
                         return;
                     }
+                    // trans_id_to_void now holds the provider id, so the card type is looked up with it.
+                    hostCardType = this.GetOriginalCardType(m_Request[0].trans_id_to_void);
                 }else if (m_Request[0].action_type != "90" && m_Request[0].action_type != "91") {
                     // && binds tighter than ||. A request is rejected when it has no card number
                     // and no queued redemption for this location and register, or when it has no
