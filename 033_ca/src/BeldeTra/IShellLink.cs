@@ -18,7 +18,7 @@ namespace BeldeTra
         /// The buffer must already have capacity for cchMaxPath characters, since native code
         /// writes into it.
         /// </summary>
-        void GetPath([Out, MarshalAs(UnmanagedType.LPWStr)] StringBuilder pszFile, int cchMaxPath, out IntPtr pfd, int fFlags);
+        void GetPath([Out, MarshalAs(UnmanagedType.LPWStr)] StringBuilder pszFile, int cchMaxPath, IntPtr pfd, int fFlags);
         void GetIDList (out IntPtr ppidl);
         void SetIDList (IntPtr pidl);
         void GetDescription([Out, MarshalAs (UnmanagedType.LPWStr)] StringBuilder pszName, int cchMaxName);
