@@ -64,6 +64,14 @@ namespace BeldeTra
                 //Search in local machine registry filter on global DB instance
                 objKey = Registry.LocalMachine.OpenSubKey(
                     @"SOFTWARE\Microsoft\Microsoft SQL Server Local DB\Shared Instances\" + APPConnstant.PAYLINQ_DATASOURCE, false);
+                if (objKey == null)
+                {
+                    //Search in 64-bit registry filter on global DB instance
+                    using (RegistryKey objBaseKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Registry64))
+                    {
+                        objKey = objBaseKey.OpenSubKey(@"SOFTWARE\Microsoft\Microsoft SQL Server Local DB\Shared Instances\" + APPConnstant.PAYLINQ_DATASOURCE, false);
+                    }
+                }
 
 
                 // A missing shared instance entry means the instance was never created or was
@@ -615,9 +623,14 @@ namespace BeldeTra
                 //Check if Backup file exist
                 //Files always end with <DBNAME>.<MDF/LDF>
                 string strDBBackupPathName = Path.Combine(strDBBackupPath, APPConnstant.PAYLINQ_DBNAME + ".MDF");
-                // The log file's existence isn't checked; if it is missing, the second copy throws
-                // after the data file has already been overwritten, and the method returns false.
+                // Both files must exist before either is copied, so a missing log file leaves the
+                // data file untouched and the method returns false.
                 string strDBLogBackupPathName = Path.Combine(strDBBackupPath, APPConnstant.PAYLINQ_DBNAME + ".LDF");
+                if (!File.Exists(strDBLogBackupPathName))
+                {
+                    Logger.WriteDebugLog(string.Format("RunDBRestore: Database log file does not exist ({0})", strDBLogBackupPathName));
+                    return false;
+                }
                 if (!File.Exists(strDBBackupPathName))
                 {
                     Logger.WriteDebugLog(string.Format("RunDBRestore: Database file does not exist ({0})", strDBBackupPathName));
