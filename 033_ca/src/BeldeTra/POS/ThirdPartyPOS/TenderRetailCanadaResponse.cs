@@ -190,7 +190,7 @@ namespace BeldeTra.POS.ThirdPartyPOS
         {
             // The label is padded to at least 16 characters on both write and read, but longer
             // labels are not cut.
-            get { return this.Native_APL.PadRight(16, ' '); }
+            get { return (this.Native_APL ?? string.Empty).PadRight(16, ' '); }
             set { this.Native_APL = value.PadRight(16, ' '); }
         }
 
@@ -433,9 +433,9 @@ namespace BeldeTra.POS.ThirdPartyPOS
             }
             else
             {
-                // No flag is set here, so the header is "F" padded alone to 41 characters with no
-                // status text. The RES line matches the declined branch.
-                msg += "F".PadRight(41, ' ') + String.Empty.PadRight(53, ' ') + "\r\n";
+                // No flag is set here, so the header is "F" followed by a blank 41-character slot
+                // with no status text. The RES line matches the declined branch.
+                msg += "F" + String.Empty.PadRight(41, ' ') + String.Empty.PadRight(53, ' ') + "\r\n";
                 msg += string.Format("{0}RCP{0}RES:0[48]", (char)0x1c);
             }
 
