@@ -137,8 +137,15 @@ namespace BeldeTra
                 Logger.WriteDebugLog("Send Message to Processor: " + MSG_START_INDICATOR + strMsg + MSG_END_INDICATOR);
                 PayLLogger.WriteCommMsg("BeldeTra.clsTCPCom.SendRequest: IP Address: " + MsgTool.GetXMLTagValue(strMsg, "CompType", "") + ":" + MsgTool.GetXMLTagValue(strMsg, "SerialPort", "") + " Request: " + MSG_START_INDICATOR + strMsg + MSG_END_INDICATOR, GlobalParams.PAYLSetup.LogPtree, 1);
                 m_objTCPClient.Client.Send(chrToSend);
-                intRecvBytes          = m_objTCPClient.Client.Receive(bytReceivedBytes);
-                m_strResponseData     = Encoding.ASCII.GetString(bytReceivedBytes, 0, intRecvBytes);
+                m_strResponseData     = string.Empty;
+                do
+                {
+                    intRecvBytes       = m_objTCPClient.Client.Receive(bytReceivedBytes);
+                    m_strResponseData += Encoding.ASCII.GetString(bytReceivedBytes, 0, intRecvBytes);
+                } while (intRecvBytes > 0 && m_strResponseData.IndexOf(MSG_END_INDICATOR) < 0);
+
+                if (m_strResponseData.IndexOf(MSG_END_INDICATOR) < 0)
+                    return false;
 
                 PayLLogger.WriteCommMsg("BeldeTra.clsTCPCom.SendRequest: IP Address: " + MsgTool.GetXMLTagValue(strMsg, "CompType", "") + ":" + MsgTool.GetXMLTagValue(strMsg, "SerialPort", "") + " Response: " + m_strResponseData, GlobalParams.PAYLSetup.LogPtree, 1);
 
@@ -171,7 +178,7 @@ namespace BeldeTra
             using (TcpClient objTCPClient = new TcpClient())
             {
                 IAsyncResult iResult = objTCPClient.BeginConnect(m_PCServer.IP, m_PCServer.Port, null, null);
-                bool success = iResult.AsyncWaitHandle.WaitOne(TimeSpan.FromSeconds(5));
+                bool success = iResult.AsyncWaitHandle.WaitOne(TimeSpan.FromSeconds(5)) && objTCPClient.Connected;
 
                 if (success)
                 {
@@ -307,9 +314,17 @@ namespace BeldeTra
             return blnRetCode;
         }
 
+        // The processors present the self-signed internal server certificate, so that one
+        // certificate is accepted; any other needs a clean chain and name.
+        private static readonly Lazy<string> InternalServerCertHash = new Lazy<string>(() =>
+            new X509Certificate2(GlobalResources.RenvoliaInternal_Server,
+                System.Text.Encoding.ASCII.GetString(
+                    GlobalResources.__INTERNAL_KEY.Split(',').ToList().Select(x => Convert.ToByte(x)).ToArray())).GetCertHashString());
+
         private static bool VerifyServerCertificate(object sender, X509Certificate certificate, X509Chain chain, SslPolicyErrors sslPolicyErrors)
         {
-            return true;
+            if (sslPolicyErrors == SslPolicyErrors.None) return true;
+            return certificate != null && string.Equals(certificate.GetCertHashString(), InternalServerCertHash.Value, StringComparison.OrdinalIgnoreCase);
         }
 
         // returns the Xml Response.
