@@ -180,6 +180,13 @@ namespace BeldeTra
                 CreateSvrChannel();
                 _webServices.Open();
             }
+            catch (CommunicationObjectFaultedException)
+            {
+                // A faulted channel cannot be reopened, so it is aborted and a new one is built.
+                _webServices.Abort();
+                CreateSvrChannel();
+                _webServices.Open();
+            }
             catch (InvalidOperationException) { }
         }
         private static IPayLinqChannel GetWebServices()
