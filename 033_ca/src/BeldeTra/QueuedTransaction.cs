@@ -40,15 +40,14 @@ namespace BeldeTra
         {
             get
             {
-                // Only positive amounts are divided by 100. Zero and negative values come back
-                // unchanged, so -500 is read as -500, not -5.00.
-                return (_amount > 0 ? (Convert.ToDouble(_amount) / 100) : _amount);
+                // Every amount is divided by 100, so -500 is read as -5.00.
+                return Convert.ToDouble(_amount) / 100;
             }
             set
             {
                 // Convert.ToInt32 rounds half to even, so 12.345 * 100 = 1234.5 becomes 1234. As
-                // in the getter, non-positive values are not scaled.
-                _amount = Convert.ToInt32(value > 0 ? value * 100 : value);
+                // in the getter, every value is scaled.
+                _amount = Convert.ToInt32(value * 100);
             }
         }
 
