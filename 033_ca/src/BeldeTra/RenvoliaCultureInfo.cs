@@ -15,7 +15,7 @@ namespace BeldeTra
         /// </summary>
         public bool CreateCulture()
         {
-            if (CultureExist(_cultureName))
+            if (CultureExist(_culture))
             {
                 return true;
             }
@@ -40,7 +40,7 @@ namespace BeldeTra
             {
             }
             // Failures are swallowed, so this second lookup decides the result.
-            return CultureExist(_cultureName);
+            return CultureExist(_culture);
         }
 
         /// <summary>
