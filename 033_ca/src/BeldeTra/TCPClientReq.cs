@@ -4223,7 +4223,7 @@ namespace BeldeTra
                                 m_boolProcessing = true;
                                 try
                                 {
-                                    ProcessMessage(m_sbData.ToString().Substring(intMsgStart, intMsgEnd + MSG_END_INDICATOR.Length));
+                                    ProcessMessage(m_sbData.ToString().Substring(intMsgStart, intMsgEnd + MSG_END_INDICATOR.Length - intMsgStart));
                                 }
                                 finally
                                 {
@@ -4245,6 +4245,8 @@ namespace BeldeTra
 
 
                                 m_boolProcessing = true;
+                                try
+                                {
                                 if (m_sbData.ToString().Contains("<TablePayRequest") ||
                                     m_sbData.ToString().StartsWith($"{{") && strData.EndsWith("}"))
                                 {
@@ -4306,6 +4308,12 @@ namespace BeldeTra
                                     };
 
                                     ProcessTransactionUtilityRequestRequest(request);
+                                }
+                                }
+                                finally
+                                {
+                                    m_boolProcessing = false;
+                                    m_sbData.Length = 0;
                                 }
                             }
 
