@@ -308,6 +308,7 @@ namespace BeldeTra
                 catch (Exception ex)
                 {
                     PayLLogger.WriteLog(PayLLogger.LogType.FILE, "CompleteTransaction EXCEPTION (save transaction) => " + ex.ToString());
+                    return false;
                 }
 
                 // Missing voucher fields default to the location, register and server number, and
@@ -511,22 +512,32 @@ namespace BeldeTra
                 }
 
 
-                // This call runs outside the lock. An exception from it reaches the caller, and
-                // its key stays in the queue, so a retry of the same payment is then treated as a
-                // duplicate.
-                DBConnector.SuspendPayment(
-                    request.Table,
-                    request.Check,
-                    cardType,
-                    request.PaymentResponse.CardTypePT,
-                    request.PaymentResponse.CardNumber,
-                    request.PaymentResponse.ApprovedAmount,
-                    request.PaymentResponse.Tip,
-                    request.PaymentResponse.TipAmtIncluded,
-                    request.PaymentResponse.TipAmtCustomer,
-                    request.PaymentResponse.Donation,
-                    request.PaymentResponse.AuthCode,
-                    request.PaymentResponseJson);
+                // This call runs outside the lock. When it fails the key is taken out of the
+                // queue, so a retry of the same payment is saved, and false is returned.
+                try
+                {
+                    DBConnector.SuspendPayment(
+                        request.Table,
+                        request.Check,
+                        cardType,
+                        request.PaymentResponse.CardTypePT,
+                        request.PaymentResponse.CardNumber,
+                        request.PaymentResponse.ApprovedAmount,
+                        request.PaymentResponse.Tip,
+                        request.PaymentResponse.TipAmtIncluded,
+                        request.PaymentResponse.TipAmtCustomer,
+                        request.PaymentResponse.Donation,
+                        request.PaymentResponse.AuthCode,
+                        request.PaymentResponseJson);
+                }
+                catch
+                {
+                    lock (LOCK_TOKEN)
+                    {
+                        _recentSuspendedPayments = new ConcurrentQueue<string>(_recentSuspendedPayments.Where(s => !string.Equals(s, uniqueKey)));
+                    }
+                    return false;
+                }
 
                 success = true;
             }
