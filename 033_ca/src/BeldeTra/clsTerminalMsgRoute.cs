@@ -14,6 +14,7 @@ namespace BeldeTra
         private string m_TermRouteInfo;
         private TcpClient m_SvrProcessor;
         private TcpClient m_RemoteClient;
+        private TcpListener m_Listener;
         private Thread m_TRouteThread;
         private const int READ_SIZE = 1024;
         private bool     m_Cancel = false;
@@ -40,7 +41,9 @@ namespace BeldeTra
             try
             {
                 TcpListener listener = new TcpListener(IPAddress.Any, RandomPort);
+                m_Listener = listener;
                 listener.Start();
+                if (m_Cancel) return;
                 Logger.WriteDebugLog("Routing service listening on port " + RandomPort.ToString());
                 m_SvrProcessor = listener.AcceptTcpClient();
                 Logger.WriteDebugLog("Routing receive on port " + RandomPort.ToString());
@@ -66,6 +69,10 @@ namespace BeldeTra
             catch (Exception ex)
             {
                 Logger.WriteLog(ex);
+            }
+            finally
+            {
+                if (m_Listener != null) m_Listener.Stop();
             }
             return;
         }
@@ -121,6 +128,11 @@ namespace BeldeTra
         public void Dispose()
         {
             this.m_Cancel = true;
+            try
+            {
+                if (m_Listener != null) m_Listener.Stop();
+            }
+            catch { ; }
             try
             {
                 if (m_SvrProcessor != null)
