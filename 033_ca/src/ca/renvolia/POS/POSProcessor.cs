@@ -117,11 +117,12 @@ namespace ca.renvolia.POS
                 POSResponse response = null;
 
                 // Under POSitouch a request that already carries payments is not sent through
-                // ProcessRequest at all, and response stays null. Only the close-check step
-                // further down acts on it.
+                // ProcessRequest at all: the close-check step further down acts on it, and the
+                // answer is a plain success (as POSConnect answers the same request).
                 if (isPOSitouch && request.PaymentResponseCollection.Count > 0)
                 {
                     PayLLogger.WriteLog(PayLLogger.LogType.CommLog, "Cash payment(s), will close check");
+                    response = new POSResponse();
                 }
                 else
                     response = pPOS.ProcessRequest(request);
@@ -160,7 +161,8 @@ namespace ca.renvolia.POS
                     ((POS_POSitouch)pPOS).CloseTableIfPaidInFull(server, check, request.PaymentResponseCollection);
                     ((POS_POSitouch)pPOS).OnAnnounceLogging -= new AbstractPOS.AnnounceLogging(POSConnectProcessor_OnAnnounceLogging);
                 }
-                PayLLogger.WriteLog(PayLLogger.LogType.CommLog, string.Format("Received response: {0}", response.ErrorCode.ToString()));
+                if (response != null)
+                    PayLLogger.WriteLog(PayLLogger.LogType.CommLog, string.Format("Received response: {0}", response.ErrorCode.ToString()));
                 if (pPOS is POS_POSitouch)
                     ((POS_POSitouch)pPOS).OnAnnounceLogging += new AbstractPOS.AnnounceLogging(POSConnectProcessor_OnAnnounceLogging);
 
