@@ -85,6 +85,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
             // Throws on malformed XML, and on a null or empty string as well, since neither is a
             // valid document.
             System.Xml.XmlDocument objXmlDocument = new System.Xml.XmlDocument();
+            objXmlDocument.XmlResolver = null;
             objXmlDocument.InnerXml = xmlData;
 
             // Only a root element named PayMethod is read; any other root leaves every field at
