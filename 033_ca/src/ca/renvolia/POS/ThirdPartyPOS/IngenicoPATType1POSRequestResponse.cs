@@ -185,7 +185,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
         }
 
         /// <summary>
-        /// Any parse error is swallowed, leaving fields already read in place. A document whose
+        /// Any parse error is rethrown, leaving fields already read in place. A document whose
         /// root is not POSResponse changes nothing.
         /// </summary>
         internal void LoadXml(string xml)
@@ -286,8 +286,9 @@ namespace ca.renvolia.POS.ThirdPartyPOS
 
             }
 
-            catch (Exception ex)
+            catch (Exception)
             {
+                throw;
             }
         }
 
