@@ -221,11 +221,11 @@ namespace ca.renvolia.POS.ThirdPartyPOS
         protected POSResponse ParseResponse_RestaurantType4(object posResponseData)
         {
             var pr = new POSResponse();
-            string rawIngenicoData = (string)posResponseData;
+            string rawIngenicoData = posResponseData as string ?? Encoding.ASCII.GetString((byte[])posResponseData);
             try
             {
                 var ingenicoResponse = new IngenicoProcessorResponse();
-                ingenicoResponse.ParseMessage((string)posResponseData);
+                ingenicoResponse.ParseMessage(rawIngenicoData);
                 PayLLogger.WriteCommMsg("Message from POS: " + rawIngenicoData, GlobalParams.PAYLSetup.logTablePay);
                 #region parsing
                 rawIngenicoData = rawIngenicoData.Substring(12);
@@ -590,12 +590,12 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                             {
                                 MemoryStream ms = new MemoryStream();
                                 byte[] responseLength = new byte[5];
-                                sslStream.Read(responseLength, 0, 5);
+                                ReadExactly(sslStream, responseLength, 5);
                                 int length = 0;
                                 int.TryParse(Encoding.ASCII.GetString(responseLength), out length);
 
                                 responseLength = new byte[length];
-                                sslStream.Read(responseLength, 0, length);
+                                ReadExactly(sslStream, responseLength, length);
 
                                 string x = Encoding.ASCII.GetString(responseLength).Trim();
                                 PayLLogger.WriteCommMsg("Native response from POS: " + x, GlobalParams.PAYLSetup.logTablePay);
@@ -616,13 +616,22 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                         {
                             MemoryStream ms = new MemoryStream();
                             int recv = 0;
+                            int expected = 5;
+                            bool lengthRead = false;
                             do
                             {
                                 byte[] readbuf = new byte[1024];
                                 recv = client.Client.Receive(readbuf);
                                 ms.Write(readbuf, 0, recv);
+                                if (!lengthRead && ms.Length >= 5)
+                                {
+                                    int length = 0;
+                                    int.TryParse(Encoding.ASCII.GetString(ms.ToArray(), 0, 5), out length);
+                                    expected = 5 + length;
+                                    lengthRead = true;
+                                }
                             }
-                            while (client.Available > 0 && recv != 0);
+                            while (recv != 0 && (ms.Length < expected || client.Available > 0));
 
                             string x = Encoding.ASCII.GetString(ms.ToArray()).Trim();
                             PayLLogger.WriteCommMsg("Native response from POS: " + x, GlobalParams.PAYLSetup.logTablePay);
@@ -667,6 +676,20 @@ namespace ca.renvolia.POS.ThirdPartyPOS
         private static bool VerifyServerCertificate(object sender, X509Certificate certificate, X509Chain chain, SslPolicyErrors sslPolicyErrors)
         {
             return true;
+        }
+
+        private static void ReadExactly(Stream stream, byte[] buffer, int count)
+        {
+            int offset = 0;
+            while (offset < count)
+            {
+                int read = stream.Read(buffer, offset, count - offset);
+                if (read == 0)
+                {
+                    break;
+                }
+                offset += read;
+            }
         }
     }
 }
