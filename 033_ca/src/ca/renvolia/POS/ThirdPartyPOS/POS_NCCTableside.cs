@@ -284,9 +284,9 @@ namespace ca.renvolia.POS.ThirdPartyPOS
       xRespDoc.LoadXml((string)posResponseData);
       var respNode = xRespDoc["RESPONSE"];
       ParseResponseCode(ref response, respNode["ResultCode"].InnerText);
-      // The lock result takes priority over the POS result code. A payment the POS accepted is
-      // still returned as ERROR_CHECKLOCKED, so the caller knows to repost it after unlock.
-      if (!_lockSuccess)
+      // A POS failure code is kept as it is. A payment the POS accepted is still returned as
+      // ERROR_CHECKLOCKED when the lock failed, so the caller knows to repost it after unlock.
+      if (!_lockSuccess && response.ErrorCode == ResultCodes.SUCCESS)
       {
         response.ErrorCode = ResultCodes.ERROR_CHECKLOCKED;
         response.ErrorMessage = "PAYMENT SUCCESS BUT CHECK LOCKED - REPOST REQUIRED AFTER UNLOCK";
@@ -599,6 +599,21 @@ namespace ca.renvolia.POS.ThirdPartyPOS
       }
     }
 
+    private static bool IsCompleteXml(byte[] data)
+    {
+      try
+      {
+        var doc = new XmlDocument();
+        doc.XmlResolver = null;
+        doc.LoadXml(System.Text.Encoding.UTF8.GetString(data));
+        return true;
+      }
+      catch (XmlException)
+      {
+        return false;
+      }
+    }
+
     private static string MaskAccountNumbers(string nativeRequest)
     {
       var doc = new XmlDocument();
@@ -747,7 +762,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                 ms.Write(resp, 0, read);
 
               }
-              while (client.Available > 0 && read != 0);
+              while (read != 0 && !IsCompleteXml(ms.ToArray()));
 
               string strResponse = System.Text.Encoding.ASCII.GetString(ms.ToArray()).Trim();
               //Parse response from string to object
