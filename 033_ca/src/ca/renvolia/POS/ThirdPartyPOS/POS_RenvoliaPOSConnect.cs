@@ -263,16 +263,19 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                                     // ReceiveTimeout.
                                     DateTime timeout = DateTime.Now.AddSeconds(7500);
                                     int totalLenRead = 0;
+                                    Decoder decoder = Encoding.UTF8.GetDecoder();
                                     do
                                     {
                                         // If the peer closes the connection, Receive returns 0.
-                                        // The loop then spins until the deadline, because
-                                        // totalLenRead stops growing.
+                                        // The loop then ends, because
+                                        // no more data will arrive.
                                         read = tcpClient.Client.Receive(readBuffer);
-                                        builder.Append(Encoding.UTF8.GetString(readBuffer, 0, read));
+                                        char[] chars = new char[Encoding.UTF8.GetMaxCharCount(read)];
+                                        int charCount = decoder.GetChars(readBuffer, 0, read, chars, 0);
+                                        builder.Append(chars, 0, charCount);
                                         Array.Clear(readBuffer, 0, readBuffer.Length);
                                         totalLenRead += read;
-                                    } while (totalLenRead < totalLen && DateTime.Now < timeout);
+                                    } while (totalLenRead < totalLen && read > 0 && DateTime.Now < timeout);
 
                                     // Only an exact byte match counts as complete. Extra bytes
                                     // past the announced length also leave readComplete false and
@@ -288,17 +291,18 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                                 // In legacy mode there is no length prefix. Reading continues
                                 // until the text received so far ends with the closing POSResponse
                                 // tag. There is no deadline other than the per-Receive timeout.
+                                Decoder decoder = Encoding.UTF8.GetDecoder();
                                 do
                                 {
 
                                     read = tcpClient.Client.Receive(readBuffer);
-                                    string readData = Encoding.UTF8.GetString(readBuffer, 0, read);
-                                    builder.Append(Encoding.UTF8.GetString(readBuffer, 0, read));
+                                    char[] chars = new char[Encoding.UTF8.GetMaxCharCount(read)];
+                                    builder.Append(chars, 0, decoder.GetChars(readBuffer, 0, read, chars, 0));
                                     data = builder.ToString();
                                     readComplete = data.EndsWith(string.Format("</{0}>", "POSResponse"));
 
                                     Array.Clear(readBuffer, 0, readBuffer.Length);
-                                } while (!readComplete);
+                                } while (!readComplete && read > 0);
                             }
 
                             // This break leaves the retry loop, so a short or unparseable reply is
