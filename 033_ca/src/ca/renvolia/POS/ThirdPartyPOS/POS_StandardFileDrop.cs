@@ -145,9 +145,16 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                                 try
                                 {
                                     sData = File.ReadAllText(response);
-                                    // The answer file is deleted once read, so a later request
-                                    // cannot pick up a stale answer with the same number.
-                                    File.Delete(response);
+                                    // The answer file is deleted once read where possible, so a
+                                    // later request cannot pick up a stale answer with the same number.
+                                    try
+                                    {
+                                        File.Delete(response);
+                                    }
+                                    catch (Exception delEx)
+                                    {
+                                        Logger.WriteDebugLog(delEx.Message);
+                                    }
                                     break;
                                 }
                                 catch(Exception ex)
