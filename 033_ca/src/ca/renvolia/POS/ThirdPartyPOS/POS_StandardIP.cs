@@ -109,6 +109,19 @@ namespace ca.renvolia.POS.ThirdPartyPOS
             throw new NotImplementedException();
         }
 
+        private static bool IsCompleteXml(MemoryStream stream)
+        {
+            try
+            {
+                new System.Xml.XmlDocument().LoadXml(Encoding.UTF8.GetString(stream.ToArray()).TrimStart('\uFEFF'));
+                return true;
+            }
+            catch (System.Xml.XmlException)
+            {
+                return false;
+            }
+        }
+
         protected override POSResponse SendRequestToPOS(POSRequest request)
         {
             POSResponse response = new POSResponse();
@@ -173,7 +186,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                                     readBytes = tcpClient.Client.Receive(bReceiveData);
                                     memoryStream.Write(bReceiveData, 0, readBytes);
                                 }
-                                while (tcpClient.Available > 0 && readBytes != 0);
+                                while (readBytes != 0 && (tcpClient.Available > 0 || !IsCompleteXml(memoryStream)));
                             }
                             catch (IOException ex)
                             {
