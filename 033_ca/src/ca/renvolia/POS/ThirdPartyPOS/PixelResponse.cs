@@ -82,14 +82,12 @@ namespace ca.renvolia.POS.ThirdPartyPOS
 
             if (this.PayMethods != null)
             {
-                this.PayMethods.Clear();
                 this.PayMethods = null;
             }
 
 
             if (this.Transactions != null)
             {
-                this.Transactions.Clear();
                 this.Transactions = null;
             }
         }
