@@ -1,4 +1,5 @@
 using System;
+using System.Globalization;
 using System.Xml;
 
 namespace ca.renvolia.POS.ThirdPartyPOS
@@ -95,13 +96,12 @@ namespace ca.renvolia.POS.ThirdPartyPOS
 
 
         /// <summary>
-        /// Runs on the finalizer thread; only the Items list is cleared.
+        /// Runs on the finalizer thread; only the Items reference is released, the list is left intact.
         /// </summary>
         ~Transaction()
         {
             if (this.Items != null)
             {
-                this.Items.Clear();
                 this.Items = null;
             }
         }
@@ -160,36 +160,36 @@ namespace ca.renvolia.POS.ThirdPartyPOS
             // FinalTotal and NetTotal are int, so decimal text such as "10.00" fails and sets them
             // to 0.
             if (oXmlData[Transaction.__XMLROOTNODENAME]["FinalTotal"] != null) { int.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["FinalTotal"].InnerText, out this.FinalTotal); }
-            // double.TryParse follows the current culture, so "4.50" can fail or read differently
-            // where the comma is the decimal separator.
-            if (oXmlData[Transaction.__XMLROOTNODENAME]["GratuityAmount"] != null) { double.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["GratuityAmount"].InnerText, out this.GratuityAmount); }
+            // double values are parsed with the invariant culture, so "4.50" reads the same on
+            // every machine regardless of its regional settings.
+            if (oXmlData[Transaction.__XMLROOTNODENAME]["GratuityAmount"] != null) { double.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["GratuityAmount"].InnerText, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out this.GratuityAmount); }
             if (oXmlData[Transaction.__XMLROOTNODENAME]["NetTotal"] != null) { int.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["NetTotal"].InnerText, out this.NetTotal); }
             if (oXmlData[Transaction.__XMLROOTNODENAME]["PointsRate"] != null) { int.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["PointsRate"].InnerText, out this.PointsRate); }
             // The element names are upper case (TAX1..TAX5); XmlNode lookup by name is case
             // sensitive.
-            if (oXmlData[Transaction.__XMLROOTNODENAME]["TAX1"] != null) { double.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["TAX1"].InnerText, out this.Tax1); }
+            if (oXmlData[Transaction.__XMLROOTNODENAME]["TAX1"] != null) { double.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["TAX1"].InnerText, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out this.Tax1); }
             if (oXmlData[Transaction.__XMLROOTNODENAME]["Taxable1"] != null) { bool.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["Taxable1"].InnerText, out this.Taxable1); }
             if (oXmlData[Transaction.__XMLROOTNODENAME]["TaxExempt1"] != null) { bool.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["TaxExempt1"].InnerText, out this.TaxExempt1); }
-            if (oXmlData[Transaction.__XMLROOTNODENAME]["TAX2"] != null) { double.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["TAX2"].InnerText, out this.Tax2); }
+            if (oXmlData[Transaction.__XMLROOTNODENAME]["TAX2"] != null) { double.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["TAX2"].InnerText, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out this.Tax2); }
             if (oXmlData[Transaction.__XMLROOTNODENAME]["Taxable2"] != null) { bool.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["Taxable2"].InnerText, out this.Taxable2); }
             if (oXmlData[Transaction.__XMLROOTNODENAME]["TaxExempt2"] != null) { bool.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["TaxExempt2"].InnerText, out this.TaxExempt2); }
-            if (oXmlData[Transaction.__XMLROOTNODENAME]["TAX3"] != null) { double.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["TAX3"].InnerText, out this.Tax3); }
+            if (oXmlData[Transaction.__XMLROOTNODENAME]["TAX3"] != null) { double.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["TAX3"].InnerText, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out this.Tax3); }
             if (oXmlData[Transaction.__XMLROOTNODENAME]["Taxable3"] != null) { bool.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["Taxable3"].InnerText, out this.Taxable3); }
             if (oXmlData[Transaction.__XMLROOTNODENAME]["TaxExempt3"] != null) { bool.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["TaxExempt3"].InnerText, out this.TaxExempt3); }
-            if (oXmlData[Transaction.__XMLROOTNODENAME]["TAX4"] != null) { double.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["TAX4"].InnerText, out this.Tax4); }
+            if (oXmlData[Transaction.__XMLROOTNODENAME]["TAX4"] != null) { double.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["TAX4"].InnerText, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out this.Tax4); }
             if (oXmlData[Transaction.__XMLROOTNODENAME]["Taxable4"] != null) { bool.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["Taxable4"].InnerText, out this.Taxable4); }
             if (oXmlData[Transaction.__XMLROOTNODENAME]["TaxExempt4"] != null) { bool.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["TaxExempt4"].InnerText, out this.TaxExempt4); }
-            if (oXmlData[Transaction.__XMLROOTNODENAME]["TAX5"] != null) { double.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["TAX5"].InnerText, out this.Tax5); }
+            if (oXmlData[Transaction.__XMLROOTNODENAME]["TAX5"] != null) { double.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["TAX5"].InnerText, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out this.Tax5); }
             if (oXmlData[Transaction.__XMLROOTNODENAME]["Taxable5"] != null) { bool.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["Taxable5"].InnerText, out this.Taxable5); }
             if (oXmlData[Transaction.__XMLROOTNODENAME]["TaxExempt5"] != null) { bool.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["TaxExempt5"].InnerText, out this.TaxExempt5); }
-            if (oXmlData[Transaction.__XMLROOTNODENAME]["TotalPaid"] != null) { double.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["TotalPaid"].InnerText, out this.TotalPaid); }
+            if (oXmlData[Transaction.__XMLROOTNODENAME]["TotalPaid"] != null) { double.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["TotalPaid"].InnerText, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out this.TotalPaid); }
             if (oXmlData[Transaction.__XMLROOTNODENAME]["TotalPoints"] != null) { int.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["TotalPoints"].InnerText, out this.TotalPoints); }
-            if (oXmlData[Transaction.__XMLROOTNODENAME]["TotalTip"] != null) { double.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["TotalTip"].InnerText, out this.TotalTip); }
+            if (oXmlData[Transaction.__XMLROOTNODENAME]["TotalTip"] != null) { double.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["TotalTip"].InnerText, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out this.TotalTip); }
             if (oXmlData[Transaction.__XMLROOTNODENAME]["OpenDate"] != null) { DateTime.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["OpenDate"].InnerText, out this.OpenDate); }
             if (oXmlData[Transaction.__XMLROOTNODENAME]["ScheduleDate"] != null) { DateTime.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["ScheduleDate"].InnerText, out this.ScheduleDate); }
             if (oXmlData[Transaction.__XMLROOTNODENAME]["TimeEnd"] != null) { DateTime.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["TimeEnd"].InnerText, out this.TimeEnd); }
             if (oXmlData[Transaction.__XMLROOTNODENAME]["TimeStart"] != null) { DateTime.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["TimeStart"].InnerText, out this.TimeStart); }
-            if (oXmlData[Transaction.__XMLROOTNODENAME]["AmountDue"] != null) { double.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["AmountDue"].InnerText, out this.AmountDue); }
+            if (oXmlData[Transaction.__XMLROOTNODENAME]["AmountDue"] != null) { double.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["AmountDue"].InnerText, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out this.AmountDue); }
             if (oXmlData[Transaction.__XMLROOTNODENAME]["StoreNumber"] != null) { int.TryParse(oXmlData[Transaction.__XMLROOTNODENAME]["StoreNumber"].InnerText, out this.StoreNumber); }
 
 
