@@ -636,6 +636,10 @@ namespace ca.renvolia.POS
                 {
                     Server = posRequestNode["Server"].InnerText;
                 }
+                if (posRequestNode["ServerSwipeId"] != null && !string.IsNullOrWhiteSpace(posRequestNode["ServerSwipeId"].InnerText))
+                {
+                    ServerSwipeId = posRequestNode["ServerSwipeId"].InnerText;
+                }
                 if (posRequestNode["Table"] != null && !string.IsNullOrWhiteSpace(posRequestNode["Table"].InnerText))
                 {
                     Table = posRequestNode["Table"].InnerText;
