@@ -84,6 +84,12 @@ namespace ca.renvolia.TablePay
                 Logger.WriteDebugLog("Thrown exception in GetTransID: " + ex.Message);
             }
 
+            if (ds == null || ds.Rows.Count == 0)
+            {
+                responseMessage = "Transaction not found";
+                return false;
+            }
+
             TablePayRequest request = new TablePayRequest
             {
                 ClientId = GlobalParams.RenvoliaRuntimeConfiguration.ClientId,
@@ -347,16 +353,16 @@ namespace ca.renvolia.TablePay
                 {
                     foreach (ProcessorResponseParam paymentResponse in tablePayRequest.PaymentResponseCollection)
                     {
-                        // Build the approved amount and tip
-                        Int32.TryParse(tablePayRequest.PaymentResponse.ApprovedAmount, out processedAmount);
-                        Int32.TryParse(tablePayRequest.PaymentResponse.CashBack, out cashBack);
-                        Int32.TryParse(tablePayRequest.PaymentResponse.Surcharge, out surcharge);
-                        Int32.TryParse(tablePayRequest.PaymentResponse.Tip, out tip);
-                        Int32.TryParse(tablePayRequest.PaymentResponse.Donation, out donation);
+                        // Build the approved amount and tip of this payment (the main response's amounts stay for the POS post below)
+                        Int32.TryParse(paymentResponse.ApprovedAmount, out int paymentAmount);
+                        Int32.TryParse(paymentResponse.CashBack, out int paymentCashBack);
+                        Int32.TryParse(paymentResponse.Surcharge, out int paymentSurcharge);
+                        Int32.TryParse(paymentResponse.Tip, out int paymentTip);
+                        Int32.TryParse(paymentResponse.Donation, out int paymentDonation);
 
-                        processedAmount = processedAmount - tip - surcharge - cashBack - donation;
+                        paymentAmount = paymentAmount - paymentTip - paymentSurcharge - paymentCashBack - paymentDonation;
 
-                        TransactionUtilities.CompleteTransaction(ref newRenvoliaTransId, server, table, transId, GlobalParams.RenvoliaRuntimeConfiguration.InstallationLocationId, "TPAY", terminal, processedAmount, paymentResponse, 27, ref custReceiptCash, ref merchReceipt);
+                        TransactionUtilities.CompleteTransaction(ref newRenvoliaTransId, server, table, transId, GlobalParams.RenvoliaRuntimeConfiguration.InstallationLocationId, "TPAY", terminal, paymentAmount, paymentResponse, 27, ref custReceiptCash, ref merchReceipt);
                     }
                 }
                 else
@@ -528,9 +534,9 @@ namespace ca.renvolia.TablePay
                     {
                         // split given amount
                         int halfOfAmtWTip = processedAmount / 2;
-                        processedAmount -= processedAmount - halfOfAmtWTip;
+                        processedAmount -= halfOfAmtWTip;
                         request.PaymentResponse.ApprovedAmount = processedAmount.ToString();
-                        request.PaymentResponse.Tip = halfOfAmtWTip.ToString();
+                        request.PaymentResponse.Tip = (tip + halfOfAmtWTip).ToString();
                     }
                     else
                     {
@@ -755,7 +761,7 @@ namespace ca.renvolia.TablePay
 
             if (tableNumber.IndexOf("*QS-", StringComparison.InvariantCultureIgnoreCase) >= 0)
             {
-                checkNumber = tableNumber.Substring(3);
+                checkNumber = tableNumber.Substring(4);
                 tableNumber = string.Empty;
             }
             else if (tableNumber.IndexOf("*QS", StringComparison.InvariantCultureIgnoreCase) >= 0)
