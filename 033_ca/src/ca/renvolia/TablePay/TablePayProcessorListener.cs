@@ -229,7 +229,7 @@ namespace ca.renvolia.TablePay
                 this._listenerIpPort = port;
 
                 this._tablePayHttpListener = new HttpListener();
-                this._tablePayHttpListener.Prefixes.Add(string.Format("http://{0}:{1}", this._listenerIpAddress.ToString(), this._listenerIpPort));
+                this._tablePayHttpListener.Prefixes.Add(string.Format("http://{0}:{1}/", this._listenerIpAddress.ToString(), this._listenerIpPort));
                 this._tablePayHttpListener.Start();
 
                 // The thread starts only after the listener has started, so the first GetContext
