@@ -21,27 +21,27 @@ namespace ca.renvolia.TablePay
         /// </summary>
         public void AddCheck(POSCheck posCheck, bool allowSplit = true, string servicingTerminal = "")
         {
-            // This search runs before the lock below is taken, so another thread can add the same
-            // check between the search and the Add.
-            QueuedCheck queuedCheck = this.FirstOrDefault(x => x.Check.number == posCheck.number && (posCheck.splitNumber == 0 || x.Check.splitNumber == posCheck.splitNumber));
-            if (queuedCheck != null && queuedCheck.Check.payments.Count == 0)
+            // The search and the Add run under the same lock, so another thread cannot add the
+            // same check between them.
+            lock (this)
             {
-                queuedCheck.Check.amount = posCheck.amount;
-            }
-            else
-            {
-                // The queued check is rebuilt from the caller's XML instead of sharing the
-                // caller's instance, so later edits to the caller's object do not change the
-                // queued entry.
-                queuedCheck = new QueuedCheck
+                QueuedCheck queuedCheck = this.FirstOrDefault(x => x.Check.number == posCheck.number && (posCheck.splitNumber == 0 || x.Check.splitNumber == posCheck.splitNumber));
+                if (queuedCheck != null && queuedCheck.Check.payments.Count == 0)
                 {
-                    AllowSplit = allowSplit,
-                    Check = new POSCheck(posCheck.XML),
-                    ServicingTerminal = servicingTerminal
-                };
+                    queuedCheck.Check.amount = posCheck.amount;
+                }
+                else
+                {
+                    // The queued check is rebuilt from the caller's XML instead of sharing the
+                    // caller's instance, so later edits to the caller's object do not change the
+                    // queued entry.
+                    queuedCheck = new QueuedCheck
+                    {
+                        AllowSplit = allowSplit,
+                        Check = new POSCheck(posCheck.XML),
+                        ServicingTerminal = servicingTerminal
+                    };
 
-                lock (this)
-                {
                     this.Add(queuedCheck);
                 }
             }
@@ -147,7 +147,9 @@ namespace ca.renvolia.TablePay
                 {
                     // Only the first entry with this check number is updated. Other splits of the
                     // same check keep their previous terminal.
-                    this.FirstOrDefault(x => x.Check.number == checkNumber).ServicingTerminal = terminalId;
+                    QueuedCheck queuedCheck = this.FirstOrDefault(x => x.Check.number == checkNumber);
+                    if (queuedCheck != null)
+                        queuedCheck.ServicingTerminal = terminalId;
                 }
                 finally
                 { }
