@@ -454,9 +454,8 @@ namespace ca.renvolia.TablePay
                 root.AppendChild(xml.CreateElement("PaymentResponse")).InnerXml += this.PaymentResponse.SerializeResponse();
             }
 
-            // Assigned as InnerXml, so the JSON text is parsed as XML markup; text that is not
-            // well formed as XML content throws here.
-            if (!string.IsNullOrWhiteSpace(PaymentResponseJson)) { root.AppendChild(xml.CreateElement("PaymentResponseJson")).InnerXml += PaymentResponseJson; }
+            // Assigned as InnerText, so XML special characters in the JSON text are escaped.
+            if (!string.IsNullOrWhiteSpace(PaymentResponseJson)) { create("PaymentResponseJson", PaymentResponseJson); }
 
             if (!string.IsNullOrWhiteSpace(PathwayId)) { create("PathwayID", PathwayId); }
 
@@ -537,9 +536,9 @@ namespace ca.renvolia.TablePay
                 // Deserializes into the existing PaymentResponse object, which the constructor
                 // always creates, so no null check is needed when loading through the constructor.
                 if (xml[__XMLROOTNODENAME]["PaymentResponse"] != null) { PaymentResponse.DeSerializeXMLResponse(xml[__XMLROOTNODENAME]["PaymentResponse"].InnerXml); }
-                // InnerXml, not InnerText, mirrors GetXml, which appends the JSON as markup; text
-                // with XML special characters round-trips as it was written.
-                if (xml[__XMLROOTNODENAME]["PaymentResponseJson"] != null) { PaymentResponseJson = xml[__XMLROOTNODENAME]["PaymentResponseJson"].InnerXml; }
+                // InnerText mirrors GetXml, which writes the JSON as text; text with XML special
+                // characters round-trips as it was written.
+                if (xml[__XMLROOTNODENAME]["PaymentResponseJson"] != null) { PaymentResponseJson = xml[__XMLROOTNODENAME]["PaymentResponseJson"].InnerText; }
 
                 if (xml[__XMLROOTNODENAME]["PathwayID"] != null) { PathwayId = xml[__XMLROOTNODENAME]["PathwayID"].InnerText; }
 
