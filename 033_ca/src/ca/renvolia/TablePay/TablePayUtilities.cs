@@ -67,8 +67,8 @@ namespace ca.renvolia.TablePay
             /// <summary>
             /// Maps terminal codes to the payment service's error codes by range. Unparseable input
             /// parses to 0 and so becomes InternalError, as does 101. Codes 300-499 become
-            /// UnableToCommunicateWithPOS, and 600-699 become DataError. Codes 801, 808, 809, 810
-            /// and 826 get specific mappings. Every other value, including 829-1418 and anything
+            /// UnableToCommunicateWithPOS, and 600-699 become DataError. Codes 801, 808, 809, 810,
+            /// 826 and 951 get specific mappings. Every other value, including the rest of 829-1418 and anything
             /// outside the listed ranges, becomes InternalError.
             /// </summary>
             private static string TranslateFromIngenicoPATToRenvoliaStandard(string sourceCode, out string responseText)
@@ -83,9 +83,8 @@ namespace ca.renvolia.TablePay
                 if (intSourceCode >= 300 && intSourceCode <= 399) { responseText = "Unable to communicate with POS"; return ((int)ca.renvolia.TablePay.Status.POS_XXXError.UnableToCommunicateWithPOS).ToString(); }
                 if (intSourceCode >= 400 && intSourceCode <= 499) { responseText = "Unable to communicate with POS"; return ((int)ca.renvolia.TablePay.Status.POS_XXXError.UnableToCommunicateWithPOS).ToString(); }
                 if (intSourceCode >= 600 && intSourceCode <= 699) { responseText = "Request message invalid"; return ((int)ca.renvolia.TablePay.Status.POS_XXXError.DataError).ToString(); }
-                // Only codes 800-828 reach this switch, so the case for 951 never matches; 951
-                // falls through to the final InternalError return.
-                if (intSourceCode >= 800 && intSourceCode <= 828)
+                // Codes 800-828 and 951 reach this switch.
+                if ((intSourceCode >= 800 && intSourceCode <= 828) || intSourceCode == 951)
                 {
                     switch (intSourceCode)
                     {
@@ -151,8 +150,8 @@ namespace ca.renvolia.TablePay
                     case (int)ca.renvolia.TablePay.Status.POS_XXXError.InternalError: { responseText = ca.renvolia.paymentprocessors.Ingenico.Ingenico_PAT_ResponseCodes.StatusCodeText("101"); return "101"; }
                     case (int)ca.renvolia.TablePay.Status.POS_XXXError.DataError: { responseText = ca.renvolia.paymentprocessors.Ingenico.Ingenico_PAT_ResponseCodes.StatusCodeText("601"); return "601"; }
                     case (int)ca.renvolia.TablePay.Status.POS_XXXError.NoError: { responseText = ca.renvolia.paymentprocessors.Ingenico.Ingenico_PAT_ResponseCodes.StatusCodeText("0"); return "0"; }
-                    // An unmapped code returns "0" while responseText carries the text for 101.
-                    default: { responseText = ca.renvolia.paymentprocessors.Ingenico.Ingenico_PAT_ResponseCodes.StatusCodeText("101"); return "0"; }
+                    // An unmapped code returns "101" with the text for 101.
+                    default: { responseText = ca.renvolia.paymentprocessors.Ingenico.Ingenico_PAT_ResponseCodes.StatusCodeText("101"); return "101"; }
                 }
             }
         }
