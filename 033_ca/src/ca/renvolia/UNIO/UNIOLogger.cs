@@ -199,6 +199,9 @@ namespace ca.renvolia.UNIO
           messageReceivedFromClient = System.Text.Encoding.UTF8.GetString(ms.ToArray());
         }
       }
+      catch (SocketException)
+      {
+      }
       finally
       {
         // An empty or failed read logs nothing.
@@ -257,6 +260,7 @@ namespace ca.renvolia.UNIO
           await fs.WriteAsync(data, 0, data.Length);
         }
       }
+      catch { }
       finally
       {
       }
