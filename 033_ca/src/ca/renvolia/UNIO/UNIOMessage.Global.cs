@@ -1015,11 +1015,11 @@ namespace ca.renvolia.UNIO
 						catch { }
 					}
 
-					// Every child node becomes a Paragraph, including the FORMAT element. A child
-					// that is not a PARA element yields a Paragraph with default values. Parsed
-					// paragraphs are appended to any already in the list.
+					// Every PARA child node becomes a Paragraph; other children, such as the FORMAT
+					// element, are skipped. Parsed paragraphs are appended to any already in the list.
 					foreach (XmlNode node in doc[__XMLROOTNODENAME].ChildNodes)
-						this.Paragraphs.Add(new Paragraph() { XML = node.OuterXml });
+						if (node.Name == Paragraph.__XMLROOTNODENAME)
+							this.Paragraphs.Add(new Paragraph() { XML = node.OuterXml });
 				}
 				catch (System.Exception ex)
 				{
