@@ -47,6 +47,7 @@ namespace ca.renvolia.taxipay
             try
             {
                 XmlDocument XmlDoc = new XmlDocument();
+                XmlDoc.XmlResolver = null;
                 XmlDoc.InnerXml = xmlData;
                 XmlNode root = XmlDoc[__XMLROOTNODENAME];
 
