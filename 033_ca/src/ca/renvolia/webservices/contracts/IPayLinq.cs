@@ -680,10 +680,10 @@ namespace ca.renvolia.webservices.contracts
       [Obsolete("Use XML_<method>")]
       System.Threading.Tasks.Task<bool> UpdateEmailTemplateAsync(EmailTemplate template) ; 
     
-      [OperationContract(Action = "http://tempuri.org/IPayLinq/UpdateEmailTemplate", ReplyAction = "http://tempuri.org/IPayLinq/UpdateEmailTemplate")]
+      [OperationContract(Action = "http://tempuri.org/IPayLinq/XML_UpdateEmailTemplate", ReplyAction = "http://tempuri.org/IPayLinq/XML_UpdateEmailTemplate")]
       bool XML_UpdateEmailTemplate(string template);
     
-      [OperationContract(Action = "http://tempuri.org/IPayLinq/UpdateEmailTemplate", ReplyAction = "http://tempuri.org/IPayLinq/UpdateEmailTemplate")]
+      [OperationContract(Action = "http://tempuri.org/IPayLinq/XML_UpdateEmailTemplate", ReplyAction = "http://tempuri.org/IPayLinq/XML_UpdateEmailTemplate")]
       System.Threading.Tasks.Task<bool> XML_UpdateEmailTemplateAsync(string template) ; 
     
    
@@ -706,11 +706,11 @@ namespace ca.renvolia.webservices.contracts
       [Obsolete("Use XML_<method>")]
       System.Threading.Tasks.Task<bool> UpdateInvoiceAsync(Invoice invoice) ; 
     
-      [OperationContract(Action = "http://tempuri.org/IPayLinq/UpdateInvoice", ReplyAction = "http://tempuri.org/IPayLinq/UpdateInvoice")]
+      [OperationContract(Action = "http://tempuri.org/IPayLinq/XML_UpdateInvoice", ReplyAction = "http://tempuri.org/IPayLinq/XML_UpdateInvoice")]
 
       bool XML_UpdateInvoice(string invoice);
     
-      [OperationContract(Action = "http://tempuri.org/IPayLinq/UpdateInvoice", ReplyAction = "http://tempuri.org/IPayLinq/UpdateInvoice")]
+      [OperationContract(Action = "http://tempuri.org/IPayLinq/XML_UpdateInvoice", ReplyAction = "http://tempuri.org/IPayLinq/XML_UpdateInvoice")]
       System.Threading.Tasks.Task<bool> XML_UpdateInvoiceAsync(string invoice) ; 
 
     }  
