@@ -277,6 +277,8 @@ namespace PayLUpdater
 					Thread.Sleep(1000);
 
 					Logger.WriteUpdateLog("Cannot connect to Web Services, exiting");
+					isFaulted = true;
+					return;
 				}
 				else
 				{
@@ -558,6 +560,14 @@ namespace PayLUpdater
 			}
 			catch(ObjectDisposedException)
 			{
+			}
+			catch(CommunicationException)
+			{
+				m_objSvrChannel.Abort();
+			}
+			catch(System.TimeoutException)
+			{
+				m_objSvrChannel.Abort();
 			}
 		}
 
@@ -893,9 +903,16 @@ namespace PayLUpdater
 			List<string> lstLogFiles = Directory.GetFiles(strLogDir, "*.*", SearchOption.AllDirectories).ToList();
 			Parallel.ForEach(lstLogFiles, (logFile) =>
 			{
-				if (File.GetCreationTime(logFile).Date < DateTime.Now.Date.AddDays(-_purgeLogsDays))
+				try
 				{
-					File.Delete(logFile);
+					if (File.GetCreationTime(logFile).Date < DateTime.Now.Date.AddDays(-_purgeLogsDays))
+					{
+						File.Delete(logFile);
+					}
+				}
+				catch (Exception ex)
+				{
+					Logger.WriteUpdateLog("Exception purging log file " + logFile + " => " + ex.ToString());
 				}
 			});
 		}
