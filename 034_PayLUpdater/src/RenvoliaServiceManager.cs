@@ -34,13 +34,13 @@ namespace PayLUpdater
                 svcController.Refresh();
 
                 // Wait for a PENDING state to conclude.
-                if (svcController.Status != ServiceControllerStatus.Stopped)
+                if (svcController.Status != ServiceControllerStatus.Stopped && svcController.Status != ServiceControllerStatus.Running && svcController.Status != ServiceControllerStatus.StartPending)
                 {
                     //  Wait if the service is still running...
                     try
                     {
                         // A pending state has to settle first, because Start only succeeds from
-                        // Stopped. Running is waited out here too, up to the five-minute limit.
+                        // Stopped. Running and StartPending are not waited out here.
                         svcController.WaitForStatus(ServiceControllerStatus.Stopped, _serviceControlActionTimeout);
                     }
                     catch (System.ServiceProcess.TimeoutException)
@@ -202,13 +202,28 @@ namespace PayLUpdater
         }
 
         /// <summary>
-        /// True if any beldetra process exists. The process path is not checked here.
+        /// True if any beldetra process under this install exists. Processes whose path can't be
+        /// read are counted as running.
         /// </summary>
         private bool IsServiceRunning()
         {
             // SERVICE
             string instanceInstallPath = System.IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location);
-            return Process.GetProcessesByName(Path.GetFileNameWithoutExtension("beldetra.exe")).ToList().Count > 0;
+            foreach (Process p in Process.GetProcessesByName(Path.GetFileNameWithoutExtension("beldetra.exe")))
+            {
+                try
+                {
+                    if (p.MainModule.FileName.StartsWith(instanceInstallPath, StringComparison.InvariantCultureIgnoreCase))
+                    {
+                        return true;
+                    }
+                }
+                catch
+                {
+                    return true;
+                }
+            }
+            return false;
         }
     }
 }
