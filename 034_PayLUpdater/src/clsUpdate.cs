@@ -377,7 +377,7 @@ namespace PayLUpdater
                                 catch (Exception ex)
                                 {
                                     isFileOpFailure = true;
-                                    log.Add(file, "Failed to update file " + ex.ToString().Replace(System.Environment.NewLine, ", "));
+                                    log[file] = "Failed to update file " + ex.ToString().Replace(System.Environment.NewLine, ", ");
                                 }
 
                                 if (isFileOpFailure)
