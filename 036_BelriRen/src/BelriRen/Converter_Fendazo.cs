@@ -319,7 +319,7 @@ namespace BelriRen
                 }
                 else
                 {
-                    intStx = 0;
+                    intStx = -1;
                 }
                   
                 if (MsgReq.Contains(System.Convert.ToString(MSG_ETX)))
@@ -329,9 +329,8 @@ namespace BelriRen
 
                
 
-                // With no ETX everything after the STX is taken. When there is no STX, intStx is 0
-                // and the first character is still dropped, so a bare "00..." request loses its
-                // leading character.
+                // With no ETX everything after the STX is taken. When there is no STX, intStx is -1
+                // and the text is taken from its first character.
                 if (intEtx == -1)
                 {
                     MsgReq = MsgReq.Substring(intStx + 1);
@@ -453,10 +452,9 @@ namespace BelriRen
 
             int intIndex;
             // Resend requests are answered from the last stored reply for the sending IP instead
-            // of from the server message. The check here tests "91" inside STX/ETX, while
-            // FromInputMessage tests "991", so the two methods do not accept the same set of
-            // resend forms.
-            if (Paymt3Msg == "990" || Paymt3Msg.Contains(MSG_STX + "990" + MSG_ETX) || Paymt3Msg == "991" || Paymt3Msg.Contains(MSG_STX + "91" + MSG_ETX))
+            // of from the server message. The check here accepts the same resend forms as
+            // FromInputMessage.
+            if (Paymt3Msg == "990" || Paymt3Msg.Contains(MSG_STX + "990" + MSG_ETX) || Paymt3Msg == "91" || Paymt3Msg == "991" || Paymt3Msg.Contains(MSG_STX + "991" + MSG_ETX))
             {
                 // Every matching entry is taken, so the last match wins. m_Receipts is assumed
                 // non-null here, which holds only after FromInputMessage has run at least once.
@@ -672,9 +670,13 @@ namespace BelriRen
 
             // Drops the last character of the reply, which in every branch that builds a reply is
             // the trailing field separator, so the register never sees an empty last field. If the
-            // resend branch finds no stored response for this IP, strResult is empty or null and
-            // Substring throws. Round-tripping through OutputEncoding turns characters it cannot
+            // resend branch finds no stored response for this IP, an empty reply is returned.
+            // Round-tripping through OutputEncoding turns characters it cannot
             // represent into '?' when ASCII output is on.
+            if (string.IsNullOrEmpty(strResult))
+            {
+                return string.Empty;
+            }
             return OutputEncoding.GetString(OutputEncoding.GetBytes(strResult.Substring(0, strResult.Length-1)));
         }
 
