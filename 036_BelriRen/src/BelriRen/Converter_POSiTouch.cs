@@ -293,7 +293,7 @@ namespace BelriRen
                 }
             }
             //CHECK IF TOTAL AMOUNT IS A DECIMAL
-            if (decimal.TryParse(strTotalAmt, out decimal decAmt))
+            if (decimal.TryParse(strTotalAmt, System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.InvariantCulture, out decimal decAmt))
             {
                 strTotalAmt = ((int)(decAmt * 100)).ToString();
             }
@@ -304,7 +304,7 @@ namespace BelriRen
             //SET ORIGINAL TOTAL AMOUNT
             m_strOrigAmt = strTotalAmt;
             //CHECK IF TAX AMOUNT IS A DECIMAL
-            if (decimal.TryParse(strTax1, out decimal decimalAmt))
+            if (decimal.TryParse(strTax1, System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.InvariantCulture, out decimal decimalAmt))
             {
                 strTax1 = ((int)(decimalAmt * 100)).ToString();
             }

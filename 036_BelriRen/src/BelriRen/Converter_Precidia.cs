@@ -139,7 +139,7 @@ namespace BelriRen
             // Amount is sent in cents and truncated, not rounded: "12.345" becomes 1234, and an
             // unparsable amount becomes "0".
             decimal dclTemp;
-            if (decimal.TryParse(strAmount, out dclTemp))
+            if (decimal.TryParse(strAmount, System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.InvariantCulture, out dclTemp))
             {
                 strAmount = ((int)(dclTemp * 100)).ToString();
             }
@@ -207,7 +207,7 @@ namespace BelriRen
                 strMessage += "<CardType>" + strCardCode + "</CardType>";
                 // ProcessedAmount arrives in cents and is turned back into units, e.g. "1234"
                 // gives 12.34; decimal.Parse throws if the value is empty or not a number.
-                strMessage += "<AuthAmt>" + (decimal.Parse(strAmount) / 100).ToString() + "</AuthAmt>";
+                strMessage += "<AuthAmt>" + (decimal.Parse(strAmount) / 100).ToString(System.Globalization.CultureInfo.InvariantCulture) + "</AuthAmt>";
                 strMessage += "<RecNum>"+ strPayLinqTransId +"</RecNum>";
                 // Each receipt is padded with two lines of 38 spaces above and below before it is
                 // split into numbered lines.

@@ -298,7 +298,7 @@ namespace BelriRen
             decimal dclTemp;
             // Converted to cents and truncated, e.g. "5.999" gives 599; an unparsable amount gives
             // "0".
-            if (decimal.TryParse(strAmount, out dclTemp))
+            if (decimal.TryParse(strAmount, System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.InvariantCulture, out dclTemp))
             {
                 strAmount = ((int)(dclTemp * 100)).ToString();
             }
