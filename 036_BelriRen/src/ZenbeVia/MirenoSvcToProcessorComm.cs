@@ -30,6 +30,7 @@ namespace ZenbeVia
         public bool disconnect;
         private System.Threading.Thread _tcpHeartheat;
         private System.Timers.Timer _heartbeatTimer;
+        private readonly object m_objWriteLock = new object();
 
         #region "Constructors"
         public MirenoSvcToProcessorComm(TcpClient objClient, MsgSvr.raiseMsgToParent cMsgProcessor, string strStartMsgIndicator
@@ -143,6 +144,7 @@ namespace ZenbeVia
                         if (strRecData.Equals(((char)6).ToString()))
                         {
                             WelbeRioLogger.WriteDebugMsg("Remote IP: " + this.m_strRemoteIP + ", received ACK");
+                            objClient.Client.BeginReceive(m_bytRecData, 0, READ_SIZE, SocketFlags.None, new AsyncCallback(ReceiveData), objClient);
                             return;
                         }
                     }
@@ -200,7 +202,7 @@ namespace ZenbeVia
             if (intReqStartPos >= 0 && intReqEndPos > 0)
             {
                 strResult = Msg.Substring(intReqStartPos + m_strReqStartMsgIndicator.Length,
-                                         intReqEndPos - m_strReqStartMsgIndicator.Length);
+                                         intReqEndPos - intReqStartPos - m_strReqStartMsgIndicator.Length);
                 WelbeRioLogger.WriteDebugMsg("Remote IP: " + this.m_strRemoteIP + "   token: " + m_strClientToken);
 
                 MsgDataEvent objMsgDataEvent = new MsgDataEvent(MsgDataEvent.MsgType.Data, strResult, this.m_strRemoteIP) { ClientToken = m_strClientToken };
@@ -238,6 +240,7 @@ namespace ZenbeVia
                         if (strRecData.Equals(((char)6).ToString()))
                         {
                             WelbeRioLogger.WriteDebugMsg("Received ACK (UNSUPPORTED FOR TCP/IP)");
+                            objClient.Client.BeginReceive(m_bytRecData, 0, READ_SIZE, SocketFlags.None, new AsyncCallback(ReceiveDataNoIndicator), objClient);
                             return;
                         }
                     }
@@ -247,6 +250,7 @@ namespace ZenbeVia
                         if (strRecData.Equals(((char)21).ToString()))
                         {
                             WelbeRioLogger.WriteDebugMsg("Received NAK (UNSUPPORTED FOR TCP/IP)");
+                            objClient.Client.BeginReceive(m_bytRecData, 0, READ_SIZE, SocketFlags.None, new AsyncCallback(ReceiveDataNoIndicator), objClient);
                             return;
                         }
                     }
@@ -376,8 +380,11 @@ namespace ZenbeVia
 
                     string strResult = ProcessMessage(strRecData);
 
-                    sslStream.Write(m_ClienEnc.GetBytes(m_strRespStartMsgIndicator + strResult + m_strRespEndMsgIndicator));
-                    sslStream.Flush();
+                    lock (m_objWriteLock)
+                    {
+                        sslStream.Write(m_ClienEnc.GetBytes(m_strRespStartMsgIndicator + strResult + m_strRespEndMsgIndicator));
+                        sslStream.Flush();
+                    }
                 }
                 else
                 {
@@ -434,8 +441,11 @@ namespace ZenbeVia
 
                     string strResult = ProcessMessageNoIndicator(strRecData);
 
-                    sslStream.Write(m_ClienEnc.GetBytes(strResult));
-                    sslStream.Flush();
+                    lock (m_objWriteLock)
+                    {
+                        sslStream.Write(m_ClienEnc.GetBytes(strResult));
+                        sslStream.Flush();
+                    }
                 }
                 else
                 {
@@ -523,8 +533,10 @@ namespace ZenbeVia
             byte[] hbData = new byte[]{0x11}; // DC1
             try {
                 if (isSecureConnection) {
-                    ((SslStream)connection).WriteByte(hbData[0]);
-                    ((SslStream)connection).Flush();
+                    lock (m_objWriteLock) {
+                        ((SslStream)connection).WriteByte(hbData[0]);
+                        ((SslStream)connection).Flush();
+                    }
                 }
                 else {
                     ((TcpClient)connection).Client.Send(hbData);
