@@ -42,7 +42,10 @@ namespace ZenbeVia
             Thread tConnector = new Thread(TestCanConnect);
             tConnector.IsBackground = true;
             tConnector.Start();
-            tConnector.Join(3000);// 3sec timeout
+            if (!tConnector.Join(3000))// 3sec timeout
+            {
+                m_strResponseData = "Failed connecting to host service host";
+            }
             tConnector.Abort();
             if (m_strResponseData.Length > 0)
             {
@@ -100,6 +103,8 @@ namespace ZenbeVia
                 if (m_objTCPClient != null && m_objTCPClient.Connected)
                 {
                     tc = m_objTCPClient;
+                    tc.ReceiveTimeout = intTOInMiliSec;
+                    tc.SendTimeout = intTOInMiliSec;
                 }
                 else
                 {
@@ -183,6 +188,8 @@ namespace ZenbeVia
                 if (m_objTCPClient != null && m_objTCPClient.Connected)
                 {
                     tc = m_objTCPClient;
+                    tc.ReceiveTimeout = intTOInMiliSec;
+                    tc.SendTimeout = intTOInMiliSec;
                 }
                 else
                 {
@@ -241,6 +248,8 @@ namespace ZenbeVia
                 if (m_objTCPClient != null && m_objTCPClient.Connected)
                 {
                     tc = m_objTCPClient;
+                    tc.ReceiveTimeout = intTOInMiliSec;
+                    tc.SendTimeout = intTOInMiliSec;
                 }
                 else
                 {
