@@ -115,6 +115,8 @@ namespace ca.renvolia.SynoRex
                     return;
                 }
 
+                Clear();
+
                 foreach (XmlNode node in xml[__XMLROOTNODENAME].ChildNodes)
                 {
                     // Each child's OuterXml is parsed by DealerPOSProduct itself. A duplicate id
