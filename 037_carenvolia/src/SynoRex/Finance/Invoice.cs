@@ -571,6 +571,11 @@ namespace ca.renvolia.SynoRex.Finance
                 oDocument[__XMLROOTNODENAME].Attributes.Append(oDocument.CreateAttribute("Quantity"));
                 oDocument[__XMLROOTNODENAME].Attributes["Quantity"].Value = Quantity.ToString();
             }
+            if (Taxable)
+            {
+                oDocument[__XMLROOTNODENAME].Attributes.Append(oDocument.CreateAttribute("Taxable"));
+                oDocument[__XMLROOTNODENAME].Attributes["Taxable"].Value = Taxable.ToString();
+            }
             return oDocument.InnerXml;
         }
 
@@ -602,6 +607,10 @@ namespace ca.renvolia.SynoRex.Finance
                     if (oDocument[__XMLROOTNODENAME].Attributes["Quantity"] != null)
                     {
                         Quantity = Convert.ToDouble(oDocument[__XMLROOTNODENAME].Attributes["Quantity"].Value);
+                    }
+                    if (oDocument[__XMLROOTNODENAME].Attributes["Taxable"] != null)
+                    {
+                        Taxable = Convert.ToBoolean(oDocument[__XMLROOTNODENAME].Attributes["Taxable"].Value);
                     }
                 }
             }
