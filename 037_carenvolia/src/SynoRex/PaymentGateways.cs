@@ -130,10 +130,10 @@ namespace ca.renvolia.SynoRex
                 return;
             }
 
-            // A gateway with an id that is already present is not added a second time. Only its
+            // A gateway with a non-empty id that is already present is not added a second time. Only its
             // CompanyName is copied onto the item already in the list, and that item keeps its
             // place.
-            if (this[item.PaymentGatewayId] != null)
+            if (item.PaymentGatewayId != Guid.Empty && this[item.PaymentGatewayId] != null)
             {
                 this[item.PaymentGatewayId].CompanyName = item.CompanyName;
             }
