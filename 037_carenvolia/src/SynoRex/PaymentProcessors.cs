@@ -99,7 +99,7 @@ namespace ca.renvolia.SynoRex
             // PaymentProcessorId is the key here, so an item whose id is already present is not
             // added a second time. Only CompanyName is copied onto the existing item; Country,
             // terminals and placeholder state stay as they were.
-            if (this[item.PaymentProcessorId] != null)
+            if (item.PaymentProcessorId != Guid.Empty && this[item.PaymentProcessorId] != null)
             {
                 this[item.PaymentProcessorId].CompanyName = item.CompanyName;
             }
