@@ -206,14 +206,14 @@ namespace ca.renvolia.SynoRex
         /// </summary>
         protected override void InsertItem(int index, PaymentTerminalType item)
         {
-            // There is no Guid.Empty guard here, so unsaved types all share the empty id. A second
-            // unsaved type is merged into the first instead of being added.
+            // Unsaved types all share the empty id, so they are always added rather than merged
+            // into one another.
             if (item == null)
                 return;
 
             // A duplicate id overwrites only Manufacturer and TerminalName on the existing item;
             // IsPlaceholder keeps its old value.
-            if (this[item.PaymentTerminalTypeId] != null)
+            if (!item.IsNew && this[item.PaymentTerminalTypeId] != null)
             {
                 PaymentTerminalType paymentTerminalType = this[item.PaymentTerminalTypeId];
                 paymentTerminalType.Manufacturer = item.Manufacturer;
