@@ -1308,9 +1308,9 @@ namespace ca.renvolia.SynoRex
                 if (xmlDoc[__XMLROOTNODENAME].Attributes["CurrencyType"] != null)
                     this.CurrencyType = xmlDoc[__XMLROOTNODENAME].Attributes["CurrencyType"].Value;
 
-                // Read back with InnerXml, while GetXmlData writes these notes with InnerText.
+                // Read back with InnerText, matching how GetXmlData writes these notes.
                 if (xmlDoc[__XMLROOTNODENAME]["DeactivationNotes"] != null)
-                    this.DeactivationNotes = xmlDoc[__XMLROOTNODENAME]["DeactivationNotes"].InnerXml;
+                    this.DeactivationNotes = xmlDoc[__XMLROOTNODENAME]["DeactivationNotes"].InnerText;
 
                 if (xmlDoc[__XMLROOTNODENAME].Attributes["DealerClientId"] != null)
                     this.DealerClientId = xmlDoc[__XMLROOTNODENAME].Attributes["DealerClientId"].Value;
