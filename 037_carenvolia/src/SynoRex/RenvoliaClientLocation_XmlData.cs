@@ -177,11 +177,16 @@ namespace ca.renvolia.SynoRex
                     DeactivationDate = DateTime.Parse(xmlDoc[__XMLROOTNODENAME].Attributes["DeactivationDate"].Value);
                 }
 
-                // Reads a child element, while GetXmlData writes DeactivationNotes as an
-                // attribute, so notes written by this class are not read back here.
+                // Reads a child element as well as the attribute that GetXmlData writes; the
+                // attribute wins when both are present.
                 if (xmlDoc[__XMLROOTNODENAME]["DeactivationNotes"] != null)
                 {
                     DeactivationNotes = xmlDoc[__XMLROOTNODENAME]["DeactivationNotes"].InnerText;
+                }
+
+                if (xmlDoc[__XMLROOTNODENAME].Attributes["DeactivationNotes"] != null)
+                {
+                    DeactivationNotes = xmlDoc[__XMLROOTNODENAME].Attributes["DeactivationNotes"].Value;
                 }
 
                 if (xmlDoc[__XMLROOTNODENAME].Attributes["Description"] != null)
