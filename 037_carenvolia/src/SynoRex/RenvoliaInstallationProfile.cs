@@ -217,6 +217,10 @@ namespace ca.renvolia.SynoRex
                 {
                     PaymentDetail.Xml = xmlRootNode["DETAIL_PAYMENTCONFIGURATION"].OuterXml;
                 }
+                if (xmlRootNode["DETAIL_PLATFORMCONFIGURATION"] != null)
+                {
+                    PlatformDetail.Xml = xmlRootNode["DETAIL_PLATFORMCONFIGURATION"].OuterXml;
+                }
                 if (xmlRootNode["DETAIL_TABLEPAYCONFIGURATION"] != null)
                 {
                     TablePayDetail.Xml = xmlRootNode["DETAIL_TABLEPAYCONFIGURATION"].OuterXml;
@@ -634,6 +638,15 @@ namespace ca.renvolia.SynoRex
                 private void LoadXml(string xmlData)
                 {
                     var xml = new XmlDocument { XmlResolver = null, InnerXml = xmlData };
+                    var xmlRootNode = xml[__XMLROOTNODENAME];
+
+                    if (xmlRootNode["PLATFORMID"] != null)
+                    {
+                        PlatformId = xmlRootNode["PLATFORMID"].InnerText;
+                        xmlRootNode.RemoveChild(xmlRootNode["PLATFORMID"]);
+                    }
+                    // Whatever follows PLATFORMID is the raw PlatformValues markup.
+                    PlatformValues = xmlRootNode.InnerXml;
                 }
                 #endregion
 
