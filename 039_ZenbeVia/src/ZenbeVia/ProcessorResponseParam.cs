@@ -423,14 +423,16 @@ namespace ZenbeVia
             this.HostISOCode = MsgTool.GetXMLTagValue(Param, "HostISOCode");
             this.CashBack = MsgTool.GetXMLTagValue(Param, "CashBack");
             this.MerchName = MsgTool.GetXMLTagValue(Param, "MerchName");            
-            // TryParse sets its out argument to 0 or false on failure, so a missing NumberOfSplits
-            // becomes 0 instead of the default of 1. For example, no tag gives 0 splits.
-            int.TryParse(MsgTool.GetXMLTagValue(Param, "NumberOfSplits"), out this.NumberOfSplits);
+            // A missing or unparseable NumberOfSplits keeps the current value, the default of 1
+            // unless set earlier.
+            int splits;
+            if (int.TryParse(MsgTool.GetXMLTagValue(Param, "NumberOfSplits"), out splits)) this.NumberOfSplits = splits;
             bool.TryParse(MsgTool.GetXMLTagValue(Param, "Demo"), out this.Demo);
             bool.TryParse(MsgTool.GetXMLTagValue(Param, "IsPartialApproval"), out this.IsPartialApproval);
-            // For the same reason a missing or unparseable PrintReceipt becomes false, replacing
-            // the default of true.
-            bool.TryParse(MsgTool.GetXMLTagValue(Param, "PrintReceipt"), out this.PrintReceipt);
+            // Likewise a missing or unparseable PrintReceipt keeps the current value, the default
+            // of true unless set earlier.
+            bool printReceipt;
+            if (bool.TryParse(MsgTool.GetXMLTagValue(Param, "PrintReceipt"), out printReceipt)) this.PrintReceipt = printReceipt;
             // A value such as "15%" fails to parse and gives 0.
             int.TryParse(MsgTool.GetXMLTagValue(Param, "VIPRewardPercentage"), out VIPRewardPercentage);
             int.TryParse(MsgTool.GetXMLTagValue(Param, "CardStatus"), out this.CardStatus); 

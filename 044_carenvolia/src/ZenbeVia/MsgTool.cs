@@ -82,8 +82,7 @@ namespace ZenbeVia
     public class ProcessorFailedResponseParam
     {
         /// <summary>
-        /// This default holds only until DeSerializeXMLResponse runs. When the tag is missing or
-        /// not a number, int.TryParse sets the field to 0.
+        /// DeSerializeXMLResponse keeps this value when the tag is missing or not a number.
         /// </summary>
         public int NumberOfSplits = 1;
         public string Account;
@@ -192,8 +191,7 @@ namespace ZenbeVia
         #region DCSID=EMV0034
         public bool Demo = false;
         /// <summary>
-        /// This true default is lost on deserialisation when the PrintReceipt tag is missing or
-        /// unreadable, because bool.TryParse then sets the field to false.
+        /// Deserialisation keeps this value when the PrintReceipt tag is missing or unreadable.
         /// </summary>
         public bool PrintReceipt = true;
         #endregion
@@ -321,14 +319,15 @@ namespace ZenbeVia
             // voucher that itself contains that closing tag is cut short.
             VoucherXml = MsgTool.GetXMLTagValue(Param, "VoucherXml", "");
             #endregion
-            // A message without NumberOfSplits yields 0, not the field default of 1.
-            int.TryParse(MsgTool.GetXMLTagValue(Param, "NumberOfSplits", ""), out NumberOfSplits);
+            // A message without NumberOfSplits keeps the field default of 1.
+            int splits;
+            if (int.TryParse(MsgTool.GetXMLTagValue(Param, "NumberOfSplits", ""), out splits)) NumberOfSplits = splits;
             bool.TryParse(MsgTool.GetXMLTagValue(Param, "IsPartialApproval", ""), out IsPartialApproval);
 
             #region DCSID = VMCD - 23
-            // After this call, PrintReceipt is true only when the message holds "true" in any
-            // letter case. Otherwise it is false.
-            bool.TryParse(MsgTool.GetXMLTagValue(Param, "PrintReceipt", ""), out PrintReceipt);
+            // A missing or unreadable PrintReceipt keeps the field default of true.
+            bool printReceipt;
+            if (bool.TryParse(MsgTool.GetXMLTagValue(Param, "PrintReceipt", ""), out printReceipt)) PrintReceipt = printReceipt;
             #endregion
             #region DCSID = RLOY-3 - VIPRewardPercentage and VIPReward Status
             int.TryParse(MsgTool.GetXMLTagValue(Param, "VIPRewardPercentage", ""), out VIPRewardPercentage);

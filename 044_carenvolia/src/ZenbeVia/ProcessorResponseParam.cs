@@ -87,16 +87,15 @@ namespace ZenbeVia
         public string Verbiage;
 
         /// <summary>
-        /// Starts at 1 only for a newly built object. DeSerializeXMLResponse sets it to 0 when the
-        /// NumberOfSplits tag is missing or not an integer, because int.TryParse writes 0 on
-        /// failure.
+        /// Starts at 1. DeSerializeXMLResponse keeps the current value when the NumberOfSplits tag
+        /// is missing or not an integer.
         /// </summary>
         public int    NumberOfSplits = 1;
         public string RenvoliaResponseCode;
 
         /// <summary>
-        /// Starts true only for a newly built object. After DeSerializeXMLResponse it is false
-        /// unless the PrintReceipt tag holds a value bool.TryParse accepts.
+        /// Starts true. DeSerializeXMLResponse keeps the current value unless the PrintReceipt tag
+        /// holds a value bool.TryParse accepts.
         /// </summary>
         public bool   PrintReceipt = true;
         public string VoucherXml = String.Empty;
@@ -397,13 +396,13 @@ namespace ZenbeVia
             }
 
             // TryParse calls run after the string fields. A missing or malformed value sets the
-            // field to 0 or false, not to its declared default.
-            int.TryParse(MsgTool.GetXMLTagValue(Param,"NumberOfSplits",""), out NumberOfSplits);
+            // field to 0 or false; NumberOfSplits and PrintReceipt keep their current value instead.
+            int splits;
+            if (int.TryParse(MsgTool.GetXMLTagValue(Param,"NumberOfSplits",""), out splits)) NumberOfSplits = splits;
             bool.TryParse(MsgTool.GetXMLTagValue(Param,"Demo",""), out Demo);
             bool.TryParse(MsgTool.GetXMLTagValue(Param,"IsPartialApproval",""), out IsPartialApproval);
-            // PrintReceipt ends up false whenever the tag is absent, even though new objects
-            // default to true.
-            bool.TryParse(MsgTool.GetXMLTagValue(Param, "PrintReceipt", ""), out PrintReceipt);
+            bool printReceipt;
+            if (bool.TryParse(MsgTool.GetXMLTagValue(Param, "PrintReceipt", ""), out printReceipt)) PrintReceipt = printReceipt;
             int.TryParse(MsgTool.GetXMLTagValue(Param,"VIPRewardPercentage",""), out VIPRewardPercentage);
             int.TryParse(MsgTool.GetXMLTagValue(Param, "CardStatus", ""), out CardStatus);
             int.TryParse(MsgTool.GetXMLTagValue(Param, "SplitIndex", ""), out SplitIndex);
