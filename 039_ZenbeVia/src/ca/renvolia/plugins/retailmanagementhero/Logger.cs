@@ -39,7 +39,9 @@ namespace ca.renvolia.plugins.retailmanagementhero
                         {
                             // The file name takes the date at write time, not at queue time, so a
                             // line queued just before midnight lands in the next day's file.
-                            File.AppendAllText(Path.Combine(LOG_FOLDER, "GarreRio_" + DateTime.Now.ToString("yyyy-MM-dd") + ".log"), LOG_QUEUE.Dequeue());
+                            String line;
+                            lock (LOG_QUEUE) { line = LOG_QUEUE.Dequeue(); }
+                            File.AppendAllText(Path.Combine(LOG_FOLDER, "GarreRio_" + DateTime.Now.ToString("yyyy-MM-dd") + ".log"), line);
                         }
 
                         // Writes happen in batches, at most about one second after a line is
@@ -93,7 +95,7 @@ namespace ca.renvolia.plugins.retailmanagementhero
             {
                 // Exception text follows logText directly, with no separator. Each line is
                 // tab-separated: timestamp, type, text.
-                LOG_QUEUE.Enqueue(DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff") + "\t" + logType.ToString() + "\t" + logText + (e != null ? e.ToString() : "") + "\r\n");
+                lock (LOG_QUEUE) LOG_QUEUE.Enqueue(DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff") + "\t" + logType.ToString() + "\t" + logText + (e != null ? e.ToString() : "") + "\r\n");
             }
             catch (Exception)
             {
