@@ -123,7 +123,7 @@ namespace ca.renvolia.EvriBex.extensions
                     // moves back to the last one; otherwise the word is split, with a hyphen in
                     // place of the last character.
                     tempStr = line.Substring(0, maxStringLength);
-                    if (!tempStr.Contains(delimiter))
+                    if (tempStr.LastIndexOf(delimiter) <= 0)
                     {
                         if (hyphenate)
                         {
@@ -132,13 +132,13 @@ namespace ca.renvolia.EvriBex.extensions
                     }
                     else
                     {
-                        // If the delimiter is at index 0, tempStr becomes empty, nothing is
-                        // consumed, and the loop cannot progress.
+                        // A delimiter at index 0 is handled as no delimiter, so each cut
+                        // consumes text and the loop progresses.
                         tempStr = tempStr.Substring(0, tempStr.LastIndexOf(delimiter));
                     }
                     // The hyphenated chunk drops one source character, so the remainder starts
                     // where that hyphen stands.
-                    line = line.Substring(tempStr.Length).Trim();
+                    line = line.Substring(tempStr.Length - (line.StartsWith(tempStr, StringComparison.Ordinal) ? 0 : 1)).Trim();
                 }
                 else
                 {
@@ -160,9 +160,8 @@ namespace ca.renvolia.EvriBex.extensions
 
             try
             {
-                // The characters are placed inside a regex class unescaped, so ']', '\\' or a
-                // leading '^' change its meaning.
-                String invalidRegStr = "[" + new string(chars) + "]";
+                // The characters are escaped before being placed inside a regex class.
+                String invalidRegStr = "[" + Regex.Escape(new string(chars)).Replace("]", @"\]").Replace("-", @"\-") + "]";
                 return Regex.Replace(str, invalidRegStr, String.Empty);
             }
             catch (Exception)
