@@ -66,6 +66,7 @@ namespace MirenoGiftV1
             try
             {
                 //Get host parameters from CBReqMireno
+                m_strctResp = new ZenbeVia.ProcessorResponseParam();
                 //1.deserialize request
                 m_strctReq.DeSerializeXMLRequest(Parameters);
 
@@ -189,7 +190,7 @@ namespace MirenoGiftV1
         /// <param name="RetVal">Verbiage</param>
         internal void SetRespVerbiage(string RetVal)
         {
-            if (m_bCrdNoConverted)
+            if (m_bCrdNoConverted && m_strctReq.AccountNumber != null && m_strctReq.AccountNumber.Length > 2)
             {
                 // converted card no here
                 m_strctResp.Verbiage = RetVal.Replace(m_strctReq.AccountNumber, m_strctReq.AccountNumber.Substring(2));
@@ -363,7 +364,7 @@ namespace MirenoGiftV1
 
 
             // On a decline, only the host code and detail are returned. The balance, date and
-            // amount fields are left as they were.
+            // amount fields are left unset.
             if (myResponse.ResponseCode != (int)GiftReturnCode.Approved)
             {
                 SetRespRetCode((int)myResponse.ResponseCode);
