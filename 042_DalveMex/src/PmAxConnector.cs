@@ -228,9 +228,10 @@ namespace DalveMex
                 string paylinqCardTypeUsed = paylinq.CardTypeUsed;
                 string paylinqCardNumber = paylinq.TransCardNo;
                 string paylinqCardCode = paylinq.CardCode;
-                // ProcessedAmount is read as cents, so "1250" becomes 12.50. Int32.Parse throws on
-                // a null, empty or non-numeric value, and nothing here catches it.
-                decimal paylinqProcessedAmount = ((decimal)Int32.Parse(paylinq.ProcessedAmount)) / 100;
+                // ProcessedAmount is read as cents, so "1250" becomes 12.50. A null, empty or
+                // non-numeric value falls back to the requested amount including cash back.
+                int paylinqProcessedCents;
+                decimal paylinqProcessedAmount = Int32.TryParse(paylinq.ProcessedAmount, out paylinqProcessedCents) ? ((decimal)paylinqProcessedCents) / 100 : paylinqCashBackAmount + amount;
                 decimal paylinqCardBalance = 0;
                 // The balance is optional in the reply. When it is empty, AvailableBalance is
                 // reported as 0.
@@ -441,8 +442,9 @@ namespace DalveMex
                 string paylinqCardNumber = paylinq.TransCardNo;
                 string paylinqCardCode = paylinq.CardCode;
                 // Cents from the terminal reply, parsed the same way as in Authorize. A
-                // non-numeric value throws.
-                decimal paylinqProcessedAmount = ((decimal)Int32.Parse(paylinq.ProcessedAmount)) / 100;
+                // non-numeric value falls back to the requested amount.
+                int paylinqProcessedCents;
+                decimal paylinqProcessedAmount = Int32.TryParse(paylinq.ProcessedAmount, out paylinqProcessedCents) ? ((decimal)paylinqProcessedCents) / 100 : amount;
                 decimal paylinqCardBalance = 0;
                 if (!string.IsNullOrEmpty(paylinq.CardBalance))
                 {
