@@ -78,8 +78,7 @@ namespace PntMX915
                 {
                     // Only a connect timeout with Winsock error 10060 that is also reported as
                     // TimedOut is answered at once with code 200. Any other socket error at
-                    // connect time is swallowed here, and processing continues with no connection
-                    // object.
+                    // connect time is answered at once with code -1 and the socket error message.
                     if (s.ErrorCode == 10060 && s.SocketErrorCode == SocketError.TimedOut)
                     {
                         // A TokenID of "-1" marks that the terminal was never reached.
@@ -88,6 +87,9 @@ namespace PntMX915
                         m_strctResp.Verbiage = "The payment terminal is not responding";
                         return WriteTransResult();
                     }
+                    m_strctResp.ResponseCode = "-1";
+                    m_strctResp.Verbiage = s.Message;
+                    return WriteTransResult();
                 }
                
 
