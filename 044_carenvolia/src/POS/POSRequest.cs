@@ -624,11 +624,11 @@ namespace ca.renvolia.POS
 
                 if (posRequestNode["PaymentResponseCollection"] != null)
                 {
-                    // A new response is made for each child, and only its inner XML is passed on.
+                    // A new response is made for each child, and the child's whole XML is passed on.
                     foreach (XmlNode node in posRequestNode["PaymentResponseCollection"].ChildNodes)
                     {
                         ZenbeVia.ProcessorResponseParam pay = new ZenbeVia.ProcessorResponseParam();
-                        pay.DeSerializeXMLResponse(node.InnerXml);
+                        pay.DeSerializeXMLResponse(node.OuterXml);
                         PaymentResponseCollection.Add(pay);
                     }
                 }
