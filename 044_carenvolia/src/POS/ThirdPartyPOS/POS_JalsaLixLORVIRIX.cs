@@ -163,7 +163,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
 
             if (_TablePayLog >= 1)
             {
-                RaiseAnnounceLogging(LogType.CommLog, string.Format("Server {0} = {1} ({2})", serverNumber, response.Employee.EmpNum, response.Employee.PosName + ""));
+                RaiseAnnounceLogging(LogType.CommLog, string.Format("Server {0} = {1} ({2})", serverNumber, response.Employee?.EmpNum, response.Employee?.PosName + ""));
             }
 
             return _employees.FirstOrDefault(e => string.Equals(e.ServerNumber, serverNumber));
@@ -259,6 +259,8 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                 Exceptions = null;
             }
 
+            CloseConnection();
+
             _request = null;
         }
 
@@ -276,6 +278,8 @@ namespace ca.renvolia.POS.ThirdPartyPOS
             }
 
             CONNECT_FAIL_COUNT = 0;
+
+            CloseConnection();
 
             do
             {
@@ -534,12 +538,11 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                                     {
                                         table = new POSTable();
                                         table.tableName = nativeCheck.TableLabel;
+                                        table.tableNumber = nativeCheck.TableNumber.ToString();
 
                                         response.Tables.Add(table);
                                     }
                                 }
-
-                                table.tableNumber = nativeCheck.TableNumber.ToString();
 
                                 response.TableNumber = nativeCheck.TableNumber.ToString();
 

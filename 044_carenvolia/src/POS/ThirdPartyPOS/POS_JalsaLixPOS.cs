@@ -155,7 +155,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
 
             if (_TablePayLog >= 1)
             {
-                this.RaiseAnnounceLogging(LogType.CommLog, $"Server {serverNumber} = {response.Employee.EmpNum} ({response.Employee.PosName?.ToString()})");
+                this.RaiseAnnounceLogging(LogType.CommLog, $"Server {serverNumber} = {response.Employee?.EmpNum} ({response.Employee?.PosName?.ToString()})");
             }
             
             if(response.Employee != null && response.Employee.EmpNum != 0)
@@ -170,7 +170,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
 
             if (_TablePayLog >= 1)
             {
-                this.RaiseAnnounceLogging(LogType.CommLog, $"Server {serverNumber} = {response.Employee.EmpNum} ({response.Employee.PosName?.ToString()})");
+                this.RaiseAnnounceLogging(LogType.CommLog, $"Server {serverNumber} = {response.Employee?.EmpNum} ({response.Employee?.PosName?.ToString()})");
             }
 
             return _employees.Where(e => String.Equals(e.ServerNumber, serverNumber)).FirstOrDefault();
@@ -575,11 +575,11 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                                 {
                                     table = new POSTable();
                                     table.tableName = nativeCheck.TableLabel;
+                                    table.tableNumber = nativeCheck.TableNumber.ToString();
 
                                     response.Tables.Add(table);
                                 }
                             }
-                            table.tableNumber = nativeCheck.TableNumber.ToString();
                             response.TableNumber = nativeCheck.TableNumber.ToString();
 
                             POSCheck check = new POSCheck()
