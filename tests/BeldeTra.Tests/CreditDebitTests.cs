@@ -63,6 +63,25 @@ namespace BeldeTra.Tests
         }
 
         [Fact]
+        public void ReceiptWithTipLinesKeepsThemWhenTheSaleCarriesADonation()
+        {
+            DBServer.ExecuteNonQuery("UPDATE [tblServicesExt] SET [s_value]='True' WHERE [s_name]='PT_PRINTTIPLINE'");
+            try
+            {
+                Driven sale = Driver.CreditDebit("00", "<AMOUNT>2000</AMOUNT>");
+                sale.Response.donation = "100";   // as a processor reports a donation taken on the terminal
+                string receipt = sale.CrDb.BuildReceiptByTemplate(new ClientSettings.CRDBParam(), BeldeTra.Properties.Resources.RECEIPTS_CRDB_MERCHANT_ECR, false);
+                Assert.Contains("Donation:", receipt);
+                Assert.Contains("Tip Amt:", receipt);   // the blank tip line, and the total line below it
+                Assert.Equal(2, System.Text.RegularExpressions.Regex.Matches(receipt, "Total:").Count);
+            }
+            finally
+            {
+                DBServer.ExecuteNonQuery("UPDATE [tblServicesExt] SET [s_value]='False' WHERE [s_name]='PT_PRINTTIPLINE'");
+            }
+        }
+
+        [Fact]
         public void RefundOfASaleIsApprovedForItsOwnAmount()
         {
             Driven sale = Driver.CreditDebit("00", "<AMOUNT>2000</AMOUNT>");

@@ -153,5 +153,24 @@ namespace BeldeTra.Tests
             Assert.Equal("0", Tag(reply, "TransRespCode"));
             Assert.Equal("1", Tag(service.Send("<TRANS><ACTION_TYPE>01</ACTION_TYPE><LOCATION>1</LOCATION><REGISTER>1</REGISTER></TRANS>"), "TransRespCode"));
         }
+
+        [Fact]
+        public void RequestIsAnsweredAfterLeadingBytesAndAfterAnXmlRequestOnTheSameConnection()
+        {
+            // a line break before <TRANS>: the message is still cut out whole and answered
+            Assert.Equal("0", Tag(service.Send("\r\n" + Trans("99", "01")), "TransRespCode"));
+
+            // an XML request and then a <TRANS> request on one connection: the second is not refused as busy
+            using (TcpClient client = new TcpClient("127.0.0.1", service.Service.ListeningPort))
+            {
+                client.ReceiveTimeout = 5000;
+                byte[] buffer = new byte[65536];
+                client.Client.Send(System.Text.Encoding.UTF8.GetBytes("<ProcessorRuntimeConfigurationUpdate GetConfiguration=\"True\" />"));
+                Assert.Contains("<ProcessorRuntimeConfiguration ", System.Text.Encoding.UTF8.GetString(buffer, 0, client.Client.Receive(buffer)));
+                client.Client.Send(System.Text.Encoding.UTF8.GetBytes(Trans("99", "01")));
+                string reply = System.Text.Encoding.UTF8.GetString(buffer, 0, client.Client.Receive(buffer));
+                Assert.Equal("0", Tag(reply, "TransRespCode"));
+            }
+        }
     }
 }

@@ -196,6 +196,10 @@ namespace BeldeTra.Tests
                         Assert.True("0" == Tag(post, "ResponseCode"), post);
                         // 2003 is open at a terminal of the POS: "Table is busy"
                         Assert.Equal("40", Tag(Ask(Request(90, "<Server>22</Server><Table>33</Table><Check>2003</Check>" + TablePayTests.Payment(1000, 0, "T2")), 15000), "ResponseCode"));
+                        // payments already taken (cash): the service only closes the check, and answers success
+                        ZenbeVia.ProcessorResponseParam cash = new ZenbeVia.ProcessorResponseParam { ApprovedAmount = "1500", Tip = "0", AuthCode = "CASH1", CardType = "CASH", CardTypePT = "CASH", HostCardType = "CASH", ResponseCode = "0", TransId = "CASH1" };
+                        string paid = Ask(Request(90, "<Server>21</Server><Table>32</Table><Check>2002</Check>" + TablePayTests.Payment(1500, 0, "CASH1") + "<PaymentResponseCollection>" + cash.SerializeResponse() + "</PaymentResponseCollection>"), 15000);
+                        Assert.True("0" == Tag(paid, "ResponseCode"), paid);
                     }
                     finally
                     {

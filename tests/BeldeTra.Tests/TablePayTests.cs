@@ -56,6 +56,11 @@ namespace BeldeTra.Tests
 
                 Assert.Equal("10", Tag(Ask(Request(20, "<Server>11</Server><Check>9999</Check>")), "ResponseCode"));
                 Assert.Equal("30", Tag(Ask(Request(6, "<Server>77</Server>")), "ResponseCode"));
+
+                // a quick-service table "*QS-<check>" (as the service itself names them) asks for that check alone
+                string quick = Ask(Request(20, "<Server>11</Server><Table>*QS-3002</Table>"));
+                Assert.Contains("<Number>3002</Number>", quick);
+                Assert.DoesNotContain("<Number>3001</Number>", quick);
             }
         }
 
@@ -128,6 +133,11 @@ namespace BeldeTra.Tests
                 string repost = Ask("<TRANSACTIONUTILITYREQUEST><ACTIONTYPE>POSTTRANSTOPOS</ACTIONTYPE><RENVOLIATRANSID>" + transId + "</RENVOLIATRANSID></TRANSACTIONUTILITYREQUEST>", 8000);
                 Assert.Equal("True", Tag(repost, "SUCCESS"));
                 Assert.Equal(1300, scope.Pos.Checks.Single(c => c.Number == "3002").Balance);
+
+                // an unknown transaction is answered, not dropped
+                string unknown = Ask("<TRANSACTIONUTILITYREQUEST><ACTIONTYPE>POSTTRANSTOPOS</ACTIONTYPE><RENVOLIATRANSID>NOSUCHID</RENVOLIATRANSID></TRANSACTIONUTILITYREQUEST>", 8000);
+                Assert.Equal("Transaction not found", Tag(unknown, "RESPONSEMESSAGE"));
+                Assert.Null(Tag(unknown, "SUCCESS"));
             }
         }
 

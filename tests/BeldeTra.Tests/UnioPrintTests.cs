@@ -44,6 +44,17 @@ namespace BeldeTra.Tests
         }
 
         [Fact]
+        public void AFormattedMessageIsForwardedWithItsParagraphsOnly()
+        {
+            string print = Print("UNIO1", "1", "Table 12 total 45.60").Replace("<MESSAGE>", "<MESSAGE><FORMAT>4</FORMAT>");
+            Assert.Equal(string.Empty, service.Send(print, 500));
+            Assert.True(ServiceFixture.WaitFor(() => { lock (terminal.Notices) return terminal.Notices.Count > 0; }), "the terminal received the print");
+            var message = terminal.Notices.Single().Descendants("MESSAGE").Single();
+            Assert.Equal("4", (string)message.Element("FORMAT"));
+            Assert.Equal(2, message.Elements("PARA").Count());
+        }
+
+        [Fact]
         public void PrintIsRefusedWithoutIdsOrAConfiguredTerminal()
         {
             Assert.Contains("Register and Terminal ID required", service.Send(Print("UNIO1", "", "x")));

@@ -83,7 +83,7 @@ namespace BelriRen.Tests
         public readonly string Folder = Path.Combine(Path.GetTempPath(), "belriren-tests-" + Guid.NewGuid().ToString("N"));
         readonly Process process;
 
-        public ConverterHost(string convType, int servicePort, string moreSettings = "")
+        public ConverterHost(string convType, int servicePort, string moreSettings = "", string locale = null)
         {
             TcpListener probe = new TcpListener(IPAddress.Loopback, 0);
             probe.Start();
@@ -100,6 +100,11 @@ namespace BelriRen.Tests
                 RedirectStandardOutput = true,
             };
             start.EnvironmentVariables["MONO_IOMAP"] = "all";
+            if (locale != null)
+            {
+                start.EnvironmentVariables["LANG"] = locale;
+                start.EnvironmentVariables["LC_ALL"] = locale;
+            }
             process = Process.Start(start);
             process.OutputDataReceived += (s, e) => { };
             process.BeginOutputReadLine();

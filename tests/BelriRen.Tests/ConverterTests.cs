@@ -53,6 +53,19 @@ namespace BelriRen.Tests
         }
 
         [Fact]
+        public void Precidia_amounts_keep_their_dot_on_a_French_Canadian_system()
+        {
+            service.Reply = "<PAYLinqTransId>556</PAYLinqTransId><TransRespCode>0</TransRespCode><TransRespMsg>APPROVED</TransRespMsg><ProviderTransID>AUTH43</ProviderTransID>"
+                + "<CardNo>************1111</CardNo><CardCode>VISA</CardCode><ProcessedAmount>1234</ProcessedAmount><CustomerReceipt>MERCI</CustomerReceipt><MerchantReceipt>MARCHAND</MerchantReceipt>";
+            using (ConverterHost belriren = new ConverterHost("precidia", service.Port, locale: "fr_CA.UTF-8"))
+            {
+                string reply = belriren.Send("<Request><Command>CCSALE</Command><Amount>12.34</Amount><Id>102</Id><ClientId>5</ClientId><ClientMAC>00010002</ClientMAC></Request>");
+                Assert.Equal("1234", Tag(service.LastRequest, "AMOUNT"));
+                Assert.Equal("12.34", Tag(reply, "AuthAmt"));
+            }
+        }
+
+        [Fact]
         public void Precidia_approval_carries_authorization_amount_and_numbered_receipt_lines()
         {
             service.Reply = "<PAYLinqTransId>555</PAYLinqTransId><TransRespCode>0</TransRespCode><TransRespMsg>APPROVED</TransRespMsg><ProviderTransID>AUTH42</ProviderTransID>"
@@ -137,6 +150,15 @@ namespace BelriRen.Tests
                 Assert.Equal("1", Tag(trans, "LOCATION"));
                 Assert.Equal("0007", Tag(trans, "REGISTER"));
                 Assert.Equal("100", Tag(trans, "TAXAMOUNT"));
+
+                // an ACK on the connection is skipped and the next request on it is still read
+                using (TcpClient client = belriren.Connect())
+                {
+                    client.Client.Send(new byte[] { 0x06 });
+                    System.Threading.Thread.Sleep(300);
+                    Assert.Equal("216 1002 DECLINED Request not supported" + Environment.NewLine,
+                        belriren.Send("123UM4 1 2 3 4 4111111111111111 6 3.00 8 1002 10 0007 12 13 14 15 16 17 18 0.00", client));
+                }
             }
         }
 
@@ -172,6 +194,13 @@ namespace BelriRen.Tests
                 Assert.EndsWith(FS + "4012" + FS + "402INCOMPLETE" + FS + "601T123456" + FS + "6000", reply);
                 Assert.Equal("10", Tag(service.LastRequest, "ACTION_TYPE"));
                 Assert.Equal("300", Tag(service.LastRequest, "AMOUNT"));
+
+                // a resend ("91") repeats the last reply without the service; a request without STX/ETX keeps its type
+                Assert.Equal(reply, belriren.Send("91"));
+                Assert.Single(service.Requests);
+                belriren.Send("3" + FS + "001400" + FS + "003CASH2");
+                Assert.Equal("10", Tag(service.LastRequest, "ACTION_TYPE"));
+                Assert.Equal("400", Tag(service.LastRequest, "AMOUNT"));
             }
         }
 

@@ -42,6 +42,14 @@ namespace CgiProcessors.Tests
             int port = FreePort();
             string args = port + "|||||FALSE|TRUE|||0|127.0.0.1:" + TerminalPort + ":KEY-" + key + ":REG-" + key + ";|FALSE|FALSE|"
                 + flags + "|CountryCode=" + country + "|processorPort=" + port;
+            StartWith(key, exe, port, args);
+        }
+
+        /// <summary>Starts the processor once under <paramref name="key"/> with the launch argument given.</summary>
+        public void StartWith(string key, string exe, int port, string args)
+        {
+            if (_ports.ContainsKey(key))
+                return;
             _processes.Add(ProcessorProcess.Start(exe + ".exe", "\"" + args + "\"", port));
             _ports[key] = port;
         }

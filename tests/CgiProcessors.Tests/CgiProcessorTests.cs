@@ -134,6 +134,29 @@ namespace CgiProcessors.Tests
             Assert.Equal("0", T(_fx.Send(p, r => r.Action = "29"), "ResponseCode"));
         }
 
+        [Theory, InlineData("005"), InlineData("006"), InlineData("017")]
+        public void Menu_cancelled_on_the_terminal_is_code_minus_1(string p)
+        {
+            // The stand-in's customer cancels a menu that offers no choice.
+            string reply = _fx.Send(p, r =>
+            {
+                r.Action = "41";
+                r.CustomValue.Menu.Title = "Table";
+                r.CustomValue.Menu.ItemCount = "0";
+                r.CustomValue.Menu.Items = "";
+            });
+            Assert.Equal("-1", T(reply, "ResponseCode"));
+            Assert.Equal("", T(reply, "MenuChoice"));
+        }
+
+        [Fact]
+        public void SolmeTra_serves_when_launched_with_the_port_and_host_only()
+        {
+            int port = CgiFixture.FreePort();
+            _fx.StartWith("006-short", "SolmeTra", port, port + "|127.0.0.1");
+            Assert.Equal("0", T(_fx.Send("006-short", r => r.Action = "29"), "ResponseCode"));
+        }
+
         [Theory, InlineData("006", "Off", "Off", "Off"), InlineData("017", "Off", "Required", "Required")]
         public void Start_sets_the_prompts_of_each_listed_terminal(string p, string ticket, string table, string clerk)
         {

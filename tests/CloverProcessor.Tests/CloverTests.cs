@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using Xunit;
 using static CloverProcessor.Tests.ProcessorHost;
 
@@ -69,6 +70,19 @@ namespace CloverProcessor.Tests
             Assert.Equal("C", Tag(r, "CardEntryMode"));
             Assert.Matches("^[A-Z0-9]{6}$", Tag(r, "ProviderTransID"));
             Assert.Equal("CLOSED", Tag(r, "TransStatus"));
+        }
+
+        [Fact]
+        public void Sale_OnAnotherTerminalWithItsAuthKeyRunsWithoutPairing()
+        {
+            // The stand-in device accepts the token it issues for its endpoint (Device.TokenFor).
+            string endpoint = "wss://127.0.0.2:12345/remote_pay", token;
+            using (var sha = System.Security.Cryptography.SHA256.Create())
+                token = string.Concat(sha.ComputeHash(System.Text.Encoding.UTF8.GetBytes("clover-stand-in-token:" + endpoint)).Select(b => b.ToString("x2"))).Substring(0, 32);
+            string r = _f.Processor.Send(CloverFixture.Req("00", 1250, "<CustomParam><TerminalAuthKey>" + token + "</TerminalAuthKey></CustomParam>")
+                .Replace("<CompType>127.0.0.1</CompType>", "<CompType>127.0.0.2</CompType>"));
+            Assert.Equal("0", Tag(r, "ResponseCode"));
+            Assert.Equal("1437", Tag(r, "ProcessAmt"));
         }
 
         [Fact]

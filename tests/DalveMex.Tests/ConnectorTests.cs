@@ -4,6 +4,10 @@ using System.Collections.Generic;
 using System.ComponentModel.Composition;
 using System.ComponentModel.Composition.Hosting;
 using System.Linq;
+using System.Net;
+using System.Net.Sockets;
+using System.Text;
+using System.Threading;
 using IxtaLin.Tests;
 using Microsoft.Dynamics.Retail.PaymentSDK;
 using Microsoft.Dynamics.Retail.PaymentSDK.Constants;
@@ -188,6 +192,70 @@ namespace DalveMex.Tests
             Assert.Equal(ErrorCode.InvalidRequest, Assert.Single(noTransaction.Errors).Code);
             Assert.Equal("Invalid Renvolia Transaction ID", noTransaction.Errors[0].Message);
             Assert.Null(noTransaction.Properties);
+        }
+
+        /// <summary>
+        /// A peer in the service's place (behind its licence check) that approves every card job with a reply
+        /// that carries no ProcessedAmount: provider list and timeout first, then the job.
+        /// </summary>
+        static TcpListener ServiceApprovingWithoutProcessedAmount()
+        {
+            TcpListener listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            new Thread(() =>
+            {
+                try
+                {
+                    while (true)
+                        using (TcpClient client = listener.AcceptTcpClient())
+                        {
+                            client.ReceiveTimeout = 5000;
+                            NetworkStream stream = client.GetStream();
+                            byte[] buffer = new byte[4096];
+                            string text = "";
+                            int n;
+                            while (!text.Contains("</TRANS>") && (n = stream.Read(buffer, 0, buffer.Length)) > 0)
+                                text += Encoding.UTF8.GetString(buffer, 0, n);
+                            string reply = text.Contains("<REQUEST_TYPE>99</REQUEST_TYPE><ACTION_TYPE>00</ACTION_TYPE>") ? "<TransRespMsg>PAYL|1</TransRespMsg>"
+                                : text.Contains("<REQUEST_TYPE>99</REQUEST_TYPE>") ? "<TransRespMsg>30000</TransRespMsg>"
+                                : "<TransRespMsg>APPROVED</TransRespMsg><PAYLinqTransId>77</PAYLinqTransId><ProviderTransID>AUTH77</ProviderTransID><CardTypeUsed>VI</CardTypeUsed><ProcessedAmount></ProcessedAmount>";
+                            byte[] bytes = Encoding.UTF8.GetBytes("<TRANS><TransRespCode>0</TransRespCode>" + reply + "</TRANS>");
+                            stream.Write(bytes, 0, bytes.Length);
+                            try { while (stream.Read(buffer, 0, buffer.Length) > 0) { } } catch (Exception) { }
+                        }
+                }
+                catch (Exception) { }
+            }) { IsBackground = true }.Start();
+            return listener;
+        }
+
+        [Fact]
+        public void ApprovalsWithoutAProcessedAmountReportTheRequestedAmount()
+        {
+            TcpListener service = ServiceApprovingWithoutProcessedAmount();
+            try
+            {
+                List<PaymentProperty> properties = Account("127.0.0.1", ((IPEndPoint)service.LocalEndpoint).Port.ToString(), "1");
+                properties.Add(new PaymentProperty(GenericNamespace.TransactionData, TransactionDataProperties.Amount, 12.50m));
+                Request request = new Request { Locale = "en-US", Properties = properties.ToArray() };
+                decimal approved;
+
+                Response sale = Processor.Authorize(request, null);
+                Assert.Null(sale.Errors);
+                Assert.Equal("Approved", Text(Results(sale, GenericNamespace.AuthorizationResponse), AuthorizationResponseProperties.AuthorizationResult));
+                Assert.True(PaymentProperty.GetPropertyValue(PaymentProperty.ConvertToHashtable(sale.Properties[0].PropertyList), GenericNamespace.AuthorizationResponse, AuthorizationResponseProperties.ApprovedAmount, out approved));
+                Assert.Equal(12.50m, approved);
+
+                Response refund = Processor.Refund(request, null);
+                Assert.Null(refund.Errors);
+                Assert.Equal("Approved", Text(Results(refund, GenericNamespace.RefundResponse), RefundResponseProperties.RefundResult));
+                Assert.True(PaymentProperty.GetPropertyValue(PaymentProperty.ConvertToHashtable(refund.Properties[0].PropertyList), GenericNamespace.RefundResponse, RefundResponseProperties.ApprovedAmount, out approved));
+                Assert.Equal(12.50m, approved);
+            }
+            finally
+            {
+                service.Stop();
+            }
         }
     }
 }

@@ -99,6 +99,18 @@ namespace GiftProcessors.Tests
         }
 
         [Fact]
+        public void Whole_cent_amounts_are_taken_as_cents_and_a_refused_history_keeps_its_code()
+        {
+            string card = NewCard();
+            var activate = Send("33", card, "2500");
+            Assert.Equal("2500", activate.ApprovedAmount);
+            Assert.Equal("2500", activate.CardBalance);
+            var history = Send("21", "62" + card, "");
+            Assert.Equal("CARD_NOT_ACTIVATED", history.ResponseCode);
+            Assert.Equal("Card not activated", history.Verbiage);
+        }
+
+        [Fact]
         public void Gateway_refusals_and_local_checks_come_back_with_their_codes()
         {
             string card = NewCard();

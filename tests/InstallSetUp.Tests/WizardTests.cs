@@ -67,6 +67,23 @@ namespace InstallSetUp.Tests
         }
 
         [Fact]
+        public void ConverterValueNotAString_CountsAsNotInstalled_WizardOpens()
+        {
+            using (RegistryKey key = Registry.LocalMachine.CreateSubKey(ConverterKey))
+                key.SetValue("Installed", 1);
+            try
+            {
+                frmInstallMain frm = Wizard.Open();
+                Assert.Equal("Welcome to Renvolia. Click Next to continue", frm.lbl_step.Text);
+                frm.Close();
+            }
+            finally
+            {
+                Registry.LocalMachine.DeleteSubKeyTree(ConverterKey);
+            }
+        }
+
+        [Fact]
         public void SqlInstallShipped_ExpressChosen_MarksTheInstallForSqlExpress()
         {
             string[] shipped = { "SqlLocalDB_x64.MSI", "SqlLocalDB_x86.MSI" };

@@ -1,4 +1,8 @@
+using System.Collections.Generic;
+using PayLinq.Tests;
 using Xunit;
+using ZenbeVia;
+using ZenbeVia.Tests;
 
 namespace MiscProcessors.Tests
 {
@@ -82,6 +86,34 @@ namespace MiscProcessors.Tests
             var r = _f.Send("GlobalUPA", "00", "1297", q => q.TransTO = "1500");
             Assert.Equal("9", r.ResponseCode);
             Assert.Equal("Communication Timeout", r.Verbiage);
+        }
+
+        [Fact]
+        public void AmountsKeepTheirDecimalPoint_WhenTheProcessorRunsInAFrenchLocale()
+        {
+            int port = MiscFixture.FreePort();
+            var french = new Dictionary<string, string> { { "LANG", "fr_CA.UTF-8" }, { "LC_ALL", "fr_CA.UTF-8" } };
+            var process = ProcessorProcess.Start("GlobalUPA.exe", "\"" + port + "|||||FALSE|FALSE|||0||FALSE|FALSE|3\"", port, french);
+            try
+            {
+                foreach (var job in new[] { new[] { "00", "1234" }, new[] { "10", "502" } })
+                {
+                    var request = new ProcessorRequestParamCrDB
+                    {
+                        MessageIdentifier = "000000081" + job[1], Action = job[0], Amount = job[1], TransTO = "5000",
+                        CompType = "127.0.0.1", SerialPort = _f.TerminalPorts["GlobalUPA"].ToString(), CardType = "",
+                        RenvoliaTransactionId = "000977" + job[1] + "000000",
+                    };
+                    var r = new ProcessorResponseParam();
+                    r.DeSerializeXMLResponse(ProcessorTestClient.Send(port, request.SerializeRequest(), 30000));
+                    Assert.Equal("0", r.ResponseCode);
+                    Assert.Equal(job[1], r.ApprovedAmount);
+                }
+            }
+            finally
+            {
+                ProcessorProcess.Stop(process);
+            }
         }
 
         [Fact]

@@ -55,6 +55,14 @@ namespace OmniBridge.Tests
         }
 
         [Fact]
+        public void Cloud_Purchase_WithoutTransTO_WaitsTheDefaultTimeForTheResult()
+        {
+            var r = _f.Send(_f.CloudPort, "00", "2345", q => q.TransTO = "");
+            Assert.Equal("0", r.ResponseCode);
+            Assert.Equal("2345", r.ApprovedAmount);
+        }
+
+        [Fact]
         public void Cloud_GiftCard_ActivateFundBalance()
         {
             string card = NewCard();

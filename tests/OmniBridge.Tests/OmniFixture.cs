@@ -82,7 +82,8 @@ namespace OmniBridge.Tests
         }
 
         /// <summary>The service's side of a TablePay exchange: one XML request per connection, answered with a
-        /// TablePayResponse naming the table and request type it was asked about (ResponseCode 3 without a table).</summary>
+        /// TablePayResponse naming the table and request type it was asked about (ResponseCode 3 without a table),
+        /// sent in two parts.</summary>
         void ServeTablePay()
         {
             while (true)
@@ -102,7 +103,11 @@ namespace OmniBridge.Tests
                     string reply = "<TablePayResponse><SourceInterface>1</SourceInterface><ResponseCode>" + (table == null ? 3 : 0) +
                         "</ResponseCode><ResponseText>table " + table + " request " + type + "</ResponseText></TablePayResponse>";
                     byte[] bytes = Encoding.UTF8.GetBytes(reply);
-                    stream.Write(bytes, 0, bytes.Length);
+                    // The reply comes in two writes, the first without any '>', as a TCP stream may deliver it.
+                    stream.Write(bytes, 0, 5);
+                    stream.Flush();
+                    Thread.Sleep(200);
+                    stream.Write(bytes, 5, bytes.Length - 5);
                 }
             }
         }

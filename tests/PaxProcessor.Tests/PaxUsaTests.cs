@@ -28,6 +28,7 @@ namespace PaxProcessor.Tests
             var r = _pax.Send("pax", "00", "1234", Card("CR"));
             Assert.Equal("0", r.ResponseCode);
             Assert.Equal("1234", r.ApprovedAmount);
+            Assert.False(r.IsPartialApproval);
             Assert.Matches("^[0-9]{6}$", r.AuthCode);
             Assert.Equal("VISA", r.CardType);
             Assert.Equal("I", r.CardEntryMode);

@@ -215,6 +215,10 @@ namespace PayLUpdater.Tests
                 UpdaterFixture.Sql("UPDATE tblAppInfo SET installationLocationId='1'");
             }
             Assert.Contains("Cannot connect to Web Services, exiting", fx.Run("/nodelay", "/norestart", "/noupdate"));
+            // with the service offline the run ends there, without the restart of the service
+            string offline = fx.Run("/nodelay", "/noupdate");
+            Assert.Contains("Cannot connect to Web Services, exiting", offline);
+            Assert.DoesNotContain("StopService", offline);
         }
     }
 }

@@ -1,6 +1,11 @@
 using System;
+using System.IO;
 using System.Net;
+using System.Net.Security;
 using System.Net.Sockets;
+using System.Security.Authentication;
+using System.Text;
+using System.Threading;
 using StandIns;
 using Xunit;
 using static RestProcessors.Tests.ProcessorHost;
@@ -100,6 +105,69 @@ namespace RestProcessors.Tests
             Assert.Equal("Unsupported functionality: 41", Tag(r, "Verbiage"));
             r = _f.Processor.Send(Req("00", 100, "1202").Replace("<RenvoliaTransactionId>RT1202<", "<RenvoliaTransactionId>R<"));
             Assert.Equal("-1", Tag(r, "ResponseCode"));
+        }
+
+        [Fact]
+        public void ApprovalWithoutAccountType_IsApproved_AndALongCashierNumberIsCutToItsFirstEightDigits()
+        {
+            string payload = null;
+            // A gateway whose approval leaves accountType out (as a terminal may leave fields blank).
+            int gatewayPort = OneRequestGateway(body =>
+            {
+                payload = Encoding.UTF8.GetString(Convert.FromBase64String(body.Substring(body.IndexOf("payload=") + 8)));
+                return "{\"returnCode\":\"00\",\"terminalDisp\":\"APPROVED\",\"cardType\":\"V\",\"amount\":\"00000001250\",\"invoiceNumber\":\"000000001401\"," +
+                    "\"authorizationNumber\":\"654321\",\"transactionNumber\":\"000000000001\",\"batchNumber\":\"0001\",\"trxDate\":\"12152026\"," +
+                    "\"trxTime\":\"101500\",\"trxMethod\":\"C\",\"languageCode\":\"E\"}";
+            });
+            using (var p = new ProcessorHost("ca.renvolia.paymentprocessors.CT.PAX.exe", pp => pp + "|localhost:" + gatewayPort + "||||FALSE|FALSE|||1||FALSE|FALSE|3|apiAuthKey=K123|companyId=42|merchantId=M777", true))
+            {
+                string r = p.Send(Req("00", 1250, "1401").Replace("<CashierNumber>7<", "<CashierNumber>123456789<"));
+                Assert.Equal("0", Tag(r, "ResponseCode"));
+                Assert.Equal("1250", Tag(r, "ProcessAmt"));
+                Assert.Contains("OperatorID=12345678", payload);
+            }
+        }
+
+        /// <summary>TEST PEER, not product code: an HTTPS gateway (the stand-in's certificate) for one request; it hands
+        /// the form body to <paramref name="answer"/> and sends back the JSON that it returns.</summary>
+        static int OneRequestGateway(Func<string, string> answer)
+        {
+            var listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            new Thread(() =>
+            {
+                try
+                {
+                    using (var client = listener.AcceptTcpClient())
+                    using (var ssl = new SslStream(client.GetStream()))
+                    {
+                        ssl.AuthenticateAsServer(StandInCertificate(), false, SslProtocols.Tls12, false);
+                        var reader = new StreamReader(ssl, Encoding.ASCII);
+                        int length = 0;
+                        bool expectContinue = false;
+                        for (string line; !string.IsNullOrEmpty(line = reader.ReadLine());)
+                        {
+                            if (line.StartsWith("Content-Length:", StringComparison.OrdinalIgnoreCase)) length = int.Parse(line.Substring(15).Trim());
+                            expectContinue |= line.IndexOf("100-continue", StringComparison.OrdinalIgnoreCase) >= 0;
+                        }
+                        if (expectContinue) Write(ssl, "HTTP/1.1 100 Continue\r\n\r\n");
+                        var body = new char[length];
+                        for (int got = 0, n; got < length && (n = reader.Read(body, got, length - got)) > 0; got += n) { }
+                        string json = answer(new string(body));
+                        Write(ssl, "HTTP/1.1 200 OK\r\nContent-Type: application/json\r\nContent-Length: " + json.Length + "\r\nConnection: close\r\n\r\n" + json);
+                    }
+                }
+                catch (IOException) { }
+                finally { listener.Stop(); }
+            }) { IsBackground = true }.Start();
+            return ((IPEndPoint)listener.LocalEndpoint).Port;
+        }
+
+        static void Write(Stream stream, string text)
+        {
+            byte[] data = Encoding.ASCII.GetBytes(text);
+            stream.Write(data, 0, data.Length);
+            stream.Flush();
         }
 
         [Fact]

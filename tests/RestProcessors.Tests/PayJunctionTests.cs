@@ -48,6 +48,18 @@ namespace RestProcessors.Tests
         }
 
         [Fact]
+        public void Sale_OnAFrenchCanadianSystem_SendsTheAmountWithADot()
+        {
+            using (var processor = new ProcessorHost("ca.renvolia.paymentprocessors.PayJunction.exe",
+                port => port + "|||||FALSE|FALSE|||1||FALSE|FALSE|3|apiAuthKey=PJKEY|GCServer=localhost:" + _f.ApiPort + "|HostUserID=pjuser|HostUserPassword=pjpass", true, "fr_CA.UTF-8"))
+            {
+                string r = processor.Send(Req("00", 1234));
+                Assert.Equal("0", Tag(r, "ResponseCode"));
+                Assert.Equal("1234", Tag(r, "ProcessAmt"));
+            }
+        }
+
+        [Fact]
         public void Refund_IsApproved()
         {
             string r = _f.Processor.Send(Req("10", 500));

@@ -26,13 +26,15 @@ namespace RestProcessors.Tests
         readonly string _config;
         public int Port { get; private set; }
 
-        public ProcessorHost(string exe, Func<int, string> launchArgument, bool trustLocalhost = false)
+        public ProcessorHost(string exe, Func<int, string> launchArgument, bool trustLocalhost = false, string locale = null)
         {
             Port = FreePort();
             if (trustLocalhost) // a private Mono trust store that holds the stand-ins' localhost certificate
                 _config = ProcessorProcess.TrustStore("localhost.crt");
-            _process = ProcessorProcess.Start(exe, "\"" + launchArgument(Port) + "\"", Port,
-                _config == null ? null : new System.Collections.Generic.Dictionary<string, string> { { "XDG_CONFIG_HOME", _config } }, line => { }, false, 10);
+            var env = new System.Collections.Generic.Dictionary<string, string>();
+            if (_config != null) env["XDG_CONFIG_HOME"] = _config;
+            if (locale != null) env["LANG"] = env["LC_ALL"] = locale; // the system's language and number format
+            _process = ProcessorProcess.Start(exe, "\"" + launchArgument(Port) + "\"", Port, env.Count == 0 ? null : env, line => { }, false, 10);
         }
 
         public static int FreePort() { return ProcessorProcess.FreePort(); }

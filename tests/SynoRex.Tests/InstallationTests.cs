@@ -54,5 +54,18 @@ namespace SynoRex.Tests
             Assert.Equal("9001", terminal.TerminalPort);
             Assert.Equal(new DateTime(2025, 5, 6, 7, 8, 9), terminal.LastUsed);
         }
+
+        [Fact]
+        public void InstallationProfile_KeepsItsPlatformConfiguration()
+        {
+            var profile = new RenvoliaInstallationProfile { ClientId = "R000000042" };
+            profile.InstallationDetail.PlatformDetail.PlatformId = "GIVEX";
+            profile.InstallationDetail.PlatformDetail.PlatformValues = "<PLATFORMCONFIGURATION><PLATFORM id=\"GIVEX\" enable=\"1\" /></PLATFORMCONFIGURATION>";
+
+            var copy = new RenvoliaInstallationProfile { Xml = profile.Xml };
+
+            Assert.Equal("GIVEX", copy.InstallationDetail.PlatformDetail.PlatformId);
+            Assert.Equal(profile.InstallationDetail.PlatformDetail.PlatformValues, copy.InstallationDetail.PlatformDetail.PlatformValues);
+        }
     }
 }

@@ -102,5 +102,38 @@ namespace SynoRex.Tests
             Assert.Equal(FinanceGlobal.__DEFAULTPRICE_CRDB * 3, charge.Total);
             Assert.Equal(FinanceGlobal.__DEFAULTPRICE_CRDB * 3, invoice.Total);
         }
+
+        [Fact]
+        public void ClientLocationAndInvoiceRecords_KeepTheirNotesAndFlagsThroughTheirXml()
+        {
+            var client = new RenvoliaClient { ClientName = "Cafe", DeactivationNotes = "Closed: rent & taxes <unpaid>" };
+            Assert.Equal("Closed: rent & taxes <unpaid>", new RenvoliaClient { XmlData = client.XmlData }.DeactivationNotes);
+
+            var location = Location("L1", 2);
+            location.DeactivationNotes = "Moved to L2";
+            var locationCopy = new RenvoliaClientLocation(false) { XmlData = location.XmlData };
+            Assert.Equal("Moved to L2", locationCopy.DeactivationNotes);
+
+            var line = new InvoiceLineItem { Item = "Debit/Credit", Cost = 6, Quantity = 2, Taxable = true };
+            Assert.True(new InvoiceLineItem(line.XmlData).Taxable);
+        }
+
+        [Fact]
+        public void ClientLists_KeepEachUnsavedItem_AndReloadWithoutDuplicates()
+        {
+            var gateways = new PaymentGateways { new PaymentGateway { CompanyName = "Gateway A" }, new PaymentGateway { CompanyName = "Gateway B" } };
+            Assert.Equal(new[] { "Gateway A", "Gateway B" }, gateways.Select(x => x.CompanyName));
+            var processors = new PaymentProcessors { new PaymentProcessor { CompanyName = "Proc A" }, new PaymentProcessor { CompanyName = "Proc B" } };
+            Assert.Equal(new[] { "Proc A", "Proc B" }, processors.Select(x => x.CompanyName));
+            var types = new PaymentTerminalTypes { new PaymentTerminalType { Manufacturer = "Ingenico", TerminalName = "iCT250" }, new PaymentTerminalType { Manufacturer = "Verifone", TerminalName = "MX915" } };
+            Assert.Equal(new[] { "Ingenico iCT250", "Verifone MX915" }, types.Select(x => x.DisplayName));
+
+            var products = new DealerPOSProducts { new DealerPOSProduct { POSProductId = Guid.NewGuid(), Notes = "Dine-in" }, new DealerPOSProduct { POSProductId = Guid.NewGuid() } };
+            string saved = products.XmlData;
+            products[0].Notes = "Edited, not saved";
+            products.XmlData = saved;
+            Assert.Equal(2, products.Count);
+            Assert.Equal("Dine-in", products[0].Notes);
+        }
     }
 }

@@ -118,6 +118,28 @@ namespace TablePayProcessors.Tests
         }
 
         [Fact]
+        public void Purchase_ReportsTheTerminalsCashbackAmount()
+        {
+            var r = _f.Send("00", "1300");
+            Assert.Equal("0", r.RenvoliaResponseCode);
+            Assert.Equal("0", r.CashBack); // the terminal's cashback, not its tender type ("CREDIT")
+        }
+
+        [Fact]
+        public void GetTable_OfAPartlyPaidCheck_ReportsItsBalanceAsRemaining()
+        {
+            var check = new ca.renvolia.POS.POSCheck { number = "1006", tableNumber = "17", server = "9", amount = 3000 };
+            check.payments.Add(1000);
+            lock (_f.Host.Tables)
+                if (!_f.Host.Tables.Any(t => t.tableNumber == "17"))
+                    _f.Host.Tables.Add(new ca.renvolia.POS.POSTable { tableNumber = "17", tableName = "Table 17", server = "9", checks = new System.Collections.Generic.List<ca.renvolia.POS.POSCheck> { check } });
+            var reply = _f.TablePay("local getTable 9 17-1006");
+            Assert.Equal("200", (string)reply["status"]);
+            Assert.Equal(2000, (int)reply["data"]["table"]["masterCheck"]["remainingAmount"]);
+            Assert.Equal(3000, (int)reply["data"]["table"]["masterCheck"]["totalAmount"]);
+        }
+
+        [Fact]
         public void Refund_IsApproved()
         {
             var r = _f.Send("10", "500");

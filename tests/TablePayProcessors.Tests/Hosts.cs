@@ -169,6 +169,8 @@ namespace TablePayProcessors.Tests
             if (hasCheck && checks.Count == 0) response.responseCode = ResultCodes.ERROR_CHECKNOTFOUND;
             else if (hasCheck && request.HasServer && checks[0].server != request.Server) response.responseCode = ResultCodes.ERROR_CHECKNOTASSIGNEDTOSERVER;
             else if (hasCheck && checks[0].balance == 0) response.responseCode = ResultCodes.ERROR_CHECKSETTLED;
+            // A check open on another terminal (servicingTerminalId set and not the requester) is in use, as a POS answers it.
+            else if (hasCheck && !string.IsNullOrEmpty(checks[0].servicingTerminalId) && checks[0].servicingTerminalId != request.TerminalSerialNumber) response.responseCode = ResultCodes.ERROR_TABLEINUSE;
             else
             {
                 if (request.HasServer) checks = checks.Where(c => c.server == request.Server && c.balance > 0).ToList();

@@ -107,6 +107,17 @@ namespace TablePayProcessors.Tests
         }
 
         [Fact]
+        public void CheckInUseOnAnotherTerminal_IsRefused_NotAccepted()
+        {
+            var check = new ca.renvolia.POS.POSCheck { number = "1005", tableNumber = "16", server = "9", amount = 3100, servicingTerminalId = "PAT0002" };
+            lock (_f.Host.Tables)
+                if (!_f.Host.Tables.Any(t => t.tableNumber == "16"))
+                    _f.Host.Tables.Add(new ca.renvolia.POS.POSTable { tableNumber = "16", tableName = "Table 16", server = "9", checks = new System.Collections.Generic.List<ca.renvolia.POS.POSCheck> { check } });
+            string reply = _f.Pat(false, "check 9 1005").Single();
+            Assert.Contains("RESP=101", reply); // ERROR_TABLEINUSE has no PAT code of its own: 101 (cancelled), not 0 (accepted)
+        }
+
+        [Fact]
         public void ProcessorPort_Sale_IsApprovedOnTheTerminal()
         {
             var r = _f.Send("00", "1875");

@@ -163,6 +163,7 @@ namespace TablePayProcessors.Tests
         [InlineData("check 1002 7", "C02")] // settled
         [InlineData("check 1001 8", "C05")] // another server's check
         [InlineData("pos 02", "C03")]       // unsupported request
+        [InlineData("check 0 99", "C03")]   // lookup error without a code of its own (no checks for the server)
         public void TablePayErrors_MapToTheTerminalsCodes(string command, string code)
         {
             Assert.EndsWith(" 11=" + code, _f.TablePay(command));
@@ -179,8 +180,24 @@ namespace TablePayProcessors.Tests
             Assert.Equal("-1", menu.ResponseCode);
             Assert.Equal("Unsupported functionality: 41", menu.Verbiage);
             var down = _f.Send("00", "100", q => q.SerialPort = Launched.FreePort().ToString());
-            Assert.Equal("2", down.ResponseCode);
-            Assert.Equal("Processing Error", down.Verbiage);
+            Assert.Equal("200", down.ResponseCode);
+        }
+
+        [Fact]
+        public void SilentTerminal_IsAProcessingErrorAfterTheTransactionTimeout()
+        {
+            var silent = new System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0);
+            silent.Start();
+            try
+            {
+                var r = _f.Send("00", "100", q => { q.SerialPort = ((System.Net.IPEndPoint)silent.LocalEndpoint).Port.ToString(); q.TransTO = "2000"; });
+                Assert.Equal("2", r.ResponseCode);
+                Assert.Equal("Processing Error", r.Verbiage);
+            }
+            finally
+            {
+                silent.Stop();
+            }
         }
     }
 }

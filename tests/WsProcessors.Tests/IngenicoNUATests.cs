@@ -1,4 +1,10 @@
+using System;
 using System.Linq;
+using System.Net;
+using System.Net.Sockets;
+using System.Security.Cryptography;
+using System.Text;
+using System.Threading.Tasks;
 using Xunit;
 
 namespace WsProcessors.Tests
@@ -107,6 +113,39 @@ namespace WsProcessors.Tests
             var unreachable = _ws.Send("nua", "00", "1500", q => q.SerialPort = "1");
             Assert.Equal("314", unreachable.ResponseCode);
             Assert.Contains("Unable to communicate", unreachable.Verbiage);
+        }
+
+        [Fact]
+        public void ATerminalThatAcceptsButNeverAnswers_EndsWithinTransTO()
+        {
+            // A terminal that completes the WebSocket handshake and then stays silent.
+            var listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            var silent = Task.Run(() =>
+            {
+                using (var client = listener.AcceptTcpClient())
+                {
+                    var stream = client.GetStream();
+                    var buffer = new byte[4096];
+                    string head = "";
+                    while (!head.Contains("\r\n\r\n"))
+                        head += Encoding.ASCII.GetString(buffer, 0, stream.Read(buffer, 0, buffer.Length));
+                    string key = head.Split(new[] { "\r\n" }, StringSplitOptions.None).First(l => l.StartsWith("Sec-WebSocket-Key:", StringComparison.OrdinalIgnoreCase)).Substring(18).Trim();
+                    string accept = Convert.ToBase64String(SHA1.Create().ComputeHash(Encoding.ASCII.GetBytes(key + "258EAFA5-E914-47DA-95CA-C5AB0DC85B11")));
+                    byte[] reply = Encoding.ASCII.GetBytes("HTTP/1.1 101 Switching Protocols\r\nUpgrade: websocket\r\nConnection: Upgrade\r\nSec-WebSocket-Accept: " + accept + "\r\n\r\n");
+                    stream.Write(reply, 0, reply.Length);
+                    try { while (stream.Read(buffer, 0, buffer.Length) > 0) { } } catch (System.IO.IOException) { }
+                }
+            });
+            try
+            {
+                var r = _ws.Send("nua", "00", "1500", q => { q.SerialPort = ((IPEndPoint)listener.LocalEndpoint).Port.ToString(); q.TransTO = "5000"; });
+                Assert.Equal("314", r.ResponseCode);
+            }
+            finally
+            {
+                listener.Stop();
+            }
         }
 
         [Fact]

@@ -56,5 +56,25 @@ namespace ZenbeVia.Tests
             var failed = Assert.Single(read.FailedResponse);
             Assert.Equal(new[] { "303", "DECLINED", "0", "VI" }, new[] { failed.ResponseCode, failed.Verbiage, failed.ProcessAmt, failed.CardCode });
         }
+
+        [Fact]
+        public void RuntimeConfigurationCommandsSurviveTheTripToTheService()
+        {
+            var sent = new ProcessorRuntimeConfigurationUpdate();
+            sent.SetGetLastRenvoliaTransaction("0001", "0002");
+            var read = new ProcessorRuntimeConfigurationUpdate { Xml = sent.Xml };
+            Assert.True(read.HasGetLastRenvoliaTransaction);
+            Assert.Equal(new[] { "0001", "0002" }, new[] { read.LocationId, read.RegisterId });
+
+            sent = new ProcessorRuntimeConfigurationUpdate();
+            sent.SetLastReceiptForRegisterId("0003");
+            read = new ProcessorRuntimeConfigurationUpdate { Xml = sent.Xml };
+            Assert.True(read.HasLastReceiptForRegisterId);
+            Assert.Equal("0003", read.LastReceiptForRegisterId);
+
+            sent = new ProcessorRuntimeConfigurationUpdate();
+            sent.TriggerBatchCloseForAllTerminals();
+            Assert.True(new ProcessorRuntimeConfigurationUpdate { Xml = sent.Xml }.HasCloseBatchForAllTerminals);
+        }
     }
 }
