@@ -162,8 +162,8 @@ namespace ca.renvolia.paymentprocessors.CT.PAX
 		}
 
 		/// <summary>
-		/// An empty token disposes every handler. A specific token disposes only the matching ones,
-		/// but the list is then cleared in both cases.
+		/// An empty token disposes every handler and clears the list. A specific token disposes and
+		/// removes only the matching ones.
 		/// </summary>
 		private static void RemoveClientToken(string TokenID)
 		{
@@ -188,14 +188,14 @@ namespace ca.renvolia.paymentprocessors.CT.PAX
 					{
 						try
 						{
-							for (int intCnt = 0; intCnt < m_oClientTokensInstance.Count; intCnt++)
+							for (int intCnt = m_oClientTokensInstance.Count - 1; intCnt >= 0; intCnt--)
 							{
 								if (((RequestProcessing)m_oClientTokensInstance[intCnt]).TokenID == TokenID)
 								{
 									((RequestProcessing)m_oClientTokensInstance[intCnt]).Dispose();
+									m_oClientTokensInstance.RemoveAt(intCnt);
 								}
 							}
-							m_oClientTokensInstance.Clear();
 						}
 						catch
 						{ }

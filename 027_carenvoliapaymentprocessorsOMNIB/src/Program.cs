@@ -205,14 +205,14 @@ namespace ca.renvolia.paymentprocessors.OMNIBridge
             {
                 lock (m_oClientTokensInstance)
                 {
-                    for (int count = 0; count < m_oClientTokensInstance.Count; count++)
+                    for (int count = m_oClientTokensInstance.Count - 1; count >= 0; count--)
                     {
                         if (String.IsNullOrEmpty(tokenID) || ((RequestProcessing)m_oClientTokensInstance[count]).TokenID == tokenID)
                         {
                             ((RequestProcessing)m_oClientTokensInstance[count]).Dispose();
+                            m_oClientTokensInstance.RemoveAt(count);
                         }
                     }
-                    m_oClientTokensInstance.Clear();
                 }
             }
             catch (Exception ex)

@@ -178,8 +178,8 @@ namespace ca.renvolia.paymentprocessors.PayJunction
 
         #region "Methods"
         /// <summary>
-        /// An empty token disposes every instance. A named token disposes only matching ones, yet
-        /// the whole list is then cleared either way. Errors inside are ignored.
+        /// An empty token disposes every instance and clears the list. A named token disposes and
+        /// removes only matching ones. Errors inside are ignored.
         /// </summary>
         private static void RemoveClientToken(string TokenID)
         {
@@ -205,12 +205,14 @@ namespace ca.renvolia.paymentprocessors.PayJunction
                     {
                         try
                         {
-                            for (int i = 0; i < m_oClientTokensInstance.Count; i++)
+                            for (int i = m_oClientTokensInstance.Count - 1; i >= 0; i--)
                             {
                                 if (((RequestProcessing)m_oClientTokensInstance[i]).TokenID == TokenID)
+                                {
                                     ((RequestProcessing)m_oClientTokensInstance[i]).Dispose();
+                                    m_oClientTokensInstance.RemoveAt(i);
+                                }
                             }
-                            m_oClientTokensInstance.Clear();
                         }
                         catch
                         {

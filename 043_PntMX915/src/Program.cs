@@ -122,8 +122,8 @@ namespace PntMX915
         }
 
         /// <summary>
-        /// A null or empty token disposes all handlers; any other token disposes the handlers with
-        /// that TokenID, and after that the whole list is cleared either way.
+        /// A null or empty token disposes all handlers and clears the list; any other token disposes
+        /// and removes only the handlers with that TokenID.
         /// </summary>
         private static void RemoveClientToken(string TokenID)
         {            
@@ -148,14 +148,14 @@ namespace PntMX915
 
                 try
                 {
-                    for (int i = 0; i < m_oClientTokensInstance.Count; i++)
+                    for (int i = m_oClientTokensInstance.Count - 1; i >= 0; i--)
                     {
                         if (((RequestProcessing)m_oClientTokensInstance[i]).TokenID == TokenID)
                         {
                             ((RequestProcessing)m_oClientTokensInstance[i]).Dispose();
+                            m_oClientTokensInstance.RemoveAt(i);
                         }
                     }
-                    m_oClientTokensInstance.Clear();
                 }
                 catch { }
             }

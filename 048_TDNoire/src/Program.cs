@@ -174,8 +174,8 @@ namespace TD_Noire
         {
             try
             {
-                // Both branches clear the entire list, so removing by token also drops other
-                // tokens' entries without disposing them. A failing Dispose skips the remaining
+                // Without a token the entire list is disposed and cleared; with one only that
+                // token's entries are disposed and removed. A failing Dispose skips the remaining
                 // entries and the Clear.
                 if (m_oClientTokensInstance.Count > 0)
                 {
@@ -195,14 +195,14 @@ namespace TD_Noire
                     {
                         try
                         {
-                            for (int i = 0; i < m_oClientTokensInstance.Count; i++)
+                            for (int i = m_oClientTokensInstance.Count - 1; i >= 0; i--)
                             {
                                 if (((RequestProcessing)m_oClientTokensInstance[i]).TokenID == TokenID)
                                 {
                                     ((RequestProcessing)m_oClientTokensInstance[i]).Dispose();
+                                    m_oClientTokensInstance.RemoveAt(i);
                                 }
                             }
-                            m_oClientTokensInstance.Clear();
                         }
                         catch { }
                     }

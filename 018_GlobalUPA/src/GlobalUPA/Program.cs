@@ -145,8 +145,8 @@ namespace GlobalUPA
         }
 
         /// <summary>
-        /// Any exception in the loops is swallowed. Once a token is given and matched, the whole
-        /// list is cleared anyway.
+        /// Any exception in the loops is swallowed. Once a token is given, only its matching
+        /// entries are disposed and removed.
         /// </summary>
         private static void RemoveClientToken(string TokenID)
         {
@@ -172,14 +172,14 @@ namespace GlobalUPA
                     {
                         try
                         {
-                            for (int iCtr = 0; iCtr < m_oClientTokensInstance.Count; iCtr++)
+                            for (int iCtr = m_oClientTokensInstance.Count - 1; iCtr >= 0; iCtr--)
                             {
                                 if (((RequestProcessing)m_oClientTokensInstance[iCtr]).TokenID == TokenID)
                                 {
                                     ((RequestProcessing)m_oClientTokensInstance[iCtr]).Dispose();
+                                    m_oClientTokensInstance.RemoveAt(iCtr);
                                 }
                             }
-                            m_oClientTokensInstance.Clear();
                         }
                         catch
                         {

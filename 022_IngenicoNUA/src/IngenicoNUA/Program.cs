@@ -175,7 +175,7 @@ namespace IngenicoNUA
 
         /// <summary>
         /// An empty token disposes every tracked processor. For a non-empty token only matching
-        /// processors are disposed, but the whole list is still cleared. Errors while disposing are
+        /// processors are disposed and removed; the others are kept. Errors while disposing are
         /// swallowed.
         /// </summary>
         private static void RemoveClientToken(string tokenID)
@@ -201,15 +201,15 @@ namespace IngenicoNUA
                     {
                         try
                         {
-                            for (int index = 0; index < m_oClientTokensInstance.Count; index++)
+                            for (int index = m_oClientTokensInstance.Count - 1; index >= 0; index--)
                             {
 
                                 if (((RequestProcessing)m_oClientTokensInstance[index]).TokenID == tokenID)
                                 {
                                     ((RequestProcessing)m_oClientTokensInstance[index]).Dispose();
+                                    m_oClientTokensInstance.RemoveAt(index);
                                 }
                             }
-                            m_oClientTokensInstance.Clear();
                         } catch { }
                     }
                 }

@@ -332,17 +332,14 @@ namespace Fendazo5000
                         //remove selected tokens
                         try
                         {
-                            for (int count = 0; count < m_oClientTokensInstance.Count; count++)
+                            for (int count = m_oClientTokensInstance.Count - 1; count >= 0; count--)
                             {
                                 if (((RequestProcessing)m_oClientTokensInstance[count]).TokenID == tokenID)
                                 {
                                     ((RequestProcessing)m_oClientTokensInstance[count]).Dispose();
+                                    m_oClientTokensInstance.RemoveAt(count);
                                 }
                             }
-                            // The whole list is cleared even when only matching tokens were
-                            // disposed. Entries for other tokens are dropped without being
-                            // disposed.
-                            m_oClientTokensInstance.Clear();
                         }
                         catch { }
                     }

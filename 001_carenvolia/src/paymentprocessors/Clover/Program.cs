@@ -303,15 +303,14 @@ namespace ca.renvolia.paymentprocessors.Clover
         {
             try
             {
-                for (int i = 0; i < m_oClientTokensInstance.Count; i++)
+                for (int i = m_oClientTokensInstance.Count - 1; i >= 0; i--)
                 {
                     if (String.IsNullOrEmpty(TokenID) || ((RequestProcessing)m_oClientTokensInstance[i]).TokenID == TokenID)
                     {
                         ((RequestProcessing)m_oClientTokensInstance[i]).Dispose();
+                        m_oClientTokensInstance.RemoveAt(i);
                     }
                 }
-
-                m_oClientTokensInstance.Clear();
             }
             catch (Exception ex)
             {
