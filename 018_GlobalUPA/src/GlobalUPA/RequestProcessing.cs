@@ -327,9 +327,9 @@ namespace GlobalUPA
                             {
                                 response = response.Substring(Encoding.UTF8.GetString(GlobalUPAConstants.STX).Length);
                             }
-                            if (response.EndsWith(Encoding.UTF8.GetString(GlobalUPAConstants.ETX)))
+                            if (response.EndsWith(strEtx))
                             {
-                                response = response.Substring(0, response.Length - Encoding.UTF8.GetString(GlobalUPAConstants.ETX).Length);
+                                response = response.Substring(0, response.Length - strEtx.Length);
                             }
 
                             parsedResponse = JsonConvert.DeserializeObject<GlobalUPAResponse>(response);

@@ -167,5 +167,24 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                 OnAnnounceLogging(logType, message);
                 }
             }
+
+        /// <summary>
+        /// True once the bytes read so far (UTF-8, a leading byte-order mark ignored) form a
+        /// whole XML document, so a reply that arrives in several reads is not cut short.
+        /// </summary>
+        protected static bool IsCompleteXml(byte[] data)
+            {
+            try
+                {
+                var doc = new System.Xml.XmlDocument();
+                doc.XmlResolver = null;
+                doc.LoadXml(System.Text.Encoding.UTF8.GetString(data).TrimStart('\uFEFF'));
+                return true;
+                }
+            catch (System.Xml.XmlException)
+                {
+                return false;
+                }
+            }
         }
     }

@@ -599,21 +599,6 @@ namespace ca.renvolia.POS.ThirdPartyPOS
       }
     }
 
-    private static bool IsCompleteXml(byte[] data)
-    {
-      try
-      {
-        var doc = new XmlDocument();
-        doc.XmlResolver = null;
-        doc.LoadXml(System.Text.Encoding.UTF8.GetString(data));
-        return true;
-      }
-      catch (XmlException)
-      {
-        return false;
-      }
-    }
-
     private static string MaskAccountNumbers(string nativeRequest)
     {
       var doc = new XmlDocument();

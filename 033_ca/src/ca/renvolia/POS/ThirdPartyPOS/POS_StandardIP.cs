@@ -109,19 +109,6 @@ namespace ca.renvolia.POS.ThirdPartyPOS
             throw new NotImplementedException();
         }
 
-        private static bool IsCompleteXml(MemoryStream stream)
-        {
-            try
-            {
-                new System.Xml.XmlDocument().LoadXml(Encoding.UTF8.GetString(stream.ToArray()).TrimStart('\uFEFF'));
-                return true;
-            }
-            catch (System.Xml.XmlException)
-            {
-                return false;
-            }
-        }
-
         protected override POSResponse SendRequestToPOS(POSRequest request)
         {
             POSResponse response = new POSResponse();
@@ -186,7 +173,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                                     readBytes = tcpClient.Client.Receive(bReceiveData);
                                     memoryStream.Write(bReceiveData, 0, readBytes);
                                 }
-                                while (readBytes != 0 && (tcpClient.Available > 0 || !IsCompleteXml(memoryStream)));
+                                while (readBytes != 0 && (tcpClient.Available > 0 || !IsCompleteXml(memoryStream.ToArray())));
                             }
                             catch (IOException ex)
                             {
