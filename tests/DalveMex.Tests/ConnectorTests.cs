@@ -4,13 +4,10 @@ using System.Collections.Generic;
 using System.ComponentModel.Composition;
 using System.ComponentModel.Composition.Hosting;
 using System.Linq;
-using System.Net;
-using System.Net.Sockets;
-using System.Text;
-using System.Threading;
 using IxtaLin.Tests;
 using Microsoft.Dynamics.Retail.PaymentSDK;
 using Microsoft.Dynamics.Retail.PaymentSDK.Constants;
+using Plugins.Tests;
 using Xunit;
 
 namespace DalveMex.Tests
@@ -194,48 +191,16 @@ namespace DalveMex.Tests
             Assert.Null(noTransaction.Properties);
         }
 
-        /// <summary>
-        /// A peer in the service's place (behind its licence check) that approves every card job with a reply
-        /// that carries no ProcessedAmount: provider list and timeout first, then the job.
-        /// </summary>
-        static TcpListener ServiceApprovingWithoutProcessedAmount()
-        {
-            TcpListener listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            new Thread(() =>
-            {
-                try
-                {
-                    while (true)
-                        using (TcpClient client = listener.AcceptTcpClient())
-                        {
-                            client.ReceiveTimeout = 5000;
-                            NetworkStream stream = client.GetStream();
-                            byte[] buffer = new byte[4096];
-                            string text = "";
-                            int n;
-                            while (!text.Contains("</TRANS>") && (n = stream.Read(buffer, 0, buffer.Length)) > 0)
-                                text += Encoding.UTF8.GetString(buffer, 0, n);
-                            string reply = text.Contains("<REQUEST_TYPE>99</REQUEST_TYPE><ACTION_TYPE>00</ACTION_TYPE>") ? "<TransRespMsg>PAYL|1</TransRespMsg>"
-                                : text.Contains("<REQUEST_TYPE>99</REQUEST_TYPE>") ? "<TransRespMsg>30000</TransRespMsg>"
-                                : "<TransRespMsg>APPROVED</TransRespMsg><PAYLinqTransId>77</PAYLinqTransId><ProviderTransID>AUTH77</ProviderTransID><CardTypeUsed>VI</CardTypeUsed><ProcessedAmount></ProcessedAmount>";
-                            byte[] bytes = Encoding.UTF8.GetBytes("<TRANS><TransRespCode>0</TransRespCode>" + reply + "</TRANS>");
-                            stream.Write(bytes, 0, bytes.Length);
-                            try { while (stream.Read(buffer, 0, buffer.Length) > 0) { } } catch (Exception) { }
-                        }
-                }
-                catch (Exception) { }
-            }) { IsBackground = true }.Start();
-            return listener;
-        }
-
         [Fact]
         public void ApprovalsWithoutAProcessedAmountReportTheRequestedAmount()
         {
-            TcpListener service = ServiceApprovingWithoutProcessedAmount();
-            try
+            // A peer in the service's place (behind its licence check): provider list and timeout first, then every
+            // card job approved with a reply that carries no ProcessedAmount.
+            using (var service = new ServicePeer(r => r.Get("REQUEST_TYPE") != "99"
+                ? ServicePeer.Tags("TransRespCode", "0", "TransRespMsg", "APPROVED", "PAYLinqTransId", "77", "ProviderTransID", "AUTH77", "CardTypeUsed", "VI", "ProcessedAmount", "")
+                : ServicePeer.Tags("TransRespCode", "0", "TransRespMsg", r.Get("ACTION_TYPE") == "00" ? "PAYL|1" : "30000")))
             {
-                List<PaymentProperty> properties = Account("127.0.0.1", ((IPEndPoint)service.LocalEndpoint).Port.ToString(), "1");
+                List<PaymentProperty> properties = Account("127.0.0.1", service.Port.ToString(), "1");
                 properties.Add(new PaymentProperty(GenericNamespace.TransactionData, TransactionDataProperties.Amount, 12.50m));
                 Request request = new Request { Locale = "en-US", Properties = properties.ToArray() };
                 decimal approved;
@@ -251,10 +216,6 @@ namespace DalveMex.Tests
                 Assert.Equal("Approved", Text(Results(refund, GenericNamespace.RefundResponse), RefundResponseProperties.RefundResult));
                 Assert.True(PaymentProperty.GetPropertyValue(PaymentProperty.ConvertToHashtable(refund.Properties[0].PropertyList), GenericNamespace.RefundResponse, RefundResponseProperties.ApprovedAmount, out approved));
                 Assert.Equal(12.50m, approved);
-            }
-            finally
-            {
-                service.Stop();
             }
         }
     }

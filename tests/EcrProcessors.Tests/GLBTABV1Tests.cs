@@ -73,11 +73,7 @@ namespace EcrProcessors.Tests
         [Fact]
         public void A_serial_line_that_refuses_the_connection_is_reported_as_200()
         {
-            var listener = new System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0);
-            listener.Start();
-            int closed = ((System.Net.IPEndPoint)listener.LocalEndpoint).Port;
-            listener.Stop();
-            var r = f.Send("00", "1250", q => { q.CompType = "SERIAL"; q.SerialPort = closed.ToString(); });
+            var r = f.Send("00", "1250", q => { q.CompType = "SERIAL"; q.SerialPort = PayLinq.Tests.ProcessorProcess.FreePort().ToString(); });
             Assert.Equal("200", r.ResponseCode);
         }
     }
