@@ -2349,14 +2349,16 @@ namespace ca.renvolia.POS.ThirdPartyPOS
 
                 switch (transactionResult)
                 {
-                    // Only code 1 is mapped. Every other code returns a response with no error
-                    // set.
+                    // Only code 1 is mapped to a specific error. Every other non-zero code, or a
+                    // missing code, returns an unspecified error.
                     case 0:
                         break;
                     case 1:
                         resp.ErrorCode = ResultCodes.ERROR_TABLENOTFOUND;
                         break;
                     default :
+                        resp.ErrorCode = ResultCodes.ERROR_UNSPECIFIED;
+                        resp.ErrorMessage = ocResponse.ResponseText;
                         break;
                 }
             }
@@ -2464,7 +2466,6 @@ namespace ca.renvolia.POS.ThirdPartyPOS
 
                         foreach ( CreditCardAuth auth in nativeCheck.CreditCardAuthorizations )
                         {
-                            posCheck.CheckPayments.Add( new POSCheckPayment { Amount = Convert.ToInt32( auth.Amount * 100 ), AuthCode = GetPOSitouchSafeString( auth.ApprovalCode ), ReferenceNumber = auth.ReferenceNumber, Tip = Convert.ToInt32( auth.AdditionalTip * 100 ) } );
                             // The amount becomes the balance due. Example: total 5000 with one
                             // 2000 authorization leaves 3000.
                             posCheck.amount -= Convert.ToInt32( auth.Amount * 100 );
@@ -2681,6 +2682,8 @@ namespace ca.renvolia.POS.ThirdPartyPOS
 
                     if (_TablePayLog >= 1) RaiseAnnounceLogging(LogType.CommLog, String.Format("POS_POSitouch.SendRequestToPOS: POSitouch Post Payment Request => {0}", NativeRequest));
                 }
+
+                NativeResponse = String.Empty;
 
 	            if     ( DropXmlFileForResponse( request.Check, reqFilePathAndName, respFilePathAndName, isOrderUpdate, postpaymentRequest.ResponseFileId.ToString() ) )
                 {

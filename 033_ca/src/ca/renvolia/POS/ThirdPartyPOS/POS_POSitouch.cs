@@ -492,7 +492,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
         /// <summary>
         /// Turns an order-update reply into a POSResponse. Code 0 leaves ErrorCode unset. Code 1 is
         /// mapped to the "table not found" result. Any other code, including -1 for a missing
-        /// ResponseCode, also leaves ErrorCode unset.
+        /// ResponseCode, is an unspecified error.
         /// </summary>
         private POSResponse ParseCheckPaymentResponse(POSRequest request, object posResponseData)
         {
@@ -507,6 +507,11 @@ namespace ca.renvolia.POS.ThirdPartyPOS
 
                     case 1: //  Table is busy.
                         ret.ErrorCode = ResultCodes.ERROR_TABLENOTFOUND;
+                        break;
+
+                    default:
+                        ret.ErrorCode = ResultCodes.ERROR_UNSPECIFIED;
+                        ret.ErrorMessage = confirm.ResponseText;
                         break;
                 }
             }
@@ -635,7 +640,6 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                         }
                         foreach (CreditCardAuth creditCardAuth in nativeCheck.CreditCardAuthorizations)
                         {
-                            poc.CheckPayments.Add(new POSCheckPayment() { Amount = Convert.ToInt32(creditCardAuth.Amount * 100), AuthCode = GetPOSitouchSafeString(creditCardAuth.ApprovalCode), ReferenceNumber = creditCardAuth.ReferenceNumber, Tip = Convert.ToInt32(creditCardAuth.AdditionalTip * 100) });
                             // Each card amount already authorized is taken off the check amount,
                             // so poc.amount ends up as the balance still owed, in cents.
                             poc.amount -= Convert.ToInt32(creditCardAuth.Amount * 100);
@@ -879,6 +883,8 @@ namespace ca.renvolia.POS.ThirdPartyPOS
 
                     if (_TablePayLog >= 1) RaiseAnnounceLogging(AbstractPOS.LogType.CommLog, string.Format("POS_POSitouch.SendRequestToPOS: POSitouch Post Payment Request => {0}", NativeRequest));
                 }
+
+                NativeResponse = string.Empty;
 
                 // The reply is matched on request.Check and on this id, so the update's
                 // ReferenceNumber must have been set to the same id before it was serialized.
