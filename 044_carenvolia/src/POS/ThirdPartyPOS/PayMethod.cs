@@ -1,5 +1,6 @@
 using System;
 using System.Xml;
+using System.Globalization;
 using System.Collections.Generic;
 
 namespace ca.renvolia.POS.ThirdPartyPOS
@@ -47,10 +48,14 @@ namespace ca.renvolia.POS.ThirdPartyPOS
             if (xDoc[__XMLROOTNODENAME]["DisableExpiry"] != null)
                 bool.TryParse(xDoc[__XMLROOTNODENAME]["DisableExpiry"].InnerText, out DisableExpiry);
 
-            // A malformed rate becomes 0, not the default of 1; parsing uses the current culture,
-            // so "1,5" and "1.5" read differently by locale.
+            // A malformed rate keeps the current value; parsing uses the invariant culture,
+            // so a dot decimal separator is read the same on every locale.
             if (xDoc[__XMLROOTNODENAME]["ExchangeRate"] != null)
-                double.TryParse(xDoc[__XMLROOTNODENAME]["ExchangeRate"].InnerText, out ExchangeRate);
+            {
+                double rate;
+                if (double.TryParse(xDoc[__XMLROOTNODENAME]["ExchangeRate"].InnerText, NumberStyles.Float, CultureInfo.InvariantCulture, out rate))
+                    ExchangeRate = rate;
+            }
 
             if (xDoc[__XMLROOTNODENAME]["ForbitOnWeb"] != null)
                 bool.TryParse(xDoc[__XMLROOTNODENAME]["ForbitOnWeb"].InnerText, out ForbitOnWeb);
@@ -79,7 +84,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                 int.TryParse(xDoc[__XMLROOTNODENAME]["SecLevel"].InnerText, out SecLevel);
 
             if (xDoc[__XMLROOTNODENAME]["TipSurCharge"] != null)
-                double.TryParse(xDoc[__XMLROOTNODENAME]["TipSurCharge"].InnerText, out TipSurCharge);
+                double.TryParse(xDoc[__XMLROOTNODENAME]["TipSurCharge"].InnerText, NumberStyles.Float, CultureInfo.InvariantCulture, out TipSurCharge);
         }
 
         #region XML Container

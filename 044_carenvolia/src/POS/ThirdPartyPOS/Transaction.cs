@@ -1,6 +1,7 @@
 namespace ca.renvolia.POS.ThirdPartyPOS
 {
   using System;
+  using System.Globalization;
   using System.Web;
   using System.Xml;
 
@@ -53,8 +54,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
     /// </summary>
     internal int FinalTotal;
     /// <summary>
-    /// double.TryParse uses the current culture, so decimal separators follow the machine's
-    /// regional settings.
+    /// Parsed with the invariant culture, so a dot decimal separator reads the same on every locale.
     /// </summary>
     internal double GratuityAmount;
     internal string Label = string.Empty;
@@ -218,7 +218,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
       if (xmlDoc[Transaction.__XMLROOTNODENAME]["FinalTotal"] != null)
         int.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["FinalTotal"].InnerText, out this.FinalTotal);
       if (xmlDoc[Transaction.__XMLROOTNODENAME]["GratuityAmount"] != null)
-        double.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["GratuityAmount"].InnerText, out this.GratuityAmount);
+        double.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["GratuityAmount"].InnerText, NumberStyles.Float, CultureInfo.InvariantCulture, out this.GratuityAmount);
       if (xmlDoc[Transaction.__XMLROOTNODENAME]["NetTotal"] != null)
         int.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["NetTotal"].InnerText, out this.NetTotal);
       if (xmlDoc[Transaction.__XMLROOTNODENAME]["PointsRate"] != null)
@@ -226,42 +226,42 @@ namespace ca.renvolia.POS.ThirdPartyPOS
       // Tax element names are upper case ("TAX1" to "TAX5"); XmlDocument name lookups are
       // case-sensitive.
       if (xmlDoc[Transaction.__XMLROOTNODENAME]["TAX1"] != null)
-        double.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["TAX1"].InnerText, out this.Tax1);
+        double.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["TAX1"].InnerText, NumberStyles.Float, CultureInfo.InvariantCulture, out this.Tax1);
       // The Taxable and TaxExempt flags need "true"/"false"; a "1" or "0" here yields false.
       if (xmlDoc[Transaction.__XMLROOTNODENAME]["Taxable1"] != null)
         bool.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["Taxable1"].InnerText, out this.Taxable1);
       if (xmlDoc[Transaction.__XMLROOTNODENAME]["TaxExempt1"] != null)
         bool.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["TaxExempt1"].InnerText, out this.TaxExempt1);
       if (xmlDoc[Transaction.__XMLROOTNODENAME]["TAX2"] != null)
-        double.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["TAX2"].InnerText, out this.Tax2);
+        double.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["TAX2"].InnerText, NumberStyles.Float, CultureInfo.InvariantCulture, out this.Tax2);
       if (xmlDoc[Transaction.__XMLROOTNODENAME]["Taxable2"] != null)
         bool.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["Taxable2"].InnerText, out this.Taxable2);
       if (xmlDoc[Transaction.__XMLROOTNODENAME]["TaxExempt2"] != null)
         bool.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["TaxExempt2"].InnerText, out this.TaxExempt2);
       if (xmlDoc[Transaction.__XMLROOTNODENAME]["TAX3"] != null)
-        double.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["TAX3"].InnerText, out this.Tax3);
+        double.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["TAX3"].InnerText, NumberStyles.Float, CultureInfo.InvariantCulture, out this.Tax3);
       if (xmlDoc[Transaction.__XMLROOTNODENAME]["Taxable3"] != null)
         bool.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["Taxable3"].InnerText, out this.Taxable3);
       if (xmlDoc[Transaction.__XMLROOTNODENAME]["TaxExempt3"] != null)
         bool.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["TaxExempt3"].InnerText, out this.TaxExempt3);
       if (xmlDoc[Transaction.__XMLROOTNODENAME]["TAX4"] != null)
-        double.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["TAX4"].InnerText, out this.Tax4);
+        double.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["TAX4"].InnerText, NumberStyles.Float, CultureInfo.InvariantCulture, out this.Tax4);
       if (xmlDoc[Transaction.__XMLROOTNODENAME]["Taxable4"] != null)
         bool.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["Taxable4"].InnerText, out this.Taxable4);
       if (xmlDoc[Transaction.__XMLROOTNODENAME]["TaxExempt4"] != null)
         bool.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["TaxExempt4"].InnerText, out this.TaxExempt4);
       if (xmlDoc[Transaction.__XMLROOTNODENAME]["TAX5"] != null)
-        double.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["TAX5"].InnerText, out this.Tax5);
+        double.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["TAX5"].InnerText, NumberStyles.Float, CultureInfo.InvariantCulture, out this.Tax5);
       if (xmlDoc[Transaction.__XMLROOTNODENAME]["Taxable5"] != null)
         bool.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["Taxable5"].InnerText, out this.Taxable5);
       if (xmlDoc[Transaction.__XMLROOTNODENAME]["TaxExempt5"] != null)
         bool.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["TaxExempt5"].InnerText, out this.TaxExempt5);
       if (xmlDoc[Transaction.__XMLROOTNODENAME]["TotalPaid"] != null)
-        double.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["TotalPaid"].InnerText, out this.TotalPaid);
+        double.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["TotalPaid"].InnerText, NumberStyles.Float, CultureInfo.InvariantCulture, out this.TotalPaid);
       if (xmlDoc[Transaction.__XMLROOTNODENAME]["TotalPoints"] != null)
         int.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["TotalPoints"].InnerText, out this.TotalPoints);
       if (xmlDoc[Transaction.__XMLROOTNODENAME]["TotalTip"] != null)
-        double.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["TotalTip"].InnerText, out this.TotalTip);
+        double.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["TotalTip"].InnerText, NumberStyles.Float, CultureInfo.InvariantCulture, out this.TotalTip);
       if (xmlDoc[Transaction.__XMLROOTNODENAME]["OpenDate"] != null)
         DateTime.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["OpenDate"].InnerText, out OpenDate);
       if (xmlDoc[Transaction.__XMLROOTNODENAME]["ScheduleDate"] != null)
@@ -270,9 +270,9 @@ namespace ca.renvolia.POS.ThirdPartyPOS
         DateTime.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["TimeEnd"].InnerText, out TimeEnd);
       if (xmlDoc[Transaction.__XMLROOTNODENAME]["TimeStart"] != null)
        DateTime.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["TimeStart"].InnerText, out TimeStart);
-      // Parsed with the current culture; a value not in that format leaves 0.
+      // Parsed with the invariant culture; a value not in that format leaves 0.
       if (xmlDoc[Transaction.__XMLROOTNODENAME]["AmountDue"] != null)
-        double.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["AmountDue"].InnerText, out this.AmountDue);
+        double.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["AmountDue"].InnerText, NumberStyles.Float, CultureInfo.InvariantCulture, out this.AmountDue);
       if (xmlDoc[Transaction.__XMLROOTNODENAME]["StoreNumber"] != null)
         int.TryParse(xmlDoc[Transaction.__XMLROOTNODENAME]["StoreNumber"].InnerText, out this.StoreNumber);
 
