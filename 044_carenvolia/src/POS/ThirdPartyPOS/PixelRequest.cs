@@ -1,5 +1,6 @@
 using System;
 using System.Xml;
+using System.Globalization;
 
 namespace ca.renvolia.POS.ThirdPartyPOS
 {
@@ -64,7 +65,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
 
             if (this.TypeOfRequest == PixelRequest.RequestTypes.ApplyPayment)
             {
-                xdd[PixelRequest.__XMLROOTNODENAME].AppendChild(xdd.CreateElement("Amount")).InnerText = this.Amount.ToString("F2");
+                xdd[PixelRequest.__XMLROOTNODENAME].AppendChild(xdd.CreateElement("Amount")).InnerText = this.Amount.ToString("F2", CultureInfo.InvariantCulture);
                 xdd[PixelRequest.__XMLROOTNODENAME].AppendChild(xdd.CreateElement("AuthCode")).InnerText = this.AuthCode;
                 xdd[PixelRequest.__XMLROOTNODENAME].AppendChild(xdd.CreateElement("EmployeeNum")).InnerText = this.ServerNumber;
                 xdd[PixelRequest.__XMLROOTNODENAME].AppendChild(xdd.CreateElement("ManuallyEntered"));
@@ -74,7 +75,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                     xdd[PixelRequest.__XMLROOTNODENAME].AppendChild(xdd.CreateElement("RevenueCenter")).InnerText = RevenueCenter;
                 }
 
-                xdd[PixelRequest.__XMLROOTNODENAME].AppendChild(xdd.CreateElement("Tip")).InnerText = this.Tip.ToString("F2");
+                xdd[PixelRequest.__XMLROOTNODENAME].AppendChild(xdd.CreateElement("Tip")).InnerText = this.Tip.ToString("F2", CultureInfo.InvariantCulture);
                 xdd[PixelRequest.__XMLROOTNODENAME].AppendChild(xdd.CreateElement("TransNum")).InnerText = this.TransNum;
                 xdd[PixelRequest.__XMLROOTNODENAME].AppendChild(xdd.CreateElement("MethodNum")).InnerText = this.MethodNum;
             }

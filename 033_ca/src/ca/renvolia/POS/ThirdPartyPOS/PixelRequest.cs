@@ -1,4 +1,5 @@
 using System.Xml;
+using System.Globalization;
 using ca.renvolia;
 
 namespace ca.renvolia.POS.ThirdPartyPOS
@@ -86,7 +87,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
             // 支払が要求の場合、必要な項目も追加する
             if (TypeOfRequest == RequestTypes.ApplyPayment) {
                 doc[__XMLROOTNODENAME]
-                    .AppendChild(doc.CreateElement("Amount")).InnerText = Amount.ToString("F2");
+                    .AppendChild(doc.CreateElement("Amount")).InnerText = Amount.ToString("F2", CultureInfo.InvariantCulture);
                 doc[__XMLROOTNODENAME]
                     .AppendChild(doc.CreateElement("AuthCode")).InnerText = AuthCode;
                 doc[__XMLROOTNODENAME]
@@ -100,7 +101,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                         .AppendChild(doc.CreateElement("RevenueCenter")).InnerText = RevenueCenter;
                 }
                 doc[__XMLROOTNODENAME]
-                    .AppendChild(doc.CreateElement("Tip")).InnerText = Tip.ToString("F2");
+                    .AppendChild(doc.CreateElement("Tip")).InnerText = Tip.ToString("F2", CultureInfo.InvariantCulture);
                 doc[__XMLROOTNODENAME]
                     .AppendChild(doc.CreateElement("TransNum")).InnerText = TransNum;
                 doc[__XMLROOTNODENAME]
