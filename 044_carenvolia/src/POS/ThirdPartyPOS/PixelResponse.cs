@@ -79,12 +79,10 @@ namespace ca.renvolia.POS.ThirdPartyPOS
       this.Employee = null;
       if (this.PayMethods != null)
       { 
-        this.PayMethods.Clear();
         this.PayMethods = null;
       }
       if (this.Transactions != null)
       {
-        this.Transactions.Clear();
         this.Transactions = null;
       }
     }
