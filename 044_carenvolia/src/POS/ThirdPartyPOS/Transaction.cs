@@ -123,7 +123,6 @@ namespace ca.renvolia.POS.ThirdPartyPOS
     {
       if (this.Items != null)
       {
-        this.Items.Clear();
         this.Items = null;
       }
     }
