@@ -233,7 +233,7 @@ namespace ca.renvolia.POSConnect
                 _listener = new TcpListener(IPAddress.Any, _listenerPort);
 
                 _listener.Start();
-                _listener.BeginAcceptTcpClient(ListenForRequests, null);
+                _listener.BeginAcceptTcpClient(ListenForRequests, _listener);
 
                 RaiseNotifyActivity(string.Format("Initialization Complete, listening for requests on port {0}", _listenerPort), true);
             }
@@ -253,8 +253,17 @@ namespace ca.renvolia.POSConnect
         {
             try
             {
-                TcpClient tcpConnection = _listener.EndAcceptTcpClient(asyncResult);
-                _listener.BeginAcceptTcpClient(ListenForRequests, null);
+                TcpListener listener = (TcpListener)asyncResult.AsyncState;
+                TcpClient tcpConnection;
+                try
+                {
+                    tcpConnection = listener.EndAcceptTcpClient(asyncResult);
+                }
+                finally
+                {
+                    if (IsRunning && listener == _listener)
+                        listener.BeginAcceptTcpClient(ListenForRequests, listener);
+                }
 
                 if (tcpConnection != null && tcpConnection.Connected)
                 {
@@ -443,6 +452,8 @@ namespace ca.renvolia.POSConnect
                         do
                         {
                             int nBytesReceived = connection.Client.Receive(buffer);
+                            if (nBytesReceived == 0)
+                                break;
                             sb.Append(Encoding.UTF8.GetString(buffer, 0, nBytesReceived));
                             Array.Clear(buffer, 0, buffer.Length);
                             nAccumulatedLen += nBytesReceived;
