@@ -331,6 +331,8 @@ namespace ZenbeVia
             OrigTransId = MsgTool.GetXMLTagValue(xml, "OrigTransId", "");
             IDB_KEY = MsgTool.GetXMLTagValue(xml, "IDB_KEY", "");
             IDB_MID = MsgTool.GetXMLTagValue(xml, "IDB_MID", "");
+            Email = System.Web.HttpUtility.HtmlDecode(MsgTool.GetXMLTagValue(xml, "Email", ""));
+            Token = System.Web.HttpUtility.HtmlDecode(MsgTool.GetXMLTagValue(xml, "Token", ""));
             CardNumber = MsgTool.GetXMLTagValue(xml, "CardNumber", "");
             int.TryParse(MsgTool.GetXMLTagValue(xml, "TaxAmount", ""), out TaxAmount);
             
