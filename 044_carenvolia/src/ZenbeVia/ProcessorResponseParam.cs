@@ -327,7 +327,7 @@ namespace ZenbeVia
             GiftCardReceipt                 =MsgTool.GetXMLTagValue(Param,"GiftCardReceipt","");
 
             EMVAc                           =MsgTool.GetXMLTagValue(Param,"EMVAc",""); //Application Cryptogram
-	        EMVAcType                       =MsgTool.GetXMLTagValue(Param,"EmvAcType",""); //Cryptogram Information Data
+	        EMVAcType                       =MsgTool.GetXMLTagValue(Param,"EMVAcType",""); //Cryptogram Information Data
             EMVAIP                          =MsgTool.GetXMLTagValue(Param, "EMVAIP", ""); //Application Interchange Profile
             EMVAppLabel                     =MsgTool.GetXMLTagValue(Param, "EMVAppLabel", ""); //Application Label
             EMVATC                          =MsgTool.GetXMLTagValue(Param, "EMVATC", ""); //Application Transaction Counter
