@@ -67,12 +67,12 @@ namespace Com
 
             UInt32 cFetch = 0;
 
-            // A null array becomes a count of zero, so callers can pass null for whichever list
-            // they do not want to filter on.
+            // A null array becomes a count of -1 (all bits set), which tells the manager to ignore
+            // that list, so callers can pass null for whichever list they do not want to filter on.
             if (inImplemented == null)
 
             {
-                implistsize = 0;
+                implistsize = UInt32.MaxValue;
             }
             else
             {
@@ -81,7 +81,7 @@ namespace Com
 
             if (inRequired == null)
             {
-                reqlistsize = 0;
+                reqlistsize = UInt32.MaxValue;
             }
 
             else
