@@ -288,6 +288,7 @@ namespace Galvatro.Communication.Protocols
             string inputData = inData;
             PumpProtocol temp = new PumpProtocol();
             outParameterBlocks = new List<PumpProtocol>();
+            string previousData = inputData;
 
             // A new instance per block is required since parsing clears and refills the dictionary
             // it is given.
@@ -295,6 +296,11 @@ namespace Galvatro.Communication.Protocols
             {
                 outParameterBlocks.Add(temp);
                 temp = new PumpProtocol();
+                if (inputData == previousData)
+                {
+                    break;
+                }
+                previousData = inputData;
             }
         }
 
@@ -303,7 +309,7 @@ namespace Galvatro.Communication.Protocols
         /// </summary>
         /// <param name="inLine">String to be split</param>
         /// <param name="inFieldDelimiter">The delimiter to be used for splitting</param>
-        /// <param name="inCleanFields">True to remove leading and trailing quotes and spaces, false otherwise</param>
+        /// <param name="inCleanFields">True to remove leading quotes and delimiters and surrounding spaces, false otherwise</param>
         /// <returns>The resulting array</returns>
         private static string[] SplitCSV(string inLine, string inFieldDelimiter, bool inCleanFields)
         {
@@ -325,7 +331,7 @@ namespace Galvatro.Communication.Protocols
             foreach (Match match in CurrentMatch)
             {
                 if (inCleanFields)
-                    Fields[i++] = match.Groups[0].Value.Trim(quotesToRemove).Trim();
+                    Fields[i++] = match.Groups[0].Value.TrimStart(quotesToRemove).Trim();
                 else
                     Fields[i++] = match.Groups[0].Value.Trim(_SingleQuoteStringDelimiter).Trim();
             }
@@ -398,13 +404,13 @@ namespace Galvatro.Communication.Protocols
                     }
 
                 }
-                // A quote closes the string only when followed by a comma or at the end, so an
+                // A quote closes the string only when followed by a comma, a closing brace or at the end, so an
                 // embedded quote such as 'it''s' does not close it early.
                 if (stringStart != kNotFound && subValue[index] == type)
                 {
                     if (index != stringStart)
                     {
-                        if (index == subValue.Length - 1 || index < subValue.Length - 1 && subValue[index + 1] == _FieldDelimiter)
+                        if (index == subValue.Length - 1 || index < subValue.Length - 1 && (subValue[index + 1] == _FieldDelimiter || subValue[index + 1] == kBlockEndDelimiter))
                         {
                             stringStart = kNotFound;
                         }
