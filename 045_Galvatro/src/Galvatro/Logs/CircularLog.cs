@@ -144,10 +144,10 @@ namespace Galvatro.Logs
 
             string srcFileStream = File.ReadAllText(CurrentFullFileName);
 
-            // Byte sizes are applied as character counts; with max 10 and min 2 the first 8 * 1024
+            // Byte sizes are applied as character counts; with max 10 and min 2 up to the first 8 * 1024
             // * 1024 characters are removed.
             int charactersToRemove = (MaxFileSizeMB - MinFileSizeMB) * 1024 * 1024;
-            string CutFileStream = srcFileStream.Remove(0, charactersToRemove);
+            string CutFileStream = srcFileStream.Remove(0, Math.Min(charactersToRemove, srcFileStream.Length));
 
             File.WriteAllText(CurrentFullFileName, CutFileStream);
 
@@ -160,7 +160,7 @@ namespace Galvatro.Logs
                 fileStream.Close();
                 fileStream.Dispose();
                 fileStream = null;
-                LogFile = new StreamWriter(CurrentFullFileName, true, System.Text.Encoding.ASCII);
+                LogFile = new StreamWriter(CurrentFullFileName, true, System.Text.Encoding.Default);
             }
 
         }
