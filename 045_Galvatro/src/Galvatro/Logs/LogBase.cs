@@ -123,6 +123,7 @@ namespace Galvatro.Logs
         private bool _WrapErrorRecoveryAttemptedOnce = false;
         private bool _LogErrorRecoveryAttemptedOnce = false;
         private Mutex _Mutex;
+        private readonly object _WebLock = new object();
 
         public LogBase()
         {
@@ -342,7 +343,7 @@ namespace Galvatro.Logs
                     fs = null;
 
                     // create the log file
-                    this._LogFile = new StreamWriter(this.CurrentFullFileName, true, System.Text.Encoding.ASCII);
+                    this._LogFile = new StreamWriter(this.CurrentFullFileName, true, System.Text.Encoding.Default);
 
                     // write the reason for the file creation
                     this._LogFile.WriteLine(inReason);
@@ -473,6 +474,7 @@ namespace Galvatro.Logs
         private void LogMessageInternal(LogData inLogData)
         {
             bool lvMutexLocked = false;
+            bool lvWebLocked = false;
             try
             {
                 // A false result here means the wait timed out; nothing is written and no error is
@@ -480,7 +482,10 @@ namespace Galvatro.Logs
                 if (!this.IsWeb)
                     lvMutexLocked = this._Mutex.WaitOne(kWaitTimeOut, false);
                 else
-                    lvMutexLocked = true;
+                {
+                    Monitor.Enter(this._WebLock, ref lvWebLocked);
+                    lvMutexLocked = lvWebLocked;
+                }
 
                 if (lvMutexLocked)
                 {
@@ -519,7 +524,7 @@ namespace Galvatro.Logs
                         try
                         {
                             // Clears the shared builder. Concurrent background writers share this
-                            // buffer; in desktop mode only the mutex serializes them.
+                            // buffer; the mutex (desktop) or the lock (web) serializes them.
                             this._Msg.Remove(0, this._Msg.Length);
 
                             string lvLogTimestamp;
@@ -618,8 +623,10 @@ namespace Galvatro.Logs
             }
             finally
             {
-                // Released only if it was acquired, and never in web mode where no mutex exists.
-                if (lvMutexLocked && !this.IsWeb)
+                // Released only if it was acquired; web mode has no mutex and releases its lock.
+                if (lvWebLocked)
+                    Monitor.Exit(this._WebLock);
+                else if (lvMutexLocked && !this.IsWeb)
                     this._Mutex.ReleaseMutex();
             }
         }
