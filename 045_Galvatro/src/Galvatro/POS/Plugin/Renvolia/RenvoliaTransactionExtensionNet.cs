@@ -1062,6 +1062,10 @@ namespace Galvatro.POS.Plugin.Renvolia
                             // A reply may arrive in several chunks, each at most 1024 bytes, so
                             // chunks are appended until the closing tag is seen.
                             int res = client.Client.Receive(buffer, buffer.Length, SocketFlags.None);
+                            if (res == 0)
+                            {
+                                break;
+                            }
                             if (res > 0)
                             {
                                 var ms = new MemoryStream();
@@ -1178,7 +1182,7 @@ namespace Galvatro.POS.Plugin.Renvolia
                         int approvedAmount = 0;
                         // A value that does not parse as an int leaves it at 0 and is only logged,
                         // so the tender continues with a zero component. Missing ProcessedAmount,
-                        // TipAmt or SurCharge elements throw instead and end parsing.
+                        // TipAmt or SurCharge elements throw instead and the tender is reported as failed.
                         if (!int.TryParse(node["ProcessedAmount"].InnerText, out approvedAmount))
                         {
                             Log.LogError(string.Format("Error processing ProcessedAmount ({0})", node["ProcessedAmount"].InnerText));
@@ -1252,14 +1256,14 @@ namespace Galvatro.POS.Plugin.Renvolia
                         }
 
                         // Assign remaining result details
-                        _paymentDetails.AddParameter("AuthNumber", node["ProviderTransID"].InnerText);
-                        _paymentDetails.AddParameter("Bank", node["EmvName"].InnerText);
-                        _paymentDetails.AddParameter("CardNumber", node["CardNo"].InnerText);
-                        _paymentDetails.AddParameter("Function", ParseCardTypeToFunction(node["CardCodePT"].InnerText));
-                        _paymentDetails.AddParameter("Name", node["CustomerName"].InnerText);
+                        _paymentDetails.AddParameter("AuthNumber", node["ProviderTransID"]?.InnerText);
+                        _paymentDetails.AddParameter("Bank", node["EmvName"]?.InnerText);
+                        _paymentDetails.AddParameter("CardNumber", node["CardNo"]?.InnerText);
+                        _paymentDetails.AddParameter("Function", ParseCardTypeToFunction(node["CardCodePT"]?.InnerText ?? string.Empty));
+                        _paymentDetails.AddParameter("Name", node["CustomerName"]?.InnerText);
                         // PromptForSignature accepts only "true", while the merchant-copy flag
                         // below also accepts "1".
-                        _paymentDetails.AddParameter("PromptForSignature", node["SignatureReq"].InnerText.Equals("true", StringComparison.InvariantCultureIgnoreCase));
+                        _paymentDetails.AddParameter("PromptForSignature", "true".Equals(node["SignatureReq"]?.InnerText, StringComparison.InvariantCultureIgnoreCase));
                         _paymentDetails.AddParameter("CashierID", this.CashierId);
                         _paymentDetails.AddParameter("CashierName", this.CashierName);
                         _paymentDetails.AddParameter("CashierNumb", this.CashierNumber);
@@ -1288,6 +1292,8 @@ namespace Galvatro.POS.Plugin.Renvolia
                 {
 
                     Log.LogInformation(string.Format("ProcessRenvoliaTransaction exception: {0}", ex.ToString()));
+                    _paymentDetails["Res"] = "105";
+                    _paymentDetails["ResDesc"] = Resources.MESSAGE_TRANSACTION_FAILED;
                 }
             }
             else if (!hasException)
