@@ -585,7 +585,6 @@ namespace Galvatro.POS.Plugin.Renvolia.UI
             // button_Cancel
             // 
             resources.ApplyResources(this.button_Cancel, "button_Cancel");
-            this.button_Cancel.DialogResult = System.Windows.Forms.DialogResult.Cancel;
             this.button_Cancel.Name = "button_Cancel";
             this.button_Cancel.UseVisualStyleBackColor = true;
             // 
