@@ -98,7 +98,7 @@ namespace POSPlugin
         public const string kParamItemContextID = "ItemContextID";
         public const string kParamItemRecordType = "ItemRecordType";
         public const string kParamItemID = "ItemID";
-        public const string kParamLinkedItemID = "LinkedItemID ";
+        public const string kParamLinkedItemID = "LinkedItemID";
         public const string kParamItemNumb = "ItemNumb";
         public const string kParamItemSoldBehavior = "ItemSoldBehavior";
         public const string kParamLanguageFolder = "LanguageFolder";
@@ -756,6 +756,7 @@ namespace POSPlugin
                 int indexStart = strData.IndexOf("{");
                 // mark end line of a parameter block
                 int indexEnd = strData.IndexOf("}");
+                if (indexStart < 0 || indexEnd < 0) { break; }
                 // filter content only between block "{" and the  final "}"
                 strTemp = strData.Substring(indexStart, (indexEnd - indexStart + 1));
 
@@ -782,7 +783,8 @@ namespace POSPlugin
                 return false;
             }
 
-            string paramsVersion = this.ParameterList[kParamParamsVersion];
+            string paramsVersion;
+            this.ParameterList.TryGetValue(kParamParamsVersion, out paramsVersion);
 
             if (paramsVersion == null)
             {
