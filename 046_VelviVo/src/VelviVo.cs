@@ -26,6 +26,10 @@ namespace VelviVo
             try
             {
                 WriteLog("AUTHORIZE inputXML: " + inputXML);
+                if (m_strPm3Host == string.Empty)
+                {
+                    LoadIniData();
+                }
                 if (m_strClientID != string.Empty)
                 {
                     dataElementRequired = dataElementRequired + "<ClientID>" + m_strClientID + "</ClientID>";
@@ -56,8 +60,8 @@ namespace VelviVo
                             throw (new Exception("Invalid amount found in request"));
                         }
 
-                        dblReqAmt = dblTransAmt * 100;
-                        dataElementRequired = dataElementRequired + "<AMOUNT>" + (Math.Abs(dblTransAmt) * 100).ToString() + "</AMOUNT>";
+                        dblReqAmt = Math.Round(dblTransAmt * 100);
+                        dataElementRequired = dataElementRequired + "<AMOUNT>" + Math.Round(Math.Abs(dblTransAmt) * 100).ToString(System.Globalization.CultureInfo.InvariantCulture) + "</AMOUNT>";
                         try
                         {
                             for (int i = 1; i <= 5; i++)
@@ -75,7 +79,7 @@ namespace VelviVo
 
                         if (dblTaxAmt != 0)
                         {
-                            dataElementRequired = dataElementRequired + "<TAXAMOUNT>" + (Math.Abs(dblTaxAmt)*100).ToString() + "</TAXAMOUNT>";
+                            dataElementRequired = dataElementRequired + "<TAXAMOUNT>" + Math.Round(Math.Abs(dblTaxAmt)*100).ToString(System.Globalization.CultureInfo.InvariantCulture) + "</TAXAMOUNT>";
                         }
                     }
                     else
@@ -440,7 +444,7 @@ namespace VelviVo
                     bytesReceived = tcpSock1.Client.Receive(ret);
                     dataReceived = System.Text.Encoding.ASCII.GetString(ret, 0, bytesReceived);
 
-                    if (tcpSock1.Client.Available > 0)//keep reading till TRANS is parsed
+                    if (dataReceived.ToUpper().IndexOf("</TRANS>") < 0)//keep reading till TRANS is parsed
                     {
                         do
                         {
@@ -448,7 +452,7 @@ namespace VelviVo
                             if (bytesReceived > 0)
                                 dataReceived += System.Text.Encoding.ASCII.GetString(ret, 0, bytesReceived);
                             Thread.Sleep(100);//only needs to wait till data is recieved
-                        } while (dataReceived.IndexOf("</TRANS>") < 0 && tcpSock1.Client.Connected);
+                        } while (bytesReceived > 0 && dataReceived.ToUpper().IndexOf("</TRANS>") < 0 && tcpSock1.Client.Connected);
                     }
                 }
             }
