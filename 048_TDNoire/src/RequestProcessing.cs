@@ -616,9 +616,9 @@ namespace TD_Noire
 
         private string ParseCardType(string strCardName, string strCardNo)
         {
-            // A null brand throws here. An empty or blank brand gives UNKNOWN, and unrecognized
+            // A null, empty or blank brand gives UNKNOWN, and unrecognized
             // codes fall back to number-based detection.
-            if (strCardName.Trim().Length == 0)
+            if (String.IsNullOrWhiteSpace(strCardName))
                 return "UNKNOWN";
 
             switch (strCardName)
