@@ -462,7 +462,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
 
                         Employee server = null;
 
-                        if (!serverMap.ContainsKey(_request.Server))
+                        if (_request.Server != null && !serverMap.ContainsKey(_request.Server))
                         {
                             server = GetEmployeeByServerNumber(_request.Server);
 
@@ -549,7 +549,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                                 POSCheck check = new POSCheck()
                                 {
                                     employee = nativeCheck.WhoStartedNum.ToString(),
-                                    server = _request.Server.ToString(),
+                                    server = _request.Server?.ToString(),
                                     amount = Convert.ToInt32(Convert.ToDecimal(nativeCheck.AmountDue) * 100),
                                     number = nativeCheck.TransNumber.ToString(),
                                     revenueCenter = nativeCheck.RevenueCenter,
@@ -577,7 +577,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
 
                                 check.tipMandatory = nativeCheck.EnforcedGrat;
 
-                                if (request.PFAMajorVer >= 5 && request.PFAMinorVer >= 700 && check.tipMandatory == true)
+                                if ((request.PFAMajorVer > 5 || (request.PFAMajorVer == 5 && request.PFAMinorVer >= 700)) && check.tipMandatory == true)
                                 {
                                     check.amount = check.amount - check.tipAmount;
                                 }
@@ -587,7 +587,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                                     table.checks.Add(check);
                                 }
 
-                                table.server = _request.Server.ToString();
+                                table.server = _request.Server?.ToString();
 
                                 if (table != null)
                                 {
@@ -741,6 +741,8 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                         RaiseAnnounceLogging(LogType.CommLog, string.Format("Recalling original check failed, is it open on the POS?  Was it manually closed?  Attempting to post anyways... ({0})", ex.Message));
                     }
 
+                    _request = request;
+
                     if (rr != null)
                     {
                         if (rr.ErrorCode == ResultCodes.ERROR_NOCHECKSFORTABLE || rr.ErrorCode == ResultCodes.ERROR_CHECKNOTFOUND)
@@ -798,7 +800,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                     try
                     {
                         var originalCheckEmployeeNumber = GetEmployeeByServerNumber(_request.Server)?.EmpNum.ToString();
-                        var recalledCheckEmployee = rr?.Tables[0].checks[0].employee ?? originalCheckEmployeeNumber;
+                        var recalledCheckEmployee = rr?.Tables.FirstOrDefault()?.checks.FirstOrDefault()?.employee ?? originalCheckEmployeeNumber;
 
                         if (string.IsNullOrWhiteSpace(originalCheckEmployeeNumber))
                         {

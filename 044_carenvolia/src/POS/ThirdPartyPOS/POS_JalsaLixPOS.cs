@@ -109,7 +109,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                 }
             }
 
-            if (request.Delivery == true && !string.IsNullOrWhiteSpace(request.DriverNumber))
+            if (request.Delivery == true && !string.IsNullOrWhiteSpace(request.DriverNumber) && GetPOSConnection() != null)
             {
                 Employee driver = GetEmployeeByServerNumber(request.DriverNumber);
                 if(driver == null || driver.EmpNum == 0)
@@ -151,7 +151,12 @@ namespace ca.renvolia.POS.ThirdPartyPOS
             }
 
             string request = String.Format(_request_EmployeeInfoByServerNumber, SecurityElement.Escape(serverNumber));
-            PixelResponse response = new PixelResponse(GetPOSConnection().ProcessRequest(request));
+            IPixelPTE connection = GetPOSConnection();
+            if (connection == null)
+            {
+                return null;
+            }
+            PixelResponse response = new PixelResponse(connection.ProcessRequest(request));
 
             if (_TablePayLog >= 1)
             {
@@ -483,7 +488,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                                 {
                                     response.ErrorCode = ResultCodes.ERROR_CHECKNOTFOUND;
                                 }
-                                if (!String.IsNullOrWhiteSpace(request.Table) && request.Table != "0")
+                                else if (!String.IsNullOrWhiteSpace(request.Table) && request.Table != "0")
                                 {
                                     response.ErrorCode = ResultCodes.ERROR_NOCHECKSFORTABLE;
                                 } else
@@ -511,7 +516,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                 {
                     Dictionary<string, Employee> mappedServerEmployees = new Dictionary<string, Employee>();
                     Employee server = null;
-                    if (!mappedServerEmployees.ContainsKey(_request.Server))
+                    if (_request.Server != null && !mappedServerEmployees.ContainsKey(_request.Server))
                     {
                         server = GetEmployeeByServerNumber(_request.Server);
                         if (server != null)
@@ -585,7 +590,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                             POSCheck check = new POSCheck()
                             {
                                 employee = nativeCheck.WhoStartedNum.ToString(),
-                                server = _request.Server.ToString(),
+                                server = _request.Server?.ToString(),
                                 amount = Convert.ToInt32(Convert.ToDecimal(nativeCheck.AmountDue) * 100),
                                 number = nativeCheck.TransNumber.ToString(),
                                 revenueCenter = nativeCheck.RevenueCenter,
@@ -611,7 +616,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
 
                             check.tipMandatory = nativeCheck.EnforcedGrat;
 
-                            if (request.PFAMajorVer >= 5 && request.PFAMinorVer >= 700 && check.tipMandatory == true)
+                            if ((request.PFAMajorVer > 5 || (request.PFAMajorVer == 5 && request.PFAMinorVer >= 700)) && check.tipMandatory == true)
                             {
                                 check.amount = check.amount - check.tipAmount;
                             }
@@ -621,7 +626,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                                 table.checks.Add(check);
                             }
 
-                            table.server = _request.Server.ToString();
+                            table.server = _request.Server?.ToString();
                             if (table != null)
                             {
                                 check.tableNumber = table.tableNumber;
@@ -692,6 +697,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                     {
                         this.RaiseAnnounceLogging(LogType.CommLog, $"Recalling original check failed, is it open on the POS?  Was it manually closed?  Attempting to post anyways... ({ex.Message})" );
                     }
+                    _request = request;
 
                     if(queryResponse != null)
                     {
@@ -750,7 +756,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                     try
                     {
                         String osEmpNumber = GetEmployeeByServerNumber(_request.Server)?.EmpNum.ToString();
-                        String ownerOfCheck = queryResponse?.Tables[0].checks[0].employee ?? osEmpNumber;
+                        String ownerOfCheck = queryResponse?.Tables.FirstOrDefault()?.checks.FirstOrDefault()?.employee ?? osEmpNumber;
                         if (String.IsNullOrWhiteSpace(osEmpNumber))
                         {
                             osEmpNumber = $"<employee not found for server {_request.Server}>";
