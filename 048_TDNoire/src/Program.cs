@@ -176,7 +176,7 @@ namespace TD_Noire
             {
                 // Without a token the entire list is disposed and cleared; with one only that
                 // token's entries are disposed and removed. A failing Dispose skips the remaining
-                // entries and the Clear.
+                // entries (and, without a token, the Clear).
                 if (m_oClientTokensInstance.Count > 0)
                 {
                     if (string.IsNullOrEmpty(TokenID))
