@@ -98,6 +98,25 @@ namespace POSConnect.Tests
         }
 
         [Fact]
+        public void LookupAndPaymentKeepTheirAmountsUnderACommaCulture()
+        {
+            var culture = System.Globalization.CultureInfo.DefaultThreadCurrentCulture;
+            System.Globalization.CultureInfo.DefaultThreadCurrentCulture = new System.Globalization.CultureInfo("fr-CA");
+            try
+            {
+                const string lookup = "<POSRequest><TransactionCode>ChecksByCheckNo</TransactionCode><Check>1002</Check></POSRequest>";
+                Assert.Equal(4520, Checks(_host.Send("<POSRequest><TransactionCode>ChecksByCheckNo</TransactionCode><Check>1001</Check></POSRequest>"))["1001"]);
+                int before = Checks(_host.Send(lookup))["1002"];
+                Assert.Equal(0, ErrorCode(_host.Send(Payment("1002", "102", "12", 250, 0, "VISA", "C1"))));
+                Assert.Equal(before - 250, Checks(_host.Send(lookup))["1002"]);
+            }
+            finally
+            {
+                System.Globalization.CultureInfo.DefaultThreadCurrentCulture = culture;
+            }
+        }
+
+        [Fact]
         public void PaymentToALockedCheckIsRefused()
         {
             var response = _host.Send(Payment("1003", "101", "14", 3310, 0, "VISA", "L1"));

@@ -91,6 +91,12 @@ namespace POSConnect.Tests
         }
 
         [Fact]
+        public void PaymentThePOSDeclinesIsNotReportedAsPosted()
+        {
+            Assert.Equal(502, ErrorCode(_host.Send(Payment("2099", "21", "31", 500, 0, "VISA", "U1")))); // code 3 "Check # not found": ERROR_UNSPECIFIED
+        }
+
+        [Fact]
         public void QueryForAnUnknownCheckAnswersCheckNotFound()
         {
             Assert.Equal(10, ErrorCode(_host.Send(Query("Check", "2099")))); // ERROR_CHECKNOTFOUND

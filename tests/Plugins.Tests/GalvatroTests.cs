@@ -91,6 +91,20 @@ namespace Plugins.Tests
         }
 
         [Fact]
+        public void Tender_approval_without_CardCodePT_stays_an_approval_with_its_details()
+        {
+            // The service adds <CardCodePT> only when the processor names the card type.
+            _peer = new ServicePeer(r => ServicePeer.Approved(r).Replace("<CardCodePT>VISA</CardCodePT>", ""));
+            Start(_peer.Port);
+
+            Tender("12.34", "CREDIT", out _);
+
+            foreach (string part in new[] { "{Res=1,", "ApprovedAmount=12.34", "Function=104", "Name='TEST CARD'", "CashierID=7" })
+                Assert.Contains(part, _pos.Completion);
+            Assert.Equal(2, _pos.Calls.Count(c => c.StartsWith("Receipt ")));
+        }
+
+        [Fact]
         public void Tender_reply_codes_map_to_POS_results()
         {
             var codes = new Queue<string>(new[] { "300", "304", "305", "26" });
@@ -101,6 +115,13 @@ namespace Plugins.Tests
             for (int i = 0; i < 4; i++) { Tender("3.00", "DEBIT", out _); results.Add(_pos.Completion); }
 
             Assert.Equal(new[] { "{Res=102,ResDesc='HOST SAYS NO'}", "{Res=107,ResDesc='HOST SAYS NO'}", "{Res=106,ResDesc='HOST SAYS NO'}", "{Res=105,ResDesc='HOST SAYS NO'}" }, results);
+        }
+
+        [Fact]
+        public void Call_string_with_a_quoted_last_value_and_a_line_ending_keeps_the_value()
+        {
+            var block = POSPlugin.ParameterBlock.ParseParameters("{CashierID=7,CashierName='Alex Smith'}\r\n");
+            Assert.Equal(("7", "Alex Smith"), (block["CashierID"], block["CashierName"]));
         }
 
         [Fact]

@@ -111,6 +111,30 @@ namespace RestProcessors.Tests
         }
 
         [Fact]
+        public void Purchase_ApprovedWithoutCardBrand_StaysApproved()
+        {
+            var http = new HttpListener();
+            int port = FreePort();
+            http.Prefixes.Add("http://127.0.0.1:" + port + "/");
+            http.Start();
+            try
+            {
+                new System.Threading.Thread(() =>
+                {
+                    var c = http.GetContext();
+                    new System.IO.StreamReader(c.Request.InputStream).ReadToEnd();
+                    byte[] b = System.Text.Encoding.ASCII.GetBytes("<Response Type=\"Purchase\"><ResponseCode>000</ResponseCode><Date>20240315</Date><Time>093015</Time><TotalAmount>1000</TotalAmount></Response>");
+                    c.Response.OutputStream.Write(b, 0, b.Length);
+                    c.Response.Close();
+                }) { IsBackground = true }.Start();
+                string r = _f.Processor.Send(Req("00", 1000, port));
+                Assert.Equal("0", Tag(r, "ResponseCode"));
+                Assert.Equal("UNKNOWN", Tag(r, "CardCode"));
+            }
+            finally { http.Close(); }
+        }
+
+        [Fact]
         public void Refusals_SerialAndTimeout()
         {
             string serial = _f.Processor.Send(Req("00", 1000, _f.TerminalPort).Replace("<CompType>127.0.0.1<", "<CompType>SERIAL<"));
