@@ -26,15 +26,15 @@ namespace BeldeTra
                 CultureInfo predefinedCulture = new CultureInfo("en-PM");
                 RegionInfo predefinedRegion = new RegionInfo(predefinedCulture.Name);
 
-                CultureAndRegionInfoBuilder peninsularParty =
+                CultureAndRegionInfoBuilder cultureBuilder =
                     new CultureAndRegionInfoBuilder(_culture, CultureAndRegionModifiers.None);
 
-                peninsularParty.LoadDataFromCultureInfo(predefinedCulture);
-                peninsularParty.LoadDataFromRegionInfo(predefinedRegion);
-                peninsularParty.CultureEnglishName = _cultureName;
-                peninsularParty.CultureNativeName = _cultureName;
+                cultureBuilder.LoadDataFromCultureInfo(predefinedCulture);
+                cultureBuilder.LoadDataFromRegionInfo(predefinedRegion);
+                cultureBuilder.CultureEnglishName = _cultureName;
+                cultureBuilder.CultureNativeName = _cultureName;
                 // Register needs administrator rights; any failure lands in the empty catch.
-                peninsularParty.Register();
+                cultureBuilder.Register();
             }
             catch (Exception)
             {
