@@ -293,8 +293,7 @@ namespace BeldeTra
             {
                 // Resolved from the executing assembly's folder, not the working directory, which
                 // for a Windows service is usually not the install folder.
-                string strTempFolder = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location), "Temp");
-                return strTempFolder;
+                return System.IO.Path.Combine(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location), "Temp");
             }
         }
         private static DatabaseServerTypes DBType = DatabaseServerTypes.Unknown;

@@ -267,8 +267,7 @@ namespace ca.renvolia.TablePay
         /// <returns>The response of the POS processor</returns>
         static POS.POSResponse PostPOSTransactionResult(POS.POSRequest transactionDetail)
         {
-            POS.POSResponse response = POS.POSProcessor.ProcessRequest(transactionDetail);
-            return response;
+            return POS.POSProcessor.ProcessRequest(transactionDetail);
         }
 
         static TablePayResponse PostPayment(TablePayRequest tablePayRequest, bool isRepost = false, string renvoliaTransId = "")

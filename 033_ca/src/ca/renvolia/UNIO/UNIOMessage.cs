@@ -706,8 +706,7 @@ namespace ca.renvolia.UNIO
 			{
 				// No items are added, so the MENU element is written without ITEMS until the
 				// caller fills Items.
-				var message = new UNIOMessage() { Action = ACTIONTYPES.MenuDisplay };
-				return message;
+				return new UNIOMessage() { Action = ACTIONTYPES.MenuDisplay };
 			}
 		}
 
@@ -737,8 +736,7 @@ namespace ca.renvolia.UNIO
 		public static UNIOMessage REQUEST_MENU_SELECTTABLE {
 			get
 			{
-				var message = new UNIOMessage() { Action = ACTIONTYPES.MenuDisplay };
-				return message;
+				return new UNIOMessage() { Action = ACTIONTYPES.MenuDisplay };
 			}
 		}
 

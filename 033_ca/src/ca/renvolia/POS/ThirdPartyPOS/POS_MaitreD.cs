@@ -339,8 +339,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                         else if (!String.IsNullOrWhiteSpace(answerText))
                         {
                             PayLTool.PayLLogger.WriteCommMsg("BeldeTra.POS_MaitreD.SendRequestToPOS: Response from POS => " + answerText, BeldeTra.GlobalParams.PAYLSetup.logTablePay, 1);
-                            var parsedResponse = ParseResponse(request, answerText);
-                            return parsedResponse;
+                            return ParseResponse(request, answerText);
                         }
                         else
                         {

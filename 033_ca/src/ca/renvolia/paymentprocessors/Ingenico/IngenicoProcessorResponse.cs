@@ -114,8 +114,7 @@ namespace ca.renvolia.paymentprocessors.Ingenico
 
             // The outer prefix counts everything after it, including the inner length prefix; a
             // 96-character TempString becomes "0096" plus those 96 characters.
-            string FinalString = TempString.Length.ToString().PadLeft(4, '0') + TempString;
-            return FinalString;
+            return TempString.Length.ToString().PadLeft(4, '0') + TempString;
         }
         /// <summary>
         /// Concatenates each table's data in list order with no separator between tables, since
