@@ -32,7 +32,7 @@ Public Class clsSerialPortCom
 
         Dim strPortName As String = GetPortName(ComPortNo)
         If strPortName.StartsWith("tcp://") Then
-            ' A serial line served over TCP (as ser2net serves one), e.g. a stand-in terminal.
+            ' A serial line served over TCP (as ser2net serves one).
             Dim objUri As New Uri(strPortName)
             StartReader(New TcpClient(objUri.Host, objUri.Port).GetStream())
             Return
