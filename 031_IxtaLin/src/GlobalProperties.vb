@@ -100,7 +100,7 @@ Public Module GlobalProperties
                 'Load configuration
 
                 If iniDoc.GetElementsByTagName(__ConfigurationOption_ConfigurationType).Count = 1 Then
-                    Try : Dim xNode As Xml.XmlNode = CType(iniDoc.GetElementsByTagName(__ConfigurationOption_ConfigurationType)(0), Xml.XmlNode)
+                    Try : Dim xNode As Xml.XmlNode = iniDoc.GetElementsByTagName(__ConfigurationOption_ConfigurationType)(0)
                         ConfigurationType = CInt([Enum].Parse(GetType(ConfigurationTypes), xNode.InnerText)) : Catch ex As Exception : End Try
                 End If
                 If iniDoc.GetElementsByTagName(__ConfigurationOption_ConvType).Count = 1 Then
