@@ -68,7 +68,7 @@ Friend Class frmCardInput
         End If
         ' Without a serial object, the first tick ends the read with whatever the keyboard path
         ' collected.
-        If IsNothing(m_objSerialCom) OrElse m_dblTotalReadTimeOut >= 500 Then
+        If IsNothing(m_objSerialCom) OrElse m_dblTotalReadTimeOut >= READ_TIMEOUT_MILSEC Then
             Dim boolStopProcess As Boolean
             RaiseEvent SwipeComplete(m_strValueRead, boolStopProcess)
             m_strValueRead = ""
