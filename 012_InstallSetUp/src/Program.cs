@@ -121,7 +121,7 @@ namespace InstallSetUp
         /// program sits in the default folder. ErrorStr tells why the service manager could not be
         /// asked.
         /// </summary>
-        public static bool IsIxtaLinnstalled(out string ErrorStr)
+        public static bool IsIxtaLinInstalled(out string ErrorStr)
         {
             ErrorStr = string.Empty;
             try

@@ -151,7 +151,7 @@ namespace InstallSetUp
         public void GetUninstall(bool Show)
         {
             string ErrorStr;
-            if (Program.IsIxtaLinnstalled(out ErrorStr))
+            if (Program.IsIxtaLinInstalled(out ErrorStr))
             {
                 if (!string.IsNullOrEmpty(InstallParameter.WebClientID))
                     lbl_step.Text = "Previous installation for client #" + InstallParameter.WebClientID + " was detected, it will be uninstalled. Click Next to continue";

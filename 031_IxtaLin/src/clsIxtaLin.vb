@@ -7,13 +7,13 @@ Imports System.Xml
 
 ''' <summary>
 ''' The class is exposed to COM with ClassInterfaceType.None, so COM callers see only
-''' IIxtaLinnterface. Public members outside that interface, such as CardStatus and TransResponse,
+''' IIxtaLinInterface. Public members outside that interface, such as CardStatus and TransResponse,
 ''' are reachable only from .NET. Each operation stores its outcome in instance fields that the
 ''' caller reads through the properties afterwards, and the next request clears most of them, so an
 ''' instance serves one operation at a time.
 ''' </summary>
 <System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.None)> Public Class clsIxtaLin
-    Implements IIxtaLinnterface
+    Implements IIxtaLinInterface
     ' ''''' IxtaLin
     ' '''''
     ' ''''' Communication data format
@@ -329,7 +329,7 @@ Imports System.Xml
     ' ''' Renvolia Trans ID
     ' ''' </summary>
     ' ''' <remarks></remarks>
-    Private m_strIxtaLinD As String = ""
+    Private m_strIxtaLinID As String = ""
 
     '' <summary>
     '' Amount processed by PAYLinq for this transaction
@@ -501,7 +501,7 @@ Imports System.Xml
     ' ''' </summary>
     ' ''' <value></value>
     ' ''' <remarks></remarks>
-    Public WriteOnly Property ServerIP() As String Implements IIxtaLinnterface.ServerIP
+    Public WriteOnly Property ServerIP() As String Implements IIxtaLinInterface.ServerIP
         Set(ByVal value As String)
             m_PCServer.IP = value
         End Set
@@ -512,7 +512,7 @@ Imports System.Xml
     ' ''' </summary>
     ' ''' <value></value>
     ' ''' <remarks></remarks>
-    Public WriteOnly Property ServerPort() As Integer Implements IIxtaLinnterface.ServerPort
+    Public WriteOnly Property ServerPort() As Integer Implements IIxtaLinInterface.ServerPort
         Set(ByVal value As Integer)
             m_PCServer.Port = value
         End Set
@@ -525,7 +525,7 @@ Imports System.Xml
     ' ''' <remarks>Applicable only if Paymenntree is configured to support multiple VPN links and requires client
     ''' to communicated multiple set of server.  One ClientID = one set of Renvolia server IP/Port to which the client
     ''' must connect with</remarks>
-    Public WriteOnly Property ServerClientID() As String Implements IIxtaLinnterface.ServerClientID
+    Public WriteOnly Property ServerClientID() As String Implements IIxtaLinInterface.ServerClientID
         Set(ByVal value As String)
             m_PCServer.ClientID = value
         End Set
@@ -537,7 +537,7 @@ Imports System.Xml
     ' ''' </summary>
     ' ''' <value></value>
     ' ''' <remarks></remarks>
-    Public WriteOnly Property ShowKeyboard() As Boolean Implements IIxtaLinnterface.ShowKeyboard
+    Public WriteOnly Property ShowKeyboard() As Boolean Implements IIxtaLinInterface.ShowKeyboard
         Set(ByVal value As Boolean)
             m_boolShowKeyboard = value
         End Set
@@ -665,7 +665,7 @@ Imports System.Xml
 
     Public ReadOnly Property TransResponse() As String
         Get
-            ' Not part of IIxtaLinnterface, so COM callers cannot read it.
+            ' Not part of IIxtaLinInterface, so COM callers cannot read it.
             Return Me.m_strResponseData
         End Get
     End Property
@@ -684,7 +684,7 @@ Imports System.Xml
 
         ' Each field takes the first matching tag in the raw reply, and an absent tag gives an
         ' empty string.
-        Me.m_strIxtaLinD = GetXMLTagValue(Me.m_strResponseData, "PAYLinqTransId")
+        Me.m_strIxtaLinID = GetXMLTagValue(Me.m_strResponseData, "PAYLinqTransId")
         Me.m_strTransRespCode = GetXMLTagValue(Me.m_strResponseData, "TransRespCode")
         Me.m_strTransRespMsg = GetXMLTagValue(Me.m_strResponseData, "TransRespMsg")
         Me.m_strTransAppID = GetXMLTagValue(Me.m_strResponseData, "ProviderTransID")
@@ -794,7 +794,7 @@ Imports System.Xml
     ''' This message carries no REQUEST_TYPE. If the exchange fails, the follow-up in SendRequest
     ''' cannot derive one, and the call ends with the Substring exception text in TransRespMsg.
     ''' </summary>
-    Public Sub CommitTrans(ByVal PAYLinqTransID As String) Implements IIxtaLinnterface.CommitTrans
+    Public Sub CommitTrans(ByVal PAYLinqTransID As String) Implements IIxtaLinInterface.CommitTrans
         SendRequest("<ACTION_TYPE>40</ACTION_TYPE>" & _
                     "<REQ_TRANS_ID>" & PAYLinqTransID & "</REQ_TRANS_ID>", Me.m_intTimeOutStdRequest)
     End Sub
@@ -805,7 +805,7 @@ Imports System.Xml
     ''' <summary>
     ''' Registration failures are ignored.
     ''' </summary>
-    Public Sub Initialize() Implements IIxtaLinnterface.Initialize
+    Public Sub Initialize() Implements IIxtaLinInterface.Initialize
         RegisterDllVersion()
     End Sub
 
@@ -824,7 +824,7 @@ Imports System.Xml
     ' ''' <param name="POSTransID" type ="Integer">POS trans ID that uniquely identify this trans in the POS system</param>
     ' ''' <param name="Amount">Amount to be charge in cents, 100 = $1</param>
     ' ''' <remarks>System save all the end of day response data in the log automatically</remarks>
-    Public Sub CRDBPurchase(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As Integer, ByVal Amount As Integer) Implements IIxtaLinnterface.CRDBPurchase
+    Public Sub CRDBPurchase(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As Integer, ByVal Amount As Integer) Implements IIxtaLinInterface.CRDBPurchase
         ' Only the PCCHARGE provider has the card read here and sends card data. Any other
         ' provider gets only the amount, with boolCRDBRequest True, so only those show the timeout
         ' dialog on a failed exchange. This overload and the next differ only in the type of
@@ -891,7 +891,7 @@ Imports System.Xml
     ''' <summary>
     ''' Same flow as the Integer overload; POSTransID is sent as given.
     ''' </summary>
-    Public Sub CRDBPurchase(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As String, ByVal Amount As Integer) Implements IIxtaLinnterface.CRDBPurchase
+    Public Sub CRDBPurchase(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As String, ByVal Amount As Integer) Implements IIxtaLinInterface.CRDBPurchase
         Dim Provider As String = ""
         Dim ChargeType As String = ""
         Dim CashierNo As String = ""
@@ -959,7 +959,7 @@ Imports System.Xml
     ' ''' <param name="POSTransID" Type="Integer">Trans ID that uniquely identify this trans in the POS system</param>
     ' ''' <param name="Amount">Amount to be charge in cents, 100 = $1</param>
     ' ''' <remarks>System save all the end of day response data in the log automatically</remarks>
-    Public Sub CRDBRefund(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As Integer, ByVal Amount As Integer) Implements IIxtaLinnterface.CRDBRefund
+    Public Sub CRDBRefund(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As Integer, ByVal Amount As Integer) Implements IIxtaLinInterface.CRDBRefund
         ' Same as CRDBPurchase, plus VERIFONE, which asks for credit or debit and sends the choice
         ' without card data. This method has no ExceptionUserCancel handler, so a cancelled dialog
         ' goes through SetExceptionResponse. That gives TransRespCode "-1" and the message "User
@@ -1035,7 +1035,7 @@ Imports System.Xml
     ''' <summary>
     ''' Same flow and cancel reporting as the Integer overload; POSTransID is sent as given.
     ''' </summary>
-    Public Sub CRDBRefund(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As String, ByVal Amount As Integer) Implements IIxtaLinnterface.CRDBRefund
+    Public Sub CRDBRefund(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As String, ByVal Amount As Integer) Implements IIxtaLinInterface.CRDBRefund
         Dim Provider As String = ""
         Dim ChargeType As String = ""
         Dim CashierNo As String = ""
@@ -1103,7 +1103,7 @@ Imports System.Xml
         End Try
     End Sub
 
-    Public Sub CRDBVoid(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As Integer, ByVal PAYLinqTransID As String, ByVal Amount As Integer) Implements IIxtaLinnterface.CRDBVoid
+    Public Sub CRDBVoid(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As Integer, ByVal PAYLinqTransID As String, ByVal Amount As Integer) Implements IIxtaLinInterface.CRDBVoid
         ' Works in two steps. The first request carries PAYLinqTransID as REQ_TRANS_ID. Only when
         ' it answers "0" is the void sent, with the same ID as TRANS_ID_TO_VOID and the POS ID as
         ' REQ_TRANS_ID. When the first step fails, its reply stays in the result fields and no
@@ -1136,7 +1136,7 @@ Imports System.Xml
         End Try
     End Sub
 
-    Public Sub CRDBVoid(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As String, ByVal PAYLinqTransID As String, ByVal Amount As Integer) Implements IIxtaLinnterface.CRDBVoid
+    Public Sub CRDBVoid(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As String, ByVal PAYLinqTransID As String, ByVal Amount As Integer) Implements IIxtaLinInterface.CRDBVoid
         Dim CashierNo As String
         Try
             ' Get cashier number
@@ -1163,7 +1163,7 @@ Imports System.Xml
         End Try
     End Sub
 
-    Public Sub CRDBCloseCurrentBatch(ByVal AllTerminal As Boolean) Implements IIxtaLinnterface.CRDBCloseCurrentBatch
+    Public Sub CRDBCloseCurrentBatch(ByVal AllTerminal As Boolean) Implements IIxtaLinInterface.CRDBCloseCurrentBatch
         ' With AllTerminal False, the service is asked for a '^'-separated list of terminal IDs.
         ' The cashier checks some, and one close request is sent per checked terminal, so the
         ' result fields hold only the last terminal's reply. Checking none sends nothing. A cancel
@@ -1209,7 +1209,7 @@ Imports System.Xml
         End Try
     End Sub
 
-    Public Sub CRDBAutoCloseCurrentBatch(ByVal AllTerminal As Boolean) Implements IIxtaLinnterface.CRDBAutoCloseCurrentBatch
+    Public Sub CRDBAutoCloseCurrentBatch(ByVal AllTerminal As Boolean) Implements IIxtaLinInterface.CRDBAutoCloseCurrentBatch
         ' Same flow as CRDBCloseCurrentBatch, with a different action code on the close requests.
         Dim dlSelTermID As New frmTableTerminalSelection
 
@@ -1268,7 +1268,7 @@ Imports System.Xml
     ''' <param name="Provider">Optional Gift card provider code.  System will prompt for user to select if no provider is passed, if more than one provided code is enable.</param>
     ''' <param name="CardID">Optional Giftcard number.  System will prompt for data entry if no value is passed.</param>
     ' ''' <remarks>System save all the end of day response data in the log automatically</remarks>
-    Public Sub GiftCardFund(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As Integer, ByVal Amount As Integer, Optional ByVal Provider As String = "", Optional ByVal CardID As String = "", Optional ByVal isQueued As Boolean = False, Optional ByVal isRefund As Boolean = False) Implements IIxtaLinnterface.GiftCardFund
+    Public Sub GiftCardFund(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As Integer, ByVal Amount As Integer, Optional ByVal Provider As String = "", Optional ByVal CardID As String = "", Optional ByVal isQueued As Boolean = False, Optional ByVal isRefund As Boolean = False) Implements IIxtaLinInterface.GiftCardFund
         ' The queue checks run before the Try, so an exception from GiftCardServices reaches the
         ' caller instead of the result fields. Queued purchases block only refunds, while a queued
         ' redemption blocks every fund.
@@ -1293,9 +1293,9 @@ Imports System.Xml
             End If
 
             ' In posting mode there is no provider, card or balance prompt. Amount is sent as
-            ' given, with Provider as passed and an empty card number. IsIxtaLinnPostingMode
+            ' given, with Provider as passed and an empty card number. IsIxtaLinInPostingMode
             ' throws when the mode query fails, and that lands in the generic handler below.
-            If Not IsIxtaLinnPostingMode() Then
+            If Not IsIxtaLinInPostingMode() Then
 
                 prvSelected = GetGiftProvider(Provider)
 
@@ -1351,12 +1351,12 @@ Imports System.Xml
     ''' <param name="Provider">Optional Gift card provider code.  System will prompt for user to select if no provider is passed, if more than one provided code is enable.</param>
     ''' <param name="CardID">Optional Giftcard number.  System will prompt for data entry if no value is passed.</param>
     ''' <remarks></remarks>
-    Public Sub GiftCardInquiry(Optional ByVal Provider As String = "", Optional ByVal CardID As String = "") Implements IIxtaLinnterface.GiftCardInquiry
+    Public Sub GiftCardInquiry(Optional ByVal Provider As String = "", Optional ByVal CardID As String = "") Implements IIxtaLinInterface.GiftCardInquiry
         Dim giftCardNumber As String = ""
         Dim prvSelected As String
 
         Try
-            If Not IsIxtaLinnPostingMode() Then
+            If Not IsIxtaLinInPostingMode() Then
 
                 prvSelected = GetGiftProvider(Provider)
 
@@ -1404,7 +1404,7 @@ Imports System.Xml
     ''' <param name="Provider">Optional Gift card provider code.  System will prompt for user to select if no provider is passed, if more than one provided code is enable.</param>
     ''' <param name="CardID">Optional Giftcard number.  System will prompt for data entry if no value is passed.</param>
     ' ''' <remarks>System save all the end of day response data in the log automatically</remarks>
-    Public Sub GiftCardRedeem(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As Integer, ByVal Amount As Integer, Optional ByVal Provider As String = "", Optional ByVal CardID As String = "", Optional ByVal isQueued As Boolean = False, Optional ByVal AllowPartialApproval As Boolean = True) Implements IIxtaLinnterface.GiftCardRedeem
+    Public Sub GiftCardRedeem(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As Integer, ByVal Amount As Integer, Optional ByVal Provider As String = "", Optional ByVal CardID As String = "", Optional ByVal isQueued As Boolean = False, Optional ByVal AllowPartialApproval As Boolean = True) Implements IIxtaLinInterface.GiftCardRedeem
         ' Unlike GiftCardFund, both queues are checked for every redemption, and the check runs
         ' outside the Try.
         Dim amountToUse As String = ""
@@ -1422,7 +1422,7 @@ Imports System.Xml
                 Throw New ExceptionInvalidAmt()
             End If
 
-            If Not IsIxtaLinnPostingMode() Then
+            If Not IsIxtaLinInPostingMode() Then
 
 
                 prvSelected = GetGiftProvider(Provider)
@@ -1506,7 +1506,7 @@ next_lable:
     ' ''' <param name="PAYLinqTransID">IxtaLin transaction ID</param>
     ' ''' <param name="Amount">Amount to be charge in cents, 100 = $1</param>
     ' ''' <remarks>System save all the end of day response data in the log automatically</remarks>
-    Public Sub GiftCardVoid(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As Integer, ByVal PAYLinqTransID As String, ByVal Amount As Integer) Implements IIxtaLinnterface.GiftCardVoid
+    Public Sub GiftCardVoid(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As Integer, ByVal PAYLinqTransID As String, ByVal Amount As Integer) Implements IIxtaLinInterface.GiftCardVoid
         ' With neither ID supplied, the cashier enters both IDs and the amount. A POSTransID of 0
         ' with a PAYLinqTransID present skips the dialog. This method has no handler, so
         ' ExceptionUserCancel from the cashier prompt reaches the caller.
@@ -1530,7 +1530,7 @@ next_lable:
                     "<CASHIER>" & GetCashierNo(Cashier) & "</CASHIER>", Me.m_intTimeOutMlsGiftLoyalty)
     End Sub
 
-    Public Sub GiftCardBalance(Optional ByVal Provider As String = "", Optional ByVal CardID As String = "") Implements IIxtaLinnterface.GiftCardBalance
+    Public Sub GiftCardBalance(Optional ByVal Provider As String = "", Optional ByVal CardID As String = "") Implements IIxtaLinInterface.GiftCardBalance
         ' Only ExceptionUserCancel is handled here. "Provider is not supported" and other
         ' exceptions go to the caller, which for the fund and redeem paths is their generic
         ' handler. When no gift provider exists, prvSelected is Nothing and the request carries an
@@ -1715,7 +1715,7 @@ next_lable:
     ''' <param name="Provider">Optional Gift card provider code.  System will prompt for user to select if no provider is passed, if more than one provided code is enable.</param>
     ''' <param name="CardID">Optional Giftcard number.  System will prompt for data entry if no value is passed.</param>
     ' ''' <remarks>System save all the end of day response data in the log automatically</remarks>
-    Public Sub LoyaltyCardFund(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As Integer, ByVal Amount As Integer, Optional ByVal Provider As String = "", Optional ByVal CardID As String = "") Implements IIxtaLinnterface.LoyaltyCardFund
+    Public Sub LoyaltyCardFund(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As Integer, ByVal Amount As Integer, Optional ByVal Provider As String = "", Optional ByVal CardID As String = "") Implements IIxtaLinInterface.LoyaltyCardFund
         ' A caller-supplied Provider is used here without checking it against the loyalty list.
         Dim amountToUse As String = ""
         Dim LoyaltyCardNumber As String = ""
@@ -1725,7 +1725,7 @@ next_lable:
                 Throw New ExceptionInvalidAmt()
             End If
 
-            If Not IsIxtaLinnPostingMode() Then
+            If Not IsIxtaLinInPostingMode() Then
                 If Provider = "" Then
                     ' GetLoyaltyProvider returns Nothing when no loyalty provider exists.
                     Provider = GetLoyaltyProvider()
@@ -1771,9 +1771,9 @@ next_lable:
     ''' <param name="Provider">Optional Gift card provider code.  System will prompt for user to select if no provider is passed, if more than one provided code is enable.</param>
     ''' <param name="CardID">Optional Giftcard number.  System will prompt for data entry if no value is passed.</param>
     ''' <remarks></remarks>
-    Public Sub LoyaltyCardInquiry(Optional ByVal Provider As String = "", Optional ByVal CardID As String = "") Implements IIxtaLinnterface.LoyaltyCardInquiry
+    Public Sub LoyaltyCardInquiry(Optional ByVal Provider As String = "", Optional ByVal CardID As String = "") Implements IIxtaLinInterface.LoyaltyCardInquiry
         Try
-            If Not IsIxtaLinnPostingMode() Then
+            If Not IsIxtaLinInPostingMode() Then
                 If Provider = "" Then
                     Provider = GetLoyaltyProvider()
                     If IsNothing(Provider) Then Exit Sub
@@ -1809,7 +1809,7 @@ next_lable:
     ''' <param name="Provider">Optional Gift card provider code.  System will prompt for user to select if no provider is passed, if more than one provided code is enable.</param>
     ''' <param name="CardID">Optional Giftcard number.  System will prompt for data entry if no value is passed.</param>
     ' ''' <remarks>System save all the end of day response data in the log automatically</remarks>
-    Public Sub LoyaltyCardRedeem(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As Integer, ByVal Amount As Integer, Optional ByVal Provider As String = "", Optional ByVal CardID As String = "") Implements IIxtaLinnterface.LoyaltyCardRedeem
+    Public Sub LoyaltyCardRedeem(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As Integer, ByVal Amount As Integer, Optional ByVal Provider As String = "", Optional ByVal CardID As String = "") Implements IIxtaLinInterface.LoyaltyCardRedeem
         Dim amountToUse As String = ""
         Dim LoyaltyCardNumber As String = ""
 
@@ -1818,7 +1818,7 @@ next_lable:
                 Throw New ExceptionInvalidAmt()
             End If
 
-            If Not IsIxtaLinnPostingMode() Then
+            If Not IsIxtaLinInPostingMode() Then
                 If Provider = "" Then
                     Provider = GetLoyaltyProvider()
                     If IsNothing(Provider) Then Exit Sub
@@ -1873,7 +1873,7 @@ next_lable:
     ' ''' <param name="PAYLinqTransID">IxtaLin transaction ID</param>
     ' ''' <param name="Amount">Amount to be redeem in cents, 100 = $1</param>
     ' ''' <remarks>System save all the end of day response data in the log automatically</remarks>
-    Public Sub LoyaltyTransVoid(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As Integer, ByVal PAYLinqTransID As String, ByVal Amount As Integer) Implements IIxtaLinnterface.LoyaltyTransVoid
+    Public Sub LoyaltyTransVoid(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As Integer, ByVal PAYLinqTransID As String, ByVal Amount As Integer) Implements IIxtaLinInterface.LoyaltyTransVoid
         ' There is no handler here, so ExceptionUserCancel from the cashier prompt reaches the
         ' caller.
         SendRequest("<REQUEST_TYPE>20</REQUEST_TYPE><ACTION_TYPE>30</ACTION_TYPE>" & _
@@ -1885,7 +1885,7 @@ next_lable:
                     "<CASHIER>" & GetCashierNo(Cashier) & "</CASHIER>", Me.m_intTimeOutMlsGiftLoyalty)
     End Sub
 
-    Public Sub LoyaltyCardBalance(Optional ByVal Provider As String = "", Optional ByVal CardID As String = "") Implements IIxtaLinnterface.LoyaltyCardBalance
+    Public Sub LoyaltyCardBalance(Optional ByVal Provider As String = "", Optional ByVal CardID As String = "") Implements IIxtaLinInterface.LoyaltyCardBalance
         Dim LoyaltyCardNumber As String = ""
         Dim prvSelected As String = Provider
 
@@ -1964,7 +1964,7 @@ next_lable:
     ''' <param name="Provider">Service provider code.</param>
     ''' <param name="CardID">Optional VIP Reward Card ID.  Will prompt if not provided</param>
     ' ''' <remarks>System save all the end of day response data in the log automatically</remarks>
-    Public Sub VIPCardFund(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As Integer, ByVal Amount As Integer, Optional ByVal Provider As String = "", Optional ByVal CardID As String = "", Optional amountLabel As String = "") Implements IIxtaLinnterface.VIPCardFund
+    Public Sub VIPCardFund(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As Integer, ByVal Amount As Integer, Optional ByVal Provider As String = "", Optional ByVal CardID As String = "", Optional amountLabel As String = "") Implements IIxtaLinInterface.VIPCardFund
         ' The balance goes through GiftCardBalance, so the VIP provider code must also be in the
         ' gift provider list, otherwise "Provider is not supported" ends the call. Requests use
         ' m_intTimeOutMlsGiftVIP, which GetConfigTransTimeout never changes.
@@ -1975,7 +1975,7 @@ next_lable:
         Try
 
             dlMsgTransTDneed2Refresh = New frmMsgBoxPro
-            If Not IsIxtaLinnPostingMode() Then
+            If Not IsIxtaLinInPostingMode() Then
 
                 If Provider = "" Then
                     Provider = GetVIPProvider()
@@ -2074,7 +2074,7 @@ next_lable:
     ''' <param name="Provider">Service provider code.</param>
     ''' <param name="CardID">Optional VIP Reward Card ID.  Will prompt if not provided</param>
     ' ''' <remarks>System save all the end of day response data in the log automatically</remarks>
-    Public Sub VIPCardRedeem(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As Integer, ByVal Amount As Integer, Optional ByVal Provider As String = "", Optional ByVal CardID As String = "", Optional amountLabel As String = "") Implements IIxtaLinnterface.VIPCardRedeem
+    Public Sub VIPCardRedeem(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As Integer, ByVal Amount As Integer, Optional ByVal Provider As String = "", Optional ByVal CardID As String = "", Optional amountLabel As String = "") Implements IIxtaLinInterface.VIPCardRedeem
         ' Same card and balance steps as VIPCardFund, without the last-transaction query. A
         ' non-zero Amount is sent unchanged without opening the amount dialog.
         Dim amountToUse As String = ""
@@ -2085,7 +2085,7 @@ next_lable:
                 Throw New ExceptionInvalidAmt()
             End If
 
-            If Not IsIxtaLinnPostingMode() Then
+            If Not IsIxtaLinInPostingMode() Then
                 If Provider = "" Then
                     Provider = GetVIPProvider()
                     If IsNothing(Provider) Then Exit Sub
@@ -2155,7 +2155,7 @@ next_lable:
     ''' <summary>
     ''' check if IxtaLin is running in Posting mode
     ''' </summary>    
-    Private Function IsIxtaLinnPostingMode() As Boolean
+    Private Function IsIxtaLinInPostingMode() As Boolean
         ' IxtaLin reply with a string with format
         ' 0,XX....XXX
         ' in implementation m_strTransRespCode 
@@ -2331,7 +2331,7 @@ next_lable:
     ''' <remarks>Information regard which register(terminal) the cashier is assign, which credit/debit card used is system managed.  
     ''' This function assume no user manual intervention from the caller, user of this function must obtain such information manually
     ''' from system operator, or by calling other method.</remarks>
-    Public Sub TablePurchase(ByVal Cashier As String, ByVal [Table] As String, ByVal Receipt As Integer, ByVal Balance As Integer) Implements IIxtaLinnterface.TablePurchase
+    Public Sub TablePurchase(ByVal Cashier As String, ByVal [Table] As String, ByVal Receipt As Integer, ByVal Balance As Integer) Implements IIxtaLinInterface.TablePurchase
         ' The cashier value is sent as passed, without GetCashierNo, and no register tag is
         ' included.
         Try
@@ -2358,7 +2358,7 @@ next_lable:
     ''' <remarks>Information regard which register(terminal) the cashier is assign, which credit/debit card used is system managed.  
     ''' This function assume no user manual intervention from the caller, user of this function must obtain such information manually
     ''' from system operator, or by calling other method.</remarks>
-    Public Sub TableTerminal(ByVal Cashier As String) Implements IIxtaLinnterface.TableTerminal
+    Public Sub TableTerminal(ByVal Cashier As String) Implements IIxtaLinInterface.TableTerminal
         Dim TerminalId As String                        'Terminal to use
         Dim oTerminalNo As List(Of String)              'list of terminals in use by same cashier
         Dim oTableList As Dictionary(Of String, Boolean)           ' list of all the pending table with pending balance
@@ -2607,68 +2607,68 @@ next_lable:
 
 #Region "Interface property"
 
-    Public ReadOnly Property CustomerReceipt() As String Implements IIxtaLinnterface.CustomerReceipt
+    Public ReadOnly Property CustomerReceipt() As String Implements IIxtaLinInterface.CustomerReceipt
         Get
             Return m_strCustomerRecpt
         End Get
     End Property
 
-    Public ReadOnly Property MerchantReceipt() As String Implements IIxtaLinnterface.MerchantReceipt
+    Public ReadOnly Property MerchantReceipt() As String Implements IIxtaLinInterface.MerchantReceipt
         Get
             Return m_strMerchRecpt
         End Get
     End Property
 
-    Public ReadOnly Property PAYLinqTransId() As String Implements IIxtaLinnterface.PAYLinqTransId
+    Public ReadOnly Property PAYLinqTransId() As String Implements IIxtaLinInterface.PAYLinqTransId
         Get
-            Return m_strIxtaLinD
+            Return m_strIxtaLinID
         End Get
     End Property
 
-    Public ReadOnly Property ProcessedAmount() As String Implements IIxtaLinnterface.ProcessedAmount
+    Public ReadOnly Property ProcessedAmount() As String Implements IIxtaLinInterface.ProcessedAmount
         Get
             Return m_strProcessedAmt
         End Get
     End Property
 
-    Public ReadOnly Property TipAmt() As String Implements IIxtaLinnterface.TipAmt
+    Public ReadOnly Property TipAmt() As String Implements IIxtaLinInterface.TipAmt
         Get
             Return m_strTipAmt
         End Get
     End Property
 
-    Public ReadOnly Property ProviderTransId() As String Implements IIxtaLinnterface.ProviderTransId
+    Public ReadOnly Property ProviderTransId() As String Implements IIxtaLinInterface.ProviderTransId
         Get
             Return m_strTransAppID
         End Get
     End Property
 
-    Public ReadOnly Property CardNo() As String Implements IIxtaLinnterface.CardNo
+    Public ReadOnly Property CardNo() As String Implements IIxtaLinInterface.CardNo
         Get
             Return m_strCardNo
         End Get
     End Property
 
-    Public ReadOnly Property TransRespCode() As String Implements IIxtaLinnterface.TransRespCode
+    Public ReadOnly Property TransRespCode() As String Implements IIxtaLinInterface.TransRespCode
         Get
             Return m_strTransRespCode
         End Get
     End Property
 
-    Public ReadOnly Property TransRespMsg() As String Implements IIxtaLinnterface.TransRespMsg
+    Public ReadOnly Property TransRespMsg() As String Implements IIxtaLinInterface.TransRespMsg
         Get
             Return m_strTransRespMsg
         End Get
     End Property
 
-    Public ReadOnly Property CardBalance() As String Implements IIxtaLinnterface.CardBalance
+    Public ReadOnly Property CardBalance() As String Implements IIxtaLinInterface.CardBalance
         Get
             Return m_strCardBalance
         End Get
     End Property
 
     ''' <summary>
-    ''' Not part of IIxtaLinnterface, so COM callers cannot read it.
+    ''' Not part of IIxtaLinInterface, so COM callers cannot read it.
     ''' </summary>
     Public ReadOnly Property CardStatus() As CardStates
         Get
@@ -2676,176 +2676,176 @@ next_lable:
         End Get
     End Property
 
-    Public ReadOnly Property CardTypeUsed() As String Implements IIxtaLinnterface.CardTypeUsed
+    Public ReadOnly Property CardTypeUsed() As String Implements IIxtaLinInterface.CardTypeUsed
         Get
             Return m_strCardUsed
         End Get
     End Property
 
-    Public ReadOnly Property TransactionCancel() As Boolean Implements IIxtaLinnterface.TransactionCancel
+    Public ReadOnly Property TransactionCancel() As Boolean Implements IIxtaLinInterface.TransactionCancel
         Get
             Return m_boolTransactionCancel
         End Get
     End Property
 
-    Public ReadOnly Property CardExpDate() As String Implements IIxtaLinnterface.CardExpDate
+    Public ReadOnly Property CardExpDate() As String Implements IIxtaLinInterface.CardExpDate
         Get
             Return m_strCardExpDt
         End Get
     End Property
 
-    Public ReadOnly Property CardCode() As String Implements IIxtaLinnterface.CardCode
+    Public ReadOnly Property CardCode() As String Implements IIxtaLinInterface.CardCode
         Get
             Return m_strCardCode
         End Get
     End Property
 
-    Public ReadOnly Property InvoiceNumber() As String Implements IIxtaLinnterface.InvoiceNumber
+    Public ReadOnly Property InvoiceNumber() As String Implements IIxtaLinInterface.InvoiceNumber
         Get
             Return m_strTransInvoice
         End Get
     End Property
 
-    Public ReadOnly Property Signature() As String Implements IIxtaLinnterface.Signature
+    Public ReadOnly Property Signature() As String Implements IIxtaLinInterface.Signature
         Get
             Return m_strSignature
         End Get
     End Property
 
-    Public ReadOnly Property MimeType() As String Implements IIxtaLinnterface.MimeType
+    Public ReadOnly Property MimeType() As String Implements IIxtaLinInterface.MimeType
         Get
             Return m_strMimeType
         End Get
     End Property
 
-    Public ReadOnly Property SigImage() As Image Implements IIxtaLinnterface.SigImage
+    Public ReadOnly Property SigImage() As Image Implements IIxtaLinInterface.SigImage
         Get
             Return m_imgSignature
         End Get
 
     End Property
 
-    Public ReadOnly Property EmvName() As String Implements IIxtaLinnterface.EmvName
+    Public ReadOnly Property EmvName() As String Implements IIxtaLinInterface.EmvName
         Get
             Return m_strEMVName
         End Get
     End Property
 
-    Public ReadOnly Property EMVAid() As String Implements IIxtaLinnterface.EMVAid
+    Public ReadOnly Property EMVAid() As String Implements IIxtaLinInterface.EMVAid
         Get
             Return m_strEMVAid
         End Get
     End Property
 
-    Public ReadOnly Property EMVTvr() As String Implements IIxtaLinnterface.EMVTvr
+    Public ReadOnly Property EMVTvr() As String Implements IIxtaLinInterface.EMVTvr
         Get
             Return m_strEMVTvr
         End Get
     End Property
 
-    Public ReadOnly Property EMVTsi() As String Implements IIxtaLinnterface.EMVTsi
+    Public ReadOnly Property EMVTsi() As String Implements IIxtaLinInterface.EMVTsi
         Get
             Return m_strEMVTsi
         End Get
     End Property
 
-    Public ReadOnly Property Trace() As String Implements IIxtaLinnterface.Trace
+    Public ReadOnly Property Trace() As String Implements IIxtaLinInterface.Trace
         Get
             Return m_strTrace
         End Get
     End Property
 
-    Public ReadOnly Property Token() As String Implements IIxtaLinnterface.Token
+    Public ReadOnly Property Token() As String Implements IIxtaLinInterface.Token
         Get
             Return m_strToken
         End Get
     End Property
 
-    Public ReadOnly Property TokenExp() As String Implements IIxtaLinnterface.TokenExp
+    Public ReadOnly Property TokenExp() As String Implements IIxtaLinInterface.TokenExp
         Get
             Return m_strTokenExp
         End Get
     End Property
 
-    Public ReadOnly Property ReqTransID() As String Implements IIxtaLinnterface.ReqTransID
+    Public ReadOnly Property ReqTransID() As String Implements IIxtaLinInterface.ReqTransID
         Get
             Return m_strReqTransID
         End Get
     End Property
 
-    Public ReadOnly Property CheckNumber() As String Implements IIxtaLinnterface.CheckNumber
+    Public ReadOnly Property CheckNumber() As String Implements IIxtaLinInterface.CheckNumber
         Get
             Return m_strCheckNumber
         End Get
     End Property
 
-    Public ReadOnly Property MEndorse() As String Implements IIxtaLinnterface.MEndorse
+    Public ReadOnly Property MEndorse() As String Implements IIxtaLinInterface.MEndorse
         Get
             Return m_strMEndorse
         End Get
     End Property
 
-    Public ReadOnly Property CEndorse() As String Implements IIxtaLinnterface.CEndorse
+    Public ReadOnly Property CEndorse() As String Implements IIxtaLinInterface.CEndorse
         Get
             Return m_strCEndorse
         End Get
     End Property
 
-    Public ReadOnly Property Header() As String Implements IIxtaLinnterface.Header
+    Public ReadOnly Property Header() As String Implements IIxtaLinInterface.Header
         Get
             Return m_strHeader
         End Get
     End Property
 
-    Public ReadOnly Property Footer() As String Implements IIxtaLinnterface.Footer
+    Public ReadOnly Property Footer() As String Implements IIxtaLinInterface.Footer
         Get
             Return m_strFooter
         End Get
     End Property
 
-    Public ReadOnly Property Account() As String Implements IIxtaLinnterface.Account
+    Public ReadOnly Property Account() As String Implements IIxtaLinInterface.Account
         Get
             Return m_strAccount
         End Get
     End Property
 
-    Public ReadOnly Property CustLang() As String Implements IIxtaLinnterface.CustLang
+    Public ReadOnly Property CustLang() As String Implements IIxtaLinInterface.CustLang
         Get
             Return m_strCustLang
         End Get
     End Property
 
-    Public ReadOnly Property TransactionCode() As String Implements IIxtaLinnterface.TransactionCode
+    Public ReadOnly Property TransactionCode() As String Implements IIxtaLinInterface.TransactionCode
         Get
             Return m_strTransactionCode
         End Get
     End Property
 
-    Public ReadOnly Property SignatureReq() As String Implements IIxtaLinnterface.SignatureReq
+    Public ReadOnly Property SignatureReq() As String Implements IIxtaLinInterface.SignatureReq
         Get
             Return m_strSignatureReq
         End Get
     End Property
 
-    Public ReadOnly Property CvmResult() As String Implements IIxtaLinnterface.CvmResult
+    Public ReadOnly Property CvmResult() As String Implements IIxtaLinInterface.CvmResult
         Get
             Return m_strCvmResult
         End Get
     End Property
 
-    Public ReadOnly Property CustomerReference() As String Implements IIxtaLinnterface.CustomerReference
+    Public ReadOnly Property CustomerReference() As String Implements IIxtaLinInterface.CustomerReference
         Get
             Return m_strCustomerReference
         End Get
     End Property
 
-    Public ReadOnly Property DebitRRN() As String Implements IIxtaLinnterface.DebitRRN
+    Public ReadOnly Property DebitRRN() As String Implements IIxtaLinInterface.DebitRRN
         Get
             Return m_strDebitRRN
         End Get
     End Property
 
-    Public ReadOnly Property SurCharge() As String Implements IIxtaLinnterface.SurCharge
+    Public ReadOnly Property SurCharge() As String Implements IIxtaLinInterface.SurCharge
         Get
             Return m_strSurCharge
         End Get
@@ -3253,7 +3253,7 @@ next_lable:
         ' token, token expiry, signature image and card status are not cleared here. After a
         ' failed exchange they still hold the values of the last successful reply.
         m_boolTransactionCancel = False
-        m_strIxtaLinD = String.Empty
+        m_strIxtaLinID = String.Empty
         m_strProcessedAmt = String.Empty
         m_strTipAmt = String.Empty
         m_strTransRespCode = String.Empty
@@ -3399,7 +3399,7 @@ next_lable:
         Return False
     End Function
 
-    Public Sub UpdatePOSTrans(ByVal PAYLinqTransID As String, ByVal NewPOSTransID As Integer) Implements IIxtaLinnterface.UpdatePOSTrans
+    Public Sub UpdatePOSTrans(ByVal PAYLinqTransID As String, ByVal NewPOSTransID As Integer) Implements IIxtaLinInterface.UpdatePOSTrans
         Try
             ' SendRequest catches its own exceptions, so this handler covers only building the
             ' message.

@@ -165,30 +165,30 @@ namespace PayLUpdater
 
 			try
 			{
-				IxtaLinnfo.ReadGlobalInstallParam();
+				IxtaLinInfo.ReadGlobalInstallParam();
 
 				RenvoliaServiceManager objMgr = new RenvoliaServiceManager();
 				if (File.Exists(Path.Combine(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), "sqlexp.d")))
 				{
-					_ConnectionString = "Data Source=" + Environment.MachineName + "\\PAYLINQEXPRESS;Initial Catalog=" + IxtaLinnfo.RenvoliaDBName + ";User ID=PLSoftAD;Password=" + Encoding.ASCII.GetString(p) + ";Connection Timeout=30;";
+					_ConnectionString = "Data Source=" + Environment.MachineName + "\\PAYLINQEXPRESS;Initial Catalog=" + IxtaLinInfo.RenvoliaDBName + ";User ID=PLSoftAD;Password=" + Encoding.ASCII.GetString(p) + ";Connection Timeout=30;";
 				}
 				else
 				{
-					_ConnectionString = "Server=(LocalDB)\\.\\PAYLINQEXPRESS;Integrated Security=false;Initial Catalog=" + IxtaLinnfo.RenvoliaDBName + ";User ID=PLSoftAD;Password=" + Encoding.ASCII.GetString(p) + ";Connection Timeout=30;";
+					_ConnectionString = "Server=(LocalDB)\\.\\PAYLINQEXPRESS;Integrated Security=false;Initial Catalog=" + IxtaLinInfo.RenvoliaDBName + ";User ID=PLSoftAD;Password=" + Encoding.ASCII.GetString(p) + ";Connection Timeout=30;";
 				}
 
-				IxtaLinnfo._cnnDB = new SqlConnection(_ConnectionString);
+				IxtaLinInfo._cnnDB = new SqlConnection(_ConnectionString);
 				
 				#region Complete Updates If Not Configured
 
 				try
 				{
-					if (IxtaLinnfo._cnnDB.State == ConnectionState.Closed)
+					if (IxtaLinInfo._cnnDB.State == ConnectionState.Closed)
 					{
-						IxtaLinnfo._cnnDB.Open();
+						IxtaLinInfo._cnnDB.Open();
 					}
 
-					using (SqlCommand cmd = new SqlCommand(String.Empty, IxtaLinnfo._cnnDB))
+					using (SqlCommand cmd = new SqlCommand(String.Empty, IxtaLinInfo._cnnDB))
 					{
 						cmd.CommandText = @"SELECT COUNT(*) FROM [tblAppInfo] WHERE [installationId] > 0 AND [installationLocationId] IS NOT NULL AND [installationLocationId] != ''";
 
@@ -213,7 +213,7 @@ namespace PayLUpdater
 
 				bool posConnectEnabled = false;
 
-				using (SqlCommand cmd = new SqlCommand(String.Empty, IxtaLinnfo._cnnDB))
+				using (SqlCommand cmd = new SqlCommand(String.Empty, IxtaLinInfo._cnnDB))
 				{
 					cmd.CommandText = @"SELECT s_value FROM tblServicesExt WHERE s_name ='PT_POSCONNECT_IP'";
 
@@ -244,7 +244,7 @@ namespace PayLUpdater
 				{
 					if (objUpdate.RunUpdateByDllVersion(args[1]) == true)
 					{
-						IxtaLinnfo.RunSQLCommand("UPDATE tblAppInfo SET dll_version=@dllVersion", new List<SqlParameter> { new SqlParameter("@dllVersion", args[1]) });
+						IxtaLinInfo.RunSQLCommand("UPDATE tblAppInfo SET dll_version=@dllVersion", new List<SqlParameter> { new SqlParameter("@dllVersion", args[1]) });
 					}
 					else
 					{
@@ -304,7 +304,7 @@ namespace PayLUpdater
 
 					try
 					{
-						RenvoliaInstallationProfile currentProfile = IxtaLinnfo.GetRenvoliaInstallationProfile();
+						RenvoliaInstallationProfile currentProfile = IxtaLinInfo.GetRenvoliaInstallationProfile();
 						string strUpdatedProfile = m_objSvrChannel.InstallationEODMaintenance(currentProfile.Xml);
 
 						RenvoliaInstallationProfile updatedProfile = new RenvoliaInstallationProfile() { Xml = strUpdatedProfile };
@@ -498,7 +498,7 @@ namespace PayLUpdater
 
 					try
 					{
-						IxtaLinnfo.RunSQLCommand("UPDATE [tblAppInfo] SET [last_update]=@lastUpdated", new List<SqlParameter> { new SqlParameter("@lastUpdated", DateTime.Now) });
+						IxtaLinInfo.RunSQLCommand("UPDATE [tblAppInfo] SET [last_update]=@lastUpdated", new List<SqlParameter> { new SqlParameter("@lastUpdated", DateTime.Now) });
 					}
 					catch
 					{
@@ -513,9 +513,9 @@ namespace PayLUpdater
 			}
 			finally
 			{
-				if (IxtaLinnfo._cnnDB != null)
+				if (IxtaLinInfo._cnnDB != null)
 				{
-					IxtaLinnfo._cnnDB.Dispose();
+					IxtaLinInfo._cnnDB.Dispose();
 				}
 
 				CloseSvrChannel();
@@ -586,16 +586,16 @@ namespace PayLUpdater
 			{
 				#region Set Initial Default Values
 
-				IxtaLinnfo.CurrentVersionInfo.DllVersion = "2";
-				IxtaLinnfo.CurrentVersionInfo.LastUpdTime = "2014-01-01T00:00:00";
-				IxtaLinnfo.CurrentVersionInfo.TeldaRaVersion = "2";
+				IxtaLinInfo.CurrentVersionInfo.DllVersion = "2";
+				IxtaLinInfo.CurrentVersionInfo.LastUpdTime = "2014-01-01T00:00:00";
+				IxtaLinInfo.CurrentVersionInfo.TeldaRaVersion = "2";
 
 				#endregion
 
 				#region Retrieve Table
 
 				string strSQL = "SELECT * FROM [tblAppInfo]";
-				adpAppInfo = new SqlDataAdapter(strSQL, IxtaLinnfo._cnnDB);
+				adpAppInfo = new SqlDataAdapter(strSQL, IxtaLinInfo._cnnDB);
 
 				adpAppInfo.Fill(tblAppInfo);
 
@@ -605,7 +605,7 @@ namespace PayLUpdater
 
 					if (tblAppInfo.Columns.Contains("dll_version"))
 					{
-						IxtaLinnfo.CurrentVersionInfo.DllVersion = (string)tblAppInfo.Rows[0]["dll_version"];
+						IxtaLinInfo.CurrentVersionInfo.DllVersion = (string)tblAppInfo.Rows[0]["dll_version"];
 					}
 
 					#endregion
@@ -614,16 +614,16 @@ namespace PayLUpdater
 
 					if (tblAppInfo.Columns.Contains("teldara_version"))
 					{
-						IxtaLinnfo.CurrentVersionInfo.TeldaRaVersion = (string)tblAppInfo.Rows[0]["teldara_version"];
+						IxtaLinInfo.CurrentVersionInfo.TeldaRaVersion = (string)tblAppInfo.Rows[0]["teldara_version"];
 
 						try
 						{
-							string[] arrTeldaRaVersion = IxtaLinnfo.CurrentVersionInfo.TeldaRaVersion.Split(new string[] {"."}, StringSplitOptions.RemoveEmptyEntries);
+							string[] arrTeldaRaVersion = IxtaLinInfo.CurrentVersionInfo.TeldaRaVersion.Split(new string[] {"."}, StringSplitOptions.RemoveEmptyEntries);
 
 							if (arrTeldaRaVersion.Length == 2)
 							{
-								IxtaLinnfo.CurrentVersionInfo.MajorVersion = Convert.ToInt32(arrTeldaRaVersion[0]);
-								IxtaLinnfo.CurrentVersionInfo.MinorVersion = Convert.ToInt32(arrTeldaRaVersion[1]);
+								IxtaLinInfo.CurrentVersionInfo.MajorVersion = Convert.ToInt32(arrTeldaRaVersion[0]);
+								IxtaLinInfo.CurrentVersionInfo.MinorVersion = Convert.ToInt32(arrTeldaRaVersion[1]);
 							}
 						} 
 						catch(Exception)
@@ -634,17 +634,17 @@ namespace PayLUpdater
 
 					if (tblAppInfo.Columns.Contains("renvoliaRelease") == true && tblAppInfo.Rows[0]["renvoliaRelease"] != DBNull.Value)
 					{
-						IxtaLinnfo.CurrentVersionInfo.Release = (int)tblAppInfo.Rows[0]["renvoliaRelease"];
+						IxtaLinInfo.CurrentVersionInfo.Release = (int)tblAppInfo.Rows[0]["renvoliaRelease"];
 					}
 
 					if (tblAppInfo.Columns.Contains("renvoliaBuild") == true && tblAppInfo.Rows[0]["renvoliaBuild"] != DBNull.Value)
 					{
-						IxtaLinnfo.CurrentVersionInfo.Build = (int)tblAppInfo.Rows[0]["renvoliaBuild"];
+						IxtaLinInfo.CurrentVersionInfo.Build = (int)tblAppInfo.Rows[0]["renvoliaBuild"];
 					}
 
 					if (tblAppInfo.Columns.Contains("last_update"))
 					{
-						IxtaLinnfo.CurrentVersionInfo.LastUpdTime = ((DateTime)tblAppInfo.Rows[0]["last_update"]).ToString("yyyy-MM-ddTHH:mm:ss");
+						IxtaLinInfo.CurrentVersionInfo.LastUpdTime = ((DateTime)tblAppInfo.Rows[0]["last_update"]).ToString("yyyy-MM-ddTHH:mm:ss");
 					}
 
 					#endregion
@@ -664,10 +664,10 @@ namespace PayLUpdater
 						oAssemblyVersion = Assembly.GetExecutingAssembly().GetName().Version;
 					}
 
-					IxtaLinnfo.CurrentVersionInfo.MajorVersion = oAssemblyVersion.Major;
-					IxtaLinnfo.CurrentVersionInfo.MinorVersion = oAssemblyVersion.Minor;
-					IxtaLinnfo.CurrentVersionInfo.Release = oAssemblyVersion.Build;
-					IxtaLinnfo.CurrentVersionInfo.Build = oAssemblyVersion.Revision;
+					IxtaLinInfo.CurrentVersionInfo.MajorVersion = oAssemblyVersion.Major;
+					IxtaLinInfo.CurrentVersionInfo.MinorVersion = oAssemblyVersion.Minor;
+					IxtaLinInfo.CurrentVersionInfo.Release = oAssemblyVersion.Build;
+					IxtaLinInfo.CurrentVersionInfo.Build = oAssemblyVersion.Revision;
 				}
 
 				tblAppInfo.Clear();
@@ -686,15 +686,15 @@ namespace PayLUpdater
 							switch ((string)tblAppInfo.Rows[i]["s_name"])
 							{
 								case "PL_COMP":
-									IxtaLinnfo.CurrentVersionInfo.CompID = (string)tblAppInfo.Rows[i]["s_value"];
+									IxtaLinInfo.CurrentVersionInfo.CompID = (string)tblAppInfo.Rows[i]["s_value"];
 									break;
 
 								case "PL_LOC":
-									IxtaLinnfo.CurrentVersionInfo.LocCode = (string)tblAppInfo.Rows[i]["s_value"];
+									IxtaLinInfo.CurrentVersionInfo.LocCode = (string)tblAppInfo.Rows[i]["s_value"];
 									break;
 
 								case "PL_REG":
-									IxtaLinnfo.CurrentVersionInfo.RegisterCode = (string)tblAppInfo.Rows[i]["s_value"];
+									IxtaLinInfo.CurrentVersionInfo.RegisterCode = (string)tblAppInfo.Rows[i]["s_value"];
 									break;
 							}
 						}
@@ -706,9 +706,9 @@ namespace PayLUpdater
 
 				#region Logging
 
-				Logger.WriteDebugLog("Dll Version " + IxtaLinnfo.CurrentVersionInfo.DllVersion);
-				Logger.WriteDebugLog("TeldaRa Version " + IxtaLinnfo.CurrentVersionInfo.TeldaRaVersion);
-				Logger.WriteDebugLog("Last update date " + IxtaLinnfo.CurrentVersionInfo.LastUpdTime);
+				Logger.WriteDebugLog("Dll Version " + IxtaLinInfo.CurrentVersionInfo.DllVersion);
+				Logger.WriteDebugLog("TeldaRa Version " + IxtaLinInfo.CurrentVersionInfo.TeldaRaVersion);
+				Logger.WriteDebugLog("Last update date " + IxtaLinInfo.CurrentVersionInfo.LastUpdTime);
 
 				#endregion
 			}
@@ -730,7 +730,7 @@ namespace PayLUpdater
 		{
 			try
 			{
-				using (SqlCommand cmd = new SqlCommand(String.Empty, IxtaLinnfo._cnnDB))
+				using (SqlCommand cmd = new SqlCommand(String.Empty, IxtaLinInfo._cnnDB))
 				{
 					cmd.CommandText = "SELECT [s_value] FROM [tblServicesExt] WHERE [s_name]='PL_PURGE_LOGS'";
 
@@ -749,7 +749,7 @@ namespace PayLUpdater
 
 		private static bool Is512OrGreater()
 		{
-			return IxtaLinnfo.CurrentVersionInfo.MajorVersion >= 6 || (IxtaLinnfo.CurrentVersionInfo.MajorVersion == 5 && IxtaLinnfo.CurrentVersionInfo.MinorVersion >= 12);
+			return IxtaLinInfo.CurrentVersionInfo.MajorVersion >= 6 || (IxtaLinInfo.CurrentVersionInfo.MajorVersion == 5 && IxtaLinInfo.CurrentVersionInfo.MinorVersion >= 12);
 		}
 
 		private static bool IsHostOnline(string HostIP, int Port)
@@ -1027,7 +1027,7 @@ namespace PayLUpdater
 		{
 			try
 			{
-				string strInstallationRestrictions = m_objSvrChannel.GetInstallationRestrictions(IxtaLinnfo.CurrentVersionInfo.CompID);
+				string strInstallationRestrictions = m_objSvrChannel.GetInstallationRestrictions(IxtaLinInfo.CurrentVersionInfo.CompID);
 
 				if (string.IsNullOrWhiteSpace(strInstallationRestrictions) == false)
 				{

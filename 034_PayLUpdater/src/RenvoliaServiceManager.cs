@@ -10,7 +10,7 @@ using System.Threading;
 namespace PayLUpdater
 {
     /// <summary>
-    /// Stops and starts the service named by IxtaLinnfo.RenvoliaServiceName. Each call opens its
+    /// Stops and starts the service named by IxtaLinInfo.RenvoliaServiceName. Each call opens its
     /// own ServiceController and releases it in the finally block.
     /// </summary>
     class RenvoliaServiceManager
@@ -30,7 +30,7 @@ namespace PayLUpdater
             bool success = true;
             try
             {
-                svcController = new ServiceController(IxtaLinnfo.RenvoliaServiceName);
+                svcController = new ServiceController(IxtaLinInfo.RenvoliaServiceName);
                 svcController.Refresh();
 
                 // Wait for a PENDING state to conclude.
@@ -88,7 +88,7 @@ namespace PayLUpdater
             bool success = true;
             try
             {
-                 svcController = new ServiceController(IxtaLinnfo.RenvoliaServiceName);
+                 svcController = new ServiceController(IxtaLinInfo.RenvoliaServiceName);
                  svcController.Refresh();
 
                 if (svcController.Status.Equals(ServiceControllerStatus.Running))

@@ -151,7 +151,7 @@ namespace PayLUpdater
             string currentVersion = string.Empty;
             bool updateFailure = false;
 
-            IxtaLinnfo.UpdatedVersion = string.Empty;
+            IxtaLinInfo.UpdatedVersion = string.Empty;
 
             bool cleanInstall = false;
 
@@ -364,7 +364,7 @@ namespace PayLUpdater
                                             vstr = String.Format(" [Version: {0}]", vinfo.FileVersion.ToString());
                                             if (fl.Contains("beldetra"))
                                             {
-                                                IxtaLinnfo.UpdatedVersion = vstr;
+                                                IxtaLinInfo.UpdatedVersion = vstr;
                                             }
                                         }
                                     }
@@ -497,7 +497,7 @@ namespace PayLUpdater
                     logData += String.Format("\r\nUpdate Ended at {0}", DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss")).ToUpper();
                     System.IO.File.WriteAllText(lgfl, logData);
                     
-                    IxtaLinnfo.UpdateLog = lgfl;
+                    IxtaLinInfo.UpdateLog = lgfl;
                 }
                 catch (Exception xp_log)
                 {
@@ -774,15 +774,15 @@ namespace PayLUpdater
         {
             try
             {
-                if (IxtaLinnfo.GetConfigurationLevel() == GlobalProperties.INSTALLATION_CONFIGURATION_LEVELS.INSTALL)
+                if (IxtaLinInfo.GetConfigurationLevel() == GlobalProperties.INSTALLATION_CONFIGURATION_LEVELS.INSTALL)
                 {
                     //Don't support last connect date synchronization on single install only systems
                     return;
                 }
 
-                string clientId = IxtaLinnfo.GetClientId();
-                int installationId = IxtaLinnfo.GetInstallationId();
-                var localLastConnectDate = IxtaLinnfo.GetLastConnectDate();
+                string clientId = IxtaLinInfo.GetClientId();
+                int installationId = IxtaLinInfo.GetInstallationId();
+                var localLastConnectDate = IxtaLinInfo.GetLastConnectDate();
 
                 bool retValue = true;
 
@@ -828,7 +828,7 @@ namespace PayLUpdater
                         {
                             try
                             {
-                                var verify = IxtaLinnfo.GetLastConnectDate();
+                                var verify = IxtaLinInfo.GetLastConnectDate();
                                 Logger.WriteUpdateLog(String.Format("SyncLastConnectDate: Verified Last Connect Date is {0}", verify.HasValue ? verify.Value.ToString("yyyy/MM/dd hh:mm:ss tt") : "never"));
                             }
                             catch (Exception xp)
@@ -889,16 +889,16 @@ namespace PayLUpdater
 
 
             bool webServicesOperationCompletePackageName = false;
-            var t = new Task(() => { UpdatePackageName = objSvrChannel.GetSoftwareUpdatePackageNameExt(IxtaLinnfo.CurrentVersionInfo.CompID,
+            var t = new Task(() => { UpdatePackageName = objSvrChannel.GetSoftwareUpdatePackageNameExt(IxtaLinInfo.CurrentVersionInfo.CompID,
                                                                     Environment.MachineName,
-                                                                    IxtaLinnfo.GetInstallationId(),
-                                                                    IxtaLinnfo.CurrentVersionInfo.LocCode,
-                                                                    IxtaLinnfo.CurrentVersionInfo.MajorVersion,
-                                                                    IxtaLinnfo.CurrentVersionInfo.MinorVersion,
-                                                                    IxtaLinnfo.CurrentVersionInfo.Release,
-                                                                    IxtaLinnfo.CurrentVersionInfo.Build,
-                                                                    IxtaLinnfo.CurrentVersionInfo.DllVersion,
-                                                                    IxtaLinnfo.CurrentVersionInfo.LastUpdTime);
+                                                                    IxtaLinInfo.GetInstallationId(),
+                                                                    IxtaLinInfo.CurrentVersionInfo.LocCode,
+                                                                    IxtaLinInfo.CurrentVersionInfo.MajorVersion,
+                                                                    IxtaLinInfo.CurrentVersionInfo.MinorVersion,
+                                                                    IxtaLinInfo.CurrentVersionInfo.Release,
+                                                                    IxtaLinInfo.CurrentVersionInfo.Build,
+                                                                    IxtaLinInfo.CurrentVersionInfo.DllVersion,
+                                                                    IxtaLinInfo.CurrentVersionInfo.LastUpdTime);
                                         webServicesOperationCompletePackageName = true;});
             t.Start();
             t.Wait(__WEBOPERATIONTIMEOUT);
@@ -976,13 +976,13 @@ namespace PayLUpdater
                     string output = String.Empty;
                     if (!ret)
                     {
-                        output = File.ReadAllText(IxtaLinnfo.UpdateLog);
-                        IxtaLinnfo.UpdatedVersion = String.Empty;
+                        output = File.ReadAllText(IxtaLinInfo.UpdateLog);
+                        IxtaLinInfo.UpdatedVersion = String.Empty;
                     }
 
-                    objSvrChannel.ReportUpdateResult(IxtaLinnfo.CurrentVersionInfo.CompID,
-                                            IxtaLinnfo.CurrentVersionInfo.LocCode,
-                                            IxtaLinnfo.UpdatedVersion,
+                    objSvrChannel.ReportUpdateResult(IxtaLinInfo.CurrentVersionInfo.CompID,
+                                            IxtaLinInfo.CurrentVersionInfo.LocCode,
+                                            IxtaLinInfo.UpdatedVersion,
                                             DateTime.Now,
                                             ret,
                                             output);
@@ -1016,7 +1016,7 @@ namespace PayLUpdater
             try
             {
                 bool webServicesOperationComplete = false;
-                var t = new Task(() => { arrSvrRetVal = objSvrChannel.GetLicenceInfo(IxtaLinnfo.CurrentVersionInfo.CompID, IxtaLinnfo.CurrentVersionInfo.LocCode, IxtaLinnfo.CurrentVersionInfo.RegisterCode); webServicesOperationComplete = true; });
+                var t = new Task(() => { arrSvrRetVal = objSvrChannel.GetLicenceInfo(IxtaLinInfo.CurrentVersionInfo.CompID, IxtaLinInfo.CurrentVersionInfo.LocCode, IxtaLinInfo.CurrentVersionInfo.RegisterCode); webServicesOperationComplete = true; });
                 t.Start();
                 t.Wait(__WEBOPERATIONTIMEOUT);
 
@@ -1067,7 +1067,7 @@ namespace PayLUpdater
                     }
 
                     //**Run the upgrade script.
-                    IxtaLinnfo.RunSQLCommand(sqlCmd, sqlParams);
+                    IxtaLinInfo.RunSQLCommand(sqlCmd, sqlParams);
                 }
             }
             catch (Exception objException)
@@ -1109,12 +1109,12 @@ namespace PayLUpdater
         {
             try
             {
-                string client_id_ = IxtaLinnfo.GetClientId();
-                string location_id_ = IxtaLinnfo.GetLocationId();
-                int installation_id_ = IxtaLinnfo.GetInstallationId();
+                string client_id_ = IxtaLinInfo.GetClientId();
+                string location_id_ = IxtaLinInfo.GetLocationId();
+                int installation_id_ = IxtaLinInfo.GetInstallationId();
                 long ytd_total_ = 0;
 
-                using (var cmd = new System.Data.SqlClient.SqlCommand(string.Empty, IxtaLinnfo._cnnDB))
+                using (var cmd = new System.Data.SqlClient.SqlCommand(string.Empty, IxtaLinInfo._cnnDB))
                 {
                     cmd.CommandText =
                         "SELECT SUM(CAST(IIF(processed_amt IS NOT NULL, processed_amt, '0') as INT)) " +
@@ -1217,7 +1217,7 @@ namespace PayLUpdater
                         //**Check for GO command in the update script.
                         if (strScriptsLine.ToUpper().StartsWith("GO"))
                         {
-                            IxtaLinnfo.RunSQLCommand(strCommandText);
+                            IxtaLinInfo.RunSQLCommand(strCommandText);
                             strCommandText = string.Empty;
                         }
                         else
@@ -1281,7 +1281,7 @@ namespace PayLUpdater
         
         internal void SyncTerminalConfiguration(IPayLinqChannel objSvrChannel)
         {
-            var iCfgLevel = IxtaLinnfo.GetConfigurationLevel();
+            var iCfgLevel = IxtaLinInfo.GetConfigurationLevel();
 
             //Can only sync terminals for a single installation all system
             if ((int)iCfgLevel != 0)
@@ -1291,8 +1291,8 @@ namespace PayLUpdater
 
             const string __XMLROOTNODENAME = "Terminals";
 
-            string clientId = IxtaLinnfo.GetClientId();
-            int installationId = IxtaLinnfo.GetInstallationId();
+            string clientId = IxtaLinInfo.GetClientId();
+            int installationId = IxtaLinInfo.GetInstallationId();
 
             string response = String.Empty;
             
@@ -1315,7 +1315,7 @@ namespace PayLUpdater
                         {
                             var configurationLevel = (GlobalProperties.INSTALLATION_CONFIGURATION_LEVELS)Convert.ToInt32(xp[__XMLROOTNODENAME].Attributes["ConfigurationLevelOverride"].Value);
                             var strCmd = "UPDATE [tblAppInfo] SET [configurationLevel]=@configurationLevel";
-                            using (var cmd = new SqlCommand(strCmd, IxtaLinnfo._cnnDB))
+                            using (var cmd = new SqlCommand(strCmd, IxtaLinInfo._cnnDB))
                             {
                                 cmd.Parameters.AddWithValue("@configurationLevel", (int)configurationLevel);
                                 cmd.ExecuteNonQuery();
@@ -1336,7 +1336,7 @@ namespace PayLUpdater
 
                                 if (!String.IsNullOrWhiteSpace(requestedTerminalId) && !String.IsNullOrWhiteSpace(requestedIsDeleted))
                                 {
-                                    IxtaLinnfo.RunSQLCommand("UPDATE [tblTerminal] SET [isDeleted]=@isDeleted WHERE [terminal_id]=@terminalId",
+                                    IxtaLinInfo.RunSQLCommand("UPDATE [tblTerminal] SET [isDeleted]=@isDeleted WHERE [terminal_id]=@terminalId",
                                         new List<SqlParameter>() { new SqlParameter("@isDeleted", requestedIsDeleted), new SqlParameter("@terminalId", requestedTerminalId) });
                                     Logger.WriteUpdateLog(String.Format("Configuration change for Terminal {0} received: IsDeleted set to {1}", requestedTerminalId, requestedIsDeleted));
                                 }
@@ -1369,12 +1369,12 @@ namespace PayLUpdater
 
             const string __XMLELEMENTNAME = "Terminal";
 
-            if (IxtaLinnfo._cnnDB.State != ConnectionState.Open)
+            if (IxtaLinInfo._cnnDB.State != ConnectionState.Open)
             {
-                IxtaLinnfo._cnnDB.Open();
+                IxtaLinInfo._cnnDB.Open();
             }
 
-            using (var cmd = new SqlCommand(__SQLStatements.TERMINALS_GETWITHLASTTRANSDATE, IxtaLinnfo._cnnDB))
+            using (var cmd = new SqlCommand(__SQLStatements.TERMINALS_GETWITHLASTTRANSDATE, IxtaLinInfo._cnnDB))
             {
                 using (var dr = cmd.ExecuteReader())
                 {
@@ -1446,7 +1446,7 @@ namespace PayLUpdater
             //Post our updates to the server
             Response_Proc();
             bool webServicesOperationCompletePost = false;
-            var tPost = new Task(() => {if (objSvrChannel.PostTerminalConfiguration(terminalConfiguration.InnerXml)){IxtaLinnfo.RunSQLCommand("exec ClearHasTerminalChangesFlag");Logger.WriteDebugLog("Terminal Configuration changes sent to Web Services successfully");}else{Logger.WriteUpdateLog("Terminal Configuration changes sent to Web Services, but failed.");} webServicesOperationCompletePost = true; });
+            var tPost = new Task(() => {if (objSvrChannel.PostTerminalConfiguration(terminalConfiguration.InnerXml)){IxtaLinInfo.RunSQLCommand("exec ClearHasTerminalChangesFlag");Logger.WriteDebugLog("Terminal Configuration changes sent to Web Services successfully");}else{Logger.WriteUpdateLog("Terminal Configuration changes sent to Web Services, but failed.");} webServicesOperationCompletePost = true; });
             tPost.Start();
             tPost.Wait(__WEBOPERATIONTIMEOUT);
 
@@ -1462,7 +1462,7 @@ namespace PayLUpdater
             {
                 string strCmd = "UPDATE [tblAppInfo] SET [lastConnectDate]=@lastConnectDate";
                 var tp = new SqlParameter("@lastConnectDate", date);
-                IxtaLinnfo.RunSQLCommand(strCmd, new List<SqlParameter>() {tp});
+                IxtaLinInfo.RunSQLCommand(strCmd, new List<SqlParameter>() {tp});
                 return true;
             }
             catch (Exception xp)

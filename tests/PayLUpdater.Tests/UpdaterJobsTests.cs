@@ -99,10 +99,10 @@ namespace PayLUpdater.Tests
                 using (ChannelFactory<ITeldaRaChannel> factory = new ChannelFactory<ITeldaRaChannel>(new BasicHttpBinding(), new EndpointAddress("http://services.updates.example:3333/Renvolia/TeldaRa.svc/UpdDwnLoad")))
                 {
                     ITeldaRaChannel channel = factory.CreateChannel();
-                    IxtaLinnfo._cnnDB = new SqlConnection(UpdaterFixture.ConnectionString);
-                    IxtaLinnfo._cnnDB.Open();
+                    IxtaLinInfo._cnnDB = new SqlConnection(UpdaterFixture.ConnectionString);
+                    IxtaLinInfo._cnnDB.Open();
                     new clsUpdate().SyncTerminalConfiguration(channel);
-                    IxtaLinnfo._cnnDB.Dispose();
+                    IxtaLinInfo._cnnDB.Dispose();
 
                     // The service's record deletes T2 here; T1, T2 and T3 are posted and T3 is now on record there.
                     Assert.True((bool)UpdaterFixture.Scalar("SELECT isDeleted FROM tblTerminal WHERE terminal_id='T2'"));

@@ -4,7 +4,7 @@ Imports System.Runtime.InteropServices
 ''' breaks existing callers.
 ''' </summary>
 <InterfaceType(ComInterfaceType.InterfaceIsIDispatch)>
-Public Interface IIxtaLinnterface
+Public Interface IIxtaLinInterface
     ''' <summary>
     ''' These connection settings are write-only, so a caller cannot read back what it set.
     ''' </summary>

@@ -21,7 +21,7 @@ namespace PayLUpdater
     /// Static gateway to the local database and install settings; every member shares the one
     /// connection and transaction below, so callers must set _cnnDB before any query runs.
     /// </summary>
-    internal static class IxtaLinnfo
+    internal static class IxtaLinInfo
     {
         #region Attributes
         /// <summary>
