@@ -86,7 +86,6 @@ namespace ca.renvolia.paymentprocessors.CT.PAX
 					// from this host.
 					EndPoints.EndPointHostName = sLaunchParams[1];
 
-					// #260
 					if (sLaunchParams.Length >= 10)
 					{
 						int.TryParse(sLaunchParams[9], out intLogProc);
@@ -219,8 +218,7 @@ namespace ca.renvolia.paymentprocessors.CT.PAX
 			// Returning null lets the runtime raise its normal load failure.
 			if (!File.Exists(assemblyPath)) { return null; }
 
-			Assembly assembly = Assembly.LoadFrom(assemblyPath);
-			return assembly;
+			return Assembly.LoadFrom(assemblyPath);
 		}
 
 
@@ -245,7 +243,7 @@ namespace ca.renvolia.paymentprocessors.CT.PAX
 				}
 
 
-				oRequestProcess.m_intLogProc = intLogProc; //#260
+				oRequestProcess.m_intLogProc = intLogProc;
 				ServerResponse = oRequestProcess.ProcessMessage(MsgReq);
 
 				// A token of "-1" means the handler is not kept after the reply: it is disposed
