@@ -242,7 +242,7 @@ namespace ca.renvolia.paymentprocessors.CT.PAX
                 // because the terminal may leave fields blank. Fields that are used without a
                 // guard (amount, invoiceNumber, cardType, trxDate, trxTime) throw on
                 // null and fall into the catch, which turns the whole reply into a decline.
-                if (result.ReturnCode == "00")
+                if (result.ReturnCode == ProcessorMessage.CTPAX_ReturnCode_TransactionApproved)
                 {
                     if (!String.IsNullOrWhiteSpace(result.accountType)) //get account 
                         m_strctResp.Account = ParseAccountType(result.accountType);
