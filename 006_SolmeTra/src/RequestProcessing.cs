@@ -402,7 +402,7 @@ namespace SolmeTra
 
                         for (int i = 0; i < item_count; i++)
                         {
-                            free_menu = free_menu + "<Choice>" + (string)Items[n_start + i].InnerText + "</Choice>";
+                            free_menu = free_menu + "<Choice>" + Items[n_start + i].InnerText + "</Choice>";
                         }
 
                         free_menu += m2;
