@@ -252,8 +252,7 @@ namespace ca.renvolia.paymentprocessors.Quanedor
             }
 
             if (!File.Exists(AssemblyPath)) return null;
-            Assembly assembly = Assembly.LoadFrom(AssemblyPath);
-            return assembly;
+            return Assembly.LoadFrom(AssemblyPath);
         }
 
         /// <summary>
