@@ -182,7 +182,7 @@ namespace ca.renvolia.paymentprocessors.Quanedor
                 case ResultCodes.SUCCESS:
 
                     PayLLogger.WriteLog(PayLLogger.LogType.APP_NORM, "POS Request: SUCCESS");
-                    pm.AddDataElement("11", "000");
+                    pm.AddDataElement("11", ProcessorMessage.ResponseCodes.SPSI_RESPONSECODE_SUCCESS);
                     break;
 
                 case ResultCodes.ERROR_CHECKSETTLED:

@@ -324,7 +324,7 @@ namespace ca.renvolia.paymentprocessors.Quanedor
 
 			// The order matters here. ResponseCode is set to "2" before ParseError runs, because
 			// ParseError may overwrite ResponseCode with a mapped code from the resource table.
-			if (responseMessage["11"] == "000")
+			if (responseMessage["11"] == ProcessorMessage.ResponseCodes.SPSI_RESPONSECODE_SUCCESS)
 			{
 
 				//Transaction Approved
@@ -865,7 +865,7 @@ namespace ca.renvolia.paymentprocessors.Quanedor
 						m_tcpClient.Client.Send(adviceResponseMsgBytes);
 
 					}
-					else if (workingResponse["11"] == "000")
+					else if (workingResponse["11"] == ProcessorMessage.ResponseCodes.SPSI_RESPONSECODE_SUCCESS)
 					{
 						// Transaction completed
 						transactionComplete = true;
@@ -996,9 +996,7 @@ namespace ca.renvolia.paymentprocessors.Quanedor
 			// Messages are looked up in the "pm-CA" culture. ResourceManager falls back to neutral
 			// resources when that culture has no entry.
 			System.Globalization.CultureInfo culture = new System.Globalization.CultureInfo("pm-CA");
-			string strResult = __PROCESSORMESSAGES.ResourceManager.GetString(responseCodeResourceKey, culture);
-
-			return strResult;
+			return __PROCESSORMESSAGES.ResourceManager.GetString(responseCodeResourceKey, culture);
 		}
 
 		private bool TransStatusIsApproved(string strStatus)
