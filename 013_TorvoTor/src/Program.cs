@@ -103,7 +103,7 @@ namespace TorvoTor
             }
             catch (Exception exp)
             {
-                PayLLogger.WriteLog(PayLLogger.LogType.ERROR, (Exception)exp);
+                PayLLogger.WriteLog(PayLLogger.LogType.ERROR, exp);
                 Environment.ExitCode = -1;
             }
         }
@@ -254,19 +254,19 @@ namespace TorvoTor
                 if (configurationUpdate.HasUseOfflineUpdate)
                 {
                     // The inverse of UseOfflineMode is stored in _isOnline.
-                    _isOnline = !((ProcessorRuntimeConfiguration)configurationUpdate).UseOfflineMode;
+                    _isOnline = !configurationUpdate.UseOfflineMode;
                 }
 
                 if (configurationUpdate.HasUseManualCardEntryModeUpdate)
                 {
-                    _manualTransaction = ((ProcessorRuntimeConfiguration)configurationUpdate).UseManualCardEntryMode;
+                    _manualTransaction = configurationUpdate.UseManualCardEntryMode;
                 }
 
                 // Each setting changes only when the update carries it. Settings not present keep
                 // their current values.
                 if (configurationUpdate.HasManualEntryModeForRegisterIdUpdate)
                 {
-                    _manualTransactionForRegisister = ((ProcessorRuntimeConfiguration)configurationUpdate).ManualCardEntryModeForRegisterId;
+                    _manualTransactionForRegisister = configurationUpdate.ManualCardEntryModeForRegisterId;
                 }
             }
             catch (Exception exp)
