@@ -358,14 +358,14 @@ namespace TorvoTor
 
             // "00" is a full approval and "10" a partial one. Both map to the caller's success
             // code "0".
-            if (responseMessage["responsecode"] == "00" || responseMessage["responsecode"] == "10")
+            if (responseMessage["responsecode"] == ProcessorMessage.ResponseCodes.RESPONSECODE_APPROVED || responseMessage["responsecode"] == ProcessorMessage.ResponseCodes.RESPONSECODE_PARTIALAUTHORIZATIONAMOUNTAPPROVAL)
             {
                 m_strctResp.ResponseCode = "0";
 
                 m_strctResp.CardType = ParseCardTypeByReceiptText(responseMessage["customerreceipt"]);
-                m_strctResp.IsPartialApproval = (responseMessage["responsecode"] == "10");
+                m_strctResp.IsPartialApproval = (responseMessage["responsecode"] == ProcessorMessage.ResponseCodes.RESPONSECODE_PARTIALAUTHORIZATIONAMOUNTAPPROVAL);
             }
-            else if (responseMessage["responsecode"] == "555")
+            else if (responseMessage["responsecode"] == ProcessorMessage.ResponseCodes.RESPONSECODE_CANCELLEDATPINPAD)
             {
                 m_strctResp.ResponseCode = "555";
                 m_strctResp.Verbiage = "Transaction Cancelled";
