@@ -377,9 +377,9 @@ namespace ca.renvolia.paymentprocessors.Clover
                 }
 
                 PayLTool.PayLLogger.WriteCommMsg("Requesting last Payment Result (timeout recovery)");
-                com.clover.remotepay.transport.RetrievePaymentRequest stuff = new com.clover.remotepay.transport.RetrievePaymentRequest();
-                stuff.externalPaymentId = m_strctReq.RenvoliaTransactionId;
-                this.__CONNECTOR.RetrievePayment(stuff);
+                com.clover.remotepay.transport.RetrievePaymentRequest retrievePaymentRequest = new com.clover.remotepay.transport.RetrievePaymentRequest();
+                retrievePaymentRequest.externalPaymentId = m_strctReq.RenvoliaTransactionId;
+                this.__CONNECTOR.RetrievePayment(retrievePaymentRequest);
 
                 DateTime tListenerTO = DateTime.Now.AddSeconds(10);
                 while (!__LISTENER.ProcessingComplete && DateTime.Now < tListenerTO)
