@@ -11,7 +11,7 @@ using System.Security.Cryptography;
 
 namespace BeldeTra
 {
-    //ITM-92 :Write RenvoliaOnlineService variable to File
+    //Write RenvoliaOnlineService variable to File
     internal struct PAYLinqSettings
     {
         internal void ResetPostingMode()
@@ -44,10 +44,10 @@ namespace BeldeTra
         public bool DuplicateCheck;
         public bool SupportPartialApproval;
 
-        public bool SuppressReceipt_Merchant;//IT Request 2452
-        public bool SuppressReceipt_Both;//IT Request 2452
-        public bool AutoSendTerminalClose; //IT Request 2627
-        public bool TipOnPretax; //IT Request 2627
+        public bool SuppressReceipt_Merchant;
+        public bool SuppressReceipt_Both;
+        public bool AutoSendTerminalClose;
+        public bool TipOnPretax;
 
     }
 
@@ -66,13 +66,13 @@ namespace BeldeTra
         public string InterfaceFileNum;
         public string PosIP;
         public int PosPort;
-        public string TableSeperator;  //Feature 2875
-        public string PattType; //FHR-657
+        public string TableSeperator;
+        public string PattType;
         public string ProviderIP;
         public int ProviderPort;
-        public string HostIP; //Fhr-5035
+        public string HostIP;
 
-        public int HostPort; //Fhr-5035
+        public int HostPort;
 
         //RenvoliaOnlinePayment
         public bool POSConnector_EnableSSL;
@@ -80,24 +80,20 @@ namespace BeldeTra
         public int POSConnect_Port;
         public bool POSConnect_LegacySupport;
 
-        public bool POSSupportsGetReceipt; //HHRQ-1454
+        public bool POSSupportsGetReceipt;
         public string POSCheckQueryRequestPath;
         public string POSCheckQueryResponsePath;
         public string POSOrderRequestPath;
         public string POSOrderResponsePath;
 
         public bool POSAutoCloseCompletedChecks;
-        //IT Request 2243 Start
         public bool AutoCloseDeliveryOrder;
         public int POSReprintNumberOfReceipts;
-        //IT Request 2243 End
         public bool ExpressCheckEnabled;
         public int ExpressCheckServerLength;
         public bool CheckSubstitionEnabled;
         public string CheckSubstitionType;
-        //FHR-1539 Start
         public string CheckSubstitionServerNumber;
-        //FHR-1539 End
 
         internal void IncrementFile()
         {
@@ -134,7 +130,7 @@ namespace BeldeTra
                 if (m_objErrLogFile == null)
                 {
                     string strLogFolder = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location);
-                    //IT Request 2520 To seperate error log from loyalty system
+                    //To seperate error log from loyalty system
                     strLogFolder = System.IO.Path.Combine(strLogFolder, "Log");
 
                     if (!System.IO.Directory.Exists(strLogFolder))
@@ -224,10 +220,9 @@ namespace BeldeTra
 		}
 	}
 
-    //PLMRMP-62 Start
     internal static class APPConnstant
     {
-        private const string Payl_DataSource = "PAYLINQEXPRESS";//PLM-48398
+        private const string Payl_DataSource = "PAYLINQEXPRESS";
         private const string Paylinq_DBName = "PayLinqDB";
         private const string Service_Name = "Renvolia";
         private const string Service_Desc = "Renvolia Online Payment Service";
@@ -301,7 +296,7 @@ namespace BeldeTra
         {
             get
             {
-                //PLM-6405 LocalDB Connection - Distinguish Paylinq local DB or Full DB 
+                //LocalDB Connection - Distinguish Paylinq local DB or Full DB 
                 //To indicate we must use Paylinq Local DB
                 if (DBType == DatabaseServerTypes.Unknown)
                 {
@@ -316,13 +311,12 @@ namespace BeldeTra
                 return DBType == DatabaseServerTypes.LocalDB;
             }
         }
-        //PLM-6405 New Java Util ( prim ) Encryption/Decryption
+        //New Java Util ( prim ) Encryption/Decryption
         internal static byte[] PAY_PD = new byte[] { (byte)'K', (byte)'E', (byte)'Y', (byte)'_', (byte)'H', (byte)'E', (byte)'R', (byte)'E' };
 
         internal static byte[] SSA_PD = new byte[] { (byte)'P', (byte)'L', (byte)'A', (byte)'C', (byte)'E', (byte)'H', (byte)'O', (byte)'L',
 
              (byte)'D', (byte)'E', (byte)'R', (byte)'_', (byte)'K', (byte)'E', (byte)'Y' };
     }
-    //PLMRMP-62 End
 
 }
