@@ -504,11 +504,11 @@ namespace BelriRen
             // resend.
             if (strTransRespCode == "300")
             {
-                strResult = Encoding.GetEncoding("iso-8859-1").GetString(bTransResp) + (char)FIELD_SEPARATOR;
+                strResult = Encoding.GetEncoding("iso-8859-1").GetString(bTransResp) + FIELD_SEPARATOR;
             }
             else if (strTransRespCode == "305" )
             {
-                strResult = Encoding.GetEncoding("iso-8859-1").GetString(bCustomerCanceled) + (char)FIELD_SEPARATOR;
+                strResult = Encoding.GetEncoding("iso-8859-1").GetString(bCustomerCanceled) + FIELD_SEPARATOR;
             }
             else
             {
@@ -539,62 +539,62 @@ namespace BelriRen
                 // value, including empty, gives "100".
                 if (strTransRespCode == "0")
                 {
-                    strFinalResult = "000" + (char)FIELD_SEPARATOR;
+                    strFinalResult = "000" + FIELD_SEPARATOR;
                 }
                 else
                 {
-                    strFinalResult = "100" + (char)FIELD_SEPARATOR;
+                    strFinalResult = "100" + FIELD_SEPARATOR;
                 }
 
                 // Tag 100 echoes the register's transaction type, and the slot is then cleared, so
                 // a second reply without a new request sends tag 100 with no value.
-                strFinalResult += "100" + m_Receipts[intIndex].TransType + (char)FIELD_SEPARATOR;
+                strFinalResult += "100" + m_Receipts[intIndex].TransType + FIELD_SEPARATOR;
                 m_Receipts[intIndex].SetTransType("");
 
                 if (MsgTool.GetXMLTagValue(Paymt3Msg, "TransRespCode") == "0")
                 {
-                    strFinalResult += "10100" + (char)FIELD_SEPARATOR;
+                    strFinalResult += "10100" + FIELD_SEPARATOR;
                 }
                 else
                 {
-                    strFinalResult += "10110" + (char)FIELD_SEPARATOR;
+                    strFinalResult += "10110" + FIELD_SEPARATOR;
                 }
 
-                strFinalResult += "102" + DateTime.Now.ToString("yyMMdd") + (char)FIELD_SEPARATOR;
-                strFinalResult += "103" + DateTime.Now.ToString("HHmmss") + (char)FIELD_SEPARATOR;
+                strFinalResult += "102" + DateTime.Now.ToString("yyMMdd") + FIELD_SEPARATOR;
+                strFinalResult += "103" + DateTime.Now.ToString("HHmmss") + FIELD_SEPARATOR;
                 strTemp = MsgTool.GetXMLTagValue(Paymt3Msg, "ProcessedAmount");
-                strFinalResult += "104" + strTemp + (char)FIELD_SEPARATOR;
+                strFinalResult += "104" + strTemp + FIELD_SEPARATOR;
                 strTemp = MsgTool.GetXMLTagValue(Paymt3Msg, "TipAmt");
                 if (!string.IsNullOrEmpty(strTemp))
                 {
-                    strFinalResult += "105" + strTemp + (char)FIELD_SEPARATOR;
+                    strFinalResult += "105" + strTemp + FIELD_SEPARATOR;
                 }
                 else
                 {
-                    strFinalResult += "1050" + (char)FIELD_SEPARATOR;
+                    strFinalResult += "1050" + FIELD_SEPARATOR;
                 }
                 
                 strTemp = MsgTool.GetXMLTagValue(Paymt3Msg, "SurCharge");
                 if (!string.IsNullOrEmpty(strTemp))
                 {
-                    strFinalResult += "107" + strTemp + (char)FIELD_SEPARATOR;
+                    strFinalResult += "107" + strTemp + FIELD_SEPARATOR;
                 }
 
                 // Tag 109 holds ProcessedAmount plus TipAmt plus SurCharge as integers, for
                 // example 1000 + 150 + 50 = 1200. A value that is not an integer is skipped in the
                 // total but is still copied verbatim into tags 104, 105 and 107.
-                strFinalResult += "109" + System.Convert.ToString(intTotalAmount) + (char)FIELD_SEPARATOR;
+                strFinalResult += "109" + System.Convert.ToString(intTotalAmount) + FIELD_SEPARATOR;
 
                 strTemp = MsgTool.GetXMLTagValue(Paymt3Msg, "InvoiceNumber");
                 if (!string.IsNullOrEmpty(strTemp))
                 {
-                    strFinalResult += "110" + strTemp + (char)FIELD_SEPARATOR;
+                    strFinalResult += "110" + strTemp + FIELD_SEPARATOR;
                 }
 
-                strFinalResult += "300" + strCardName + (char)FIELD_SEPARATOR;
-                strFinalResult += "301" + strCardBrand + (char)FIELD_SEPARATOR;
-                strFinalResult += "302" + MsgTool.GetXMLTagValue(Paymt3Msg, "CardNo") + (char)FIELD_SEPARATOR;
-                strFinalResult += "305" + strCardEntryMode + (char)FIELD_SEPARATOR;
+                strFinalResult += "300" + strCardName + FIELD_SEPARATOR;
+                strFinalResult += "301" + strCardBrand + FIELD_SEPARATOR;
+                strFinalResult += "302" + MsgTool.GetXMLTagValue(Paymt3Msg, "CardNo") + FIELD_SEPARATOR;
+                strFinalResult += "305" + strCardEntryMode + FIELD_SEPARATOR;
 
 
                 // Tag 400 is sent only on approval and is fixed at 8 characters. For example,
@@ -612,7 +612,7 @@ namespace BelriRen
                         {
                             strTemp = strTemp.Substring(0, 8);
                         }
-                        strFinalResult += "400" + strTemp + (char)FIELD_SEPARATOR;
+                        strFinalResult += "400" + strTemp + FIELD_SEPARATOR;
                     }
 
                 }
@@ -620,44 +620,44 @@ namespace BelriRen
 
                 if (MsgTool.GetXMLTagValue(Paymt3Msg, "TransRespCode") == "0")
                 {
-                    strFinalResult += "401025" + (char)FIELD_SEPARATOR;
+                    strFinalResult += "401025" + FIELD_SEPARATOR;
                 }
                 else
                 {
-                    strFinalResult += "401" + MsgTool.GetXMLTagValue(Paymt3Msg, "TransRespCode") + (char)FIELD_SEPARATOR;
+                    strFinalResult += "401" + MsgTool.GetXMLTagValue(Paymt3Msg, "TransRespCode") + FIELD_SEPARATOR;
                 }
 
                 strTemp = MsgTool.GetXMLTagValue(Paymt3Msg, "HostResponseMsg");
                 if (!string.IsNullOrEmpty(strTemp))
                 {
-                    strFinalResult += "402" + strTemp + (char)FIELD_SEPARATOR;
+                    strFinalResult += "402" + strTemp + FIELD_SEPARATOR;
                 }
                 else
                 {
-                    strFinalResult += "402" + GetResponseMsg(MsgTool.GetXMLTagValue(Paymt3Msg, "TransRespCode"), MsgTool.GetXMLTagValue(Paymt3Msg, "CustLang")) + (char)FIELD_SEPARATOR;
+                    strFinalResult += "402" + GetResponseMsg(MsgTool.GetXMLTagValue(Paymt3Msg, "TransRespCode"), MsgTool.GetXMLTagValue(Paymt3Msg, "CustLang")) + FIELD_SEPARATOR;
                 }
 
 
                 strTemp = MsgTool.GetXMLTagValue(Paymt3Msg, "HostResponseCode");
                 if (!string.IsNullOrEmpty(strTemp))
                 {
-                    strFinalResult += "403" + strTemp + (char)FIELD_SEPARATOR;
+                    strFinalResult += "403" + strTemp + FIELD_SEPARATOR;
                 }
 
 
                 strTemp = MsgTool.GetXMLTagValue(Paymt3Msg, "TerminalID");
                 if (!string.IsNullOrEmpty(strTemp))
                 {
-                    strFinalResult += "601" + strTemp + (char)FIELD_SEPARATOR;
+                    strFinalResult += "601" + strTemp + FIELD_SEPARATOR;
                 }
                 else
                 {
                     // When the server sends no TerminalID, a fixed placeholder value is sent in
                     // its place.
-                    strFinalResult += "601T123456" + (char)FIELD_SEPARATOR;
+                    strFinalResult += "601T123456" + FIELD_SEPARATOR;
                 }
 
-                strFinalResult += "6000" + (char)FIELD_SEPARATOR;
+                strFinalResult += "6000" + FIELD_SEPARATOR;
 
                 // The reply is stored with its trailing separator. Trimming happens only on
                 // return, so a resend goes through the same trim.
@@ -823,7 +823,7 @@ namespace BelriRen
             {
                 if (!string.IsNullOrEmpty(strTemp[intIndex]))
                 {
-                    strResult += System.Convert.ToString(intValue) + strTemp[intIndex] + (char)FIELD_SEPARATOR;
+                    strResult += System.Convert.ToString(intValue) + strTemp[intIndex] + FIELD_SEPARATOR;
                     intValue++;
                 }
 
@@ -847,7 +847,7 @@ namespace BelriRen
             {
                 if (!string.IsNullOrEmpty(strTemp[intIndex]))
                 {
-                    strResult += System.Convert.ToString(intValue) + strTemp[intIndex] + (char)FIELD_SEPARATOR;
+                    strResult += System.Convert.ToString(intValue) + strTemp[intIndex] + FIELD_SEPARATOR;
                     intValue++;
                 }
 
