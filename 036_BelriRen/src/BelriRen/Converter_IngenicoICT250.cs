@@ -946,7 +946,7 @@ namespace BelriRen
         }
         private bool HeartBeat(SerialPort objSerial)
         {
-            Byte[] bZero = { 0x11 };
+            Byte[] bHeartBeat = { 0x11 };
             DateTime boundTime = DateTime.Now;
             do
             {
@@ -955,7 +955,7 @@ namespace BelriRen
                     try
                     {
                         PayLTool.PayLLogger.WriteDebugMsg("Heartbeat");
-                        objSerial.Write(ClientEncoding.GetString(bZero));
+                        objSerial.Write(ClientEncoding.GetString(bHeartBeat));
                         boundTime = DateTime.Now;
                     }
                     catch (Exception)
