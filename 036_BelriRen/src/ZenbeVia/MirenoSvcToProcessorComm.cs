@@ -88,11 +88,11 @@ namespace ZenbeVia
             
             if (!string.IsNullOrEmpty(m_strReqStartMsgIndicator) && !string.IsNullOrEmpty(m_strReqEndMsgIndicator))
             {
-                sslStream.BeginRead(m_bytRecData, 0, READ_SIZE, new AsyncCallback(SecureReceiveData), (object)sslStream);
+                sslStream.BeginRead(m_bytRecData, 0, READ_SIZE, new AsyncCallback(SecureReceiveData), sslStream);
             }
             else
             {
-                sslStream.BeginRead(m_bytRecData, 0, READ_SIZE, new AsyncCallback(SecureReceiveDataNoIndicator), (object)sslStream);
+                sslStream.BeginRead(m_bytRecData, 0, READ_SIZE, new AsyncCallback(SecureReceiveDataNoIndicator), sslStream);
             }
         }
 
@@ -375,7 +375,7 @@ namespace ZenbeVia
                     strRecData = m_ClienEnc.GetString(m_bytRecData, 0, intRecCount);
 
                     Array.Clear(m_bytRecData, 0, READ_SIZE);
-                    sslStream.BeginRead(m_bytRecData, 0, READ_SIZE, new AsyncCallback(SecureReceiveData), (object)sslStream);
+                    sslStream.BeginRead(m_bytRecData, 0, READ_SIZE, new AsyncCallback(SecureReceiveData), sslStream);
 
 
                     string strResult = ProcessMessage(strRecData);
@@ -437,7 +437,7 @@ namespace ZenbeVia
                     strRecData = m_ClienEnc.GetString(m_bytRecData, 0, intRecCount);
 
                     Array.Clear(m_bytRecData, 0, READ_SIZE);
-                    sslStream.BeginRead(m_bytRecData, 0, READ_SIZE, new AsyncCallback(SecureReceiveDataNoIndicator), (object)sslStream);
+                    sslStream.BeginRead(m_bytRecData, 0, READ_SIZE, new AsyncCallback(SecureReceiveDataNoIndicator), sslStream);
 
                     string strResult = ProcessMessageNoIndicator(strRecData);
 
