@@ -191,8 +191,7 @@ namespace ZenbeVia
         public string SerializeResponse()
         {
             
-            string strResponse = string.Empty;
-            return strResponse;
+            return string.Empty;
         }
     }
 
