@@ -55,7 +55,7 @@ namespace ca.renvolia.SynoRex
         {
             foreach (var item in list)
             {
-                this.Add((PaymentGateway)item);
+                this.Add(item);
             }
         }
         public Boolean GatewayExists(String companyName)
