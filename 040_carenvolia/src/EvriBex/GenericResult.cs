@@ -45,8 +45,7 @@ namespace ca.renvolia.EvriBex
             {
                 // Union removes duplicates, so the same message added twice, or present in both a
                 // parent and a child, appears only once.
-                List<string> errors = _errors.Union(_innerResults.SelectMany(x => x.Errors)).ToList();
-                return errors;
+                return _errors.Union(_innerResults.SelectMany(x => x.Errors)).ToList();
             }
         }
 
@@ -72,8 +71,7 @@ namespace ca.renvolia.EvriBex
             {
                 // Union compares exceptions by reference here, so two separate instances with the
                 // same message are both kept.
-                List<Exception> exceptions = _exceptions.Union(_innerResults.SelectMany(x => x.Exceptions)).ToList(); ;
-                return exceptions;
+                return _exceptions.Union(_innerResults.SelectMany(x => x.Exceptions)).ToList();
             }
         }
 
@@ -159,8 +157,7 @@ namespace ca.renvolia.EvriBex
         {
             get
             {
-                List<string> warnings = _warnings.Union(_innerResults.SelectMany(x => x.Warnings)).ToList();
-                return warnings;
+                return _warnings.Union(_innerResults.SelectMany(x => x.Warnings)).ToList();
             }
         }
 
