@@ -171,7 +171,7 @@ namespace GLBTABV1
                 // Serial frames carry an LRC check byte after ETX.
                 m_objComm.HonorECRI_LRC = true;
                 // Character 17 is sent on the serial line every 5 seconds as a keep-alive.
-                m_objComm.HeartBeatChar = Convert.ToChar((int)17);
+                m_objComm.HeartBeatChar = Convert.ToChar(17);
                 m_objComm.HeartBeatIntervalMiliSec = 5000;
             }
             else
@@ -182,7 +182,7 @@ namespace GLBTABV1
                 // life, even if a later request uses SERIAL.
                 MSG_STX = null;
                 MSG_ETX = null;
-                ((TCPComClient)m_objComm).FilterChar = Convert.ToChar((int)17);
+                ((TCPComClient)m_objComm).FilterChar = Convert.ToChar(17);
             }
         }
 
