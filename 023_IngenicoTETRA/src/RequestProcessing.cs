@@ -280,7 +280,7 @@ namespace IngenicoTETRA
 
                 // These two socket error codes are reported as response code 200. All other socket
                 // errors become -1.
-                if (Ex.ErrorCode == (int)10060 || Ex.ErrorCode == (int)10061)
+                if (Ex.ErrorCode == 10060 || Ex.ErrorCode == 10061)
                 {
                     m_strctResp.ResponseCode = "200";
                     m_strctResp.Verbiage = Ex.Message;
