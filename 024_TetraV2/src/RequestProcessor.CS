@@ -428,10 +428,10 @@ namespace TetraV2
                     bool gotTransResponse = false;
                     bool gotTimeout = false;
                     bool gotClosedSignal = false;
-                    DateTime endTime = DateTime.Now.AddMilliseconds(_transactionTimeoutInMilliseconds - (int)15000);
+                    DateTime endTime = DateTime.Now.AddMilliseconds(_transactionTimeoutInMilliseconds - 15000);
                     if (isRecallingLastTrans)
                     {
-                        endTime = DateTime.Now.AddMilliseconds((int)10000);
+                        endTime = DateTime.Now.AddMilliseconds(10000);
                     }
 
                     while (ws.State == WebSocketState.Open && !gotSignal && DateTime.Now < endTime && !gotTransResponse && !gotClosedSignal)
