@@ -147,9 +147,9 @@ namespace Move5000
                 {
                     // Amounts are read as whole numbers, so a JSON value with a fraction or
                     // non-numeric text throws during parsing.
-                    Payment.PaidAmount = (int)(((JObject)tpData["payment"]).GetValue("paidAmount") ?? (int)0);
+                    Payment.PaidAmount = (int)(((JObject)tpData["payment"]).GetValue("paidAmount") ?? 0);
                     Payment.TenderType = (string)(((JObject)tpData["payment"]).GetValue("tenderType") ?? string.Empty);
-                    Payment.TipAmount  = (int)(((JObject)tpData["payment"]).GetValue("tipAmount") ?? (int)0);
+                    Payment.TipAmount  = (int)(((JObject)tpData["payment"]).GetValue("tipAmount") ?? 0);
 
                     if(((JObject)tpData["payment"]).ContainsKey("card"))
                     {

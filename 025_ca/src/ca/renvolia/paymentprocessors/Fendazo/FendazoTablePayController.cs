@@ -105,10 +105,8 @@ namespace ca.renvolia.paymentprocessors.Fendazo
                                         GetTablesResponse.Table newTable = new GetTablesResponse.Table();
                                         newTable.TableId = checkId;
                                         newTable.TableName = checkName;
-                                        // The cast truncates toward zero, so a balance of 1234.9
-                                        // becomes 1234.
-                                        newTable.TableRemainingAmount = (int)(check.balance);
-                                        newTable.TableTotalAmount = (int)(check.balance);
+                                        newTable.TableRemainingAmount = check.balance;
+                                        newTable.TableTotalAmount = check.balance;
                                         getTablesResponse.Tables.Add(newTable);
                                     }
                                 }
@@ -159,10 +157,10 @@ namespace ca.renvolia.paymentprocessors.Fendazo
                                     {
                                         getTableResponse.Table.MasterCheck.CheckId = check.number;
                                         getTableResponse.Table.MasterCheck.CheckName = !String.IsNullOrWhiteSpace(check.label) ? check.label : check.number.ToString();
-                                        getTableResponse.Table.MasterCheck.Gratuity = (int)(check.tipAmount);
-                                        getTableResponse.Table.MasterCheck.PreTaxAmount = (int)(check.amount - check.taxAmount);
-                                        getTableResponse.Table.MasterCheck.RemainingAmount = (int)(check.balance);
-                                        getTableResponse.Table.MasterCheck.TotalAmount = (int)(check.amount);
+                                        getTableResponse.Table.MasterCheck.Gratuity = check.tipAmount;
+                                        getTableResponse.Table.MasterCheck.PreTaxAmount = check.amount - check.taxAmount;
+                                        getTableResponse.Table.MasterCheck.RemainingAmount = check.balance;
+                                        getTableResponse.Table.MasterCheck.TotalAmount = check.amount;
                                     }
                                 }
                             }
@@ -241,10 +239,10 @@ namespace ca.renvolia.paymentprocessors.Fendazo
                             TablePayResponse queryResponse2 = base.ProcessRequest(queryRequest);
                             if (queryResponse2.hasTables && queryResponse2.tables[0].checks.Count > 0)
                             {
-                                applyResponse.Check.RemainingAmount = (int)(queryResponse2.tables[0].checks[0].balance);
-                                applyResponse.Check.TotalAmount = (int)(queryResponse2.tables[0].checks[0].balance);
-                                applyResponse.Table.TableRemainingAmount = (int)(queryResponse2.tables[0].checks[0].balance);
-                                applyResponse.Table.TableTotalAmount = (int)(queryResponse2.tables[0].checks[0].balance);
+                                applyResponse.Check.RemainingAmount = queryResponse2.tables[0].checks[0].balance;
+                                applyResponse.Check.TotalAmount = queryResponse2.tables[0].checks[0].balance;
+                                applyResponse.Table.TableRemainingAmount = queryResponse2.tables[0].checks[0].balance;
+                                applyResponse.Table.TableTotalAmount = queryResponse2.tables[0].checks[0].balance;
                             }
                             else
                             {
@@ -252,9 +250,9 @@ namespace ca.renvolia.paymentprocessors.Fendazo
                                 // as paid off, with the total taken from the first check of the
                                 // query made before the payment.
                                 applyResponse.Check.RemainingAmount = 0;
-                                applyResponse.Check.TotalAmount = (int)(response.tables[0].checks[0].amount>0?response.tables[0].checks[0].amount:0);
+                                applyResponse.Check.TotalAmount = response.tables[0].checks[0].amount>0?response.tables[0].checks[0].amount:0;
                                 applyResponse.Table.TableRemainingAmount = 0;
-                                applyResponse.Table.TableTotalAmount = (int)(response.tables[0].checks[0].amount > 0 ? response.tables[0].checks[0].amount : 0);
+                                applyResponse.Table.TableTotalAmount = response.tables[0].checks[0].amount > 0 ? response.tables[0].checks[0].amount : 0;
                             }
                         }
                         else
