@@ -40,7 +40,7 @@ namespace ca.renvolia.paymentprocessors.PAXUSA
         internal const string __DEFAULT_SIGNATURE_IMAGE_EXTENSION = ".PNG";
 
         private int intACKTTOMilliSec = 5000;
-        private int intKeepAliveInterval = (int)1000;
+        private int intKeepAliveInterval = 1000;
         private int intTransTOMilliSec = 120000;
         private ZenbeVia.ProcessorRequestParamCrDB m_strctReq = new ProcessorRequestParamCrDB();
         private ProcessorResponseParam m_strctResp = new ProcessorResponseParam();
