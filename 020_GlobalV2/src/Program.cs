@@ -38,8 +38,7 @@ namespace GlobalV2
                 return null;
             }
 
-            var assembly = System.Reflection.Assembly.LoadFrom(assemblyPath);
-            return assembly;
+            return System.Reflection.Assembly.LoadFrom(assemblyPath);
         }
 
         static void Main(string[] args)

@@ -46,8 +46,7 @@ namespace IngenicoTETRA
             if (!File.Exists(assemblyPath))
                 return null;
 
-            Assembly assembly = Assembly.LoadFrom(assemblyPath);
-            return assembly;
+            return Assembly.LoadFrom(assemblyPath);
         }
 
         static void Main(string[] args)

@@ -44,8 +44,7 @@ namespace FendazoV1
             if (!File.Exists(assemblyPath))
                 return null;
 
-            Assembly assembly = Assembly.LoadFrom(assemblyPath);
-            return assembly;
+            return Assembly.LoadFrom(assemblyPath);
         }
 
         /// <summary>

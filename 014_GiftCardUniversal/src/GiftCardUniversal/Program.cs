@@ -141,8 +141,7 @@ namespace GiftCardUniversal
 
 			if (!File.Exists(assemblyPath)) return null;
 
-			Assembly assembly = Assembly.LoadFrom(assemblyPath);
-			return assembly;
+			return Assembly.LoadFrom(assemblyPath);
 		}
 		#endregion
 	}
