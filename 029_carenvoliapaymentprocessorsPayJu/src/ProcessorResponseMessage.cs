@@ -101,8 +101,7 @@ namespace ca.renvolia.paymentprocessors.PayJunction
         {
             var ser = new DataContractJsonSerializer(typeof(ProcessorResponseMessage));
             var ms = new MemoryStream(Encoding.UTF8.GetBytes(text));
-            var response = (ProcessorResponseMessage)ser.ReadObject(ms);
-            return response;
+            return (ProcessorResponseMessage)ser.ReadObject(ms);
         }
 
         void ParseResponse(string responseText)
