@@ -185,50 +185,50 @@ namespace ca.renvolia.TablePay
                 // back as 10.
                 switch (index)
                 {
-                    case (0): // ResultCodes.SUCCESS
+                    case ((int)ResultCodes.SUCCESS):
                         responseText = Ingenico_PAT_ResponseCodes.StatusCodeText("0");
                         return "0"; // = ACCEPTED
-                    case (10): // ResultCodes.ERROR_CHECKNOTFOUND
+                    case ((int)ResultCodes.ERROR_CHECKNOTFOUND):
                         responseText = Ingenico_PAT_ResponseCodes.StatusCodeText("810");
                         return "810";
-                    case (11): // ResultCodes.ERROR_CHECKSETTLED
+                    case ((int)ResultCodes.ERROR_CHECKSETTLED):
                         responseText = Ingenico_PAT_ResponseCodes.StatusCodeText("856");
                         return "856"; // 856 - CHECK CLOSED.
-                    case (12): // ResultCodes.ERROR_CHECKNOTASSIGNEDTOSERVER
+                    case ((int)ResultCodes.ERROR_CHECKNOTASSIGNEDTOSERVER):
                         responseText = Ingenico_PAT_ResponseCodes.StatusCodeText("809");
                         return "809"; //809 - NO CHECK OR CANNOT FIND SELECTED CHECK. no need to differentiate
-                    case (13): // ResultCodes.ERROR_CHECKLOCKED
+                    case ((int)ResultCodes.ERROR_CHECKLOCKED):
                         responseText = Ingenico_PAT_ResponseCodes.StatusCodeText("809");
                         return "809"; // 809 - NO CHECK OR CANNOT FIND SELECTED CHECK.
-                    case (30): // ResultCodes.ERROR_SERVERNOTFOUND
+                    case ((int)ResultCodes.ERROR_SERVERNOTFOUND):
                         responseText = Ingenico_PAT_ResponseCodes.StatusCodeText("801");
                         return "801"; // 801 - INVALID SERVER
-                    case (31): // ResultCodes.ERROR_NOCHECKSFORSERVER
+                    case ((int)ResultCodes.ERROR_NOCHECKSFORSERVER):
                         responseText = Ingenico_PAT_ResponseCodes.StatusCodeText("809");
                         return "809"; // 809 - NO CHECK OR CANNOT FIND SELECTED CHECK.
-                    case (32): // ResultCodes.ERROR_NOTABLESFORSERVER
+                    case ((int)ResultCodes.ERROR_NOTABLESFORSERVER):
                         responseText = Ingenico_PAT_ResponseCodes.StatusCodeText("808");
                         return "808"; // 808 - INVALID SERVER ID - REQUEST DOES NOT HAVE VALUES FILLED WHEN REQUIRED. we always expect this info if we want list of tables
-                    case (40): // ResultCodes.ERROR_TABLENOTFOUND
+                    case ((int)ResultCodes.ERROR_TABLENOTFOUND):
                         responseText = Ingenico_PAT_ResponseCodes.StatusCodeText("951");
                         return "951"; // 951 - TABLE NOT FOUND
-                    case (41): // ResultCodes.ERROR_NOCHECKSFORTABLE
+                    case ((int)ResultCodes.ERROR_NOCHECKSFORTABLE):
                         responseText = Ingenico_PAT_ResponseCodes.StatusCodeText("809");
                         return "809"; // 809 - NO CHECK OR CANNOT FIND SELECTED CHECK. Fine. There shouldnt be any check.
-                    case (42): // ResultCodes.ERROR_TABLENOTASSIGNEDTOSERVER
+                    case ((int)ResultCodes.ERROR_TABLENOTASSIGNEDTOSERVER):
                         responseText = Ingenico_PAT_ResponseCodes.StatusCodeText("808");
                         return "808"; // 808
 
-                    case (502): // ResultCodes.ERROR_UNSPECIFIED
+                    case ((int)ResultCodes.ERROR_UNSPECIFIED):
                         responseText = Ingenico_PAT_ResponseCodes.StatusCodeText("101");
                         return "101";
-                    case (503): // ResultCodes.ERROR_TERMINALNOTCONFIGURED
+                    case ((int)ResultCodes.ERROR_TERMINALNOTCONFIGURED):
                         responseText = Ingenico_PAT_ResponseCodes.StatusCodeText("829");
                         return "829";
-                    case (550): // ResultCodes.ERROR_COMMUNICATION
+                    case ((int)ResultCodes.ERROR_COMMUNICATION):
                         responseText = Ingenico_PAT_ResponseCodes.StatusCodeText("404");
                         return "404";
-                    case (560): // ResultCodes.ERROR_FORMATTING
+                    case ((int)ResultCodes.ERROR_FORMATTING):
                         responseText = Ingenico_PAT_ResponseCodes.StatusCodeText("601");
                         return "601";
 
