@@ -71,9 +71,9 @@ namespace ca.renvolia.paymentprocessors.Ingenico
                     TableName + (char)28 +
                     this.Count.ToString() + (char)28;
 
-                foreach (var shk in this)
+                foreach (var check in this)
                 {
-                    Data += shk.DataString();
+                    Data += check.DataString();
                 }
 
                 return Data;
