@@ -1561,7 +1561,7 @@ namespace ca.renvolia.UNIO
 
                 // Undefined is not written; a reader that finds no SPECIALINPUTTYPE keeps its
                 // default Undefined.
-                if ((int)SpecialInputType != 0)
+                if (SpecialInputType != 0)
                 {
                     doc[__XMLROOTNODENAME].AppendChild(doc.CreateElement("SPECIALINPUTTYPE"));
                     doc[__XMLROOTNODENAME]["SPECIALINPUTTYPE"].InnerText = ((int)SpecialInputType).ToString();
@@ -1683,7 +1683,7 @@ namespace ca.renvolia.UNIO
                 }
 
                 // NONE is omitted; the reader's default is also NONE, so the round trip holds.
-                if ((int)Formatting != 0)
+                if (Formatting != 0)
                 {
                     doc[__XMLROOTNODENAME].AppendChild(doc.CreateElement("FORMATTING"));
                     doc[__XMLROOTNODENAME]["FORMATTING"].InnerText = ((int)Formatting).ToString();
@@ -2014,7 +2014,7 @@ namespace ca.renvolia.UNIO
                 XmlDocument doc = new XmlDocument();
                 doc.AppendChild(doc.CreateElement(__XMLROOTNODENAME));
                 
-                if ((int)Format != 0)
+                if (Format != 0)
                 {
                     doc[__XMLROOTNODENAME].AppendChild(doc.CreateElement("FORMAT"));
                     doc[__XMLROOTNODENAME]["FORMAT"].InnerText = ((int)Format).ToString();
@@ -2124,7 +2124,7 @@ namespace ca.renvolia.UNIO
                     XmlDocument doc = new XmlDocument();
                     doc.AppendChild(doc.CreateElement(__XMLROOTNODENAME));
 
-                    if ((int)Format != 0)
+                    if (Format != 0)
                     {
                         doc[__XMLROOTNODENAME].AppendChild(doc.CreateElement("FORMAT"));
                         doc[__XMLROOTNODENAME]["FORMAT"].InnerText = ((int)Format).ToString();
@@ -2535,7 +2535,7 @@ namespace ca.renvolia.UNIO
                 doc.AppendChild(doc.CreateElement(__XMLROOTNODENAME));
                 
 
-                if ((int)ConfigurationFlags != 0)
+                if (ConfigurationFlags != 0)
                 {
                     doc[__XMLROOTNODENAME].AppendChild(doc.CreateElement("CONFIGURATIONFLAGS"));
                     doc[__XMLROOTNODENAME]["CONFIGURATIONFLAGS"].InnerText = ((int)ConfigurationFlags).ToString();
