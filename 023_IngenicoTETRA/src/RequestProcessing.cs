@@ -2032,12 +2032,12 @@ namespace IngenicoTETRA
             /// <summary>
             /// Determines if the heartbeat is proper
             /// </summary>
-            public bool GetIsHeartbeat() => Buffer.Where(c => c != (byte)0).All(c => c == (byte)17);
+            public bool GetIsHeartbeat() => Buffer.Where(c => c != 0).All(c => c == 17);
 
             /// <summary>
             /// Detects if the heartbeat was sent while in the middle of others
             /// </summary>
-            public bool GetIsIrregularHeartbeat() => Buffer.Where(c => c == (byte)17).Count() > 1;
+            public bool GetIsIrregularHeartbeat() => Buffer.Where(c => c == 17).Count() > 1;
 
             /// <summary>
             /// Returns message and removes H/B
@@ -2082,7 +2082,7 @@ namespace IngenicoTETRA
                         {
                             AddMicroTrace($"Received data is IRREGULAR heartbeat");
 
-                            PayLLogger.WriteCommMsg($"Receiving: ({bytesRead} bytes) <HEARTBEAT> (IRREGULAR - {Encoding.UTF8.GetString(((ReceiveState)result.AsyncState).Buffer.Where(c => c != (byte)0).ToArray(), 0, bytesRead)})");
+                            PayLLogger.WriteCommMsg($"Receiving: ({bytesRead} bytes) <HEARTBEAT> (IRREGULAR - {Encoding.UTF8.GetString(((ReceiveState)result.AsyncState).Buffer.Where(c => c != 0).ToArray(), 0, bytesRead)})");
                         }
                         else
                         {
