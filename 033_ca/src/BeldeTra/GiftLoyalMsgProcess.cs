@@ -208,7 +208,7 @@ namespace BeldeTra
                 // This converts cents to dollars, e.g. iAmt 1999 gives 19.99. The cap below
                 // changes only this value, while iAmt, which OMNIBRIDGE platforms receive, keeps
                 // the requested amount.
-                double amount = Math.Round(((double)iAmt) / 100.0, 2);
+                double amount = Math.Round(iAmt / 100.0, 2);
                 GiftCard queuedGiftCardRedemption = null;
                 if (TransactionQueueController.HasQueuedGiftCardRedemption(m_Request[0].location, m_Request[0].register))
                 {

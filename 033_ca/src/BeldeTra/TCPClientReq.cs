@@ -698,7 +698,7 @@ namespace BeldeTra
                         {
                             //check those that do not match the starting count
                             DateTime dtReqTime = Convert.ToDateTime(dtReq[i].payl_trans_id.Substring(5, 2) + ":" + dtReq[i].payl_trans_id.Substring(7, 2) + ":" + dtReq[i].payl_trans_id.Substring(9, 2));
-                            dtReqTime = dtReqTime.AddMilliseconds((double)GlobalParams.PAYLSetup.CrDbTransTimeOut); // maximum time to wait
+                            dtReqTime = dtReqTime.AddMilliseconds(GlobalParams.PAYLSetup.CrDbTransTimeOut); // maximum time to wait
                             TimeSpan tspReqTime = dtReqTime.TimeOfDay;
                             dtReqTime = System.DateTime.Now;
                             TimeSpan tspNowTime = dtReqTime.TimeOfDay;

@@ -1594,7 +1594,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                 XmlNode xmlRoot = xmlDoc[__XMLROOTNODENAME];
 
                 // AdditionalTip is written as an empty element unless it is positive.
-                xmlRoot.AppendChild(xmlDoc.CreateElement("AdditionalTip")).InnerText = this.AdditionalTip > (decimal)0 ? this.AdditionalTip.ToString("f") : "";
+                xmlRoot.AppendChild(xmlDoc.CreateElement("AdditionalTip")).InnerText = this.AdditionalTip > 0 ? this.AdditionalTip.ToString("f") : "";
                 xmlRoot.AppendChild(xmlDoc.CreateElement("CardType")).InnerText = this.CardType;
                 xmlRoot.AppendChild(xmlDoc.CreateElement("CardNumber")).InnerText = this.CardNumber;
                 xmlRoot.AppendChild(xmlDoc.CreateElement("ExpirationDate")).InnerText = this.ExpirationDate;
@@ -1745,7 +1745,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
             private bool GetCheckIsPaidInFull()
             {
 
-                if (this.CheckHeader.ExpectedGratuityAmount > (decimal)0)
+                if (this.CheckHeader.ExpectedGratuityAmount > 0)
                 {
                     decimal authAmt = CreditCardAuthorizations.Sum(x => x.Amount);
                     decimal authAmtAll = CreditCardAuthorizations.Sum(x => x.Amount + x.Gratuity);
@@ -1963,22 +1963,22 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                     xmlRoot.AppendChild(xmlDoc.CreateElement("NumberInParty")).InnerText = this.NumberInParty;
                 }
 
-                if (CheckTotal != (decimal)0)
+                if (CheckTotal != 0)
                 {
                     xmlRoot.AppendChild(xmlDoc.CreateElement("CheckTotal")).InnerText = this.CheckTotal.ToString("F");
                 }
 
-                if (Tax1 != (decimal)0)
+                if (Tax1 != 0)
                 {
                     xmlRoot.AppendChild(xmlDoc.CreateElement("Tax1")).InnerText = this.Tax1.ToString("F");
                 }
 
-                if (Tax2 != (decimal)0)
+                if (Tax2 != 0)
                 {
                     xmlRoot.AppendChild(xmlDoc.CreateElement("Tax2")).InnerText = this.Tax2.ToString("F");
                 }
 
-                if (TaxTotal != (decimal)0)
+                if (TaxTotal != 0)
                 {
                     xmlRoot.AppendChild(xmlDoc.CreateElement("TaxTotal")).InnerText = this.TaxTotal.ToString("F");
                 }
