@@ -367,7 +367,7 @@ namespace Galvatro.POS.Plugin
         public IEnumerator<string> GetEnumerator()
         {
             // Enumerates a fresh copy built by Lines.
-            return (IEnumerator<string>) Lines.GetEnumerator();
+            return Lines.GetEnumerator();
         }
 
         System.Collections.IEnumerator System.Collections.IEnumerable.GetEnumerator()
