@@ -104,7 +104,7 @@ Public Class PayLLogger
                tmpFileName = "DEBUG"
          End Select
 
-         tmpFileName = String.Format("{0}_{1}.log", tmpFileName.ToUpper, Now.ToString("yyyy-MM-dd"))
+         tmpFileName = String.Format("{0}_{1}.log", tmpFileName.ToUpper, useTime.ToString("yyyy-MM-dd"))
          If isHeader = False Then
             strMsg = Process.GetCurrentProcess().ProcessName.PadRight(12, " "c) & vbTab & strMsg
          End If
@@ -203,22 +203,22 @@ Public Class NetworkTools
          'In order to speed up the time to verify the WCF, change the following timeout values in milliseconds.
          sock.ReceiveTimeout = 500
          sock.SendTimeout = 500
-         sock.Connect(HostIP, HostPort)
+         Dim connectResult As IAsyncResult = sock.BeginConnect(HostIP, HostPort, Nothing, Nothing)
+         If Not connectResult.AsyncWaitHandle.WaitOne(sock.SendTimeout) Then
+            Return False
+         End If
+         sock.EndConnect(connectResult)
          'send an empty byte, just to be evil
          sock.Send(New Byte(0) {})
          sock.Close()
          Return True
       Catch sockexception As System.Net.Sockets.SocketException
-
-         If sockexception.ErrorCode = 11001 Then
-            Return False
-         End If
+         Return False
       Catch fault As System.ServiceModel.EndpointNotFoundException
          Return False
       Finally
          sock.Dispose()
       End Try
-      Return True
    End Function
 
 

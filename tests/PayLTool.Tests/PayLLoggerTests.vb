@@ -2,9 +2,9 @@ Imports System.IO
 Imports PayLTool
 
 Public Class PayLLoggerTests
-    Private Shared Function LogText(ByVal strPrefix As String) As String
+    Private Shared Function LogText(ByVal strPrefix As String, Optional ByVal dateDay As Date? = Nothing) As String
         Dim strFile = Path.Combine(Path.GetDirectoryName(GetType(PayLLogger).Assembly.Location), "Log",
-                                   strPrefix & "_" & Now.ToString("yyyy-MM-dd") & ".log")
+                                   strPrefix & "_" & If(dateDay, Now).ToString("yyyy-MM-dd") & ".log")
         Return If(File.Exists(strFile), File.ReadAllText(strFile), "")
     End Function
 
@@ -17,6 +17,17 @@ Public Class PayLLoggerTests
         Assert.Matches("\d{4}-\d\d-\d\d \d\d:\d\d:\d\d\.\d{3}\t\S+\s*\tdeclined " & strId, LogText("ERROR"))
         Assert.Contains("started " & strId, LogText("DEBUG"))
         Assert.DoesNotContain("started " & strId, LogText("ERROR"))
+    End Sub
+
+    <Fact>
+    Public Sub ALineWithAnEarlierLogTimeLandsInTheFileOfThatDay()
+        Dim strId = Guid.NewGuid().ToString("N")
+        Dim dateYesterday As Date = Today.AddDays(-1).AddHours(23)
+        PayLLogger.WriteLog(PayLLogger.LogType.ERROR, "late " & strId, CType(dateYesterday, Date?))
+
+        Assert.Contains(dateYesterday.ToString("yyyy-MM-dd HH:mm:ss.fff") & vbTab, LogText("ERROR", dateYesterday))
+        Assert.Contains("late " & strId, LogText("ERROR", dateYesterday))
+        Assert.DoesNotContain("late " & strId, LogText("ERROR"))
     End Sub
 
     <Fact>
