@@ -110,9 +110,10 @@ Public Class clsUtility
         ' Get the bytes of the string
         Dim bytes As Byte() = Encoding.UTF8.GetBytes(Value)
 
-        Dim hmac As HMACSHA256 = New HMACSHA256(Key)
+        Using hmac As HMACSHA256 = New HMACSHA256(Key)
 
-        Return Convert.ToBase64String(hmac.ComputeHash(bytes))
+            Return Convert.ToBase64String(hmac.ComputeHash(bytes))
+        End Using
     End Function
 
     ''' <summary>
@@ -147,8 +148,10 @@ Public Class clsUtility
             Next
         ElseIf TypeOf objCtl Is MenuStrip Then
             Dim ms As MenuStrip = objCtl
-            For Each tsi As ToolStripMenuItem In ms.Items
-                ApplyControlResourcesMenu(resMan, tsi)
+            For Each tsi As ToolStripItem In ms.Items
+                If TypeOf tsi Is ToolStripMenuItem Then
+                    ApplyControlResourcesMenu(resMan, tsi)
+                End If
             Next
         End If
     End Sub
