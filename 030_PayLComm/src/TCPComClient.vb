@@ -47,6 +47,9 @@ Public Class TCPComClient
         m_boolHostTestCnnOK = False
         t.Start()
         t.Join(3000)
+        SyncLock m_objHostTestLock
+            m_boolHostTestEnded = True
+        End SyncLock
         t.Abort()
 
         If Not m_boolHostTestCnnOK Then
@@ -58,20 +61,28 @@ Public Class TCPComClient
     Private Sub TestCanConnect()
         ' Create a new Client
         Dim NewTCPClient As New TcpClient()
+        Dim boolKept As Boolean = False
 
         Try
             NewTCPClient.Connect(m_PCServer.IP, m_PCServer.Port)
 
-            If NewTCPClient.Connected Then
-                ' The client is stored only once it is connected, so a failed test leaves no
-                ' client behind.
-                m_objTCPClient = NewTCPClient
-                m_boolHostTestCnnOK = True
+            SyncLock m_objHostTestLock
+                If NewTCPClient.Connected AndAlso Not m_boolHostTestEnded Then
+                    ' The client is stored only once it is connected, so a failed test leaves no
+                    ' client behind.
+                    boolKept = True
+                    m_objTCPClient = NewTCPClient
+                    m_boolHostTestCnnOK = True
 
-            End If
+                End If
+            End SyncLock
 
         Catch   'This exception is expected if server is not there
 
+        Finally
+            If Not boolKept Then
+                NewTCPClient.Close()
+            End If
         End Try
     End Sub
 #End Region
@@ -80,6 +91,8 @@ Public Class TCPComClient
     ''' Set by the test thread and read by the constructor after Join returns.
     ''' </summary>
     Private m_boolHostTestCnnOK As Boolean
+    Private ReadOnly m_objHostTestLock As New Object()
+    Private m_boolHostTestEnded As Boolean
 
     Protected Overrides Sub Dispose(disposing As Boolean)
 
@@ -152,7 +165,7 @@ Public Class TCPComClient
         m_objTCPClient.ReceiveTimeout = 3000
         m_objTCPClient.ReceiveBufferSize = 1024
 
-        Dim dateLastRx As DateTime
+        Dim dateLastRx As DateTime = Date.Now
         ' Keeps reading while bytes are queued. While nothing is collected yet, it also keeps
         ' waiting until the deadline passes or the call is cancelled. Once some data is held and
         ' the queue is empty, the loop ends.
@@ -176,7 +189,7 @@ Public Class TCPComClient
             If Me.HeartBeatIntervalMiliSec > 0 Then
                 Dim dateNow As DateTime = Date.Now
                 Dim tsDiff As TimeSpan = dateNow.Subtract(dateLastRx)
-                If tsDiff.Milliseconds > Me.HeartBeatIntervalMiliSec * 3 Then
+                If tsDiff.TotalMilliseconds > Me.HeartBeatIntervalMiliSec * 3 Then
                     ' We got nothing from the pinpad for too long, connection might have been lost
                     Throw New SocketException(Sockets.SocketError.TimedOut)
                 End If
@@ -230,6 +243,7 @@ Public Class TCPComClient
         m_strResponseData = String.Empty
         ' Set TCP tranceive timeout
         m_objTCPClient.SendTimeout = intTOInMiliSec
+        m_objTCPClient.ReceiveTimeout = intTOInMiliSec
         m_objTCPClient.NoDelay = True
         m_objTCPClient.ReceiveBufferSize = 1024
 

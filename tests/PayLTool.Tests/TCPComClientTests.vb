@@ -61,6 +61,35 @@ Public Class TCPComClientTests
     End Sub
 
     <Fact>
+    Public Sub KeepAlivesHoldTheLinkAndThreeSilentHeartBeatIntervalsEndItAsTimedOut()
+        Dim objListener As TcpListener = Nothing, objTerminal As TcpClient = Nothing
+        Using objClient = Connect(objListener, objTerminal)
+            objClient.FilterChar = DC1
+            objClient.HeartBeatIntervalMiliSec = 300
+            ' The terminal works for longer than three intervals, sending a keep-alive every interval.
+            Dim objWork = Threading.Tasks.Task.Run(Sub()
+                                                       For i = 1 To 4
+                                                           Threading.Thread.Sleep(300)
+                                                           Send(objTerminal, DC1)
+                                                       Next
+                                                       Send(objTerminal, STX & "DONE" & ETX)
+                                                   End Sub)
+            Dim strReply As String = Nothing
+            objClient.ReceiveFrameData(strReply, STX, ETX, False, 5000)
+            objWork.Wait()
+            Assert.Equal("DONE", strReply)
+
+            ' Then it falls silent: the link is lost long before the 5 s receive timeout.
+            Dim objWatch = Diagnostics.Stopwatch.StartNew()
+            Dim ex = Assert.Throws(Of SocketException)(Sub() objClient.ReceiveFrameData(strReply, STX, ETX, False, 5000))
+            Assert.Equal(SocketError.TimedOut, ex.SocketErrorCode)
+            Assert.True(objWatch.ElapsedMilliseconds < 4000)
+        End Using
+        objTerminal.Close()
+        objListener.Stop()
+    End Sub
+
+    <Fact>
     Public Sub UnreachableTerminalGivesTheTimedOutErrorOfCode200()
         ' A port that was free a moment ago: nothing listens there.
         Dim objListener As New TcpListener(IPAddress.Loopback, 0)
