@@ -130,6 +130,7 @@ Friend Class frmMsgBoxPro
     Private Sub Timer1_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Timer1.Tick
         ' Seconds since midnight, e.g. 01:00:05 gives 3605.
         Dim nowSeconds As Int32 = (Now.Hour * 3600) + (Now.Minute * 60) + Now.Second
+        If nowSeconds < intStartTime Then nowSeconds += 86400
 
         ' Strict comparison: with start 3600 and timeout 5 the dialog closes on the first tick
         ' after 3605.
@@ -170,6 +171,7 @@ Friend Class frmMsgBoxPro
         If boolHasNoButton Then
             Me.intButtons = Windows.Forms.MessageBoxButtons.OK
             Me.intButtonCount = 0
+            Me.m_intDefaultMsgReturnVal = DialogResult.OK
             Me.lblMessage.Font = New Font(Me.lblMessage.Font.Name, 14, FontStyle.Bold)
         Else
 
@@ -218,11 +220,11 @@ Friend Class frmMsgBoxPro
 
             Select Case Me.intDefault 'sets the default button according to passed parameter
                 Case MessageBoxDefaultButton.Button1
-                    Me.Button1.Focus()
+                    Me.ActiveControl = Me.Button1
                 Case MessageBoxDefaultButton.Button2
-                    Me.Button2.Focus()
+                    Me.ActiveControl = Me.Button2
                 Case MessageBoxDefaultButton.Button3
-                    Me.Button3.Focus()
+                    Me.ActiveControl = Me.Button3
             End Select
         End If
         Me.lblMessage.Text = Me.strMessage
@@ -271,7 +273,10 @@ Friend Class frmMsgBoxPro
             ' than the screen less 50. Example: 3 buttons need 268; label 300 gives min(410,
             ' screen-50).
             Me.Width = Math.Max((SCRN_EDGE_BORDER + (Me.intButtonCount * (Me.Button1.Width + BUTTON_GAP))), (Math.Min((Me.lblMessage.Width + 110), (Windows.Forms.Screen.PrimaryScreen.WorkingArea.Width - 50))))
-            Dim m_sizeChange As SizeF = Me.lblMessage.CreateGraphics().MeasureString(Me.lblMessage.Text, Me.lblMessage.Font, lblMessage.Width)
+            Dim m_sizeChange As SizeF
+            Using g As Graphics = Me.lblMessage.CreateGraphics()
+                m_sizeChange = g.MeasureString(Me.lblMessage.Text, Me.lblMessage.Font, lblMessage.Width)
+            End Using
             If boolHasNoButton Then
                 ' With no buttons only the title bar is added below the text.
                 Height = lblMessage.Height + m_sizeChange.ToSize.Height + 10 + Windows.Forms.SystemInformation.CaptionHeight
