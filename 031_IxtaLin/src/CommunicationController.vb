@@ -37,10 +37,12 @@ Public Class CommunicationController
                 Dim bytes(1024 * 32 - 1) As Byte
                 Dim count As Integer = 0
 
-                ' A single Receive returns whatever has arrived so far, at most 32768 bytes. No
-                ' further reads are made.
-                count = client.Client.Receive(bytes)
-                ms.Write(bytes, 0, count)
+                ' Receive is repeated while more of the reply has arrived, each read taking at most
+                ' 32768 bytes. The service keeps the connection open after its reply.
+                Do
+                    count = client.Client.Receive(bytes)
+                    ms.Write(bytes, 0, count)
+                Loop While count > 0 AndAlso client.Client.Available > 0
 
                 Dim result As String = Encoding.UTF8.GetString(ms.ToArray()).Trim()
 
@@ -50,7 +52,7 @@ Public Class CommunicationController
                     Return config
 
                 ElseIf configUpdate.HasGetLastReceipt Then
-                    Return System.Text.UTF8Encoding.UTF8.GetString(ms.GetBuffer()).ToString()
+                    Return System.Text.UTF8Encoding.UTF8.GetString(ms.ToArray()).ToString()
                 ElseIf configUpdate.HasCustomTransactionCommand Then
                     Try
                         Return result
@@ -59,7 +61,7 @@ Public Class CommunicationController
                     End Try
 
                 ElseIf configUpdate.HasGetTerminalIds Then
-                    Return System.Text.Encoding.UTF8.GetString(bytes, 0, count).Trim()
+                    Return System.Text.Encoding.UTF8.GetString(ms.ToArray()).Trim()
                 ElseIf configUpdate.HasGetLastRenvoliaTransaction Then
                     Return result
                 ElseIf configUpdate.HasGetLastTerminalTransaction Then

@@ -314,4 +314,46 @@ Public Class IxtaLinJobsTests
                                  Assert.EndsWith("Request not supported", closed)
                              End Sub)
     End Sub
+
+    <Fact>
+    Public Sub ARuntimeReplyLongerThanOneReadComesBackWhole()
+        Dim reply As String = "<TRANS><TransRespMsg>" & New String("x"c, 40000) & "</TransRespMsg></TRANS>"
+        Dim request As New ProcessorRuntimeConfigurationUpdate()
+        request.SetCustomTransactionCommand("<TRANS><REQUEST_TYPE>00</REQUEST_TYPE><ACTION_TYPE>55</ACTION_TYPE></TRANS>")
+        Assert.Equal(reply, ServiceAnswering(reply, Function() CommunicationController.SendConfigurationUpdate(request, True)))
+    End Sub
+
+    <Fact>
+    Public Sub TheLastReceiptComesBackAsTheServiceSentIt()
+        Dim receipt As String = "000001CUSTOMER COPY" & ChrW(30) & ChrW(29) & "000002TOTAL 7.00"
+        Dim request As New ProcessorRuntimeConfigurationUpdate()
+        request.SetGetLastReceiptForRegisterId("R9")
+        Assert.Equal(receipt, ServiceAnswering(receipt, Function() CommunicationController.SendConfigurationUpdate(request, True)))
+    End Sub
+
+    ''' <summary>
+    ''' Runs job against a stand-in of the service's POS port that answers the request with reply
+    ''' in one send and, as the service does, keeps the connection open.
+    ''' </summary>
+    Private Shared Function ServiceAnswering(ByVal reply As String, ByVal job As Func(Of Object)) As Object
+        Dim listener As New System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim peer = Threading.Tasks.Task.Run(Sub()
+                                                Using client = listener.AcceptTcpClient()
+                                                    Dim request(4095) As Byte
+                                                    client.Client.Receive(request)
+                                                    client.Client.Send(Text.Encoding.UTF8.GetBytes(reply))
+                                                    ' open until the job closes its end
+                                                    client.Client.Receive(request)
+                                                End Using
+                                            End Sub)
+        CommunicationController.IpPort = CType(listener.LocalEndpoint, System.Net.IPEndPoint).Port
+        Try
+            Return job()
+        Finally
+            CommunicationController.IpPort = ServiceFixture.Port
+            listener.Stop()
+            peer.Wait(5000)
+        End Try
+    End Function
 End Class
