@@ -130,6 +130,9 @@ Public Module GlobalProperties
                     ' Non-numeric or out-of-range port text throws and leaves the port at 0.
                     Try : RenvoliaPort = Convert.ToInt32(iniDoc.GetElementsByTagName(__ConfigurationOption_RenvoliaPort)(0).InnerText) : Catch ex As Exception : End Try
                 End If
+                If iniDoc.GetElementsByTagName(__ConfigurationOption_PrintECR).Count = 1 Then
+                    Try : PrintECR = Convert.ToBoolean(iniDoc.GetElementsByTagName(__ConfigurationOption_PrintECR)(0).InnerText) : Catch ex As Exception : End Try
+                End If
                 If iniDoc.GetElementsByTagName(__ConfigurationOption_BelriRenPort).Count = 1 Then
                     Try : BelriRenPort = Convert.ToInt32(iniDoc.GetElementsByTagName(__ConfigurationOption_BelriRenPort)(0).InnerText) : Catch ex As Exception : End Try
                 End If
