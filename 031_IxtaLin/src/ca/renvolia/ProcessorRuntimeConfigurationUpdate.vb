@@ -429,8 +429,8 @@ Public Class ProcessorRuntimeConfigurationUpdate
         RegisterId = CStr(IIf(Not registerIdValue.IsNullOrWhiteSpace, registerIdValue, GlobalProperties.Register))
     End Sub
     Public Sub SetGetTerminalIds(ByVal getTerminalIdsValue As Boolean)
-        ' Only the Has flag changes. The GetTerminalIds value written to the message is whatever
-        ' the property already holds.
+        ' Both the GetTerminalIds value and the Has flag follow the argument.
+        Me.GetTerminalIds = getTerminalIdsValue
         Me.HasGetTerminalIds = getTerminalIdsValue
     End Sub
     Public Sub SetLastReceiptForRegisterId(ByVal registerIdValue As String)
@@ -532,6 +532,11 @@ Public Class ProcessorRuntimeConfigurationUpdate
         If HasCloseBatchForTerminalId Then
             xmlDoc(__XMLROOTNODENAME).Attributes.Append(xmlDoc.CreateAttribute(__PARAMETER_CLOSEBATCHFORTERMINALID))
             xmlDoc(__XMLROOTNODENAME).Attributes(__PARAMETER_CLOSEBATCHFORTERMINALID).Value = CloseBatchForTerminalId.ToString
+        End If
+
+        If HasCloseBatchForAllTerminals Then
+            xmlDoc(__XMLROOTNODENAME).Attributes.Append(xmlDoc.CreateAttribute(__PARAMETER_CLOSEBATCHFORALLTERMINALS))
+            xmlDoc(__XMLROOTNODENAME).Attributes(__PARAMETER_CLOSEBATCHFORALLTERMINALS).Value = HasCloseBatchForAllTerminals.ToString
         End If
 
         If HasGetConfiguration Then
@@ -642,6 +647,9 @@ Public Class ProcessorRuntimeConfigurationUpdate
             End If
             If Not (xmlDoc(__XMLROOTNODENAME).Attributes(__PARAMETER_CLOSEBATCHFORTERMINALID) Is Nothing) Then
                 SetCloseBatchForTerminalId(xmlDoc(__XMLROOTNODENAME).Attributes(__PARAMETER_CLOSEBATCHFORTERMINALID).Value)
+            End If
+            If Not (xmlDoc(__XMLROOTNODENAME).Attributes(__PARAMETER_CLOSEBATCHFORALLTERMINALS) Is Nothing) Then
+                HasCloseBatchForAllTerminals = Convert.ToBoolean(xmlDoc(__XMLROOTNODENAME).Attributes(__PARAMETER_CLOSEBATCHFORALLTERMINALS).Value)
             End If
             If Not (xmlDoc(__XMLROOTNODENAME).Attributes(__PARAMETER_GETCONFIGURATION) Is Nothing) Then
                 SetGetConfiguration(Convert.ToBoolean(xmlDoc(__XMLROOTNODENAME).Attributes(__PARAMETER_GETCONFIGURATION).Value))
