@@ -46,7 +46,7 @@ Class clsSerialPortCom
                 Dim strFrame As String
 
                 'build frame
-                If Not IsNothing(STXChar) Then
+                If AscW(STXChar) <> 0 Then
                     strFrame = STXChar & TXData & ETXChar
                 Else
                     strFrame = TXData
@@ -76,12 +76,11 @@ Class clsSerialPortCom
 
 
                 'build frame
-                If Not IsNothing(STXChar) Then
-                    ' ASCII encoding turns any character above 127 into "?", and the LRC is still
-                    ' computed on the unencoded text.
-                    byteFrame = System.Text.Encoding.ASCII.GetBytes(STXChar & TXData & ETXChar)
+                If AscW(STXChar) <> 0 Then
+                    ' One byte a character (Latin-1), the character code GetLRC XORs.
+                    byteFrame = System.Text.Encoding.GetEncoding(28591).GetBytes(STXChar & TXData & ETXChar)
                 Else
-                    byteFrame = System.Text.Encoding.ASCII.GetBytes(TXData)
+                    byteFrame = System.Text.Encoding.GetEncoding(28591).GetBytes(TXData)
                 End If
 
                 'add LRC?
@@ -109,6 +108,8 @@ Class clsSerialPortCom
     Private WithEvents tmrRead As New System.Timers.Timer(PORT_READ_FREQ)
     Private WithEvents SerialPort1 As SerialPort
     Private m_objLogWriter As System.IO.StreamWriter
+    Private m_boolPortRead As Boolean = False
+    Private m_objPortReadError As Exception
 
     '*********************PRIVATE PROPERTIES*****************************************
     '   Name:       m_boolHonorECRI_LRC 
@@ -227,6 +228,7 @@ Class clsSerialPortCom
             If Value Then
                 ' strLogPath is a folder. The file name is fixed, and an existing log there is
                 ' overwritten.
+                If Not IsNothing(m_objLogWriter) Then m_objLogWriter.Dispose()
                 m_objLogWriter = New System.IO.StreamWriter(strLogPath & "\SerialCom.log")
                 ' AutoFlush makes each entry reach the file at once, so the log is complete even
                 ' if the process ends abruptly.
@@ -319,6 +321,10 @@ Class clsSerialPortCom
 
                 Do While (dblTickTS + intRecTOInMiliSec) > My.Computer.Clock.TickCount
 
+                    If Not IsNothing(m_objPortReadError) Then
+                        Throw New Exception("Communication error. Serial port read failed.", m_objPortReadError)
+                    End If
+
                     If m_strComBuffer.Length > 0 Then
 
                         SyncLock m_strComBuffer
@@ -347,7 +353,7 @@ Class clsSerialPortCom
                                 ElseIf boolLRCReceived Then
                                     'This will be the LRC char
                                     '2. 20. 040 -  read every LRC until match is found or time-out
-                                    If strComData = CStr(Chr(GetLRC(strDataReceived & CStr(chrETX)))) Then
+                                    If strComData = CStr(ChrW(GetLRC(strDataReceived & CStr(chrETX)))) Then
                                         If Not IsNothing(m_objLogWriter) Then m_objLogWriter.WriteLine(vbCrLf & "(" & Now.ToString & ") LRC matched. ACK")
                                         SendData(RESP_ACK)
                                         Exit Sub
@@ -400,7 +406,7 @@ Class clsSerialPortCom
 
 
         Finally
-            ' Runs on every exit: ACK, no-LRC ETX, timeout, or an exception from SendData.
+            ' Runs on every exit: ACK, no-LRC ETX, timeout, a port read error, or an exception from SendData.
             StopPortRead()
         End Try
 
@@ -467,13 +473,14 @@ Class clsSerialPortCom
                     SyncLock m_strComBuffer
                         Try
                             .Read(byteBuffer, 0, byteBuffer.Length)
-                            Dim strBuffer As String = System.Text.Encoding.Default.GetString(byteBuffer)
+                            Dim strBuffer As String = System.Text.Encoding.GetEncoding(28591).GetString(byteBuffer)
                             m_strComBuffer.Append(strBuffer.ToString)
                             If Not IsNothing(m_objLogWriter) Then m_objLogWriter.Write(strBuffer.ToString)
 
                             strBuffer = Nothing
                         Catch ex As TimeoutException
                         Catch err As Exception
+                            m_objPortReadError = err
                         End Try
                     End SyncLock
 
@@ -481,8 +488,11 @@ Class clsSerialPortCom
             End With
 
         Catch ex As Exception
+            m_objPortReadError = ex
         Finally
-            tmrRead.Enabled = True
+            SyncLock tmrRead
+                If m_boolPortRead Then tmrRead.Enabled = True
+            End SyncLock
         End Try
     End Sub
 
@@ -492,11 +502,16 @@ Class clsSerialPortCom
     Private Sub StartPortRead()
         m_strComBuffer.Length = 0
         m_strLastLRCValue = ""
+        m_objPortReadError = Nothing
+        m_boolPortRead = True
         tmrRead.Start()
     End Sub
 
     Private Sub StopPortRead()
-        tmrRead.Stop()
+        SyncLock tmrRead
+            m_boolPortRead = False
+            tmrRead.Stop()
+        End SyncLock
     End Sub
 
 End Class
