@@ -30,10 +30,11 @@ Friend Class frmCardInput
         InitializeComponent()
         If (boolSerialScan) Then
             tmrProgressUpdate = New System.Timers.Timer(200)
+            tmrProgressUpdate.SynchronizingObject = Me
         End If
         m_boolNonCdType = boolNonCdType
-        ' The timer's Elapsed handler runs on a pool thread and touches controls and DialogResult.
-        ' This turns off the cross-thread check that would otherwise throw there.
+        ' The timer's Elapsed handler is marshalled onto this form's thread through SynchronizingObject.
+        ' This turns off the application-wide cross-thread check.
         System.Windows.Forms.Control.CheckForIllegalCrossThreadCalls = False
     End Sub
     Protected Overrides Sub OnShown(ByVal e As EventArgs)
@@ -104,19 +105,23 @@ Friend Class frmCardInput
     Private Sub ScanForm_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles MyBase.KeyPress
 
         If Char.IsWhiteSpace(e.KeyChar) = False Then
+            If Not (m_strValueRead.StartsWith("%") OrElse m_strValueRead.StartsWith(";")) Then
+                m_strValueRead = ""
+            End If
             m_strValueRead &= e.KeyChar
         End If
         ' Percent and semicolon are the track 1 and track 2 start sentinels, so input counts as a
-        ' swipe only when the first non-space key is one of them. Marking the key handled keeps
-        ' reader data out of the focused box.
+        ' swipe from the first of them on; before one, the buffer keeps only the latest key. Marking
+        ' the key handled keeps reader data out of the focused box.
         If m_strValueRead.ToUpper.StartsWith("%") OrElse m_strValueRead.ToUpper.StartsWith(";") Then
             e.Handled = True
             ' In serial mode the constructor has already made the timer, so the keyboard path
-            ' never replaces it.
+            ' never replaces it, only starts it.
             If tmrProgressUpdate Is Nothing Then
                 tmrProgressUpdate = New System.Timers.Timer(READ_TIMEOUT_MILSEC)
-                tmrProgressUpdate.Start()
+                tmrProgressUpdate.SynchronizingObject = Me
             End If
+            tmrProgressUpdate.Start()
         End If
 
     End Sub

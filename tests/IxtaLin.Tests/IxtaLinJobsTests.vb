@@ -94,6 +94,48 @@ Public Class IxtaLinJobsTests
         Assert.Equal("Request not supported", pos.TransVerbiage)
     End Sub
 
+    ''' <summary>
+    ''' Types keys into a box as the keyboard or a keyboard-wedge card reader does: one WM_CHAR each,
+    ''' which the form sees first (KeyPreview), then the box.
+    ''' </summary>
+    Private Shared Sub TypeInto(ByVal box As Control, ByVal keys As String)
+        Dim wndProc As Reflection.MethodInfo = GetType(Control).GetMethod("WndProc", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+        box.Focus()
+        For Each key As Char In keys
+            wndProc.Invoke(box, New Object() {Message.Create(box.Handle, &H102, New IntPtr(AscW(key)), IntPtr.Zero)})
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Types keys into the named box of the first modal dialog that has it, then gives the dialog
+    ''' about three seconds to close on its own before giving it the fallback result.
+    ''' </summary>
+    Private Shared Function DialogTyping(ByVal box As String, ByVal keys As String, ByVal fallback As Action(Of Form)) As IDisposable
+        Dim timer As New System.Windows.Forms.Timer With {.Interval = 200}
+        Dim ticks As Integer
+        AddHandler timer.Tick, Sub()
+                                   For Each f As Form In System.Windows.Forms.Application.OpenForms.Cast(Of Form)().ToList()
+                                       If f.Modal AndAlso f.Controls.Find(box, True).Length > 0 Then
+                                           ticks += 1
+                                           If ticks = 1 Then TypeInto(f.Controls.Find(box, True)(0), keys)
+                                           If ticks = 15 Then fallback(f)
+                                       End If
+                                   Next
+                               End Sub
+        timer.Start()
+        Return timer
+    End Function
+
+    <Fact>
+    Public Sub ACardSwipedAfterTypedDigitsIsTheCardSent()
+        Dim pos As clsIxtaLin = NewPos()
+        ' the cashier types 12, then swipes instead; without a swipe the dialog waits for OK
+        Using DialogTyping("txt_card_no", "12%B5004^VIP/CUSTOMER^4912?", Sub(f) CType(f.Controls.Find("cmd_ok", True)(0), Button).PerformClick())
+            Dim received As String() = ReceivedDuring(Sub() pos.LoyaltyCardBalance("PTREE", ""))
+            Assert.Contains("<TRANS><REQUEST_TYPE>20</REQUEST_TYPE><ACTION_TYPE>20</ACTION_TYPE><PROVIDER>PTREE</PROVIDER><CARD_NO>5004</CARD_NO></TRANS>", received)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub LoyaltyFundSendsTheCardPassedWithoutAPrompt()
         Using answers As New DialogAnswerer(DialogResult.Cancel)
