@@ -68,17 +68,26 @@ Public Class frmGiftCardOptions
             AddHandler pd.PrintPage, Sub(sender1 As Object, e1 As PrintPageEventArgs)
 
                                          Dim yPos As Single = 0
-                                         Dim fontDummy As SizeF = e1.Graphics.MeasureString("jEst", New Font("Arial", 9))
+                                         Dim fontDummy As SizeF
+                                         Using measureFont As New Font("Arial", 9)
+                                             fontDummy = e1.Graphics.MeasureString("jEst", measureFont)
+                                         End Using
 
-                                         For Each line As String In result
-                                             If Not String.IsNullOrEmpty(line) Then
-                                                 e1.Graphics.DrawString(line, New Font("Consolas", 9), New SolidBrush(Color.Black), New RectangleF(0, yPos, pd.DefaultPageSettings.PrintableArea.Width, pd.DefaultPageSettings.PrintableArea.Height))
-                                                 yPos += fontDummy.Height
-                                             End If
-                                         Next
+                                         Using lineFont As New Font("Consolas", 9), lineBrush As New SolidBrush(Color.Black)
+                                             For Each line As String In result
+                                                 If Not String.IsNullOrEmpty(line) Then
+                                                     e1.Graphics.DrawString(line, lineFont, lineBrush, New RectangleF(0, yPos, pd.DefaultPageSettings.PrintableArea.Width, pd.DefaultPageSettings.PrintableArea.Height))
+                                                     yPos += fontDummy.Height
+                                                 End If
+                                             Next
+                                         End Using
 
                                      End Sub
-            pd.Print()
+            Try
+                pd.Print()
+            Finally
+                pd.Dispose()
+            End Try
         End If
 
     End Sub
