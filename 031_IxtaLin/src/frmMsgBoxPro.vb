@@ -87,6 +87,7 @@ Friend Class frmMsgBoxPro
             Me.intButtons = MessageBoxButtons.OK
             ' A count of 0 makes RePositionButtons hide all three buttons.
             Me.intButtonCount = 0
+            Me.m_intDefaultMsgReturnVal = DialogResult.OK
             Me.lblMessage.Font = New Font(lblMessage.Font.Name, 14, FontStyle.Bold)
         Else
             If Me.boolCriticalMsgStyle Then
@@ -145,11 +146,11 @@ Friend Class frmMsgBoxPro
             'Configure default button
             Select Case Me.intDefault
                 Case MessageBoxDefaultButton.Button1
-                    Me.Button1.Focus()
+                    Me.ActiveControl = Me.Button1
                 Case MessageBoxDefaultButton.Button2
-                    Me.Button2.Focus()
+                    Me.ActiveControl = Me.Button2
                 Case MessageBoxDefaultButton.Button3
-                    Me.Button3.Focus()
+                    Me.ActiveControl = Me.Button3
             End Select
         End If
 
@@ -210,7 +211,10 @@ Friend Class frmMsgBoxPro
 
             'Get height
             'The second part of the statement depends on the button style
-            Dim lblSize As SizeF = Me.lblMessage.CreateGraphics.MeasureString(Me.lblMessage.Text, Me.lblMessage.Font, Me.lblMessage.Width)
+            Dim lblSize As SizeF
+            Using g As Graphics = Me.lblMessage.CreateGraphics()
+                lblSize = g.MeasureString(Me.lblMessage.Text, Me.lblMessage.Font, Me.lblMessage.Width)
+            End Using
             ' With no buttons, the caption height takes the place of the button area.
             If Me.boolHasNoButton Then
                 Me.Height = Me.lblMessage.Height + lblSize.ToSize.Height + 10 + SystemInformation.CaptionHeight
