@@ -13,6 +13,7 @@ Friend Class frmProgress
     Private m_intCallbackCounter As Integer
     Private m_delCallbackMethod As DelTimerCallBack
     Private m_boolEnableTimerCallBack As Boolean
+    Private m_boolProgressRunning As Boolean
 
     Sub New()
 
@@ -32,14 +33,17 @@ Friend Class frmProgress
                 ProgressBar1.Style = ProgressBarStyle.Continuous
                 ProgressBar1.Maximum = 100
                 ProgressBar1.Step = 1
-                ' Elapsed runs on a thread-pool thread and sets ProgressBar1 directly, so this
-                ' turns off the check that would throw.
+                ' Elapsed is raised on the form's thread through SynchronizingObject once the
+                ' handle exists; this turns off the check for any tick raised before that.
                 CheckForIllegalCrossThreadCalls = False
                 ' 100 steps of 200 ms each: one sweep takes about 20 seconds.
                 tmrProgressUpdate = New Timers.Timer(200)
+                tmrProgressUpdate.SynchronizingObject = Me
+                m_boolProgressRunning = True
                 tmrProgressUpdate.Start()
             Else
                 ' Requires an earlier True, since the timer is created only there.
+                m_boolProgressRunning = False
                 tmrProgressUpdate.Stop()
             End If
 
@@ -63,7 +67,7 @@ Friend Class frmProgress
         End If
         ' Dispose can dispose the timer between the check and Start; that exception is ignored.
         Try
-            If Not Me.IsDisposed Then
+            If Not Me.IsDisposed AndAlso m_boolProgressRunning Then
                 tmrProgressUpdate.Start()
             End If
         Catch ex As Exception
@@ -83,8 +87,8 @@ Friend Class frmProgress
                 If IsNothing(tmrProgressUpdate) Then
                     Throw New ArgumentException("Invalid property value if PerformOwnProgress is not set")
                 End If
-                ' 1000 / 200 gives 5; the Double result is rounded to Integer.
-                m_intCallbackIntervalMiliSecond = Value / tmrProgressUpdate.Interval
+                ' Held in milliseconds; each tick subtracts the timer interval.
+                m_intCallbackIntervalMiliSecond = Value
                 m_intCallbackCounter = m_intCallbackIntervalMiliSecond
             End If
         End Set
