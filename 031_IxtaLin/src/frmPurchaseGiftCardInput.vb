@@ -56,11 +56,12 @@ Public Class frmPurchaseGiftCardInput
         If boolSerialScan = True Then
             ' Polls every 200 ms (500 * 0.4).
             tmrProgressUpdate = New System.Timers.Timer(READ_TIMEOUT_MILSEC * 0.4)
+            tmrProgressUpdate.SynchronizingObject = Me
         End If
 
         m_boolNonCdType = boolNonCdType
 
-        ' The Timers.Timer Elapsed handler runs on a pool thread and touches controls. This shared
+        ' The Timers.Timer Elapsed handler is raised on this form's thread and touches controls. This shared
         ' switch turns off the cross-thread check for every form in the process.
         System.Windows.Forms.Control.CheckForIllegalCrossThreadCalls = False
     End Sub
@@ -137,16 +138,19 @@ Public Class frmPurchaseGiftCardInput
     End Sub
 
     Private Sub txt_card_no_KeyPress(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles textBox_CardNumber.KeyPress
-        If e.KeyChar <> Convert.ToChar(Keys.Delete) AndAlso e.KeyChar <> Convert.ToChar(Keys.Back) AndAlso Not Char.IsNumber(e.KeyChar) Then
+        If e.KeyChar <> ChrW(127) AndAlso e.KeyChar <> Convert.ToChar(Keys.Back) AndAlso Not Char.IsNumber(e.KeyChar) Then
             e.Handled = True
         End If
     End Sub
 
     Private Sub ScanForm_KeyPress(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles Me.KeyPress
 
-        ' KeyPreview lets the form see every key before the focused box. All non-whitespace keys
-        ' are buffered.
+        ' KeyPreview lets the form see every key before the focused box. Non-whitespace keys
+        ' are buffered; a buffer that does not begin with a sentinel keeps only the latest key.
         If Not Char.IsWhiteSpace(e.KeyChar) Then
+            If Not (m_strValueRead.StartsWith("%") OrElse m_strValueRead.StartsWith(";")) Then
+                m_strValueRead = ""
+            End If
             m_strValueRead += e.KeyChar
         End If
 
@@ -157,8 +161,9 @@ Public Class frmPurchaseGiftCardInput
 
             If tmrProgressUpdate Is Nothing Then
                 tmrProgressUpdate = New System.Timers.Timer(READ_TIMEOUT_MILSEC)
-                tmrProgressUpdate.Start()
+                tmrProgressUpdate.SynchronizingObject = Me
             End If
+            tmrProgressUpdate.Start()
         End If
 
     End Sub

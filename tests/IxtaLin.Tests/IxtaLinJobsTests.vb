@@ -274,6 +274,18 @@ Public Class IxtaLinJobsTests
     End Sub
 
     <Fact>
+    Public Sub TheGiftCardPurchaseDialogTakesASwipeAfterTypedDigits()
+        Dim dialog As frmPurchaseGiftCardInput
+        Using DialogTyping("textBox_CardNumber", "12%B6000777788889999^GIFT/CARD^4912?", Sub(f) f.DialogResult = DialogResult.Cancel)
+            dialog = frmPurchaseGiftCardInput.GetGiftCardDetails()
+        End Using
+        ' the swipe ends the dialog on its own, and its data stays out of the card number box
+        Assert.Equal(DialogResult.OK, dialog.DialogResult)
+        Assert.Equal("12", dialog.CardNumber)
+        dialog.Dispose()
+    End Sub
+
+    <Fact>
     Public Sub QueuedGiftCardRedemptionBlocksAFundUntilCancelled()
         AtRegister("L2", "R2",
             Sub()
