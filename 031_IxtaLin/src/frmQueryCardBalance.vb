@@ -77,7 +77,7 @@ Public Class frmQueryCardBalance
             Exit Sub
         End If
 
-        If Not e.KeyChar = Convert.ToChar(Keys.Delete) AndAlso Not e.KeyChar = Convert.ToChar(Keys.Back) Then
+        If Not e.KeyChar = ChrW(127) AndAlso Not e.KeyChar = Convert.ToChar(Keys.Back) Then
             If Not Char.IsNumber(e.KeyChar) Then
                 e.Handled = True
             End If
@@ -105,7 +105,8 @@ Public Class frmQueryCardBalance
     ''' </summary>
     Private Sub ScanForm_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles Me.KeyPress
 
-        If Not Char.IsWhiteSpace(e.KeyChar) Then
+        If Not Char.IsWhiteSpace(e.KeyChar) AndAlso _
+                    (m_strValueRead.Length > 0 OrElse e.KeyChar = "%"c OrElse e.KeyChar = ";"c) Then
             m_strValueRead &= e.KeyChar
         End If
 
