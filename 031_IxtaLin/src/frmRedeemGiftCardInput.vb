@@ -52,9 +52,10 @@ Public Class frmRedeemGiftCardInput
         InitializeComponent()
         If (boolSerialScan) Then
             tmrProgressUpdate = New System.Timers.Timer(200)
+            tmrProgressUpdate.SynchronizingObject = Me
         End If
         m_boolNonCdType = boolNonCdType
-        ' The Elapsed handler runs on a pool thread and still sets controls and DialogResult.
+        ' The Elapsed handler is raised on the UI thread through SynchronizingObject.
         CheckForIllegalCrossThreadCalls = False
     End Sub
 
@@ -105,24 +106,28 @@ Public Class frmRedeemGiftCardInput
 
     Private Sub txt_card_no_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles textBox_CardNumber.KeyPress
         ' Only digits, Delete and Backspace reach the card number box.
-        If e.KeyChar <> Convert.ToChar(Keys.Delete) AndAlso e.KeyChar <> Convert.ToChar(Keys.Back) AndAlso Char.IsNumber(e.KeyChar) = False Then
+        If e.KeyChar <> ChrW(127) AndAlso e.KeyChar <> Convert.ToChar(Keys.Back) AndAlso Char.IsNumber(e.KeyChar) = False Then
             e.Handled = True
         End If
     End Sub
 
     Private Sub ScanForm_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles Me.KeyPress
         If Char.IsWhiteSpace(e.KeyChar) = False Then
+            If Not (m_strValueRead.StartsWith("%") OrElse m_strValueRead.StartsWith(";")) Then
+                m_strValueRead = ""
+            End If
             m_strValueRead = m_strValueRead & e.KeyChar
         End If
 
-        ' Input starting with % or ; is swipe data. It is kept out of the text box and ended by
-        ' the timer.
+        ' Input from a % or ; on is swipe data; before one, the buffer keeps only the latest key.
+        ' Swipe data is kept out of the text box and ended by the timer.
         If m_strValueRead.ToUpper.StartsWith("%") OrElse m_strValueRead.ToUpper.StartsWith(";") Then
             e.Handled = True
             If tmrProgressUpdate Is Nothing Then
                 tmrProgressUpdate = New System.Timers.Timer(READ_TIMEOUT_MILSEC)
-                tmrProgressUpdate.Start()
+                tmrProgressUpdate.SynchronizingObject = Me
             End If
+            tmrProgressUpdate.Start()
         End If
     End Sub
 

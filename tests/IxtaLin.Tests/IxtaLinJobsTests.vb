@@ -286,6 +286,18 @@ Public Class IxtaLinJobsTests
     End Sub
 
     <Fact>
+    Public Sub APeriodIsRefusedInTheGiftCardNumberBoxes()
+        For Each dialog As Form In New Form() {New frmPurchaseGiftCardInput, New frmRedeemGiftCardInput, New frmQueryCardBalance}
+            dialog.Show()
+            Dim box As Control = dialog.Controls.Find("textBox_CardNumber", True)(0)
+            TypeInto(box, "6000.12")
+            Assert.Equal(dialog.GetType().Name & " 600012", dialog.GetType().Name & " " & box.Text)
+            ' (closing a dialog shown without ShowDialog also disposes it)
+            dialog.Close()
+        Next
+    End Sub
+
+    <Fact>
     Public Sub QueuedGiftCardRedemptionBlocksAFundUntilCancelled()
         AtRegister("L2", "R2",
             Sub()
