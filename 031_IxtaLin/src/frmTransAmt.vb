@@ -18,10 +18,10 @@ Friend Class frmTransAmt
 
         Try
             If Not Char.IsControl(e.KeyChar()) Then
-                ' A fully selected box is about to be replaced, so it is emptied first and the
-                ' point and length checks see the new text, not the old.
+                ' A fully selected box is about to be replaced, so the point and length checks
+                ' treat it as empty and see the new text, not the old.
                 If tBox.SelectedText.Length() = txt_string.Length() Then
-                    tBox.Text = "" : txt_string = ""
+                    txt_string = ""
                 End If
                 aChar = Asc(e.KeyChar())
 
@@ -98,12 +98,13 @@ Friend Class frmTransAmt
                 End If
             End If
             ' Reformats even when validation was cancelled. Non-numeric text makes CDec throw, and
-            ' the catch then leaves every field as it was.
+            ' the catch then leaves every field as it was and cancels validation, unless the box is
+            ' blank: the caller counts a blank total as 0.
             If IsNumeric(strValue) Then
                 Me.txt_total_trans_amt.Text = Decimal.Parse(strValue).ToString("0.00")
             End If
         Catch exc As Exception
-            'Just do nothing
+            e.Cancel = Me.txt_total_trans_amt.Text.Trim <> ""
         End Try
     End Sub
     ''' <summary>Enter moves to the next field - keeps responsive typing</summary>
@@ -170,6 +171,7 @@ Friend Class frmTransAmt
             Me.txt_total_trans_amt.Text = CStr(decTotal)
             Me.txt_cshbck_amt.Text = Decimal.Parse(cashBack).ToString("0.00")
         Catch
+            e.Cancel = True
         End Try
     End Sub
     ''' <summary>Ok Click</summary>
