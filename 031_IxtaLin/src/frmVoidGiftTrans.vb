@@ -52,13 +52,14 @@ Public Class frmVoidGiftTrans
             Return
         End If
 
-        If Not Double.TryParse(textBox_Amount.Text, _amount) Then
+        Dim amountValue As Double
+        If Not Double.TryParse(textBox_Amount.Text, amountValue) Then
             MsgBox("Please enter a valid Amount")
             Return
         End If
 
         ' The amount is stored in cents, e.g. 12 becomes 1200.
-        _amount = _amount * 100
+        _amount = CInt(Math.Round(amountValue * 100))
         Me.DialogResult = System.Windows.Forms.DialogResult.OK
         Me.Close()
     End Sub

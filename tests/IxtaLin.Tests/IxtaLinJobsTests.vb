@@ -94,6 +94,24 @@ Public Class IxtaLinJobsTests
         Assert.Equal("Request not supported", pos.TransVerbiage)
     End Sub
 
+    <Fact>
+    Public Sub GiftVoidEnteredInItsDialogKeepsTheCents()
+        Dim pos As clsIxtaLin = NewPos()
+        Using answers As New DialogAnswerer(DialogResult.OK)
+            answers.Fill = Sub(f)
+                               If TypeOf f Is frmVoidGiftTrans Then
+                                   f.Controls.Find("textbox_POSTransId", True)(0).Text = "2006"
+                                   f.Controls.Find("textbox_RenvoliaTransId", True)(0).Text = "1234567890123"
+                                   f.Controls.Find("textBox_Amount", True)(0).Text = "12.34"
+                                   CType(f.Controls.Find("button_Void", True)(0), Button).PerformClick()
+                               End If
+                           End Sub
+            ' neither id passed: the cashier enters both and the amount
+            Dim received As String() = ReceivedDuring(Sub() pos.GiftCardVoid("1", "L1", "R1", 0, "", 0))
+            Assert.Contains("<TRANS><REQUEST_TYPE>10</REQUEST_TYPE><ACTION_TYPE>30</ACTION_TYPE><TRANS_ID_TO_VOID>1234567890123</TRANS_ID_TO_VOID><LOCATION>L1</LOCATION><REGISTER>R1</REGISTER><REQ_TRANS_ID>2006</REQ_TRANS_ID><AMOUNT>1234</AMOUNT><CASHIER>1</CASHIER></TRANS>", received)
+        End Using
+    End Sub
+
     ''' <summary>
     ''' Types keys into a box as the keyboard or a keyboard-wedge card reader does: one WM_CHAR each,
     ''' which the form sees first (KeyPreview), then the box.
