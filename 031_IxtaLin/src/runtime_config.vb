@@ -117,7 +117,10 @@ Public Module RuntimeConfigurationController
                                            ' One fixed line step is measured from an Arial 9
                                            ' sample with tall and descending letters. Every line
                                            ' advances by this height.
-                                           Dim textSize As SizeF = e1.Graphics.MeasureString("jEst", New Font("Arial", 9))
+                                           Dim textSize As SizeF
+                                           Using measureFont As New Font("Arial", 9)
+                                               textSize = e1.Graphics.MeasureString("jEst", measureFont)
+                                           End Using
 
                                            ' bulk of the magic happens here
                                            For Each DocLine As String In lines
@@ -125,13 +128,19 @@ Public Module RuntimeConfigurationController
                                                If Not String.IsNullOrEmpty(DocLine) Then
                                                    ' HasMorePages is never set, so all lines go on a
                                                    ' single page.
-                                                   e1.Graphics.DrawString(DocLine, New Font("Consolas", 9), New SolidBrush(Color.Black), New RectangleF(0, yPos, pdoc.DefaultPageSettings.PrintableArea.Width, pdoc.DefaultPageSettings.PrintableArea.Height))
+                                                   Using lineFont As New Font("Consolas", 9), lineBrush As New SolidBrush(Color.Black)
+                                                       e1.Graphics.DrawString(DocLine, lineFont, lineBrush, New RectangleF(0, yPos, pdoc.DefaultPageSettings.PrintableArea.Width, pdoc.DefaultPageSettings.PrintableArea.Height))
+                                                   End Using
                                                    yPos += textSize.Height
                                                End If
                                            Next
                                        End Sub
             ' This prints to the default printer.
-            pdoc.Print()
+            Try
+                pdoc.Print()
+            Finally
+                pdoc.Dispose()
+            End Try
         End If
     End Sub
 
@@ -155,8 +164,8 @@ Public Module RuntimeConfigurationController
                 Dim index As Integer = 0
                 While index < lines.Length
                     ' Each segment loses its first six characters, so "123456Total" prints as
-                    ' "Total". A segment shorter than six characters makes Substring throw.
-                    lines(index) = lines(index).Substring(6)
+                    ' "Total". A segment of six characters or fewer becomes empty.
+                    lines(index) = If(lines(index).Length > 6, lines(index).Substring(6), String.Empty)
                     index += 1
                 End While
                 ' Rejoin with the same two-character separator so Print splits the text into the
@@ -280,10 +289,10 @@ Public Module RuntimeConfigurationController
         End If
 
         Dim request As ProcessorRuntimeConfigurationUpdate = New ProcessorRuntimeConfigurationUpdate()
-        ' Only "currently online and isOnline False" sends OFFLINE with the number. Every other
-        ' case sends ONLINE and clears the number, so a call made while offline always goes back
+        ' A call made while online sends OFFLINE with the number, matching the confirmed mode.
+        ' A call made while offline sends ONLINE and clears the number, so it always goes back
         ' online.
-        If isOnline OrElse Not currentOnline Then
+        If Not currentOnline Then
             request.SetUseOfflineMode(False)
             request.SetOfflineAuthorizationNumber(String.Empty)
         Else
@@ -320,8 +329,8 @@ Public Module RuntimeConfigurationController
         Dim result As String
         Dim terminalIdList As String = String.Empty
 
-        ' An empty string reply means the service knows no terminals.
-        If terminalIdsResponse.GetType() Is GetType(String) AndAlso String.IsNullOrEmpty(CStr(terminalIdsResponse)) Then
+        ' No reply or an empty string reply means the service knows no terminals.
+        If terminalIdsResponse Is Nothing OrElse (terminalIdsResponse.GetType() Is GetType(String) AndAlso String.IsNullOrEmpty(CStr(terminalIdsResponse))) Then
             Return "No Terminals Found"
         End If
 
