@@ -22,6 +22,7 @@ Public Class clsSerialPortCom
     Private m_strComBuffer As New Text.StringBuilder
     Private m_strLastLRCValue As String
     Private m_dateLastRx As Date
+    Private m_objReadError As Exception
 
     ''' <summary>When set, a warning is written to the communication log before a receive times out.</summary>
     Public Property WarnBeforeTO As Boolean
@@ -88,9 +89,14 @@ Public Class clsSerialPortCom
             Catch ex As TimeoutException
                 Continue Do
             Catch ex As Exception
+                m_objReadError = ex
                 Exit Do
             End Try
-            If intRead <= 0 Then Exit Do
+            If intRead <= 0 Then
+                ' The line was closed (a hung-up port reads as its end).
+                m_objReadError = New IO.EndOfStreamException()
+                Exit Do
+            End If
             SyncLock m_strComBuffer
                 m_strComBuffer.Append(m_objEncoding.GetString(byteBuffer, 0, intRead))
                 m_dateLastRx = Date.Now
@@ -110,7 +116,8 @@ Public Class clsSerialPortCom
 
     ''' <summary>
     ''' The next received character, or Nothing once dateDeadline passes or the call is cancelled.
-    ''' Nothing received for three keep-alive intervals means the terminal is gone.
+    ''' Nothing received for three keep-alive intervals means the terminal is gone; so does a failed
+    ''' port read.
     ''' </summary>
     Private Function NextChar(ByVal dateDeadline As Date) As Char?
         Do
@@ -121,6 +128,7 @@ Public Class clsSerialPortCom
                     Return chr
                 End If
             End SyncLock
+            If m_objReadError IsNot Nothing Then Throw New Exception("Communication error. Serial port read failed.", m_objReadError)
             If Date.Now > dateDeadline OrElse CancelCommuncation Then Return Nothing
             If HeartBeatIntervalMiliSec > 0 AndAlso Date.Now.Subtract(m_dateLastRx).TotalMilliseconds > HeartBeatIntervalMiliSec * 3 Then
                 Throw New SocketException(SocketError.TimedOut)

@@ -114,6 +114,22 @@ Public Class SerialPortComTests
     End Sub
 
     <Fact>
+    Public Sub ALineResetDuringAReceiveIsAReadErrorNotATimeout()
+        Dim objListener As New TcpListener(IPAddress.Loopback, 0)
+        objListener.Start()
+        Using objLink As New clsSerialPortCom(CType(objListener.LocalEndpoint, IPEndPoint).Port, 19200, IO.Ports.Parity.Even, 7, IO.Ports.StopBits.One, IO.Ports.Handshake.None)
+            Dim objLine As TcpClient = objListener.AcceptTcpClient()
+            objListener.Stop()
+            ' The line goes down (reset) while the link waits for a reply.
+            objLine.Client.LingerState = New LingerOption(True, 0)
+            objLine.Close()
+            Dim strReply As String = Nothing
+            Dim ex = Assert.Throws(Of Exception)(Sub() objLink.ReceiveFrameData(strReply, STX, ETX, True, 3000))
+            Assert.Contains("Serial port read failed", ex.Message)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AComPortWithoutADeviceIsRefused()
         Environment.SetEnvironmentVariable("PAYL_SERIAL_DEVICE", "/nonexistent/ttyS{0}")
         Dim ex = Assert.Throws(Of Exception)(Sub() Call New clsSerialPortCom(7, 19200, IO.Ports.Parity.Even, 7, IO.Ports.StopBits.One, IO.Ports.Handshake.None).Dispose())
