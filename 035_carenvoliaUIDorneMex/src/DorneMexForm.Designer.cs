@@ -281,13 +281,19 @@ namespace ca.renvolia.UI.DorneMex
 
                 Single yPosition = 0;
 
-                var testLines = e1.Graphics.MeasureString("jEst", new Font("Arial", 9));
+                SizeF testLines;
+                using (Font measureFont = new Font("Arial", 9))
+                {
+                    testLines = e1.Graphics.MeasureString("jEst", measureFont);
+                }
+                using (Font lineFont = new Font("Consolas", 9))
+                using (SolidBrush lineBrush = new SolidBrush(Color.Black))
                 foreach (var receiptLine in receiptLines)
                 {
                     if (!string.IsNullOrWhiteSpace(receiptLine))
                     {
                         e1.Graphics.DrawString(receiptLine,
-                    new Font("Consolas", 9), new SolidBrush(Color.Black),
+                    lineFont, lineBrush,
                     new RectangleF(0,
                     yPosition,
                     printDoc.DefaultPageSettings.PrintableArea.Width,
@@ -300,7 +306,14 @@ namespace ca.renvolia.UI.DorneMex
                 }
             };
 
-            printDoc.Print();
+            try
+            {
+                printDoc.Print();
+            }
+            finally
+            {
+                printDoc.Dispose();
+            }
         }
         internal void ProcessCommandLineCommands(string[] commands)
         {
