@@ -352,7 +352,7 @@ Class clsSerialPortCom
 
                                 ElseIf boolLRCReceived Then
                                     'This will be the LRC char
-                                    '2. 20. 040 -  read every LRC until match is found or time-out
+                                    'Read every LRC until a match is found or time-out
                                     If strComData = CStr(ChrW(GetLRC(strDataReceived & CStr(chrETX)))) Then
                                         If Not IsNothing(m_objLogWriter) Then m_objLogWriter.WriteLine(vbCrLf & "(" & Now.ToString & ") LRC matched. ACK")
                                         SendData(RESP_ACK)
