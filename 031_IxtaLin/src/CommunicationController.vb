@@ -52,7 +52,7 @@ Public Class CommunicationController
                     Return config
 
                 ElseIf configUpdate.HasGetLastReceipt Then
-                    Return System.Text.UTF8Encoding.UTF8.GetString(ms.ToArray()).ToString()
+                    Return System.Text.UTF8Encoding.UTF8.GetString(ms.ToArray())
                 ElseIf configUpdate.HasCustomTransactionCommand Then
                     Try
                         Return result
@@ -61,7 +61,7 @@ Public Class CommunicationController
                     End Try
 
                 ElseIf configUpdate.HasGetTerminalIds Then
-                    Return System.Text.Encoding.UTF8.GetString(ms.ToArray()).Trim()
+                    Return result
                 ElseIf configUpdate.HasGetLastRenvoliaTransaction Then
                     Return result
                 ElseIf configUpdate.HasGetLastTerminalTransaction Then
