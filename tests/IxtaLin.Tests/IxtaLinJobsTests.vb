@@ -129,19 +129,15 @@ Public Class IxtaLinJobsTests
     ''' about three seconds to close on its own before giving it the fallback result.
     ''' </summary>
     Private Shared Function DialogTyping(ByVal box As String, ByVal keys As String, ByVal fallback As Action(Of Form)) As IDisposable
-        Dim timer As New System.Windows.Forms.Timer With {.Interval = 200}
         Dim ticks As Integer
-        AddHandler timer.Tick, Sub()
-                                   For Each f As Form In System.Windows.Forms.Application.OpenForms.Cast(Of Form)().ToList()
-                                       If f.Modal AndAlso f.Controls.Find(box, True).Length > 0 Then
-                                           ticks += 1
-                                           If ticks = 1 Then TypeInto(f.Controls.Find(box, True)(0), keys)
-                                           If ticks = 15 Then fallback(f)
-                                       End If
-                                   Next
-                               End Sub
-        timer.Start()
-        Return timer
+        Return New DialogAnswerer(DialogResult.None) With {
+            .Fill = Sub(f)
+                        If f.Controls.Find(box, True).Length > 0 Then
+                            ticks += 1
+                            If ticks = 1 Then TypeInto(f.Controls.Find(box, True)(0), keys)
+                            If ticks = 15 Then fallback(f)
+                        End If
+                    End Sub}
     End Function
 
     <Fact>

@@ -82,7 +82,8 @@ End Class
 
 ''' <summary>
 ''' Answers the modal dialogs that a job opens on this thread (message boxes, prompts) with the
-''' given result, after Fill has entered what a cashier would, and keeps their captions.
+''' given result, after Fill has entered what a cashier would, and keeps their captions. With None,
+''' the dialogs are left to close themselves.
 ''' </summary>
 Public NotInheritable Class DialogAnswerer
     Implements IDisposable
@@ -98,7 +99,7 @@ Public NotInheritable Class DialogAnswerer
                                        If f.Modal Then
                                            Captions.Add(f.Text)
                                            Fill(f)
-                                           f.DialogResult = answer
+                                           If answer <> System.Windows.Forms.DialogResult.None Then f.DialogResult = answer
                                        End If
                                    Next
                                End Sub
