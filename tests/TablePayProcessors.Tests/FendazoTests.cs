@@ -52,7 +52,8 @@ namespace TablePayProcessors.Tests
                 // Main connects to the cloud host (retrying) before it opens its processor port.
                 _store = Launched.TrustLocalhost();
                 Terminal = new Launched("move5000terminal.exe", TerminalPort + " 443", TerminalPort);
-                Processor = new Launched("Fendazo5000.exe", "\"" + LocalPort + common + "|tablepayhostlocale=1|apiauthkey=KEY1|merchantid=MERCH1|gcserver=localhost\"", LocalPort, _store, 150);
+                // The API key is a base64 token with its '=' padding, as such keys come.
+                Processor = new Launched("Fendazo5000.exe", "\"" + LocalPort + common + "|tablepayhostlocale=1|apiauthkey=S0VZMQ==|merchantid=MERCH1|gcserver=localhost\"", LocalPort, _store, 150);
             }
             Started = DateTime.Now;
         }

@@ -131,9 +131,9 @@ namespace Fendazo5000
             Func<string, string> _getValue;
             _getValue = ((param) =>
                 {
-                    // Only the text after the last '=' is kept. A value that itself contains '='
-                    // is cut to its last piece. A missing or null parameter gives an empty string.
-                    return (!string.IsNullOrWhiteSpace(param)) && (param.Contains('=')) ? param.Substring(param.LastIndexOf('=') + 1) : string.Empty;
+                    // The text after the first '=' is kept, so a value that itself contains '='
+                    // (such as base64 padding) stays whole. A missing or null parameter gives an empty string.
+                    return (!string.IsNullOrWhiteSpace(param)) && (param.Contains('=')) ? param.Substring(param.IndexOf('=') + 1) : string.Empty;
                 });
 
             try
@@ -182,8 +182,8 @@ namespace Fendazo5000
 
                 /// Init TablePay connection
                 var _enableTablePay = _getValue(_startUpParams.FirstOrDefault(x => x.ToLower().StartsWith("enabletablepay=")));
-                // _getValue has already stripped up to the last '=', so this second Substring
-                // leaves the value unchanged. Convert.ToBoolean accepts only "true" or "false" in
+                // _getValue has already stripped the name and its '=', so this second Substring
+                // leaves a "true"/"false" value unchanged. Convert.ToBoolean accepts only "true" or "false" in
                 // any case. Any other text throws and ends startup through the outer catch.
                 if (!string.IsNullOrWhiteSpace(_enableTablePay) && Convert.ToBoolean(_enableTablePay.Substring(_enableTablePay.LastIndexOf('=') + 1)))
                 {
