@@ -24,6 +24,15 @@ namespace SynoRex.Tests
         }
 
         [Fact]
+        public void PlatformEnableValue_EncodesBermudaAsBit35()
+        {
+            var platform = new RenvoliaPlatform();
+            platform.SetPlatformEnabled = (1L << 0) | (1L << 4) | (1L << 35);
+
+            Assert.Equal((1L << 0) | (1L << 4) | (1L << 35), platform.GetEnableValue(platform.PlatformEnabled));
+        }
+
+        [Fact]
         public void ConversionNumber_TakesFourCharactersOrNothing()
         {
             var platform = new RenvoliaPlatform { PtreeConversionNumber = "0042" };

@@ -252,9 +252,9 @@ namespace ca.renvolia.SynoRex
         /// into a bit mask. All other options are not included. For example, CashierPay and
         /// GiftCard give 1 + 4 = 5.
         /// </summary>
-        public int GetEnableValue(RenvoliaPlatform.platform objPlatform)
+        public long GetEnableValue(RenvoliaPlatform.platform objPlatform)
         {
-            int Value = 0;
+            long Value = 0;
             if (objPlatform.CashierPay)
             {
                 // Each flag adds its own power of two. Because no bit is added twice, this sum is
@@ -289,7 +289,7 @@ namespace ca.renvolia.SynoRex
 
             if (objPlatform.Bermuda)
             {
-                Value = Value + Convert.ToInt32(Math.Pow((double)2, (double)35));
+                Value = Value + Convert.ToInt64(Math.Pow((double)2, (double)35));
             }
             return Value;
         }

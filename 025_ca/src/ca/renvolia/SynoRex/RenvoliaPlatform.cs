@@ -846,9 +846,9 @@ namespace ca.renvolia.SynoRex
         /// Encodes only product and region flags, not the rest of the mask. Example: CashierPay and
         /// Canada give 1 + 16 = 17.
         /// </summary>
-        public int GetEnableValue(platform objPlatform)
+        public long GetEnableValue(platform objPlatform)
         {
-            int iValue = 0;
+            long iValue = 0;
 
             if (objPlatform.CashierPay) iValue += Convert.ToInt32(Math.Pow(2, 0));
             if (objPlatform.TablePay) iValue += Convert.ToInt32(Math.Pow(2, 1));
@@ -857,9 +857,8 @@ namespace ca.renvolia.SynoRex
 
             if (objPlatform.Canada) iValue += Convert.ToInt32(Math.Pow(2, 4));
             if (objPlatform.USA) iValue += Convert.ToInt32(Math.Pow(2, 5));
-            // 2^35 does not fit in Int32, so Convert.ToInt32 throws OverflowException when Bermuda
-            // is set.
-            if (objPlatform.Bermuda) iValue += Convert.ToInt32(Math.Pow(2, 35));
+            // 2^35 does not fit in Int32, so the mask is an Int64, like the stored platform_enable.
+            if (objPlatform.Bermuda) iValue += Convert.ToInt64(Math.Pow(2, 35));
 
             return iValue;
         }
