@@ -170,6 +170,29 @@ namespace TablePayProcessors.Tests
         }
 
         [Fact]
+        public void TablePayRequest_InTwoSegments_IsReadWhole()
+        {
+            const char FS = '\x1c';
+            string first = FS + "7412" + FS + "0902", rest = FS + "7301" + FS + "721002" + FS + "307"; // check 1002 of server 7: settled
+            using (var client = new System.Net.Sockets.TcpClient("127.0.0.1", _f.TablePayPort))
+            {
+                var stream = client.GetStream();
+                stream.ReadTimeout = 30000;
+                int length = first.Length + rest.Length;
+                stream.Write(new[] { (byte)(length >> 8), (byte)length }, 0, 2);
+                stream.Write(System.Text.Encoding.ASCII.GetBytes(first), 0, first.Length);
+                Thread.Sleep(300);
+                stream.Write(System.Text.Encoding.ASCII.GetBytes(rest), 0, rest.Length);
+                var reply = new byte[2048];
+                int read = 0, n;
+                while ((read < 2 || read < 2 + (reply[0] << 8 | reply[1])) && (n = stream.Read(reply, read, reply.Length - read)) > 0) read += n;
+                string text = System.Text.Encoding.ASCII.GetString(reply, 2, read - 2);
+                Assert.Contains(FS + "7412", text);
+                Assert.Contains(FS + "11C02", text);
+            }
+        }
+
+        [Fact]
         public void Decline_AndUnsupportedAction_AndUnreachableTerminal()
         {
             var declined = _f.Send("00", "2051");

@@ -438,7 +438,8 @@ namespace ca.renvolia.TablePay
                         msBuff.Write(bytesReceived, 0, readBytes);
 
                     }
-                    while (connection.Client.Available > 0 && readBytes != 0);
+                    // The request is framed by a 2-byte big-endian length: read until all of it has arrived.
+                    while (readBytes != 0 && (msBuff.Length < 2 || msBuff.Length < 2 + (msBuff.GetBuffer()[0] << 8 | msBuff.GetBuffer()[1])));
 
                     PayLLogger.WriteCommMsg(@"TablePayListener.ReadTablePayTcpRequest: IP Address: " +
                         _listenerIpAddress + @":" + _listenerIpPort +

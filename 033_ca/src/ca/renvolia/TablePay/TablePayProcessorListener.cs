@@ -402,10 +402,9 @@ namespace ca.renvolia.TablePay
 
         #region TCP CLIENT DEPENDENT METHODS
         /// <summary>
-        /// Reads in 1024-byte chunks until no more bytes are queued on the socket. It returns only
-        /// what has arrived by then, not a complete message, and there is no length or delimiter
-        /// framing. On an invalid connection or an exception, whatever has been read so far
-        /// (possibly nothing) is returned. The stream's position is left at the end, so callers
+        /// Reads in 1024-byte chunks until the whole request, framed by a 2-byte big-endian length,
+        /// has arrived or the peer closes. On an invalid connection or an exception, whatever has
+        /// been read so far (possibly nothing) is returned. The stream's position is left at the end, so callers
         /// must rewind before reading.
         /// </summary>
         protected MemoryStream ReadTablePayTcpRequest(TcpClient connection)
@@ -423,7 +422,7 @@ namespace ca.renvolia.TablePay
                         bytesRead = connection.Client.Receive(bytes);
                         ms.Write(bytes, 0, bytesRead);
                     }
-                    while (connection.Client.Available > 0 && bytesRead != 0);
+                    while (bytesRead != 0 && (ms.Length < 2 || ms.Length < 2 + (ms.GetBuffer()[0] << 8 | ms.GetBuffer()[1])));
                     // GetBuffer returns the whole internal buffer, so the logged text can include
                     // unused trailing bytes after the message.
                     PayLLogger.WriteCommMsg(string.Format("TablePayListener.ReadTablePayTcpRequest: IP Address: {0}:{1} Message received: {2}", this._listenerIpAddress, this._listenerIpPort, Encoding.UTF8.GetString(ms.GetBuffer())), 1, 1);
