@@ -1,6 +1,7 @@
 using System;
 using System.Net;
 using System.Net.Sockets;
+using System.Reflection;
 using BeldeTra;
 using ca.renvolia.SynoRex;
 using Xunit;
@@ -104,6 +105,45 @@ namespace BeldeTra.Tests
             Driven again = Driver.CreditDebit("30", "<TRANS_ID_TO_VOID>" + id + "</TRANS_ID_TO_VOID>");
             Assert.Equal("0", again.Tag("TransRespCode"));
             Assert.Null(again.CrDb.Request);   // answered from the record, nothing sent to the processor
+        }
+
+        [Fact]
+        public void CashSalesWithoutAnAuthCodeEachGetTheirOwnCode()
+        {
+            Func<string> cashSale = () =>
+            {
+                TCPClientReq client = new TCPClientReq();
+                typeof(TCPClientReq).GetMethod("InitDBLog", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(client, null);
+                // the processor's reply to a cash sale, with no auth code in it
+                string reply = new ZenbeVia.ProcessorResponseParam { ApprovedAmount = "500", CardType = "CASH", ResponseCode = "0" }.SerializeResponse();
+                typeof(CrDbMsgProcess).GetMethod("ParseResponse", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(new CrDbMsgProcess(client.m_Request, client.m_Response), new object[] { reply, null });
+                return client.m_Response[0].provider_trans_id;
+            };
+            string first = cashSale();
+            Assert.Matches("^[A-Z0-9+/]{6}$", first);
+            Assert.NotEqual(first, cashSale());
+        }
+
+        [Fact]
+        public void LookupByPosInfoReturnsTheRequestedPosTransaction()
+        {
+            string id = "LK" + DateTime.Now.Ticks;
+            // two unacknowledged answers of one register; the other is newer
+            DBServer.ExecuteNonQuery("INSERT INTO [tblResponse] ([payl_trans_id], [location], [register], [req_trans_id], [acked], [resp_code], [card_no], [card_type], [processed_amt], [payl_trn_time]) VALUES ('" + id + "A', '1', 'LK', '5001', 0, '0', '4111', 'VISA', '700', DATEADD(minute, -2, GETDATE()))");
+            DBServer.ExecuteNonQuery("INSERT INTO [tblResponse] ([payl_trans_id], [location], [register], [req_trans_id], [acked], [resp_code], [card_no], [card_type], [processed_amt], [payl_trn_time]) VALUES ('" + id + "B', '1', 'LK', '5002', 0, '0', '5454', 'VISA', '900', DATEADD(minute, -1, GETDATE()))");
+            try
+            {
+                TCPClientReq client = new TCPClientReq();
+                typeof(TCPClientReq).GetMethod("InitDBLog", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(client, null);
+                new CrDbMsgProcess(client.m_Request, client.m_Response).GetCrDbTransByPOSInfo("1", "LK", "5001", "700");
+                Assert.Equal("0", client.m_Response[0].resp_code);
+                Assert.Equal("4111", client.m_Response[0].card_no);
+                Assert.Equal("700", client.m_Response[0].processed_amt);
+            }
+            finally
+            {
+                DBServer.ExecuteNonQuery("DELETE FROM [tblResponse] WHERE [payl_trans_id] IN ('" + id + "A', '" + id + "B')");
+            }
         }
 
         [Fact]

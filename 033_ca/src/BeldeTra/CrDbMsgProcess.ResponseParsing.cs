@@ -180,17 +180,16 @@ namespace BeldeTra
                 respParam.TransTime = dtCurr.ToString("HHmmss");
             }
             
-            // A cash sale with no auth code gets one made from the current long date. It must be
-            // set before provider_trans_id is copied, and the void lookup later depends on that
-            // value. Every cash sale on the same day gets the same six characters, and the text of
-            // the long date depends on the machine's culture.
+            // A cash sale with no auth code gets one made from the current time's ticks, so each
+            // cash sale gets its own six characters. It must be set before provider_trans_id is
+            // copied, and the void lookup later depends on that value.
             if (respParam.CardType == "CASH" && string.IsNullOrWhiteSpace(respParam.AuthCode))
             {
                 try
                 {
-                    // The base64 of a long date string is always longer than six characters, so
-                    // Substring(0, 6) does not go out of range.
-                    respParam.AuthCode = Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(dtCurr.ToLongDateString())).Substring(0, 6).ToUpper();
+                    // The base64 of the eight tick bytes is twelve characters, so Substring(0, 6)
+                    // does not go out of range; its first six come from the fast-changing low bytes.
+                    respParam.AuthCode = Convert.ToBase64String(BitConverter.GetBytes(dtCurr.Ticks)).Substring(0, 6).ToUpper();
                 }
                 catch (Exception ex) { Logger.WriteErrorLog(ex.ToString()); }
 

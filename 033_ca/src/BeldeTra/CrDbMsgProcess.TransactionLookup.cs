@@ -150,9 +150,9 @@ namespace BeldeTra
                     adpTrans = new BeldeTra.dtsRequestResponeTableAdapters.tblResponseTableAdapter();
                     adpTrans.Connection = cnn;
 
-                    // Only location and register narrow the search; the first unacknowledged row
-                    // found is used.
-                    dtTrans = adpTrans.GetUnAckRespByLocRegTrans(LocationID, RegisterID, intTransactionMinutesLife);
+                    // Location, register and the POS transaction id narrow the search; the newest
+                    // unacknowledged row found is used.
+                    dtTrans = adpTrans.GetUnAckRespByLocRegTrans(LocationID, RegisterID, POSTransID, intTransactionMinutesLife);
 
                     //send error because it doesn't exist
                     if (dtTrans.Count == 0)
