@@ -1,4 +1,5 @@
 using System;
+using System.Reflection;
 using System.Text.RegularExpressions;
 using BeldeTra;
 using ca.renvolia.TaxiPayCore.Accounting;
@@ -108,6 +109,23 @@ namespace BeldeTra.Tests
             string fresh = Send("<TRIPVALIDATIONREQUEST><TRIPID>" + trip + "-NEW</TRIPID></TRIPVALIDATIONREQUEST>");
             Assert.Equal("1", Tag(fresh, "RESULT"));
             Assert.Equal("Trip Id Valid", Tag(fresh, "RESULTMESSAGE"));
+        }
+
+        [Fact]
+        public void VoucherNumberIsNotMadeUpWhenTheDatabaseCannotBeRead()
+        {
+            Assert.Matches(@"^\d{8,}$", DBConnector.GetVoucherAutoNumber());
+            FieldInfo connString = typeof(DBServer).GetField("m_strConnString", BindingFlags.Static | BindingFlags.NonPublic);
+            object saved = connString.GetValue(null);
+            try
+            {
+                connString.SetValue(null, "Data Source=127.0.0.1,9;Connect Timeout=2");   // no database server there
+                Assert.Null(DBConnector.GetVoucherAutoNumber());
+            }
+            finally
+            {
+                connString.SetValue(null, saved);
+            }
         }
     }
 }

@@ -190,7 +190,7 @@ namespace BeldeTra {
         /// <summary>
         /// Returns the voucher number from the database, padded with leading zeros to eight
         /// characters. For example, 42 becomes "00000042", and values of eight or more characters
-        /// are returned unchanged.
+        /// are returned unchanged. When no number can be read, null is returned.
         /// </summary>
         internal static string GetVoucherAutoNumber() {
             string response = string.Empty;
@@ -203,8 +203,8 @@ namespace BeldeTra {
 
                     using (SqlCommand command = new SqlCommand(__SQL_Statements.TRANSACTIONS_TAXIPAY_GETVOUCHERAUTONUMBER, connection)) {
                         // If the query returns no row, ExecuteScalar yields null and ToString
-                        // throws. That failure and any other is logged, and the padded empty
-                        // default is returned instead.
+                        // throws. That failure and any other is logged, and null is returned
+                        // instead of a number.
                         response = command.ExecuteScalar().ToString();
                     }
                 }
@@ -213,7 +213,7 @@ namespace BeldeTra {
                 PayLTool.PayLLogger.WriteLog(PayLTool.PayLLogger.LogType.ERROR, "DBConnector.GetVoucherAutoNumber => " + ex.ToString());
             }
 
-            return response.PadLeft(8, '0');
+            return string.IsNullOrEmpty(response) ? null : response.PadLeft(8, '0');
         }
 
         internal static bool SaveVoucher(Voucher voucher) {
