@@ -174,6 +174,37 @@ namespace BeldeTra.Tests
         }
 
         [Fact]
+        public void POSConnectThatStopsShortOfItsLengthTimesOutInSeconds()
+        {
+            // a POSConnect that announces 200 bytes and then trickles one byte every 300 ms for 20 s
+            System.Net.Sockets.TcpListener listener = new System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0);
+            listener.Start();
+            var relay = System.Threading.Tasks.Task.Run(() =>
+            {
+                using (var client = listener.AcceptTcpClient())
+                {
+                    client.GetStream().Read(new byte[4096], 0, 4096);
+                    client.GetStream().Write(System.Text.Encoding.ASCII.GetBytes("000200"), 0, 6);
+                    for (Stopwatch sent = Stopwatch.StartNew(); sent.ElapsedMilliseconds < 20000; System.Threading.Thread.Sleep(300))
+                        client.GetStream().Write(new byte[] { (byte)'<' }, 0, 1);
+                }
+            });
+            try
+            {
+                Stopwatch asked = Stopwatch.StartNew();
+                var pos = new ca.renvolia.POS.ThirdPartyPOS.POS_RenvoliaPOSConnect(System.Net.IPAddress.Loopback, ((System.Net.IPEndPoint)listener.LocalEndpoint).Port, 0);
+                var reply = pos.ProcessRequest(new ca.renvolia.POS.POSRequest { TransactionCode = ca.renvolia.POS.POSRequest.TransactionCodes.ChecksByServerNo, Server = "11" });
+                Assert.Equal(ca.renvolia.POS.ResultCodes.ERROR_COMMUNICATION, reply.ErrorCode);
+                Assert.True(asked.ElapsedMilliseconds < 15000, "the read deadline is a few seconds, not " + asked.ElapsedMilliseconds + " ms");
+            }
+            finally
+            {
+                listener.Stop();
+                try { relay.Wait(25000); } catch (AggregateException) { }
+            }
+        }
+
+        [Fact]
         public void POSitouchFileDrop()
         {
             using (TablePayScope scope = new TablePayScope("POSITOUCH"))

@@ -261,7 +261,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                                     // The deadline is only checked between Receive calls. Each
                                     // Receive can also block for up to the 30000 ms
                                     // ReceiveTimeout.
-                                    DateTime timeout = DateTime.Now.AddSeconds(7500);
+                                    DateTime timeout = DateTime.Now.AddMilliseconds(7500);
                                     int totalLenRead = 0;
                                     Decoder decoder = Encoding.UTF8.GetDecoder();
                                     do
