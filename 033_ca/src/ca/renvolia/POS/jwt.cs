@@ -543,9 +543,8 @@ namespace ca.renvolia.POS
 			{ 
 				node.AppendChild(xmlDoc.CreateElement("TerminalSerialNumber")).InnerText = TerminalSerialNumber;
 			}
-			// Each response is appended as serialized XML. LoadXml reads back the inner XML of
-			// each child, so every serialized response is expected to have its own wrapper
-			// element.
+			// Each response is appended as serialized XML. LoadXml reads back the whole XML of
+			// each child, root element included, as the single PaymentResponse is read.
 			if (PaymentResponseCollection.Count > 0)
             {
                 XmlNode paymentResponsesNode = node.AppendChild(xmlDoc.CreateElement("PaymentResponseCollection"));
@@ -659,7 +658,7 @@ namespace ca.renvolia.POS
                     foreach (XmlNode xmlNode in posRequestNode["PaymentResponseCollection"].ChildNodes)
                     {
                         ZenbeVia.ProcessorResponseParam requestParam = new ZenbeVia.ProcessorResponseParam();
-                        requestParam.DeSerializeXMLResponse(xmlNode.InnerXml);
+                        requestParam.DeSerializeXMLResponse(xmlNode.OuterXml);
                         PaymentResponseCollection.Add(requestParam);
                     }
                 }
