@@ -62,5 +62,13 @@ namespace BeldeTra.Tests
             Assert.Contains("Terminal ID NOPE not found", service.Send(Print("NOPE", "1", "x")));
             Assert.Empty(terminal.Notices);
         }
+
+        [Fact]
+        public void TransactionFlagsNoneLoadBackAsNone()
+        {
+            var sent = new ca.renvolia.UNIO.UNIOMessage.TransactionDetail { ConfigurationFlags = ca.renvolia.UNIO.UNIOMessage.TransactionDetail.TablePayConfigurationFlags.None };
+            var loaded = new ca.renvolia.UNIO.UNIOMessage.TransactionDetail { XML = sent.XML };
+            Assert.Equal(ca.renvolia.UNIO.UNIOMessage.TransactionDetail.TablePayConfigurationFlags.None, loaded.ConfigurationFlags);
+        }
     }
 }

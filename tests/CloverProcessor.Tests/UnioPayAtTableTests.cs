@@ -125,6 +125,14 @@ namespace CloverProcessor.Tests
         static string Texts(IEnumerable<XElement> screens) { return string.Join(" | ", screens.SelectMany(x => x.Descendants("TEXT")).Select(t => t.Value)); }
 
         [Fact]
+        public void TransactionFlagsNone_LoadBackAsNone()
+        {
+            var sent = new ca.renvolia.UNIO.UNIOMessage.TransactionDetail { ConfigurationFlags = ca.renvolia.UNIO.UNIOMessage.TransactionDetail.TablePayConfigurationFlags.None };
+            var loaded = new ca.renvolia.UNIO.UNIOMessage.TransactionDetail { XML = sent.XML };
+            Assert.Equal(ca.renvolia.UNIO.UNIOMessage.TransactionDetail.TablePayConfigurationFlags.None, loaded.ConfigurationFlags);
+        }
+
+        [Fact]
         public void Cash_PaysTheCheckAndPrintsThePosReceipt()
         {
             var screens = Visit(new UnioTerminal.Terminal.Visit { Server = "7", Table = "14", Method = "CASH" });

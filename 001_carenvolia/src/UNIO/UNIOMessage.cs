@@ -2514,8 +2514,8 @@ namespace ca.renvolia.UNIO
             #region Private Fields
 
             /// <summary>
-            /// Defaults to Server. Since None is not written, a reader that finds no
-            /// CONFIGURATIONFLAGS keeps this default.
+            /// Defaults to Server. None is written as 0, so it reads back as None; a reader that
+            /// finds no CONFIGURATIONFLAGS keeps this default.
             /// </summary>
             private TablePayConfigurationFlags _configurationFlags = TablePayConfigurationFlags.Server;
 
@@ -2535,11 +2535,8 @@ namespace ca.renvolia.UNIO
                 doc.AppendChild(doc.CreateElement(__XMLROOTNODENAME));
                 
 
-                if (ConfigurationFlags != 0)
-                {
-                    doc[__XMLROOTNODENAME].AppendChild(doc.CreateElement("CONFIGURATIONFLAGS"));
-                    doc[__XMLROOTNODENAME]["CONFIGURATIONFLAGS"].InnerText = ((int)ConfigurationFlags).ToString();
-                }
+                doc[__XMLROOTNODENAME].AppendChild(doc.CreateElement("CONFIGURATIONFLAGS"));
+                doc[__XMLROOTNODENAME]["CONFIGURATIONFLAGS"].InnerText = ((int)ConfigurationFlags).ToString();
 
                 if (IsTablePayTransaction)
                 {

@@ -1455,12 +1455,9 @@ namespace ca.renvolia.UNIO
 				doc.AppendChild(doc.CreateElement(__XMLROOTNODENAME));
 
 				// The flags are written as one integer. For example, TablePayEnabled | CreditDebit
-				// | Cash is 0x6001, written as 24577. None omits the element.
-				if (this.ConfigurationFlags != TablePayConfigurationFlags.None)
-				{
-					doc[__XMLROOTNODENAME].AppendChild(doc.CreateElement("CONFIGURATIONFLAGS"));
-					doc[__XMLROOTNODENAME]["CONFIGURATIONFLAGS"].InnerText = ((int)this.ConfigurationFlags).ToString();
-				}
+				// | Cash is 0x6001, written as 24577. None is written as 0.
+				doc[__XMLROOTNODENAME].AppendChild(doc.CreateElement("CONFIGURATIONFLAGS"));
+				doc[__XMLROOTNODENAME]["CONFIGURATIONFLAGS"].InnerText = ((int)this.ConfigurationFlags).ToString();
 
 				if (this.IsTablePayTransaction == true)
 				{
