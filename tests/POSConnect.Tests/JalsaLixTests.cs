@@ -149,5 +149,32 @@ namespace POSConnect.Tests
             var driver = _host.Send("<POSRequest><TransactionCode>ChecksByServerNo</TransactionCode><Server>101</Server><Delivery>true</Delivery><DriverNumber>777</DriverNumber></POSRequest>");
             Assert.Equal(30, ErrorCode(driver));
         }
+
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        static System.Collections.Generic.List<ca.renvolia.POS.POSCheck> ChecksOfADroppedResponse()
+        {
+            var response = new ca.renvolia.POS.POSResponse();
+            response.Checks.Add(new ca.renvolia.POS.POSCheck { number = "1001", amount = 4520 });
+            return response.Checks;
+        }
+
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        static System.Collections.Generic.List<ca.renvolia.POS.POSCheck> ChecksOfADroppedTable()
+        {
+            var table = new ca.renvolia.POS.POSTable();
+            table.checks.Add(new ca.renvolia.POS.POSCheck { number = "1002", amount = 1250 });
+            return table.checks;
+        }
+
+        [Fact]
+        public void ChecksStayWithTheCallerAfterTheResponseOrTableIsCollected()
+        {
+            var checks = ChecksOfADroppedResponse();
+            var tableChecks = ChecksOfADroppedTable();
+            GC.Collect();
+            GC.WaitForPendingFinalizers();
+            Assert.Equal("1001", checks.Single().number);
+            Assert.Equal("1002", tableChecks.Single().number);
+        }
     }
 }

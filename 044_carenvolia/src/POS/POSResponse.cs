@@ -200,18 +200,17 @@ namespace ca.renvolia.POS
             }
 
         /// <summary>
-        /// Only clears and drops the two lists; it holds no unmanaged resources.
+        /// Only drops its references to the two lists, which callers may still hold; it holds no
+        /// unmanaged resources.
         /// </summary>
         ~POSResponse()
             {
             if (Checks != null)
                 {
-                Checks.Clear();
                 Checks = null;
                 }
             if (Tables != null)
                 {
-                Tables.Clear();
                 Tables = null;
                 }
             }

@@ -105,7 +105,6 @@ namespace ca.renvolia.POS
             {
             if (checks != null)
                 {
-                checks.Clear();
                 checks = null;
                 }
             }

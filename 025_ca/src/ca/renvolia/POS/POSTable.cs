@@ -52,12 +52,11 @@ namespace ca.renvolia.POS {
         }
 
         /// <summary>
-        /// Clearing in a finalizer does not free the checks sooner. Any other reference to the list
-        /// keeps the checks alive.
+        /// Drops its reference to the check list, which callers may still hold. Any other reference to
+        /// the list keeps the checks alive.
         /// </summary>
         ~POSTable() {
             if (checks != null) {
-                checks.Clear();
                 checks = null;
             }
         }

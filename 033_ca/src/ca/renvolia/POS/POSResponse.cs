@@ -65,12 +65,10 @@ namespace ca.renvolia.POS {
 
         ~POSResponse() {
             if (this.Checks != null) {
-                this.Checks.Clear();
                 this.Checks = null;
             }
 
             if (this.Tables != null) {
-                this.Tables.Clear();
                 this.Tables = null;
             }
         }

@@ -40,11 +40,11 @@ namespace ca.renvolia.POS {
         }
 
         /// <summary>
-        /// Empties and releases the check list when the object is finalized.
+        /// Drops its reference to the check list, which callers may still hold, when the object is
+        /// finalized.
         /// </summary>
         ~POSTable() {
             if (checks != null) {
-                checks.Clear();
                 checks = null;
             }
         }
