@@ -417,7 +417,7 @@ namespace PayLUpdater
             destVal.InstallationDetail.InstallationId = GetAppInfoValue("installationId");
             destVal.InstallationDetail.InstallationLocationId = GetAppInfoValue("installationLocationId");
             destVal.InstallationDetail.InstallationNickname = GetAppInfoValue("installationNickname");
-            destVal.InstallationDetail.Language = GetServicesExtValue("PL_CURRENCY");
+            destVal.InstallationDetail.Language = GetServicesExtValue("PL_LANG");
 
             // Runs the query twice, once for the check and once for the value.
             destVal.InstallationDetail.LastConnectDate = GetLastConnectDate().HasValue ? GetLastConnectDate().Value.ToString("yyyy/MM/dd HH:mm:ss") : string.Empty;

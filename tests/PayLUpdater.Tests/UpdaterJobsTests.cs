@@ -146,6 +146,18 @@ namespace PayLUpdater.Tests
         }
 
         [Fact]
+        public void PostsTheInstallationProfileWithItsLanguageAndCurrency()
+        {
+            using (PayLinqWebServiceStandIn.Server ws = UpdaterFixture.StartWebService())
+            {
+                fx.Run("/nodelay", "/norestart", "/noupdate", "/nosynclastconnect");
+                XElement detail = XElement.Parse((string)ws.Data.Element("Client").Element("Profile")).Element("DETAIL_INSTALLATION");
+                Assert.Equal("ENG", (string)detail.Element("LANGUAGE"));
+                Assert.Equal("CAD", (string)detail.Element("CURRENCY"));
+            }
+        }
+
+        [Fact]
         public void RefreshesTheLocationsFromTheService()
         {
             UpdaterFixture.Sql("DELETE FROM tblLocations");
