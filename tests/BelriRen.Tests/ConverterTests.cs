@@ -163,6 +163,30 @@ namespace BelriRen.Tests
         }
 
         [Fact]
+        public void POSiTouch_request_without_the_tax_field_is_answered_as_incomplete()
+        {
+            using (ConverterHost belriren = new ConverterHost("positouch", service.Port))
+            {
+                Assert.Equal("216 1001 Incomplete data " + Environment.NewLine, belriren.Send("123UM4 1 2 3 4 4111111111111111 6 12.50 8 1001 10 0007"));
+                Assert.Empty(service.Requests);
+            }
+        }
+
+        [Fact]
+        public void A_print_request_before_any_reply_prints_an_empty_receipt()
+        {
+            string blank = "\u0084\0\u000C\0\r\n0 1  " + Environment.NewLine, end = "\u0084\0\u000C\0\r\nEOB\r\n";
+            using (ConverterHost belriren = new ConverterHost("sharp", service.Port))
+            {
+                Assert.Equal(SharpFrame(blank) + SharpFrame(end), belriren.Send("POS000001UP97 1 24"));
+            }
+            using (ConverterHost belriren = new ConverterHost("positouch", service.Port))
+            {
+                Assert.Equal(blank + end, belriren.Send("123UP97 1 24"));
+            }
+        }
+
+        [Fact]
         public void Ingenico_sale_is_refused_in_its_field_format_and_a_resend_repeats_it_without_the_service()
         {
             using (ConverterHost belriren = new ConverterHost("ingenico", service.Port))

@@ -221,9 +221,9 @@ namespace BelriRen
                     sMsg = "216 " + m_strTransNo + " Unknown Action Type " + Environment.NewLine;
                     return PrepResult(sMsg);
                 }
-                if (mReq.Length < 11)
+                if (mReq.Length < 20)
                 {
-                    PayLLogger.WriteLog(PayLLogger.LogType.ERROR, "strReq.Length < 10");
+                    PayLLogger.WriteLog(PayLLogger.LogType.ERROR, "strReq.Length < 20");
                     sMsg = "216 " + mReq[9].Trim() + " Incomplete data " + Environment.NewLine;
                     return PrepResult(sMsg);
                 }
@@ -562,8 +562,8 @@ namespace BelriRen
             byte[] byteMsgStart = new byte[] { 0x84, 0x00, 0x0C, 0x00, 0x0D, 0x0A };
             byte[] byteMsgEnd = new byte[] { 0x45, 0x4F, 0x42, 0x0D, 0x0A };
 
-            strCustRcpt = m_Receipts.Find(x => x.IP == strIP).CustRecp;
-            m_Receipts.Find(x => x.IP == strIP).SetRecp(string.Empty);
+            strCustRcpt = m_Receipts.Find(x => x.IP == strIP)?.CustRecp ?? string.Empty;
+            m_Receipts.Find(x => x.IP == strIP)?.SetRecp(string.Empty);
             string[] strArr = strCustRcpt.Split(new string[] { Environment.NewLine }, StringSplitOptions.None);
             strCustRcpt = string.Empty;
 
@@ -612,8 +612,8 @@ namespace BelriRen
             byte[] byteMsgStart = new byte[] { 0x01, 0x00, 0x0C, 0x00, 0x0D, 0x0A };
             byte[] byteMsgEnd = new byte[] { 0x45, 0x4F, 0x42, 0x0D, 0x0A };
 
-            strCustRcpt = m_Receipts.Find(x => x.IP == strIP).CustRecp;
-            m_Receipts.Find(x => x.IP == strIP).SetRecp(string.Empty);
+            strCustRcpt = m_Receipts.Find(x => x.IP == strIP)?.CustRecp ?? string.Empty;
+            m_Receipts.Find(x => x.IP == strIP)?.SetRecp(string.Empty);
             string[] strArr = strCustRcpt.Split(new string[] { Environment.NewLine }, StringSplitOptions.None);
             strCustRcpt = string.Empty;
             

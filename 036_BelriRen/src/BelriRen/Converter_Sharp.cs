@@ -444,7 +444,7 @@ namespace BelriRen
             byte[] byteHeader = new byte[] { 0x84, 0x00, 0x0C, 0x00, 0x0D, 0x0A };
             byte[] byteFooter = new byte[] { 0x45, 0x4F, 0x42, 0x0D, 0x0A };
 
-            strReceipt = m_Receipts.Find(x => x.IP == strIP).CustRecp;
+            strReceipt = m_Receipts.Find(x => x.IP == strIP)?.CustRecp ?? string.Empty;
             string[] receiptLines = strReceipt.Split(new string[] { Environment.NewLine }, StringSplitOptions.None);
             strReceipt = string.Empty;
             // A line longer than the width is cut once: the first piece has exactly the width, and
@@ -502,7 +502,7 @@ namespace BelriRen
             byte[] byteHeader = new byte[] { 0x01, 0x00, 0x0C, 0x00, 0x0D, 0x0A };
             byte[] byteFooter = new byte[] { 0x45, 0x4F, 0x42, 0x0D, 0x0A };
 
-            strReceipt = m_Receipts.Find(x => x.IP == strIP).CustRecp;
+            strReceipt = m_Receipts.Find(x => x.IP == strIP)?.CustRecp ?? string.Empty;
 
             string[] receiptLines = strReceipt.Split(new string[] { Environment.NewLine }, StringSplitOptions.None);
             strReceipt = string.Empty;

@@ -278,7 +278,7 @@ namespace ZenbeVia
 
                 using (SslStream sslStream = new SslStream(tc.GetStream(), false, validationCallback, null))
                 {
-                    sslStream.AuthenticateAsClient(m_PCServer.IP, null, SslProtocols.Tls12 | SslProtocols.Tls11 | SslProtocols.Tls, false);
+                    sslStream.AuthenticateAsClient(m_PCServer.IP, null, SslProtocols.Tls12, false);
 
                     Msg = Encoding.UTF8.GetBytes(m_strMsgStartChar.ToString() + strMsg + m_strMsgEndChar.ToString());
 
