@@ -35,7 +35,7 @@ namespace BeldeTra.Tests
     {
         const BindingFlags Private = BindingFlags.Instance | BindingFlags.NonPublic;
 
-        static object Call(TCPClientReq client, string method, params object[] args)
+        internal static object Call(TCPClientReq client, string method, params object[] args)
         {
             return typeof(TCPClientReq).GetMethod(method, Private).Invoke(client, args);
         }

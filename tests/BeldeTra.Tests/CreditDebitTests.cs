@@ -113,7 +113,7 @@ namespace BeldeTra.Tests
             Func<string> cashSale = () =>
             {
                 TCPClientReq client = new TCPClientReq();
-                typeof(TCPClientReq).GetMethod("InitDBLog", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(client, null);
+                Driver.Call(client, "InitDBLog");
                 // the processor's reply to a cash sale, with no auth code in it
                 string reply = new ZenbeVia.ProcessorResponseParam { ApprovedAmount = "500", CardType = "CASH", ResponseCode = "0" }.SerializeResponse();
                 typeof(CrDbMsgProcess).GetMethod("ParseResponse", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(new CrDbMsgProcess(client.m_Request, client.m_Response), new object[] { reply, null });
@@ -134,7 +134,7 @@ namespace BeldeTra.Tests
             try
             {
                 TCPClientReq client = new TCPClientReq();
-                typeof(TCPClientReq).GetMethod("InitDBLog", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(client, null);
+                Driver.Call(client, "InitDBLog");
                 new CrDbMsgProcess(client.m_Request, client.m_Response).GetCrDbTransByPOSInfo("1", "LK", "5001", "700");
                 Assert.Equal("0", client.m_Response[0].resp_code);
                 Assert.Equal("4111", client.m_Response[0].card_no);
