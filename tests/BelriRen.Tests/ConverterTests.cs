@@ -139,6 +139,15 @@ namespace BelriRen.Tests
         }
 
         [Fact]
+        public void Sharp_starts_from_a_settings_file_that_is_not_well_formed_XML()
+        {
+            using (ConverterHost belriren = new ConverterHost("sharp", service.Port, "<CertPwd>Fish&Chips1</CertPwd>"))
+            {
+                Assert.Equal("POS000001" + Environment.NewLine + "OK" + Environment.NewLine, belriren.Send("POS000001UF1"));
+            }
+        }
+
+        [Fact]
         public void POSiTouch_sale_sends_location_register_and_tax_and_its_refusal_comes_back_declined()
         {
             using (ConverterHost belriren = new ConverterHost("positouch", service.Port))
@@ -168,6 +177,7 @@ namespace BelriRen.Tests
             using (ConverterHost belriren = new ConverterHost("positouch", service.Port))
             {
                 Assert.Equal("216 1001 Incomplete data " + Environment.NewLine, belriren.Send("123UM4 1 2 3 4 4111111111111111 6 12.50 8 1001 10 0007"));
+                Assert.Equal("206 Incomplete data " + Environment.NewLine, belriren.Send("123UM4 1 2 3 4 4111111111111111 6 12.50"));
                 Assert.Empty(service.Requests);
             }
         }
@@ -179,6 +189,7 @@ namespace BelriRen.Tests
             using (ConverterHost belriren = new ConverterHost("sharp", service.Port))
             {
                 Assert.Equal(SharpFrame(blank) + SharpFrame(end), belriren.Send("POS000001UP97 1 24"));
+                Assert.Equal(SharpFrame("\u0001" + blank.Substring(1)) + SharpFrame("\u0001" + end.Substring(1)), belriren.Send("POS000001UP97 2 24"));
             }
             using (ConverterHost belriren = new ConverterHost("positouch", service.Port))
             {
@@ -206,6 +217,19 @@ namespace BelriRen.Tests
                 Assert.Equal(reply, belriren.Send("990"));
                 Assert.Single(service.Requests);
             }
+        }
+
+        [Fact]
+        public void Ingenico_serial_bridge_waits_before_reopening_a_port_that_cannot_be_opened()
+        {
+            string log = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Log", "DEBUG_" + DateTime.Now.ToString("yyyy-MM-dd") + ".log");
+            Func<int> starts = () => File.Exists(log) ? Regex.Matches(File.ReadAllText(log), "Start Comm port listener").Count : 0;
+            int before = starts();
+            using (ConverterHost belriren = new ConverterHost("ingenico", service.Port, "<CommPort>99</CommPort>"))
+            {
+                System.Threading.Thread.Sleep(3000);
+            }
+            Assert.InRange(starts() - before, 1, 5);
         }
 
         [Fact]

@@ -1117,6 +1117,7 @@ namespace BelriRen
                 if (boolStop)
                 {
                     PayLTool.PayLLogger.WriteDebugMsg("Restart Comm port thread");
+                    System.Threading.Thread.Sleep(1000);
                     System.Threading.Thread objTh = new System.Threading.Thread(startCommPortListener);
                     objTh.Start();
                 }

@@ -939,6 +939,7 @@ namespace BelriRen
                 if (boolIsRestart)
                 {
                     PayLLogger.WriteDebugMsg("Restart Comm port thread");
+                    Thread.Sleep(1000);
                     Thread argthread = new Thread(startCommPortListener);
                     argthread.Start();
                 }

@@ -224,7 +224,7 @@ namespace BelriRen
                 if (mReq.Length < 20)
                 {
                     PayLLogger.WriteLog(PayLLogger.LogType.ERROR, "strReq.Length < 20");
-                    sMsg = "216 " + mReq[9].Trim() + " Incomplete data " + Environment.NewLine;
+                    sMsg = mReq.Length > 9 ? "216 " + mReq[9].Trim() + " Incomplete data " + Environment.NewLine : "206 Incomplete data " + Environment.NewLine;
                     return PrepResult(sMsg);
                 }
             }

@@ -77,7 +77,13 @@ namespace BelriRen
 
                 XmlDocument xml = new XmlDocument();
                 xml.XmlResolver = null;
-                xml.Load(strConf);
+                try
+                {
+                    xml.Load(strConf);
+                }
+                catch (XmlException)
+                {
+                }
                 // Takes the BelriRenPort element if the file parses as XML; otherwise falls back
                 // to a plain tag search on the raw text.
                 pl = xml.GetElementsByTagName("BelriRenPort");

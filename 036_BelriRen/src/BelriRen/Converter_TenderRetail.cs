@@ -65,7 +65,13 @@ namespace BelriRen
                 string strConfigData = File.ReadAllText(fName);
 
                 XmlDocument xConfigSettings = new XmlDocument();
-                xConfigSettings.Load(fName);
+                try
+                {
+                    xConfigSettings.Load(fName);
+                }
+                catch (XmlException)
+                {
+                }
 
                 xNodePode = xConfigSettings.GetElementsByTagName("BelriRenPort");
                 if (xNodePode.Count >= 1)
