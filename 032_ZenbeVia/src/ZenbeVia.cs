@@ -238,10 +238,10 @@ namespace ZenbeVia
                         System.Threading.Thread.Sleep(200);
                     }
                     int IdxStart = m_strResponseData.IndexOf(strRespIndStart);
-                    int IdxEnd = m_strResponseData.IndexOf(strRespIndEnd) + strRespIndEnd.Length;
-                    if (IdxStart >= 0 && IdxEnd > 0)
+                    int IdxEnd = m_strResponseData.IndexOf(strRespIndEnd);
+                    if (IdxStart >= 0 && IdxEnd > IdxStart)
                     {
-                        m_strResponseData = m_strResponseData.Substring(IdxStart, IdxEnd - IdxStart).Trim();
+                        m_strResponseData = m_strResponseData.Substring(IdxStart, IdxEnd + strRespIndEnd.Length - IdxStart).Trim();
                     }
                 }
                 return true;
@@ -494,7 +494,7 @@ namespace ZenbeVia
                         receivedMessage = Encoding.UTF8.GetString(memStream.ToArray());
                         string ResponseMessage = ProcessMessage(receivedMessage);
                         ResponseMessage = '\x2' + ResponseMessage + '\x3';
-                        sslStream.Write(Encoding.UTF8.GetBytes(ResponseMessage.Length.ToString().PadLeft(6, '0') + ResponseMessage));
+                        sslStream.Write(Encoding.UTF8.GetBytes(Encoding.UTF8.GetByteCount(ResponseMessage).ToString().PadLeft(6, '0') + ResponseMessage));
                         sslStream.Flush();
                         cMsgProcessor(new MsgDataEvent(MsgDataEvent.MsgType.ClientDisconnect, this._clientToken) { ClientToken = this._clientToken });
                     }

@@ -82,6 +82,18 @@ namespace ZenbeVia.Tests
         }
 
         [Fact]
+        public void ReplyWithNonAsciiTextArrivesWhole()
+        {
+            var request = new ProcessorRequestParamCrDB { Amount = "500", Action = "Approuvé à Montréal", TransTO = "30000" };
+            var reply = ProcessorTestClient.Send(_port, request.SerializeRequest());
+
+            var response = new ProcessorResponseParam();
+            response.DeSerializeXMLResponse(reply);
+            Assert.EndsWith("</RespInfo>", reply);
+            Assert.Equal("APPROVED Approuvé à Montréal", response.Verbiage);
+        }
+
+        [Fact]
         public void ClientThatClosesBeforeSendingAFrameIsReleased()
         {
             using (var client = new TcpClient("127.0.0.1", _port))

@@ -41,12 +41,8 @@ namespace ZenbeVia.Tests
                     ssl.Flush();
                     var header = ReadExactly(ssl, 6);
                     var length = Convert.ToInt32(Encoding.UTF8.GetString(header));
-                    var reply = new MemoryStream();
-                    reply.Write(ReadExactly(ssl, length), 0, length);
-                    // The length counts characters: a reply with non-ASCII text has more bytes, up to its ETX.
-                    while (reply.Length > 0 && reply.GetBuffer()[reply.Length - 1] != 0x03)
-                        reply.Write(ReadExactly(ssl, 1), 0, 1);
-                    return Encoding.UTF8.GetString(reply.ToArray());
+                    // The length counts the UTF-8 bytes that follow it, as the service reads them.
+                    return Encoding.UTF8.GetString(ReadExactly(ssl, length));
                 }
             }
         }

@@ -628,8 +628,8 @@ namespace ca.renvolia.plugins.retailmanagementhero
                 ParseErrorResponse(transactionHolder);
             }
 
-            // The save runs here on the worker thread. The field updates were queued with
-            // BeginInvoke and run later on the UI thread.
+            // The save runs here on the worker thread, after the field updates have run on the
+            // UI thread (Invoke waits for each).
             RHTransaction.TenderEntry_Save(transactionHolder.TenderEntry);
         }
 
@@ -641,7 +641,7 @@ namespace ca.renvolia.plugins.retailmanagementhero
             RenvoliaTransResponse transResponseLocal = transactionHolder.Response;
             ITenderEntry tenderEntry = transactionHolder.TenderEntry;
 
-            System.Windows.Application.Current.Dispatcher.BeginInvoke(DispatcherPriority.Normal, new System.Action(() =>
+            System.Windows.Application.Current.Dispatcher.Invoke(DispatcherPriority.Normal, new System.Action(() =>
             {
                 tenderEntry.Data = transResponseLocal.CustomerReceipt;
             }));
@@ -659,13 +659,13 @@ namespace ca.renvolia.plugins.retailmanagementhero
                 ITenderEntry tenderEntry = transactionHolder.TenderEntry;
 
                 // Tender fields are set through the UI dispatcher because ITenderEntry belongs to
-                // the UI thread. BeginInvoke only queues each update.
-                System.Windows.Application.Current.Dispatcher.BeginInvoke(DispatcherPriority.Normal, new System.Action(() =>
+                // the UI thread. Invoke waits until each update has run.
+                System.Windows.Application.Current.Dispatcher.Invoke(DispatcherPriority.Normal, new System.Action(() =>
                 {
                     tenderEntry.BankNumber = transResponseLocal.PAYLinqTransId;
                 }));
 
-                System.Windows.Application.Current.Dispatcher.BeginInvoke(DispatcherPriority.Normal, new System.Action(() =>
+                System.Windows.Application.Current.Dispatcher.Invoke(DispatcherPriority.Normal, new System.Action(() =>
                 {
                     tenderEntry.CreditCardApprovalCode = transResponseLocal.ProviderTransID;
                 }));
@@ -684,7 +684,7 @@ namespace ca.renvolia.plugins.retailmanagementhero
                         {
                             Logger.WriteLog(Logger.LOG_TYPES.WARNING, "RenvoliaTransactionController.ParseSuccessResponse: Tip received (" + transResponseLocal.TipAmt + "), setting IsOverTendering=true");
 
-                            System.Windows.Application.Current.Dispatcher.BeginInvoke(DispatcherPriority.Normal, new System.Action(() =>
+                            System.Windows.Application.Current.Dispatcher.Invoke(DispatcherPriority.Normal, new System.Action(() =>
                             {
                                 tenderEntry.IsOverTendering = true;
                             }));
@@ -700,7 +700,7 @@ namespace ca.renvolia.plugins.retailmanagementhero
                     {
                         Logger.WriteLog(Logger.LOG_TYPES.INFO, String.Format("RenvoliaTransactionController.ParseSuccessResponse: Setting DebitSurcharge to value {0}", surchargeAmount / 100));
 
-                        System.Windows.Application.Current.Dispatcher.BeginInvoke(DispatcherPriority.Normal, new System.Action(() =>
+                        System.Windows.Application.Current.Dispatcher.Invoke(DispatcherPriority.Normal, new System.Action(() =>
                         {
                             tenderEntry.DebitSurcharge = surchargeAmount / 100;
                         }));
@@ -728,7 +728,7 @@ namespace ca.renvolia.plugins.retailmanagementhero
                             Logger.WriteLog(Logger.LOG_TYPES.DEBUG, String.Format("RenvoliaTransactionController.ParseSuccessResponse: Partial approval, calling ChangeAmount for value {0}", processedAmount));
                             lastTenderRequired = true;
 
-                            System.Windows.Application.Current.Dispatcher.BeginInvoke(DispatcherPriority.Normal, new System.Action(() =>
+                            System.Windows.Application.Current.Dispatcher.Invoke(DispatcherPriority.Normal, new System.Action(() =>
                             {
                                 // The tender is reduced to the approved amount so the balance
                                 // remains for another tender.
@@ -748,28 +748,28 @@ namespace ca.renvolia.plugins.retailmanagementhero
 
                 Logger.WriteLog(Logger.LOG_TYPES.DEBUG, "RenvoliaTransactionController.ParseSuccessResponse: Setting AccountHolder to value " + transResponseLocal.CustomerName);
 
-                System.Windows.Application.Current.Dispatcher.BeginInvoke(DispatcherPriority.Normal, new System.Action(() =>
+                System.Windows.Application.Current.Dispatcher.Invoke(DispatcherPriority.Normal, new System.Action(() =>
                 {
                     tenderEntry.AccountHolder = transResponseLocal.CustomerName;
                 }));
 
                 Logger.WriteLog(Logger.LOG_TYPES.DEBUG, "RenvoliaTransactionController.ParseSuccessResponse: Setting Data to value " + transResponseLocal.CustomerReceipt);
 
-                System.Windows.Application.Current.Dispatcher.BeginInvoke(DispatcherPriority.Normal, new System.Action(() =>
+                System.Windows.Application.Current.Dispatcher.Invoke(DispatcherPriority.Normal, new System.Action(() =>
                 {
                     tenderEntry.Data = transResponseLocal.CustomerReceipt;
                 }));
 
                 Logger.WriteLog(Logger.LOG_TYPES.DEBUG, "RenvoliaTransactionController.ParseSuccessResponse: Setting Description to value " + tenderEntry.Description);
 
-                System.Windows.Application.Current.Dispatcher.BeginInvoke(DispatcherPriority.Normal, new System.Action(() =>
+                System.Windows.Application.Current.Dispatcher.Invoke(DispatcherPriority.Normal, new System.Action(() =>
                 {
                     tenderEntry.Description = (tenderEntry.Description + " RENVOLIA").Trim();
                 }));
 
                 Logger.WriteLog(Logger.LOG_TYPES.DEBUG, "RenvoliaTransactionController.ParseSuccessResponse: Setting PaymentID to value " + transResponseLocal.PAYLinqTransId.Substring(5));
 
-                System.Windows.Application.Current.Dispatcher.BeginInvoke(DispatcherPriority.Normal, new System.Action(() =>
+                System.Windows.Application.Current.Dispatcher.Invoke(DispatcherPriority.Normal, new System.Action(() =>
                 {
                     // Drops the first five characters of the host id and parses the rest as the
                     // payment id.
@@ -784,7 +784,7 @@ namespace ca.renvolia.plugins.retailmanagementhero
                     case "S": //swiped
                     case "N": //contactless on most terminal families
                     case "M": //keyed vaulted on IDT family
-                        System.Windows.Application.Current.Dispatcher.BeginInvoke(DispatcherPriority.Normal, new System.Action(() =>
+                        System.Windows.Application.Current.Dispatcher.Invoke(DispatcherPriority.Normal, new System.Action(() =>
                         {
                             tenderEntry.Swiped = true;
                         }));
@@ -796,7 +796,7 @@ namespace ca.renvolia.plugins.retailmanagementhero
                 //  don't save the card number for gift cards because we're not storing it; it'll be the gift #
                 if (transResponseLocal.CardCode != "GIFT")
                 {
-                    System.Windows.Application.Current.Dispatcher.BeginInvoke(DispatcherPriority.Normal, new System.Action(() =>
+                    System.Windows.Application.Current.Dispatcher.Invoke(DispatcherPriority.Normal, new System.Action(() =>
                     {
                         tenderEntry.CreditCardNumber = transResponseLocal.CardNo;
                     }));
