@@ -147,6 +147,22 @@ namespace BeldeTra.Tests
         }
 
         [Fact]
+        public void LookupByTerminalIdGivesADynamicTerminalWithAnIpItsEthernetLink()
+        {
+            DBServer.ExecuteNonQuery("UPDATE [tblTerminal] SET [comm_type]='DYNAMIC' WHERE [terminal_id]='T1'");
+            try
+            {
+                ClientSettings.CRDBParam byId = new ClientSettings().GetTerminalSettingByID("T1");
+                Assert.Equal(PayLComm.MiscCommProp.PinPadCommType.PP_TYPE_ETHERNET, byId.DeviceCommType);
+                Assert.Equal("127.0.0.1", byId.TermIP);
+            }
+            finally
+            {
+                DBServer.ExecuteNonQuery("UPDATE [tblTerminal] SET [comm_type]='ETHERNET' WHERE [terminal_id]='T1'");   // as seeded
+            }
+        }
+
+        [Fact]
         public void StatusOfATransactionIsReadFromItsRecord()
         {
             Driven sale = Driver.CreditDebit("00", "<AMOUNT>4321</AMOUNT>");

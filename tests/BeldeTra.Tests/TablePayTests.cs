@@ -111,6 +111,19 @@ namespace BeldeTra.Tests
         }
 
         [Fact]
+        public void BeginOnARefundCheckAsksTheTerminalForARefund()
+        {
+            using (TablePayScope scope = new TablePayScope("PTREE"))
+            {
+                scope.Pos.Checks.Add(new RestaurantPosStandIn.RestaurantPos.Check { Number = "3005", Server = "12", Table = "24", Label = "Patio 24", Amount = -1500 });
+                string begin = Ask(Request(10, "<Server>12</Server><Table>24</Table><Check>3005</Check>"));
+                Assert.Equal("0", Tag(begin, "ResponseCode"));
+                Assert.Equal("10", Tag(Tag(begin, "PaymentRequest"), "Action"));
+                Assert.Equal("0", Tag(Ask(Request(11, "<Server>12</Server><Check>3005</Check>")), "ResponseCode"));
+            }
+        }
+
+        [Fact]
         public void PostedPaymentsGiveReceiptsHistoryAndCanBeRepostedToThePos()
         {
             using (TablePayScope scope = new TablePayScope("PTREE"))

@@ -150,6 +150,15 @@ namespace POSConnect.Tests
             Assert.Equal(30, ErrorCode(driver));
         }
 
+        [Fact]
+        public void ApplyPaymentRequestSendsItsEmployeeNumber()
+        {
+            var request = new ca.renvolia.POS.ThirdPartyPOS.PixelRequest { TypeOfRequest = ca.renvolia.POS.ThirdPartyPOS.PixelRequest.RequestTypes.ApplyPayment, ServerNumber = "101", EmployeeNum = "102" };
+            var xml = System.Xml.Linq.XElement.Parse(request.Xml);
+            Assert.Equal("101", (string)xml.Element("WaiterNumber"));
+            Assert.Equal("102", (string)xml.Element("EmployeeNum"));
+        }
+
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
         static System.Collections.Generic.List<ca.renvolia.POS.POSCheck> ChecksOfADroppedResponse()
         {

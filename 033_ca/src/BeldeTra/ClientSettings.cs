@@ -274,7 +274,7 @@ namespace BeldeTra
 
           }
 
-          // DYNAMIC is not recognized here and falls to serial, unlike the register lookup.
+          // As in the register lookup: DYNAMIC picks Ethernet only when an IP is set.
           if (oDT[0].comm_type == "ETHERNET")
           {
             if (!oDT[0].Isethernet_ipNull())
@@ -282,6 +282,11 @@ namespace BeldeTra
               StructTerm.TermIP = oDT[0].ethernet_ip;
             }
 
+            StructTerm.DeviceCommType = MiscCommProp.PinPadCommType.PP_TYPE_ETHERNET;
+          }
+          else if (oDT[0].comm_type == "DYNAMIC" && !oDT[0].Isethernet_ipNull() && !String.IsNullOrEmpty(oDT[0].ethernet_ip))
+          {
+            StructTerm.TermIP = oDT[0].ethernet_ip;
             StructTerm.DeviceCommType = MiscCommProp.PinPadCommType.PP_TYPE_ETHERNET;
           }
           else

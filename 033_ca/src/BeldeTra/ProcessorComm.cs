@@ -206,8 +206,8 @@ namespace BeldeTra
 
                             var msg = "\x02" + strMsg + "\x03";
 
-                            // append the message length at the beginning of the messages up to 6 digits
-                            var data = Encoding.UTF8.GetBytes(msg.Length.ToString().PadLeft(6, '0') + msg);
+                            // append the message length in UTF-8 bytes at the beginning of the messages up to 6 digits
+                            var data = Encoding.UTF8.GetBytes(Encoding.UTF8.GetByteCount(msg).ToString().PadLeft(6, '0') + msg);
 
                             sslStream.Write(data);
                             sslStream.Flush();

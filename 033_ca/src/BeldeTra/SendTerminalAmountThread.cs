@@ -1310,7 +1310,7 @@ namespace BeldeTra
                     "<t>REF: " + objReq.req_trans_id + "</t>" +
                     "<lf/>" +
                     "<t>" + System.DateTime.Now.ToString("MM/dd/yy") + "</t>" +
-                    "<t>" + System.DateTime.Now.ToString("hh:mm:ss") + "</t>" +
+                    "<t>" + System.DateTime.Now.ToString("HH:mm:ss") + "</t>" +
                     "<lf/>" +
                     "<lf/>" +
                     "<t><b>Amount Due</b></t>" +
@@ -1354,7 +1354,7 @@ namespace BeldeTra
                     "<t>REF: " + objReq.req_trans_id + "</t>" +
                     "<lf/>" +
                     "<t>" + System.DateTime.Now.ToString("MM/dd/yy") + "</t>" +
-                    "<t>" + System.DateTime.Now.ToString("hh:mm:ss") + "</t>" +
+                    "<t>" + System.DateTime.Now.ToString("HH:mm:ss") + "</t>" +
                     "<lf/>" +
                     "<lf/>" +
                     "<t><b>Amount Due</b></t>" +

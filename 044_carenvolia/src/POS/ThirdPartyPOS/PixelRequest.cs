@@ -67,7 +67,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
             {
                 xdd[PixelRequest.__XMLROOTNODENAME].AppendChild(xdd.CreateElement("Amount")).InnerText = this.Amount.ToString("F2", CultureInfo.InvariantCulture);
                 xdd[PixelRequest.__XMLROOTNODENAME].AppendChild(xdd.CreateElement("AuthCode")).InnerText = this.AuthCode;
-                xdd[PixelRequest.__XMLROOTNODENAME].AppendChild(xdd.CreateElement("EmployeeNum")).InnerText = this.ServerNumber;
+                xdd[PixelRequest.__XMLROOTNODENAME].AppendChild(xdd.CreateElement("EmployeeNum")).InnerText = String.IsNullOrEmpty(this.EmployeeNum) ? this.ServerNumber : this.EmployeeNum;
                 xdd[PixelRequest.__XMLROOTNODENAME].AppendChild(xdd.CreateElement("ManuallyEntered"));
 
                 if(!String.IsNullOrWhiteSpace(RevenueCenter))

@@ -1416,7 +1416,7 @@ namespace ca.renvolia.TablePay
                     // it to go at the moment
                 }
 
-                r.paymentRequest.Action = "00";
+                r.paymentRequest.Action = crdbRequest.ActionType;
                 r.paymentRequest.Amount = crdbRequest.Amount.ToString();
                 r.paymentRequest.CashierNumber = crdbRequest.ServerNumber;
                 r.paymentRequest.InvoiceNumber = crdbRequest.CheckNumber;

@@ -91,7 +91,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                 doc[__XMLROOTNODENAME]
                     .AppendChild(doc.CreateElement("AuthCode")).InnerText = AuthCode;
                 doc[__XMLROOTNODENAME]
-                    .AppendChild(doc.CreateElement("EmployeeNum")).InnerText = ServerNumber;
+                    .AppendChild(doc.CreateElement("EmployeeNum")).InnerText = string.IsNullOrEmpty(EmployeeNum) ? ServerNumber : EmployeeNum;
                 // ManuallyEntered is always sent as an empty element.
                 doc[__XMLROOTNODENAME]
                     .AppendChild(doc.CreateElement("ManuallyEntered"));
