@@ -147,8 +147,13 @@ namespace ca.renvolia.paymentprocessors.OMNIBridge
                              }
                              break;
                      }
-                 // Open is asynchronous, so a socket created just above is usually not open yet
-                 // and this message is only logged as not sent.
+                 // Open is asynchronous: wait (up to 10 seconds) for a connect under way to finish;
+                 // a link that does not open leaves this message logged as not sent.
+                 DateTime connectTimeout = DateTime.Now.AddSeconds(10);
+                 while (_webSocket != null && _webSocket.State == WebSocketState.Connecting && DateTime.Now < connectTimeout)
+                 {
+                     System.Threading.Thread.Sleep(100);
+                 }
                  if (_webSocket != null && _webSocket.State == WebSocketState.Open)
                  {
                      _webSocket.Send(message);

@@ -63,6 +63,15 @@ namespace OmniBridge.Tests
         }
 
         [Fact]
+        public void Cloud_Purchase_AfterThePathwayLinkClosed_IsSentOnceTheNewLinkOpens()
+        {
+            _f.RestartRelay();
+            var r = _f.Send(_f.CloudPort, "00", "1575");
+            Assert.Equal("0", r.ResponseCode);
+            Assert.Equal("1575", r.ApprovedAmount);
+        }
+
+        [Fact]
         public void Cloud_GiftCard_ActivateFundBalance()
         {
             string card = NewCard();

@@ -30,6 +30,7 @@ namespace OmniBridge.Tests
         readonly string _config = ProcessorProcess.TrustStore("socket-service.example.crt");
         readonly TcpListener _service = new TcpListener(IPAddress.Loopback, 0);
         int _messageId = 500000;
+        Process _relay;
 
         public readonly int TerminalPort = FreePort(), LocalPort = FreePort(), CloudPort = FreePort(), PassthroughPort = FreePort();
         public string LastServiceRequest;
@@ -54,15 +55,30 @@ namespace OmniBridge.Tests
             int servicePort = ((IPEndPoint)_service.LocalEndpoint).Port;
 
             Launch("android-terminal.exe", TerminalPort.ToString(), TerminalPort, null);
-            var relay = Launch("pathway-service.exe", "443 PW1,PW2", 0, _relayLog);
-            for (DateTime until = DateTime.Now.AddSeconds(30); !RelayLog().Any(l => l.StartsWith("pathway-service listening")); Thread.Sleep(100))
-                if (relay.HasExited || DateTime.Now > until) throw new InvalidOperationException("pathway-service could not listen on 127.0.0.1:443");
+            StartRelay();
 
             string common = "|||||FALSE|TRUE|||0||FALSE|FALSE|3|clientId=C1|enabletablepay=True|tablepayhostip=127.0.0.1|tablepayhostport=" + servicePort;
             Launch(Exe, "\"" + LocalPort + common + "|tablepayhostlocale=0|tablepayport=" + PassthroughPort + "\"", LocalPort, null);
             Launch(Exe, "\"" + CloudPort + common + "|tablepayhostlocale=1|tablepayport=" + FreePort() + "|location=L1|register=R1\"", CloudPort, null, _config);
             for (DateTime until = DateTime.Now.AddSeconds(20); !RelayLog().Any(l => l.Contains("connected host C1/L1/R1")); Thread.Sleep(100))
                 if (DateTime.Now > until) throw new InvalidOperationException("the CLOUD processor did not connect to PATHWAY");
+        }
+
+        void StartRelay()
+        {
+            int seen = RelayLog().Length;
+            _relay = Launch("pathway-service.exe", "443 PW1,PW2", 0, _relayLog);
+            for (DateTime until = DateTime.Now.AddSeconds(30); !RelayLog().Skip(seen).Any(l => l.StartsWith("pathway-service listening")); Thread.Sleep(100))
+                if (_relay.HasExited || DateTime.Now > until) throw new InvalidOperationException("pathway-service could not listen on 127.0.0.1:443");
+        }
+
+        /// <summary>Stops the PATHWAY relay (the CLOUD processor's link closes) and starts it again; the processor is not told.</summary>
+        public void RestartRelay()
+        {
+            _processes.Remove(_relay);
+            ProcessorProcess.Stop(_relay);
+            Thread.Sleep(1000);
+            StartRelay();
         }
 
         public static int FreePort() { return ProcessorProcess.FreePort(); }

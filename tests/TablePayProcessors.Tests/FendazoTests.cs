@@ -141,6 +141,19 @@ namespace TablePayProcessors.Tests
         }
 
         [Fact]
+        public void GetTable_OfAPartlyPaidTable_ReportsItsBalanceAsTheTablesRemainingAmount()
+        {
+            var check = new ca.renvolia.POS.POSCheck { number = "1007", tableNumber = "18", server = "9", amount = 4000 };
+            check.payments.Add(1500);
+            lock (_f.Host.Tables)
+                _f.Host.Tables.Add(new ca.renvolia.POS.POSTable { tableNumber = "18", tableName = "Table 18", server = "9", checks = new System.Collections.Generic.List<ca.renvolia.POS.POSCheck> { check } });
+            var reply = _f.TablePay("local getTable 9 18-1007");
+            Assert.Equal("200", (string)reply["status"]);
+            Assert.Equal(4000, (int)reply["data"]["table"]["tableTotalAmount"]);
+            Assert.Equal(2500, (int)reply["data"]["table"]["tableRemainingAmount"]);
+        }
+
+        [Fact]
         public void Refund_IsApproved()
         {
             var r = _f.Send("10", "500");

@@ -62,7 +62,7 @@ namespace Move5000
             ((JObject)data["table"]).Add(new JProperty("tableId", this.Table.TableId));
             ((JObject)data["table"]).Add(new JProperty("tableName", this.Table.TableName));
             ((JObject)data["table"]).Add(new JProperty("tableTotalAmount", this.Table.TableTotalAmount));
-            ((JObject)data["table"]).Add(new JProperty("tableRemainingAmount", this.Table.TableTotalAmount));//assumes amt paid ss 0 initialy
+            ((JObject)data["table"]).Add(new JProperty("tableRemainingAmount", this.Table.TableRemainingAmount));
             ((JObject)data["table"]["masterCheck"]).Add(new JProperty("checkId", this.Table.MasterCheck.CheckId));
             ((JObject)data["table"]["masterCheck"]).Add(new JProperty("checkName", this.Table.MasterCheck.CheckName));
             ((JObject)data["table"]["masterCheck"]).Add(new JProperty("totalAmount", this.Table.MasterCheck.TotalAmount));

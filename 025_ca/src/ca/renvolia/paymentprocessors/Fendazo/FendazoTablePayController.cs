@@ -85,7 +85,7 @@ namespace ca.renvolia.paymentprocessors.Fendazo
                         getTablesResponse.TerminalId = apiRequest.TerminalId;
                         getTablesResponse.MerchantId = apiRequest.MerchantId;
                         getTablesResponse.RequestId = apiRequest.RequestId;
-                        getTablesResponse.ResponseTimestamp = DateTime.Now.ToString("yyyy-MM-dd hh:mm:ss");
+                        getTablesResponse.ResponseTimestamp = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss");
                         getTablesResponse.Session = apiRequest.Session;
                         if (response.tables.Count > 0)
                         {
@@ -133,7 +133,7 @@ namespace ca.renvolia.paymentprocessors.Fendazo
                         getTableResponse.TerminalId = apiRequest.TerminalId;
                         getTableResponse.MerchantId = apiRequest.MerchantId;
                         getTableResponse.RequestId = apiRequest.RequestId;
-                        getTableResponse.ResponseTimestamp = DateTime.Now.ToString("yyyy-MM-dd hh:mm:ss");
+                        getTableResponse.ResponseTimestamp = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss");
                         getTableResponse.Session = apiRequest.Session;
                         // The table body is filled only when exactly one table comes back.
                         // Otherwise the reply goes out with the response object's defaults.
@@ -161,6 +161,7 @@ namespace ca.renvolia.paymentprocessors.Fendazo
                                         getTableResponse.Table.MasterCheck.PreTaxAmount = check.amount - check.taxAmount;
                                         getTableResponse.Table.MasterCheck.RemainingAmount = check.balance;
                                         getTableResponse.Table.MasterCheck.TotalAmount = check.amount;
+                                        getTableResponse.Table.TableRemainingAmount += check.balance;
                                     }
                                 }
                             }
@@ -220,7 +221,7 @@ namespace ca.renvolia.paymentprocessors.Fendazo
                         applyResponse.MerchantId = apiRequest.MerchantId;
                         applyResponse.RequestId = apiRequest.RequestId;
                         applyResponse.Session = apiRequest.Session;
-                        applyResponse.ResponseTimestamp = DateTime.Now.ToString("yyyy-MM-dd hh:mm:ss");
+                        applyResponse.ResponseTimestamp = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss");
                         applyResponse.Table.TableId = apiRequest.Check.TableId;
                         applyResponse.Check.CheckId = apiRequest.Check.CheckId;
                         applyResponse.Check.CheckName = apiRequest.CheckId;
@@ -272,7 +273,7 @@ namespace ca.renvolia.paymentprocessors.Fendazo
                 errorResponse.TerminalId = apiRequest.TerminalId;
                 errorResponse.MerchantId = apiRequest.MerchantId;
                 errorResponse.RequestId = apiRequest.RequestId;
-                errorResponse.ResponseTimestamp = DateTime.Now.ToString("yyyy-MM-dd hh:mm:ss");
+                errorResponse.ResponseTimestamp = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss");
                 errorResponse.Session = apiRequest.Session;
                 // Maps till result codes to the processor's status codes: 614 means server, 615
                 // means table or no open items, 616 means check, and 600 means general or
