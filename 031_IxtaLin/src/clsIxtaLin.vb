@@ -157,10 +157,11 @@ Imports System.Xml
         End Sub
 
         ''' <summary>
-        ''' The exchange ends in one of four ways: a reply holding both indicators, a socket error
-        ''' other than a timeout, TerminateComm being set, or the thread being aborted. SendTimeout
-        ''' and ReceiveTimeout bound single socket calls. Receive is called only when bytes are
-        ''' already available, so the polling loop itself has no deadline.
+        ''' The exchange ends in one of five ways: a reply holding both indicators, a socket error
+        ''' other than a timeout (a failure), intTOInMiliSec passing after the send without a
+        ''' complete reply (the time-out failure), TerminateComm being set, or the thread being
+        ''' aborted. SendTimeout and ReceiveTimeout bound single socket calls. Receive is called
+        ''' only when bytes are already available, so the polling loop keeps its own deadline.
         ''' </summary>
         Public Sub SendRequest()
             Dim objTcpClnt As New TcpClient()
@@ -172,6 +173,9 @@ Imports System.Xml
 
             Try
                 Me.m_boolTerminateComm = False
+                ' Each exchange starts with no text, so a second one on the same object reads its
+                ' own reply only.
+                Me.m_strRetMsg = String.Empty
 
                 objTcpClnt = New TcpClient
                 Try
@@ -191,7 +195,7 @@ Imports System.Xml
 
                 ' send the text
                 objTcpClnt.Client.Send(arrSendBytes)
-
+                Dim objWaited As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
 
                 While Not Me.m_boolTerminateComm
 
@@ -202,8 +206,8 @@ Imports System.Xml
                                 intReadBytes = objTcpClnt.Client.Receive(arrDataReceived)
 
                                 If intReadBytes > 0 Then
-                                    ' Replies are appended to m_strRetMsg, which this method does
-                                    ' not clear.
+                                    ' The parts of a reply are appended to m_strRetMsg, cleared
+                                    ' when this method starts.
                                     m_strRetMsg &= System.Text.Encoding.UTF8.GetString(arrDataReceived, 0, intReadBytes)
                                 End If
 
@@ -217,19 +221,24 @@ Imports System.Xml
                         End If
                     Catch se As SocketException
                         ' A timeout here only means no data was ready yet, so polling continues;
-                        ' any other socket error ends the loop.
+                        ' any other socket error (a reset connection) fails the exchange below.
                         If se.SocketErrorCode <> SocketError.TimedOut Then
-                            Exit While
+                            Throw
                         End If
                     End Try
 
                     ' Each pass waits 200 ms, so a reply is picked up up to about 200 ms after it
-                    ' arrives.
+                    ' arrives. A reply still incomplete intTOInMiliSec after the send (none came, or
+                    ' the connection was closed without one) fails as a time-out below.
                     Thread.Sleep(200)
+                    If objWaited.ElapsedMilliseconds > m_intTOInMiliSec Then
+                        Throw New SocketException(CInt(SocketError.TimedOut))
+                    End If
                 End While
 
-                ' Leaving the loop for any reason other than TerminateComm marks the exchange as
-                ' successful, and the owner then parses whatever text has been collected.
+                ' Leaving the loop with a complete reply marks the exchange as successful, and the
+                ' owner then parses the collected text. Leaving it through TerminateComm is judged by
+                ' EvaluateReturnComStatus.
                 If Me.m_boolTerminateComm Then
                     EvaluateReturnComStatus()
                 Else
@@ -288,6 +297,7 @@ Imports System.Xml
                 Dim comTemp As New RenvoliaComSvc
                 comTemp.HostIP = Me.m_strHostIP
                 comTemp.PortNo = Me.m_intPortNo
+                comTemp.intTOInMiliSec = Me.m_intTOInMiliSec
                 comTemp.m_strMsgToSend = "<REQUEST_TYPE>00</REQUEST_TYPE><ACTION_TYPE>23</ACTION_TYPE><REQ_TRANS_ID>" & strPOSNo & "</REQ_TRANS_ID>" & _
                                          "<LOCATION>" & strLocation & "</LOCATION><REGISTER>" & strRegister
                 comTemp.SendRequest()
@@ -583,7 +593,7 @@ Imports System.Xml
             thComThread.Start()
 
             ' Joins in 100 ms slices; the wait has no limit of its own and lasts as long as the
-            ' worker's exchange.
+            ' worker's exchange, which gives up intTOInMiliSec after its send.
             While thComThread.IsAlive
                 thComThread.Join(100)
             End While
@@ -613,8 +623,14 @@ Imports System.Xml
                 End If
 
                 'check to see if the transaction was recorded, if it was the prevent the timeout
-                oCom.MsgToSend = "<REQUEST_TYPE>" & strMsg.Substring(strMsg.IndexOf("</REQUEST_TYPE>") - 2, 2) & "</REQUEST_TYPE><ACTION_TYPE>52</ACTION_TYPE><REQ_TRANS_ID>" & PAYLinqTransId & "</REQ_TRANS_ID><LOCATION></LOCATION><REGISTER></REGISTER>"
+                ' The follow-up names the request's own REQ_TRANS_ID; a reply to it becomes the
+                ' result, read like any other, and the return value is that exchange's flag.
+                oCom.MsgToSend = "<REQUEST_TYPE>" & strMsg.Substring(strMsg.IndexOf("</REQUEST_TYPE>") - 2, 2) & "</REQUEST_TYPE><ACTION_TYPE>52</ACTION_TYPE><REQ_TRANS_ID>" & GetXMLTagValue(strMsg, "REQ_TRANS_ID") & "</REQ_TRANS_ID><LOCATION></LOCATION><REGISTER></REGISTER>"
                 oCom.SendRequest()
+                If oCom.SendResultFlag Then
+                    Me.m_strResponseData = oCom.RetResponse
+                    ExtractResponse()
+                End If
 
             End If
             Return oCom.SendResultFlag

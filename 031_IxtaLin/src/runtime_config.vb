@@ -341,18 +341,24 @@ Public Module RuntimeConfigurationController
             Return "Terminal ID must be supplied in Server configuration"
         End If
 
-        ' IndexOf > 0 means there is a comma after the first character. "T1,T2" opens the
-        ' selection form, while "T1" is used directly.
-        If (terminalIdsResponse IsNot Nothing) AndAlso (terminalIdsResponse.GetType() Is GetType(String)) AndAlso Not CStr(terminalIdsResponse).IsNullOrWhiteSpace AndAlso CStr(terminalIdsResponse).IndexOf(",") > 0 Then
+        ' closeAll takes every listed terminal, and a terminal ID passed is the one closed.
+        ' Otherwise IndexOf > 0 means there is a comma after the first character: "T1,T2" opens
+        ' the selection form, while "T1" is used directly.
+        If closeAll Then
+            terminalIdList = CStr(terminalIdsResponse)
+        ElseIf Not terminalId.IsNullOrWhiteSpace Then
+            terminalIdList = terminalId
+        ElseIf (terminalIdsResponse IsNot Nothing) AndAlso (terminalIdsResponse.GetType() Is GetType(String)) AndAlso Not CStr(terminalIdsResponse).IsNullOrWhiteSpace AndAlso CStr(terminalIdsResponse).IndexOf(",") > 0 Then
             terminalIdList = frmTerminalSelection.SelectTerminals(Nothing, CStr(terminalIdsResponse))
         Else
             terminalIdList = CStr(terminalIdsResponse)
         End If
 
 
-        ' Empty entries are dropped, so "T1,,T2" yields T1 and T2. Every path through the body
-        ' ends in Exit For, so only the first ID gets a command. If there are no IDs, result stays
-        ' Nothing and that is returned.
+        ' Empty entries are dropped, so "T1,,T2" yields T1 and T2. Every ID gets a command, and
+        ' the outcome of each is added to result, one paragraph per terminal. If there are no
+        ' IDs, result stays Nothing and that is returned.
+        Dim addResult As Action(Of String) = Sub(text) result = If(result Is Nothing, text, result & Environment.NewLine & Environment.NewLine & text)
         For Each item As String In terminalIdList.Split(",".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
             Dim transactionXml As String = "<TRANS><REQUEST_TYPE>00</REQUEST_TYPE><ACTION_TYPE>51</ACTION_TYPE><TERMINAL_NO>" & item & "</TERMINAL_NO></TRANS>"
 
@@ -364,8 +370,8 @@ Public Module RuntimeConfigurationController
                 Try
                     If CStr(response).StartsWith("ERROR:") Then
                         ' Substring(6) drops the six characters of "ERROR:".
-                        result = String.Format("An error occured sending Batch Close for Terminal {0}" & Environment.NewLine & Environment.NewLine & "{1}", item, CStr(response).Substring(6))
-                        Exit For
+                        addResult(String.Format("An error occured sending Batch Close for Terminal {0}" & Environment.NewLine & Environment.NewLine & "{1}", item, CStr(response).Substring(6)))
+                        Continue For
                     ElseIf CStr(response).Contains("<CustomerReceipt>") AndAlso CStr(response).Contains("</CustomerReceipt>") Then
                         Dim receiptText As String = CStr(response)
                         ' 17 is the length of "<CustomerReceipt>". The receipt is the text up to
@@ -377,19 +383,18 @@ Public Module RuntimeConfigurationController
                         End If
                     End If
                 Catch ex As Exception
-                    result = String.Format("An error was encountered preparing to print for Terminal {0}", item)
-                    Exit For
+                    addResult(String.Format("An error was encountered preparing to print for Terminal {0}", item))
+                    Continue For
                 End Try
 
                 ' Any string reply without "ERROR:" counts as completed, whether or not it
                 ' contained a receipt.
-                result = String.Format("Batch Close for Terminal {0} Completed", item)
-                Exit For
+                addResult(String.Format("Batch Close for Terminal {0} Completed", item))
+                Continue For
             End If
 
             ' This point is reached only when the reply is not a String.
-            result = String.Format("Batch Close Failed for Terminal {0}", item)
-            Exit For
+            addResult(String.Format("Batch Close Failed for Terminal {0}", item))
         Next
 
         Return result
@@ -410,7 +415,7 @@ Public Module RuntimeConfigurationController
             Return
         End If
 
-        ' Unlike closing a batch, every terminal is processed and each one gets its own message.
+        ' As in closing a batch, every terminal is processed; here each one gets its own message.
         For Each item As String In terminalIds.Split(",".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
             Dim transactionXml As String = "<TRANS><REQUEST_TYPE>00</REQUEST_TYPE><ACTION_TYPE>55</ACTION_TYPE><TERMINAL_NO>" & item & "</TERMINAL_NO></TRANS>"
 

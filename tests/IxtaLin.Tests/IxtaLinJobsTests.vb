@@ -412,6 +412,115 @@ Public Class IxtaLinJobsTests
     End Sub
 
     ''' <summary>
+    ''' A stand-in of the service's POS port for a test: each connection's request is added to
+    ''' received and answered with answer(request), or, where that is Nothing, left open without
+    ''' a reply. Stopping the listener ends it.
+    ''' </summary>
+    Private Shared Function PosPortStandIn(ByVal answer As Func(Of String, String), ByVal received As List(Of String)) As System.Net.Sockets.TcpListener
+        Dim listener As New System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim accept As New Threading.Thread(
+            Sub()
+                Try
+                    While True
+                        Dim client As System.Net.Sockets.TcpClient = listener.AcceptTcpClient()
+                        Dim buffer(65535) As Byte
+                        Dim request As String = Text.Encoding.UTF8.GetString(buffer, 0, client.Client.Receive(buffer))
+                        SyncLock received
+                            received.Add(request)
+                        End SyncLock
+                        Dim reply As String = answer(request)
+                        If reply IsNot Nothing Then
+                            client.Client.Send(Text.Encoding.UTF8.GetBytes(reply))
+                            client.Close()
+                        End If
+                    End While
+                Catch ex As System.Net.Sockets.SocketException
+                End Try
+            End Sub) With {.IsBackground = True}
+        accept.Start()
+        Return listener
+    End Function
+
+    Private Shared Function PortOf(ByVal listener As System.Net.Sockets.TcpListener) As Integer
+        Return CType(listener.LocalEndpoint, System.Net.IPEndPoint).Port
+    End Function
+
+    <Fact>
+    Public Sub AServiceThatTakesTheRequestButNeverAnswersEndsInATimeOut()
+        Dim received As New List(Of String)
+        Dim listener As System.Net.Sockets.TcpListener = PosPortStandIn(Function(r) Nothing, received)
+        Try
+            Dim pos As New clsIxtaLin(Host, PortOf(listener))
+            ' the version registration 99/02 waits one second, and so does its follow-up
+            Dim job As New Threading.Thread(Sub() pos.Initialize()) With {.IsBackground = True}
+            job.Start()
+            Assert.True(job.Join(30000), "the call did not return")
+            Assert.Equal("Communication with server time out", pos.TransVerbiage)
+        Finally
+            listener.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AnUnansweredPurchaseIsFollowedUpWithItsOwnIdAndTheFollowUpsReplyIsRead()
+        Dim received As New List(Of String)
+        ' one CRDB provider, a one-second timeout (0 + 1000 ms), no answer to the purchase
+        Dim listener As System.Net.Sockets.TcpListener = PosPortStandIn(
+            Function(r)
+                If r.Contains("<ACTION_TYPE>00</ACTION_TYPE><PROVIDER>") Then Return "<TRANS><TransRespCode>0</TransRespCode><TransRespMsg>NUA|1</TransRespMsg></TRANS>"
+                If r.Contains("<ACTION_TYPE>04</ACTION_TYPE>") Then Return "<TRANS><TransRespCode>0</TransRespCode><TransRespMsg>0</TransRespMsg></TRANS>"
+                If r.Contains("<ACTION_TYPE>52</ACTION_TYPE>") Then Return "<TRANS><TransRespCode>0</TransRespCode><TransRespMsg>Approved</TransRespMsg><PAYLinqTransId>5551</PAYLinqTransId></TRANS>"
+                Return Nothing
+            End Function, received)
+        Try
+            Dim pos As New clsIxtaLin(Host, PortOf(listener))
+            Dim job As New Threading.Thread(
+                Sub()
+                    ' the timed-out message box is answered OK
+                    Using New DialogAnswerer(DialogResult.OK)
+                        pos.CRDBPurchase("1", "L1", "R1", 1010, 1250)
+                    End Using
+                End Sub) With {.IsBackground = True}
+            job.Start()
+            Assert.True(job.Join(60000), "the call did not return")
+            Assert.Contains(received, Function(r) r.Contains("<ACTION_TYPE>52</ACTION_TYPE><REQ_TRANS_ID>1010</REQ_TRANS_ID>"))
+            Assert.Equal("0", pos.TransRespCode)
+            Assert.Equal("5551", pos.PAYLinqTransId)
+        Finally
+            listener.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TerminalCloseBatchClosesTheTerminalGivenOrAllOfThem()
+        Dim received As New List(Of String)
+        Dim listener As System.Net.Sockets.TcpListener = PosPortStandIn(
+            Function(r)
+                If r.Contains("<ACTION_TYPE>51</ACTION_TYPE>") Then Return "<TRANS><TransRespCode>0</TransRespCode></TRANS>"
+                If r.Contains("GetTerminalIds") Then Return "T1,T2"
+                Return ""
+            End Function, received)
+        Dim closeBatch As Reflection.MethodInfo = GetType(RuntimeConfigurationController).GetMethod("TerminalCloseBatch", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic, Nothing, New Type() {GetType(String), GetType(Boolean)}, Nothing)
+        CommunicationController.IpPort = PortOf(listener)
+        Try
+            ' a selection of terminals would be cancelled
+            Using New DialogAnswerer(DialogResult.Cancel)
+                closeBatch.Invoke(Nothing, New Object() {"T2", False})
+                Dim closed As Func(Of String()) = Function() received.Where(Function(r) r.Contains("<ACTION_TYPE>51</ACTION_TYPE>")).ToArray()
+                Assert.Equal(New String() {"<TRANS><REQUEST_TYPE>00</REQUEST_TYPE><ACTION_TYPE>51</ACTION_TYPE><TERMINAL_NO>T2</TERMINAL_NO></TRANS>"}, closed())
+                received.Clear()
+                closeBatch.Invoke(Nothing, New Object() {"", True})
+                Assert.Equal(New String() {"<TRANS><REQUEST_TYPE>00</REQUEST_TYPE><ACTION_TYPE>51</ACTION_TYPE><TERMINAL_NO>T1</TERMINAL_NO></TRANS>",
+                                           "<TRANS><REQUEST_TYPE>00</REQUEST_TYPE><ACTION_TYPE>51</ACTION_TYPE><TERMINAL_NO>T2</TERMINAL_NO></TRANS>"}, closed())
+            End Using
+        Finally
+            CommunicationController.IpPort = ServiceFixture.Port
+            listener.Stop()
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Runs job against a stand-in of the service's POS port that answers the request with reply
     ''' in one send and, as the service does, keeps the connection open.
     ''' </summary>
