@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Net;
 using System.IO;
+using System.Security;
 using System.Text.RegularExpressions;
 using PayLTool;
 using ZenbeVia;
@@ -317,11 +318,11 @@ namespace Calmevik
             try
             {
                 Dictionary<string, string> conditions = new Dictionary<string, string>();
-                string szMenuItems = m_strctReq.CustomValue.Menu.Items;
+                string szMenuItems = Uri.EscapeDataString(m_strctReq.CustomValue.Menu.Items);
                 // %22 is the URL-encoded double quote, so the attributes reach the terminal as
-                // title="..." count="...". Items is inserted raw and must already be Choice
-                // elements.
-                conditions.Add("TerminalTransaction", "<request><UserChoice title=%22" + m_strctReq.CustomValue.Menu.Title
+                // title="..." count="...". Items must already be Choice elements; they and the
+                // title (XML-escaped first) are URL-encoded so the terminal reads them as written.
+                conditions.Add("TerminalTransaction", "<request><UserChoice title=%22" + Uri.EscapeDataString(SecurityElement.Escape(m_strctReq.CustomValue.Menu.Title))
                     + "%22 count=%22" + m_strctReq.CustomValue.Menu.ItemCount
                     + "%22>" + szMenuItems
                     + "</UserChoice><AuthKey>" + m_strctReq.CustomValue.TerminalAuthKey.Trim()
@@ -344,7 +345,7 @@ namespace Calmevik
                 Dictionary<string, string> conditions = new Dictionary<string, string>();
                 // Each attribute ends with a space so the next one can be appended. maxlen and
                 // default are left out when empty.
-                szElementValue = "title=%22" + m_strctReq.CustomValue.Input.Prompt + "%22 ";
+                szElementValue = "title=%22" + Uri.EscapeDataString(SecurityElement.Escape(m_strctReq.CustomValue.Input.Prompt)) + "%22 ";
                 szElementValue += "type=%22" + m_strctReq.CustomValue.Input.InputType + "%22 ";
                 if (m_strctReq.CustomValue.Input.Length.Length > 0)
                 {
@@ -379,9 +380,10 @@ namespace Calmevik
                     szParam += "<AuthKey>" + m_strctReq.CustomValue.TerminalAuthKey.Trim() + "</AuthKey>";
                 }
                 szParam += "<RegisterId>" + m_strctReq.CustomValue.GprsID.Trim() + "</RegisterId>";
-                // The receipt body is inserted raw inside a printer element of width 24. It is
-                // sent under the key "Printer", not "TerminalTransaction".
-                szParam += "<printer width=%2224%22>" + m_strctReq.CustomValue.Receipt + "</printer></request>";
+                // The receipt body (printer markup) is URL-encoded only, so the terminal reads it
+                // as written inside a printer element of width 24. It is sent under the key
+                // "Printer", not "TerminalTransaction".
+                szParam += "<printer width=%2224%22>" + Uri.EscapeDataString(m_strctReq.CustomValue.Receipt) + "</printer></request>";
                 conditions.Add("Printer", szParam);
                 MenuSendReceive("GET", "cgi.html", conditions);
             }

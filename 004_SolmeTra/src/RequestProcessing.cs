@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Net;
+using System.Security;
 using System.Text.RegularExpressions;
 using System.Xml;
 using PayLTool;
@@ -249,8 +250,9 @@ namespace SolmeTra
                 {
                     // The double quotes around attribute values are written as %22 because the XML
                     // is placed into the query string without further encoding. A literal quote
-                    // would not survive in the URL.
-                    collVars.Add("TerminalTransaction", "<request><UserChoice title=%22" + m_strctReq.CustomValue.Menu.Title + "%22 count=%22" + m_strctReq.CustomValue.Menu.ItemCount + "%22>" + strChoices + "</UserChoice><AuthKey>" + m_strctReq.CustomValue.TerminalAuthKey.Trim() + "</AuthKey><RegisterId>" + m_strctReq.CustomValue.GprsID.Trim() + "</RegisterId></request>");
+                    // would not survive in the URL. Title and choices are URL-encoded (the title
+                    // also XML-escaped) so that the terminal reads them back as written.
+                    collVars.Add("TerminalTransaction", "<request><UserChoice title=%22" + Uri.EscapeDataString(SecurityElement.Escape(m_strctReq.CustomValue.Menu.Title)) + "%22 count=%22" + m_strctReq.CustomValue.Menu.ItemCount + "%22>" + Uri.EscapeDataString(strChoices) + "</UserChoice><AuthKey>" + m_strctReq.CustomValue.TerminalAuthKey.Trim() + "</AuthKey><RegisterId>" + m_strctReq.CustomValue.GprsID.Trim() + "</RegisterId></request>");
                     MenuSendReceive("GET", "cgi.html", collVars);
                 }
                 else
@@ -301,13 +303,13 @@ namespace SolmeTra
                         }
                         for (int i = 0; i < nChoiceCur; i++)
                         {
-                            strChild = strChild + "<Choice>" + xmlChildren[nOptionStart + i].InnerText + "</Choice>";
+                            strChild = strChild + "<Choice>" + SecurityElement.Escape(xmlChildren[nOptionStart + i].InnerText) + "</Choice>";
                         }
                         strChild = strChild + strNavigators;
                         // The count attribute has to match the entries actually sent on this page,
                         // including the Next and Previous entries. It is not the total item count
                         // from the request.
-                        collVars.Add("TerminalTransaction", "<request><UserChoice title=%22" + m_strctReq.CustomValue.Menu.Title + "%22 count=%22" + (nChoiceCur + nNavigators).ToString() + "%22>" + strChild + "</UserChoice><AuthKey>" + m_strctReq.CustomValue.TerminalAuthKey.Trim() + "</AuthKey><RegisterId>" + m_strctReq.CustomValue.GprsID.Trim() + "</RegisterId></request>");
+                        collVars.Add("TerminalTransaction", "<request><UserChoice title=%22" + Uri.EscapeDataString(SecurityElement.Escape(m_strctReq.CustomValue.Menu.Title)) + "%22 count=%22" + (nChoiceCur + nNavigators).ToString() + "%22>" + Uri.EscapeDataString(strChild) + "</UserChoice><AuthKey>" + m_strctReq.CustomValue.TerminalAuthKey.Trim() + "</AuthKey><RegisterId>" + m_strctReq.CustomValue.GprsID.Trim() + "</RegisterId></request>");
                         MenuSendReceive("GET", "cgi.html", collVars);
                         // An empty choice means the terminal call failed or did not report
                         // Success. Paging stops and the error already recorded is returned.
@@ -356,7 +358,7 @@ namespace SolmeTra
             {
                 var collVars = new Dictionary<string, string>();
 
-                string msgAmtInput = "title=%22" + m_strctReq.CustomValue.Input.Prompt + "%22 ";
+                string msgAmtInput = "title=%22" + Uri.EscapeDataString(SecurityElement.Escape(m_strctReq.CustomValue.Input.Prompt)) + "%22 ";
                 msgAmtInput = msgAmtInput + "type=%22" + m_strctReq.CustomValue.Input.InputType + "%22 ";
                 // Optional attributes are added only when non-empty, so the terminal applies its
                 // own defaults for maxlen and default.
@@ -391,7 +393,8 @@ namespace SolmeTra
                     XmlReceipt = XmlReceipt + "<AuthKey>" + m_strctReq.CustomValue.TerminalAuthKey.Trim() + "</AuthKey>";
                 }
                 XmlReceipt = XmlReceipt + "<RegisterId>" + m_strctReq.CustomValue.GprsID.Trim() + "</RegisterId>";
-                XmlReceipt = XmlReceipt + "<printer width=%2224%22>" + m_strctReq.CustomValue.Receipt + "</printer></request>";
+                // The receipt is printer markup: it is URL-encoded only, so that the terminal reads it as written.
+                XmlReceipt = XmlReceipt + "<printer width=%2224%22>" + Uri.EscapeDataString(m_strctReq.CustomValue.Receipt) + "</printer></request>";
                 // Receipts go under the "Printer" query key, while all other requests use
                 // "TerminalTransaction".
                 collVars.Add("Printer", XmlReceipt);

@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Net;
 using System.IO;
+using System.Security;
 using ZenbeVia;
 using PayLTool;
 using System.Threading;
@@ -224,7 +225,7 @@ namespace Calmevik
                 string url;
                 // Builds "?k1=v1&k2=v2" from the pairs. Keys and values are appended without URL
                 // encoding, so callers encode characters themselves, for example %22 for a double
-                // quote.
+                // quote and Uri.EscapeDataString for request text.
                 if (parameters != null)
                 {
                     foreach (KeyValuePair<string, string> item in parameters)
@@ -1101,10 +1102,12 @@ namespace Calmevik
             try
             {
                 Dictionary<string, string> conditions = new Dictionary<string, string>();
-                string options = _request.CustomValue.Menu.Items;
+                // Title and choices are URL-encoded (the title also XML-escaped) so that the
+                // terminal reads them back as written; the rest carries its own %22 quotes.
+                string options = Uri.EscapeDataString(_request.CustomValue.Menu.Items);
                 conditions.Add("TerminalTransaction",
                       "<request>" +
-                        "<UserChoice title=%22" + _request.CustomValue.Menu.Title + "%22 count=%22" + _request.CustomValue.Menu.ItemCount + "%22>" + options + "</UserChoice>" +
+                        "<UserChoice title=%22" + Uri.EscapeDataString(SecurityElement.Escape(_request.CustomValue.Menu.Title)) + "%22 count=%22" + _request.CustomValue.Menu.ItemCount + "%22>" + options + "</UserChoice>" +
                         "<AuthKey>" + _request.CustomValue.TerminalAuthKey.Trim() + "</AuthKey>" +
                         "<RegisterId>" + _request.CustomValue.GprsID.Trim() + "</RegisterId>" +
                       "</request>");
@@ -1121,7 +1124,7 @@ namespace Calmevik
             try
             {
                 Dictionary<string, string> conditions = new Dictionary<string, string>();
-                string options = "title=%22" + _request.CustomValue.Input.Prompt + "%22 ";
+                string options = "title=%22" + Uri.EscapeDataString(SecurityElement.Escape(_request.CustomValue.Input.Prompt)) + "%22 ";
                 options += "type=%22" + _request.CustomValue.Input.InputType + "%22 ";
                 // Length and Default are strings. maxlen and default are added only when they are
                 // non-empty, and they must not be null.
@@ -1160,9 +1163,10 @@ namespace Calmevik
                     request += "<AuthKey>" + _request.CustomValue.TerminalAuthKey.Trim() + "</AuthKey>";
                 }
                 request += "<RegisterId>" + _request.CustomValue.GprsID.Trim() + "</RegisterId>";
-                // The key here is "Printer", not "TerminalTransaction". Receipt text is placed
-                // inside a 24-column printer element without change.
-                request += "<printer width=%2224%22>" + _request.CustomValue.Receipt + "</printer></request>";
+                // The key here is "Printer", not "TerminalTransaction". Receipt text (printer
+                // markup) is URL-encoded only, so the terminal reads it inside a 24-column printer
+                // element without change.
+                request += "<printer width=%2224%22>" + Uri.EscapeDataString(_request.CustomValue.Receipt) + "</printer></request>";
                 conditions.Add("Printer", request);
                 MenuSendReceive("GET", "cgi.html", conditions);
             }

@@ -1,6 +1,7 @@
 using System;
 using System.Net;
 using System.IO;
+using System.Security;
 using System.Xml;
 using System.Collections.Generic;
 using System.Text.RegularExpressions;
@@ -353,7 +354,9 @@ namespace SolmeTra
                 if (n <= 7)
                 {
                     conditions = new Dictionary<string, string>();
-                    conditions.Add("TerminalTransaction", "<request><UserChoice title=%22" + m_strctReq.CustomValue.Menu.Title + "%22 count=%22" + m_strctReq.CustomValue.Menu.ItemCount + "%22>" + strMenu + "</UserChoice><AuthKey>" + m_strctReq.CustomValue.TerminalAuthKey.Trim() + "</AuthKey><RegisterId>" + m_strctReq.CustomValue.GprsID.Trim() + "</RegisterId></request>");
+                    // Title and choices are URL-encoded (the title also XML-escaped) so that the
+                    // terminal reads them back as written; the rest carries its own %22 quotes.
+                    conditions.Add("TerminalTransaction", "<request><UserChoice title=%22" + Uri.EscapeDataString(SecurityElement.Escape(m_strctReq.CustomValue.Menu.Title)) + "%22 count=%22" + m_strctReq.CustomValue.Menu.ItemCount + "%22>" + Uri.EscapeDataString(strMenu) + "</UserChoice><AuthKey>" + m_strctReq.CustomValue.TerminalAuthKey.Trim() + "</AuthKey><RegisterId>" + m_strctReq.CustomValue.GprsID.Trim() + "</RegisterId></request>");
                     MenuSendReceive("GET", "cgi.html", conditions);
                 }
                 else
@@ -402,11 +405,11 @@ namespace SolmeTra
 
                         for (int i = 0; i < item_count; i++)
                         {
-                            free_menu = free_menu + "<Choice>" + Items[n_start + i].InnerText + "</Choice>";
+                            free_menu = free_menu + "<Choice>" + SecurityElement.Escape(Items[n_start + i].InnerText) + "</Choice>";
                         }
 
                         free_menu += m2;
-                        conditions.Add("TerminalTransaction", "<request><UserChoice title=%22" + m_strctReq.CustomValue.Menu.Title + "%22 count=%22" + (item_count + n_option2) + "%22>" + free_menu + "</UserChoice><AuthKey>" + m_strctReq.CustomValue.TerminalAuthKey.Trim() + "</AuthKey><RegisterId>" + m_strctReq.CustomValue.GprsID.Trim() + "</RegisterId></request>");
+                        conditions.Add("TerminalTransaction", "<request><UserChoice title=%22" + Uri.EscapeDataString(SecurityElement.Escape(m_strctReq.CustomValue.Menu.Title)) + "%22 count=%22" + (item_count + n_option2) + "%22>" + Uri.EscapeDataString(free_menu) + "</UserChoice><AuthKey>" + m_strctReq.CustomValue.TerminalAuthKey.Trim() + "</AuthKey><RegisterId>" + m_strctReq.CustomValue.GprsID.Trim() + "</RegisterId></request>");
                         MenuSendReceive("GET", "cgi.html", conditions);
 
                         if (String.IsNullOrEmpty(m_strctResp.MenuChoice))
@@ -450,7 +453,7 @@ namespace SolmeTra
                 Dictionary<string, string> conditions = new Dictionary<string, string>();
                 string strMenu;
 
-                strMenu = "title=%22" + m_strctReq.CustomValue.Input.Prompt + "%22 ";
+                strMenu = "title=%22" + Uri.EscapeDataString(SecurityElement.Escape(m_strctReq.CustomValue.Input.Prompt)) + "%22 ";
                 strMenu += "type=%22" + m_strctReq.CustomValue.Input.InputType + "%22 ";
                 if (m_strctReq.CustomValue.Input.Length.Length > 0)
                 {
@@ -484,7 +487,8 @@ namespace SolmeTra
 
                 strReceipt +="<RegisterId>" + m_strctReq.CustomValue.GprsID.Trim() + "</RegisterId>";
 
-                strReceipt += "<printer width=%2224%22>" + m_strctReq.CustomValue.Receipt + "</printer></request>";
+                // The receipt is printer markup: it is URL-encoded only, so that the terminal reads it as written.
+                strReceipt += "<printer width=%2224%22>" + Uri.EscapeDataString(m_strctReq.CustomValue.Receipt) + "</printer></request>";
                 conditions.Add("Printer", strReceipt);
                 MenuSendReceive("GET", "cgi.html", conditions);
 

@@ -725,7 +725,7 @@ namespace ca.renvolia.paymentprocessors.Quanedor
 
         /// <summary>
         /// Sends one request and keeps reading replies until the terminal gives a final answer.
-        /// Each read is parsed on its own and merged into a single accumulated message, so the
+        /// Each reply is parsed on its own and merged into a single accumulated message, so the
         /// caller sees every field returned across all prompts. Any exception is logged and turned
         /// into a null result, which ParseProcessorResponse reports as response code "2".
         /// </summary>
@@ -755,12 +755,17 @@ namespace ca.renvolia.paymentprocessors.Quanedor
                     using (stream = new MemoryStream())
                     {
                         stream.Write(buffer2, 0, count);
+                        // The reply is read whole: its two-byte big-endian length prefix counts the
+                        // bytes after it. Reading stops early only when the peer closes.
+                        while (count != 0 && (stream.Length < 2 || stream.Length < 2 + (stream.GetBuffer()[0] << 8 | stream.GetBuffer()[1])))
+                        {
+                            count = this.m_tcpClient.Client.Receive(buffer2);
+                            stream.Write(buffer2, 0, count);
+                        }
                         message = "Quanedor.ProcessTransactionRequest: IP Address: " + this.m_strctReq.CompType + ":" + this.m_strctReq.SerialPort + " Message received: " + Encoding.ASCII.GetString(stream.ToArray());
                         PayLLogger.WriteCommMsg(message, this.m_intLogProc, 1);
                     }
-                    // The bytes from a single Receive call are parsed as one whole message. A
-                    // reply longer than SPSI_MAX_PACKET_LEN (1024 bytes), or split across reads,
-                    // arrives in pieces and each piece is parsed separately.
+                    // The whole reply, however many reads it took, is parsed as one message.
                     ProcessorMessage message3 = new ProcessorMessage(Encoding.ASCII.GetString(stream.ToArray()));
                     message2.Append(message3);
                     // "P01" is a prompt from the terminal: the continuation form of the same

@@ -829,15 +829,15 @@ namespace ca.renvolia.paymentprocessors.Quanedor
 					byte[] rcvBuffer = new byte[SPSI_MAX_PACKET_LEN];
 					int i = 0;
 					m_tcpClient.Client.ReceiveTimeout = intTransTOMilliSec;
-					// A single read may hold only part of a reply. Reading continues while the
-					// socket reports buffered data, and stops on a zero-byte read, which means the
-					// peer closed the connection.
+					// A single read may hold only part of a reply. Reading continues until the
+					// two-byte big-endian length prefix and the bytes it counts are in, and stops
+					// early on a zero-byte read, which means the peer closed the connection.
 					do
 					{
 						i = m_tcpClient.Client.Receive(rcvBuffer);
 						ms.Write(rcvBuffer, 0, i);
 
-					} while (i != 0 && m_tcpClient.Client.Available > 0);
+					} while (i != 0 && (ms.Length < 2 || ms.Length < 2 + (ms.GetBuffer()[0] << 8 | ms.GetBuffer()[1])));
 
 					PayLLogger.WriteCommMsg("Quanedor.ProcessTransactionRequest: IP Address: " + m_strctReq.CompType + ":" + m_strctReq.SerialPort + " Message received: " + Encoding.UTF7.GetString(ms.ToArray()), m_intLogProc, 1);
 

@@ -561,10 +561,10 @@ namespace TorvoTor
                 MemoryStream msHostMsg = new MemoryStream();
 
                 int intBytesRead = 0;
-                // A single Receive blocks until data arrives or ReceiveTimeout (the transaction
-                // timeout) elapses. The loop then keeps reading only while bytes are already
-                // buffered. It stops when the peer closes the connection, which makes Receive
-                // return 0.
+                // Each Receive blocks until data arrives or ReceiveTimeout (the transaction
+                // timeout) elapses. The loop reads until the five-digit length prefix and the
+                // body it counts are in, so a reply split across segments is read whole. It
+                // stops early when the peer closes the connection, which makes Receive return 0.
                 do
                 {
                     byte[] bytTmp = new byte[SPSI_MAX_PACKET_LEN];
@@ -572,7 +572,7 @@ namespace TorvoTor
 
                     msHostMsg.Write(bytTmp, 0, intBytesRead);
 
-                } while (m_tcpClient.Available > 0 && intBytesRead != 0);
+                } while (intBytesRead != 0 && (msHostMsg.Length < 5 || msHostMsg.Length < 5 + Convert.ToInt32(Encoding.ASCII.GetString(msHostMsg.ToArray(), 0, 5))));
 
                 // IMPORTANT: Must also send an ACK
                 m_tcpClient.Client.Send(new byte[] { Convert.ToByte('\x06') });

@@ -18,7 +18,7 @@ namespace GLBTABV1
         #region "Ascii Chars"
         /// <summary>
         /// Nullable so TCP mode can clear the frame markers; null means send and receive without
-        /// STX/ETX.
+        /// STX/ETX. Each request sets them for its own link in InitComComponent.
         /// </summary>
         private char? MSG_STX = (char)2;
         private char? MSG_ETX = (char)3;
@@ -173,13 +173,15 @@ namespace GLBTABV1
                 // Character 17 is sent on the serial line every 5 seconds as a keep-alive.
                 m_objComm.HeartBeatChar = Convert.ToChar(17);
                 m_objComm.HeartBeatIntervalMiliSec = 5000;
+                // Serial frames carry STX/ETX, even after an earlier TCP request cleared them.
+                MSG_STX = (char)2;
+                MSG_ETX = (char)3;
             }
             else
             {
                 m_objComm = new TCPComClient(
                     m_strctReq.CompType, Int32.Parse(m_strctReq.SerialPort));
-                // TCP frames have no STX/ETX; these stay null for the rest of this processor's
-                // life, even if a later request uses SERIAL.
+                // TCP frames have no STX/ETX; a later SERIAL request sets them again.
                 MSG_STX = null;
                 MSG_ETX = null;
                 ((TCPComClient)m_objComm).FilterChar = Convert.ToChar(17);

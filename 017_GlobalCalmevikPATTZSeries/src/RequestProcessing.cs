@@ -4,6 +4,7 @@ using System.Collections.Generic;
 using System.Text.RegularExpressions;
 using System.IO;
 using System.Net;
+using System.Security;
 using ZenbeVia;
 using PayLTool;
 
@@ -226,9 +227,11 @@ namespace GlobalCalmevikPATTZSeries
 			try
             {
 				Dictionary<String, String> conditions = new Dictionary<String, String>();
-                string strOption = m_strctReq.CustomValue.Menu.Items;
+                // Title and choices are URL-encoded (the title also XML-escaped) so that the
+                // terminal reads them back as written; the rest carries its own %22 quotes.
+                string strOption = Uri.EscapeDataString(m_strctReq.CustomValue.Menu.Items);
 				string strReqData = "<request>" +
-									"<UserChoice title=%22"  +  m_strctReq.CustomValue.Menu.Title + "%22 " + "count=%22" + m_strctReq.CustomValue.Menu.ItemCount + "%22>" +
+									"<UserChoice title=%22"  +  Uri.EscapeDataString(SecurityElement.Escape(m_strctReq.CustomValue.Menu.Title)) + "%22 " + "count=%22" + m_strctReq.CustomValue.Menu.ItemCount + "%22>" +
 										strOption + 
 									"</UserChoice>" +
 									"<AuthKey>" + m_strctReq.CustomValue.TerminalAuthKey.Trim() + "</AuthKey>" +
@@ -248,7 +251,7 @@ namespace GlobalCalmevikPATTZSeries
             try
             {
                 Dictionary<String, String> conditions = new Dictionary<String, String>();
-                string strOption = "title=%22" + m_strctReq.CustomValue.Input.Prompt + "%22 ";
+                string strOption = "title=%22" + Uri.EscapeDataString(SecurityElement.Escape(m_strctReq.CustomValue.Input.Prompt)) + "%22 ";
                 strOption = strOption + "type=%22" + m_strctReq.CustomValue.Input.InputType + "%22 ";
                 // The maxlen and default attributes are sent only when they are non-empty. A null
                 // Length or Default throws here and becomes a "-1" result.
@@ -284,8 +287,9 @@ namespace GlobalCalmevikPATTZSeries
                     strReqData = strReqData + "<AuthKey>" + m_strctReq.CustomValue.TerminalAuthKey.Trim() + "</AuthKey>";
                 strReqData = strReqData + "<RegisterId>" + m_strctReq.CustomValue.GprsID.Trim() + "</RegisterId>";
                 // The receipt is sent under the "Printer" key instead of "TerminalTransaction",
-                // with a printer width of 24.
-                strReqData = strReqData + "<printer width=%2224%22>" + m_strctReq.CustomValue.Receipt + "</printer>" +
+                // with a printer width of 24. It is printer markup, so it is URL-encoded only and
+                // the terminal reads it as written.
+                strReqData = strReqData + "<printer width=%2224%22>" + Uri.EscapeDataString(m_strctReq.CustomValue.Receipt) + "</printer>" +
                                     "</request>";
 
                 conditions.Add("Printer", strReqData);
@@ -332,7 +336,7 @@ namespace GlobalCalmevikPATTZSeries
                     path = "spin/" + path;
                 // CompType is used as the terminal host here, and SerialPort is used as its TCP
                 // port. Neither value is URL-encoded. The XML payload relies on callers passing
-                // %22 where a quote is needed.
+                // %22 where a quote is needed and URL-encoding the request's text.
                 strHttpReq = "http://" + m_strctReq.CompType + ":" + intInitCommPort + "/" + path + parameters;
                 PayLLogger.WriteCommMsg("DejTab.CommSendReceive: IP Address: " + m_strctReq.CompType + ":" + m_strctReq.SerialPort + 
                     " Message to send: " + MaskAuthKey(strHttpReq),

@@ -129,6 +129,23 @@ namespace CgiProcessors.Tests
         }
 
         [Theory, InlineData("005"), InlineData("006"), InlineData("017")]
+        public void Receipt_and_menu_title_with_query_characters_reach_the_terminal_as_written(string p)
+        {
+            string reply = _fx.Send(p, r => { r.Action = "43"; r.CustomValue.Receipt = "<t>Table #12 &amp; Bar: 10% + tip " + p + "</t>"; });
+            Assert.Equal("0", T(reply, "ResponseCode"));
+            Assert.Contains("REG: <t>Table #12 &amp; Bar: 10% + tip " + p + "</t>", _fx.Terminal.Printed);
+            reply = _fx.Send(p, r =>
+            {
+                r.Action = "41";
+                r.CustomValue.Menu.Title = "Table #5 & Bar";
+                r.CustomValue.Menu.ItemCount = "2";
+                r.CustomValue.Menu.Items = "<Choice>T1 #1</Choice><Choice>T3</Choice>";
+            });
+            Assert.Equal("0", T(reply, "ResponseCode"));
+            Assert.Equal("T1 #1", T(reply, "MenuChoice"));
+        }
+
+        [Theory, InlineData("005"), InlineData("006"), InlineData("017")]
         public void Ping_finds_the_terminal(string p)
         {
             Assert.Equal("0", T(_fx.Send(p, r => r.Action = "29"), "ResponseCode"));

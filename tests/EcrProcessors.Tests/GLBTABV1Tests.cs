@@ -1,4 +1,6 @@
+using System;
 using Xunit;
+using ZenbeVia;
 
 namespace EcrProcessors.Tests
 {
@@ -60,6 +62,28 @@ namespace EcrProcessors.Tests
             var r = f.Send("00", "1053", q => { q.CompType = "SERIAL"; q.SerialPort = f.SerialLinePort.ToString(); q.TransTO = "1000"; });
             Assert.Equal("200", r.ResponseCode);
             Assert.Equal("The payment terminal is not responding", r.Verbiage);
+        }
+
+        [Fact]
+        public void A_serial_sale_after_a_tcp_sale_on_the_same_processor_is_framed()
+        {
+            // The program keeps one RequestProcessing per client token; this one serves a TCP sale, then a SERIAL sale.
+            Environment.SetEnvironmentVariable("PAYL_SERIAL_DEVICE", "tcp://127.0.0.1:{0}");
+            var processing = (IDisposable)Activator.CreateInstance(Type.GetType("GLBTABV1.RequestProcessing, GLBTABV1", true), true);
+            Func<string, string, ProcessorResponseParam> sale = (compType, port) =>
+            {
+                var q = new ProcessorRequestParamCrDB { MessageIdentifier = "900", Action = "00", Amount = "1250", TransTO = "15000", CompType = compType, SerialPort = port, CardType = "" };
+                var r = new ProcessorResponseParam();
+                r.DeSerializeXMLResponse((string)processing.GetType().GetMethod("ProcessMessage").Invoke(processing, new object[] { q.SerializeRequest() }));
+                return r;
+            };
+            using (processing)
+            {
+                Assert.Equal("0", sale("127.0.0.1", f.TerminalPort.ToString()).ResponseCode);
+                var r = sale("SERIAL", f.SerialLinePort.ToString());
+                Assert.Equal("0", r.ResponseCode);
+                Assert.Equal("1250", r.ApprovedAmount);
+            }
         }
 
         [Fact]

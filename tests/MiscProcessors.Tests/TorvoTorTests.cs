@@ -112,6 +112,14 @@ namespace MiscProcessors.Tests
         }
 
         [Fact]
+        public void Reply_InTwoSegments_IsReadWhole()
+        {
+            var r = _f.Send("TorvoTor", "00", "1250", q => { q.SerialPort = PayLinq.Tests.ProcessorProcess.SplitRelay(_f.TerminalPorts["TorvoTor"]).ToString(); q.InvoiceNumber = "T-SPLIT"; });
+            Assert.Equal("0", r.ResponseCode);
+            Assert.Contains("MERCHANT COPY", r.MerchantReceipt);
+        }
+
+        [Fact]
         public void NoReplyWithinTransTO_IsAProcessingError()
         {
             var r = _f.Send("TorvoTor", "00", "1298", q => q.TransTO = "1000");

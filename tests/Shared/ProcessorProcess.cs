@@ -6,6 +6,12 @@ using System.Net;
 using System.Net.Sockets;
 using System.Threading;
 
+namespace System.Runtime.CompilerServices
+{
+    [AttributeUsage(AttributeTargets.Method)]
+    sealed class ModuleInitializerAttribute : Attribute { }
+}
+
 namespace PayLinq.Tests
 {
     /// <summary>
@@ -88,9 +94,54 @@ namespace PayLinq.Tests
             return store;
         }
 
+        /// <summary>For a module initializer, before any TLS in this process: a private trust store holding <paramref name="certificates"/> becomes this process's XDG_CONFIG_HOME, deleted at exit.</summary>
+        public static void TrustInThisProcess(params string[] certificates)
+        {
+            string store = TrustStore(certificates);
+            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", store);
+            AppDomain.CurrentDomain.ProcessExit += (s, e) => Delete(store);
+        }
+
         public static void Delete(string directory)
         {
             try { if (directory != null) Directory.Delete(directory, true); } catch { }
+        }
+
+        /// <summary>
+        /// A one-connection relay on a free port in front of 127.0.0.1:<paramref name="terminalPort"/>: what the
+        /// terminal sends is passed on in two halves, 300 ms apart. Returns the relay's port.
+        /// </summary>
+        public static int SplitRelay(int terminalPort)
+        {
+            var relay = new TcpListener(IPAddress.Loopback, 0);
+            relay.Start();
+            new Thread(() =>
+            {
+                using (var pos = relay.AcceptTcpClient())
+                using (var terminal = new TcpClient("127.0.0.1", terminalPort))
+                {
+                    new Thread(() => { Pump(pos.GetStream(), terminal.GetStream(), 0); terminal.Close(); }) { IsBackground = true }.Start();
+                    Pump(terminal.GetStream(), pos.GetStream(), 300);
+                }
+                relay.Stop();
+            }) { IsBackground = true }.Start();
+            return ((IPEndPoint)relay.LocalEndpoint).Port;
+        }
+
+        static void Pump(Stream from, Stream to, int pauseMs)
+        {
+            var buffer = new byte[65536];
+            try
+            {
+                for (int n; (n = from.Read(buffer, 0, buffer.Length)) > 0; )
+                {
+                    to.Write(buffer, 0, n / 2);
+                    Thread.Sleep(pauseMs);
+                    to.Write(buffer, n / 2, n - n / 2);
+                }
+            }
+            catch (IOException) { }
+            catch (ObjectDisposedException) { }
         }
     }
 }

@@ -193,6 +193,15 @@ namespace TablePayProcessors.Tests
         }
 
         [Fact]
+        public void TerminalReplies_InTwoSegments_AreReadWhole()
+        {
+            var r = _f.Send("00", "1350", q => q.SerialPort = PayLinq.Tests.ProcessorProcess.SplitRelay(_f.TerminalPort).ToString());
+            Assert.Equal("0", r.ResponseCode);
+            Assert.Equal("1350", r.ApprovedAmount);
+            Assert.StartsWith("CUSTOMER COPY", r.TerminalReceipt);
+        }
+
+        [Fact]
         public void Decline_AndUnsupportedAction_AndUnreachableTerminal()
         {
             var declined = _f.Send("00", "2051");
