@@ -2,12 +2,6 @@ using System;
 using PayLinq.Tests;
 using StandIns;
 
-namespace System.Runtime.CompilerServices
-{
-    [AttributeUsage(AttributeTargets.Method)]
-    sealed class ModuleInitializerAttribute : Attribute { }
-}
-
 namespace BeldeTra.Tests
 {
     static class TrustStore
@@ -19,9 +13,7 @@ namespace BeldeTra.Tests
         [System.Runtime.CompilerServices.ModuleInitializer]
         internal static void Setup()
         {
-            string store = ProcessorProcess.TrustStore("vendor-cloud.crt");
-            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", store);
-            AppDomain.CurrentDomain.ProcessExit += (s, e) => ProcessorProcess.Delete(store);
+            ProcessorProcess.TrustInThisProcess("vendor-cloud.crt");
         }
     }
 

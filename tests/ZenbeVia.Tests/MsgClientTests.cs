@@ -10,12 +10,6 @@ using System.Threading;
 using PayLinq.Tests;
 using Xunit;
 
-namespace System.Runtime.CompilerServices
-{
-    [AttributeUsage(AttributeTargets.Method)]
-    sealed class ModuleInitializerAttribute : Attribute { }
-}
-
 namespace ZenbeVia.Tests
 {
     /// <summary>MsgClient's public-SSL request with reply indicators (the service's TablePay POS link), against a localhost TLS peer.</summary>
@@ -25,9 +19,7 @@ namespace ZenbeVia.Tests
         [System.Runtime.CompilerServices.ModuleInitializer]
         internal static void TrustLocalhost()
         {
-            string store = ProcessorProcess.TrustStore("localhost.crt");
-            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", store);
-            AppDomain.CurrentDomain.ProcessExit += (s, e) => ProcessorProcess.Delete(store);
+            ProcessorProcess.TrustInThisProcess("localhost.crt");
         }
 
         [Fact]
