@@ -126,8 +126,14 @@ namespace ZenbeVia
                 var oStream = PMTCS.GetStream();
                 oStream.Write(ServerMsgTarget, 0, ServerMsgTarget.Length);
                 oStream.Flush();
-                BytesRead = PMTCS.Client.Receive(ResponseMsg);
-                m_strResponseData = dstEncoding.GetString(ResponseMsg, 0, BytesRead);
+                // The reply is read up to its end character (or until the peer closes): it may arrive in several segments.
+                System.IO.MemoryStream memStream = new System.IO.MemoryStream();
+                do
+                {
+                    BytesRead = PMTCS.Client.Receive(ResponseMsg);
+                    memStream.Write(ResponseMsg, 0, BytesRead);
+                    m_strResponseData = dstEncoding.GetString(memStream.ToArray());
+                } while (BytesRead > 0 && m_strResponseData.IndexOf(m_strMsgEndChar) < 0);
                 m_strResponseData = m_strResponseData.Replace(m_strMsgStartChar, ' ').Replace(m_strMsgEndChar, ' ').Trim();
                 return true;
             }
@@ -173,8 +179,14 @@ namespace ZenbeVia
                     var tmp = Encoding.Convert(System.Text.Encoding.UTF8, dstEncoding, ServerMsgUTF);
                     SslClient.Write(tmp, 0, tmp.Length);
                     SslClient.Flush();
-                    BytesRead = SslClient.Read(ResponseMsg, 0, 1024);
-                    m_strResponseData = dstEncoding.GetString(ResponseMsg, 0, BytesRead);
+                    // The reply is read up to its end character (or until the peer closes): it may span several reads.
+                    System.IO.MemoryStream memStream = new System.IO.MemoryStream();
+                    do
+                    {
+                        BytesRead = SslClient.Read(ResponseMsg, 0, 1024);
+                        memStream.Write(ResponseMsg, 0, BytesRead);
+                        m_strResponseData = dstEncoding.GetString(memStream.ToArray());
+                    } while (BytesRead > 0 && m_strResponseData.IndexOf(m_strMsgEndChar) < 0);
                     m_strResponseData = m_strResponseData.Replace(m_strMsgStartChar, ' ').Replace(m_strMsgEndChar, ' ').Trim();
                 }
                 return true;
@@ -226,11 +238,14 @@ namespace ZenbeVia
                     ServerMsgUTF = TargetEncoding.GetBytes(strMsg);
                     SslClient.Write(ServerMsgUTF, 0, ServerMsgUTF.Length);
                     SslClient.Flush();
+                    int BytesRead = 0;
                     while (TimeOut > DateTime.Now)
                     {
-                        if (SslTCPClient.Client.Available > 0)
+                        // A read that fills the buffer may leave the rest of a TLS record decrypted inside
+                        // SslStream, where the socket's Available does not count it.
+                        if (SslTCPClient.Client.Available > 0 || BytesRead == ResponseMsg.Length)
                         {
-                            int BytesRead = SslClient.Read(ResponseMsg, 0, 1024);
+                            BytesRead = SslClient.Read(ResponseMsg, 0, 1024);
                             m_strResponseData += TargetEncoding.GetString(ResponseMsg, 0, BytesRead);
                         }
                         if (m_strResponseData.IndexOf(strRespIndStart) >= 0 && m_strResponseData.IndexOf(strRespIndEnd) > 0)

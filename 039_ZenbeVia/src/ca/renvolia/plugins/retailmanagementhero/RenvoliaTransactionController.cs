@@ -351,14 +351,13 @@ namespace ca.renvolia.plugins.retailmanagementhero
                         }
 
                         // Another tender remains: either stop on a partial approval or pause and
-                        // prompt. On the last tender, report completion.
+                        // prompt. On the last tender, report completion unless it was partially
+                        // approved. ParseSuccessResponse has raised the partial approval already.
                         if (HasMultipleTenders && TransactionQueue.Count > 0)
                         {
                             //  if the last transaction resulted in a partially approved amount
                             if (transactionHolder.IsPartialApproval)
                             {
-                                RaiseTransactionPartialApproval();
-
                                 // Returning leaves the rest of the queue in place for a later
                                 // ProcessTransactions call.
                                 return;
@@ -368,7 +367,7 @@ namespace ca.renvolia.plugins.retailmanagementhero
 
                             RaisePromptForNextTender();
                         }
-                        else
+                        else if (!transactionHolder.IsPartialApproval)
                         {
                             RaiseTransactionComplete();
                         }
