@@ -732,7 +732,7 @@ Imports System.Xml
         Me.m_strToken = GetXMLTagValue(Me.m_strResponseData, "Token")
         Me.m_strTokenExp = GetXMLTagValue(Me.m_strResponseData, "Tokenexp")
         Me.m_strReqTransID = GetXMLTagValue(Me.m_strResponseData, "ReqTransID")
-        Me.m_strCheckNumber = GetXMLTagValue(Me.m_strResponseData, "ReqTransID")
+        Me.m_strCheckNumber = GetXMLTagValue(Me.m_strResponseData, "CheckNumber")
         Me.m_strMEndorse = GetXMLTagValue(Me.m_strResponseData, "MEndorse")
         Me.m_strCEndorse = GetXMLTagValue(Me.m_strResponseData, "CEndorse")
         Me.m_strHeader = GetXMLTagValue(Me.m_strResponseData, "Header")
@@ -1126,9 +1126,9 @@ Imports System.Xml
         ' void is sent.
         Dim CashierNo As String
         Try
+            Me.m_fProgress = New clsProgressRelated(Nothing, False)
             ' Get cashier number
             CashierNo = GetCashierNo(Cashier)
-            Me.m_fProgress = New clsProgressRelated(Nothing, False)
             Me.m_fProgress.StartAutoProgress()
             SendRequest("<REQUEST_TYPE>00</REQUEST_TYPE><ACTION_TYPE>22</ACTION_TYPE>" & _
                      "<REQ_TRANS_ID>" & PAYLinqTransID.ToString & "</REQ_TRANS_ID>", Me.m_intTimeOutMlsCRDB)
@@ -1155,9 +1155,9 @@ Imports System.Xml
     Public Sub CRDBVoid(ByVal Cashier As String, ByVal LocationCode As String, ByVal RegisterCode As String, ByVal POSTransID As String, ByVal PAYLinqTransID As String, ByVal Amount As Integer) Implements IIxtaLinInterface.CRDBVoid
         Dim CashierNo As String
         Try
+            Me.m_fProgress = New clsProgressRelated(Nothing, False)
             ' Get cashier number
             CashierNo = GetCashierNo(Cashier)
-            Me.m_fProgress = New clsProgressRelated(Nothing, False)
             Me.m_fProgress.StartAutoProgress()
             SendRequest("<REQUEST_TYPE>00</REQUEST_TYPE><ACTION_TYPE>22</ACTION_TYPE>" & _
                      "<REQ_TRANS_ID>" & PAYLinqTransID.ToString & "</REQ_TRANS_ID>", Me.m_intTimeOutMlsCRDB)
@@ -1838,6 +1838,8 @@ next_lable:
                 If Provider = "" Then
                     Provider = GetLoyaltyProvider()
                     If IsNothing(Provider) Then Exit Sub
+                Else
+                    InitGetProviderList("LOYALTY", m_arrLoyaltyProviderList)
                 End If
 
                 ' Retrieve card info
@@ -1848,10 +1850,9 @@ next_lable:
                 LoyaltyCardBalance(Provider, LoyaltyCardNumber)
                 If Me.m_strTransRespCode <> "0" Then Exit Sub
 
-                ' The cash-back lookup below needs Provider in m_arrLoyaltyProviderList. When the
-                ' caller supplies Provider, GetLoyaltyProvider is not called, so the list holds
-                ' only what an earlier call on this instance fetched. Otherwise the lookup throws
-                ' KeyNotFoundException, which the generic handler reports.
+                ' The cash-back lookup below needs Provider in m_arrLoyaltyProviderList, which is
+                ' fetched above also when the caller supplies Provider. A Provider not in the list
+                ' makes the lookup throw KeyNotFoundException, which the generic handler reports.
                 If Not IsNumeric(Me.m_strCardBalance) Then m_strCardBalance = "0"
 
                 ' calculate amount to use
@@ -2389,8 +2390,8 @@ next_lable:
             ' Three lookups precede the payment: terminals the cashier already uses, terminals
             ' available to the cashier, and tables with pending balances. A failed first lookup
             ' ends the call with its reply in the result fields.
-            CashierNo = GetCashierNo(Cashier)
             Me.m_fProgress = New clsProgressRelated(Nothing, False)
+            CashierNo = GetCashierNo(Cashier)
             Me.m_fProgress.StartAutoProgress()
 
             ' Check to see if user using any terminal....

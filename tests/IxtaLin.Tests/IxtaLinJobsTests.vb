@@ -194,6 +194,56 @@ Public Class IxtaLinJobsTests
     End Sub
 
     <Fact>
+    Public Sub CancellingTheFirstCashierPromptIsReportedAsACancel()
+        ' each job on a fresh instance, the cashier prompt being its first dialog
+        Using New DialogAnswerer(DialogResult.Cancel)
+            Dim pos As clsIxtaLin = NewPos()
+            pos.CRDBVoid("", "L1", "R1", 1005, "123", 100)
+            Assert.Equal("User canceled the process", pos.TransVerbiage)
+            pos = NewPos()
+            pos.CRDBVoid("", "L1", "R1", "1005", "123", 100)
+            Assert.Equal("User canceled the process", pos.TransVerbiage)
+            pos = NewPos()
+            pos.TableTerminal("")
+            Assert.True(pos.TransactionCancel)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LoyaltyRedeemWithAPassedProviderIsSent()
+        Dim received As New List(Of String)
+        Dim listener As System.Net.Sockets.TcpListener = PosPortStandIn(
+            Function(r)
+                If r.Contains("<REQUEST_TYPE>99</REQUEST_TYPE><ACTION_TYPE>00</ACTION_TYPE>") Then Return "<TRANS><TransRespCode>0</TransRespCode><TransRespMsg>PTREE|1</TransRespMsg></TRANS>"
+                If r.Contains("<REQUEST_TYPE>20</REQUEST_TYPE><ACTION_TYPE>20</ACTION_TYPE>") Then Return "<TRANS><TransRespCode>0</TransRespCode><CardBalance>5000</CardBalance></TRANS>"
+                Return "<TRANS><TransRespCode>0</TransRespCode><TransRespMsg>0</TransRespMsg></TRANS>"
+            End Function, received)
+        Try
+            Dim pos As New clsIxtaLin(Host, PortOf(listener))
+            ' the amount dialog is answered OK
+            Using New DialogAnswerer(DialogResult.OK)
+                pos.LoyaltyCardRedeem("1", "L1", "R1", 3005, 1000, "PTREE", "5005")
+            End Using
+            Assert.Contains(received, Function(r) r.Contains("<REQUEST_TYPE>20</REQUEST_TYPE><ACTION_TYPE>10</ACTION_TYPE><REQ_TRANS_ID>3005</REQ_TRANS_ID><AMOUNT>1000</AMOUNT><PROVIDER>PTREE</PROVIDER>"))
+            Assert.Equal("0", pos.TransRespCode)
+        Finally
+            listener.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TheCheckNumberIsTheOneTheReplyGives()
+        Dim listener As System.Net.Sockets.TcpListener = PosPortStandIn(Function(r) "<TRANS><TransRespCode>0</TransRespCode><reqtransid>5001</reqtransid><CheckNumber>12</CheckNumber></TRANS>", New List(Of String))
+        Try
+            Dim pos As New clsIxtaLin(Host, PortOf(listener))
+            pos.CommitTrans("5001")
+            Assert.Equal("12", pos.CheckNumber)
+        Finally
+            listener.Stop()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ANegativeAmountIsRefusedBeforeAnythingIsSent()
         Dim pos As clsIxtaLin = NewPos()
         pos.GiftCardFund("1", "L1", "R1", 2004, -500, "PTREE", "6000123412341234")
