@@ -816,9 +816,9 @@ namespace DalveMex
         }
 
         /// <summary>
-        /// Builds a number of the form YY DDD SSS. For example, 2024, day 45, 10:20:42 gives "24" +
-        /// "045" + "072" = 24045072. The last part is hour + minute + second, which ranges from 0
-        /// to 141, not a time of day.
+        /// Builds a number of the form YY DDD SSSSS, where the last part is the second of the day
+        /// (0 to 86399). From year 2022 on that no longer fits an int, so the form DDD SSSSS is used:
+        /// day 45, 10:20:42 gives "045" + "37242" = 4537242.
         /// </summary>
         private int GenerateTransNumber()
         {
@@ -833,9 +833,7 @@ namespace DalveMex
                 // Substring(2, 2) assumes a four-digit year.
                 String Year = System.DateTime.Today.Year.ToString().Substring(2, 2);
                 String DayOfYear = (JulCal.GetDayOfYear(System.DateTime.Today)).ToString("000");
-                // Now is read three times. A call that crosses a second, minute or hour boundary
-                // can mix values from two different moments.
-                String HourMinSec = ((System.DateTime.Now.Hour) + (System.DateTime.Now.Minute) + (System.DateTime.Now.Second)).ToString("000");
+                String HourMinSec = ((int)System.DateTime.Now.TimeOfDay.TotalSeconds).ToString("00000");
 
                 transNumber = Int32.Parse(Year + DayOfYear + HourMinSec);
             }
@@ -843,7 +841,7 @@ namespace DalveMex
             catch (OverflowException)
             {
                 String DayOfYear = (JulCal.GetDayOfYear(System.DateTime.Today)).ToString("000");
-                String HourMinSec = ((System.DateTime.Now.Hour) + (System.DateTime.Now.Minute) + (System.DateTime.Now.Second)).ToString("000");
+                String HourMinSec = ((int)System.DateTime.Now.TimeOfDay.TotalSeconds).ToString("00000");
 
                 transNumber = Int32.Parse(DayOfYear + HourMinSec);
             }

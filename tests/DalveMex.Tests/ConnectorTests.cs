@@ -218,5 +218,28 @@ namespace DalveMex.Tests
                 Assert.Equal(12.50m, approved);
             }
         }
+
+        [Fact]
+        public void SalesFiftyNineSecondsApartCarryDifferentTransactionNumbers()
+        {
+            // e.g. 10:20:42 and 10:21:41: different times of one day with the same hour + minute + second.
+            using (var service = new ServicePeer(r => r.Get("REQUEST_TYPE") != "99" ? ServicePeer.NotLicensed(r)
+                : ServicePeer.Tags("TransRespCode", "0", "TransRespMsg", r.Get("ACTION_TYPE") == "00" ? "PAYL|1" : "30000")))
+            {
+                List<PaymentProperty> properties = Account("127.0.0.1", service.Port.ToString(), "1");
+                properties.Add(new PaymentProperty(GenericNamespace.TransactionData, TransactionDataProperties.Amount, 12.50m));
+                Request sale = new Request { Locale = "en-US", Properties = properties.ToArray() };
+                while (DateTime.Now.Second == 0 || DateTime.Now.Minute == 59 || DateTime.Now.Millisecond > 500)
+                    System.Threading.Thread.Sleep(20);
+                DateTime first = DateTime.Now;
+                Processor.Authorize(sale, null);
+                System.Threading.Thread.Sleep(first.AddSeconds(59) - DateTime.Now);
+                Processor.Authorize(sale, null);
+
+                string[] numbers = service.Requests.Where(r => r.Get("REQUEST_TYPE") == "00").Select(r => r.Get("REQ_TRANS_ID")).ToArray();
+                Assert.Equal(2, numbers.Length);
+                Assert.NotEqual(numbers[0], numbers[1]);
+            }
+        }
     }
 }
