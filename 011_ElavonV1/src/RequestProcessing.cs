@@ -314,7 +314,7 @@ namespace ElavonV1
         /// <summary>
         /// Joins all pieces and looks for the last separator followed by "100". When the character
         /// before it is "0", the array is reduced to one element starting three characters before
-        /// that separator, and true is returned.
+        /// that separator (or at the start, when fewer come before it), and true is returned.
         /// </summary>
         private bool ParseFinalResponse(ref string[] arrMultiTransInfo)
         {
@@ -323,11 +323,11 @@ namespace ElavonV1
                 strFullResponse += arrMultiTransInfo[i];
 
             int intIndex = strFullResponse.LastIndexOf(Convert.ToString(FIELD_SEPARATOR) + "100");
-            // intIndex must be at least 3 for Substring(intIndex - 3); a value of 1 or 2 throws.
+            // A status of fewer than three characters before the separator is kept from the start.
             if (intIndex > 0 && strFullResponse.Substring(intIndex - 1, 1) == "0")
             {
                 Array.Resize<string>(ref arrMultiTransInfo, 1);
-                arrMultiTransInfo[0] = strFullResponse.Substring(intIndex - 3);
+                arrMultiTransInfo[0] = strFullResponse.Substring(Math.Max(intIndex - 3, 0));
 
                 return true;
             }

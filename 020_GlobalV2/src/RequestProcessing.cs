@@ -487,7 +487,7 @@ namespace GlobalV2
             if ((i > 0) && (strUnionMsgInfo.Substring(i - 1, 1) == "0"))
             {
                 Array.Resize(ref arrMultiTransInfo, 1);
-                arrMultiTransInfo[0] = strUnionMsgInfo.Substring(i - 3);
+                arrMultiTransInfo[0] = strUnionMsgInfo.Substring(Math.Max(i - 3, 0));
 
                 return true;
             }

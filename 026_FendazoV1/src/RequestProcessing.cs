@@ -358,7 +358,7 @@ namespace FendazoV1
         /// <summary>
         /// Joins the collected frames and looks for the last FS followed by "100" with a '0' just
         /// before it. If found, the array is trimmed to one element holding the text from three
-        /// characters before that FS onward.
+        /// characters before that FS (or from the start, when fewer come before it) onward.
         /// </summary>
         private bool ParseFinalResponse(ref string[] arrMultiTransInfo)
         {
@@ -371,13 +371,13 @@ namespace FendazoV1
 
             int index = trans.LastIndexOf(Convert.ToString(FIELD_SEPARATOR) + "100");
 
-            // index > 0 keeps index - 1 from going negative. If the match starts with fewer than
-            // three characters before it, the Substring at index - 3 throws.
+            // index > 0 keeps index - 1 from going negative. A status of fewer than three
+            // characters before the match is kept from the start of the text.
             if (index > 0 && trans.Substring(index - 1, 1) == "0")
             {
                 Array.Resize(ref arrMultiTransInfo, 1);
 
-                arrMultiTransInfo[0] = trans.Substring(index - 3);
+                arrMultiTransInfo[0] = trans.Substring(Math.Max(index - 3, 0));
 
                 return true;
 
