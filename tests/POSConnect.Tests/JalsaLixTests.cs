@@ -159,6 +159,57 @@ namespace POSConnect.Tests
             Assert.Equal("102", (string)xml.Element("EmployeeNum"));
         }
 
+        [Fact]
+        public async System.Threading.Tasks.Task AdminQueryOverTcpListsEveryOpenCheckWithOneServerLookup()
+        {
+            // The stand-in's Pixel XML over TCP (as POS_JalsaLixLORVIRIX reaches the POS), each request of a connection
+            // answered in turn; the admin server 999 lists every open check and has no employee record.
+            var pte = new JalsaLixPOS.PixelPTE();
+            int lookups = 0;
+            var listener = new System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0);
+            listener.Start();
+            new System.Threading.Thread(() =>
+            {
+                System.Net.Sockets.TcpClient client;
+                while ((client = Accept(listener)) != null)
+                {
+                    var connection = client;
+                    new System.Threading.Thread(() =>
+                    {
+                        var text = new System.Text.StringBuilder();
+                        var buffer = new byte[4096];
+                        int n, end;
+                        try
+                        {
+                            while ((n = connection.Client.Receive(buffer)) > 0)
+                                for (text.Append(System.Text.Encoding.UTF8.GetString(buffer, 0, n)); (end = text.ToString().IndexOf("</Request>")) >= 0; text.Remove(0, end + 10))
+                                {
+                                    string request = text.ToString(0, end + 10);
+                                    if (request.Contains("<TypeOfRequest>5</TypeOfRequest>"))
+                                        System.Threading.Interlocked.Increment(ref lookups);
+                                    connection.Client.Send(System.Text.Encoding.UTF8.GetBytes(pte.ProcessRequest(request.Replace("<WaiterNumber>999</WaiterNumber>", ""))));
+                                }
+                        }
+                        catch (Exception) { }
+                    }) { IsBackground = true }.Start();
+                }
+            }) { IsBackground = true }.Start();
+
+            using (var pos = new ca.renvolia.POS.ThirdPartyPOS.POS_JalsaLixLORVIRIX("127.0.0.1", ((System.Net.IPEndPoint)listener.LocalEndpoint).Port, 0))
+            {
+                var query = System.Threading.Tasks.Task.Run(() => pos.ProcessRequest(new ca.renvolia.POS.POSRequest { TransactionCode = ca.renvolia.POS.POSRequest.TransactionCodes.Query, Server = "999" }));
+                Assert.Same(query, await System.Threading.Tasks.Task.WhenAny(query, System.Threading.Tasks.Task.Delay(15000))); // else no answer
+                Assert.Equal(new[] { "1001", "1002", "1004" }, (await query).Tables.SelectMany(t => t.checks).Select(c => c.number).OrderBy(c => c));
+            }
+            listener.Stop();
+            Assert.Equal(1, lookups); // not one more per check, sent at once on the one connection
+        }
+
+        static System.Net.Sockets.TcpClient Accept(System.Net.Sockets.TcpListener listener)
+        {
+            try { return listener.AcceptTcpClient(); } catch (Exception) { return null; }
+        }
+
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
         static System.Collections.Generic.List<ca.renvolia.POS.POSCheck> ChecksOfADroppedResponse()
         {

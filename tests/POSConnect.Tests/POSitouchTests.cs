@@ -104,6 +104,29 @@ namespace POSConnect.Tests
         }
     }
 
+    /// <summary>Its own stand-in, as the case closes a seeded check.</summary>
+    [Collection("POSConnect")]
+    public class POSitouchCloseOutTests : IClassFixture<POSitouchFixture>
+    {
+        readonly PosConnectHost _host;
+
+        public POSitouchCloseOutTests(POSitouchFixture fixture)
+        {
+            _host = fixture.Host;
+        }
+
+        [Fact]
+        public void AGiftCardPaymentIsClosedOutAsAGiftCard()
+        {
+            Assert.Equal(0, ErrorCode(_host.Send(Payment("2001", "21", "31", 4250, 0, "GIFT", "G1").Replace("476173******0001", "************4321"))));
+            string close;
+            lock (_host.Activity)
+                close = _host.Activity.Last(a => a.Contains("CloseTableIfPaidInFull: Request => <Orders>"));
+            var cardPayment = System.Xml.Linq.XElement.Parse(close.Substring(close.IndexOf("<Orders>"))).Descendants("CardPayment").Single();
+            Assert.Equal("9", (string)cardPayment.Element("CardType"));
+        }
+    }
+
     [Collection("POSConnect")]
     public class ProcessorTests
     {

@@ -558,7 +558,8 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                                     taxAmount = Convert.ToInt32(Convert.ToDecimal(nativeCheck.Tax1 + nativeCheck.Tax2 + nativeCheck.Tax3 + nativeCheck.Tax4 + nativeCheck.Tax5) * 100),
                                 };
 
-                                var employee = GetEmployeeByServerNumber(_request.Server);
+                                // The server looked up above: checks are added in parallel and share one POS connection.
+                                var employee = _request.Server != null ? server : GetEmployeeByServerNumber(_request.Server);
 
                                 if (employee != null)
                                 {

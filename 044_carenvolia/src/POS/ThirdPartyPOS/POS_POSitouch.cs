@@ -19,7 +19,8 @@ namespace ca.renvolia.POS.ThirdPartyPOS
         private const string __CARDMASK_DEBIT = "123456xxxxxx0001";
         private const string __CARDMASK_DINERS = "365555xxxxxx0001";
         private const string __CARDMASK_DISCOVER = "651000xxxxxx0001";
-        private const string __CARDMASK_GIFT = "123456xxxxxx0001";
+        // Not the debit prefix: GetCardTypeByCardPrefix tells a stored gift authorization from a debit one by it.
+        private const string __CARDMASK_GIFT = "999999xxxxxx0001";
         private const string __CARDMASK_JCB = "353000xxxxxx0001";
         private const string __CARDMASK_MASTERCARD = "541333xxxxxx0001";
         private const string __CARDMASK_VISA = "476173xxxxxx0001";
