@@ -134,6 +134,17 @@ namespace BeldeTra.Tests
         }
 
         [Fact]
+        public void PostWithClerkTableAndTicketLeavesTheTerminalFree()
+        {
+            // Clerk, table and ticket given: the host answers without driving the terminal, so a later post is served.
+            Assert.Equal(200, Post("/RequestTransactionXML", "text/xml", "<request><clerk_id>11</clerk_id><table_num>21</table_num><ticket_num>3001</ticket_num></request>"));
+            Assert.Equal(200, Post("/RequestTransactionXML", "text/xml", "<request><clerk_id></clerk_id><table_num></table_num><ticket_num></ticket_num></request>"));
+            string[] screens = Screens(1);
+            Assert.True(screens.Length >= 1, "the later post is not served");
+            Assert.Contains("<UserChoice title=\"Select Method\"", screens[0]);
+        }
+
+        [Fact]
         public void TableIsChargedInCashAndTheReceiptPrintedOnTheTerminal()
         {
             TablePaySettings saved = GlobalParams.TABLEPAYSetup;

@@ -218,6 +218,9 @@ namespace BeldeTra.Tests
                 string standIn = StandIn(service, "positouch", "positouch.exe");
                 using (Process pos = Process.Start(new ProcessStartInfo("mono", "\"" + standIn + "\" \"" + scope.Folder + "\"") { UseShellExecute = false, RedirectStandardOutput = true }))
                 {
+                    var output = new System.Collections.Concurrent.ConcurrentQueue<string>();
+                    pos.OutputDataReceived += (s, e) => output.Enqueue(e.Data ?? "");
+                    pos.BeginOutputReadLine();
                     try
                     {
                         string table = Ask(Request(20, "<Server>21</Server><Table>31</Table>"), 8000);
@@ -231,9 +234,15 @@ namespace BeldeTra.Tests
                         ZenbeVia.ProcessorResponseParam cash = new ZenbeVia.ProcessorResponseParam { ApprovedAmount = "1500", Tip = "0", AuthCode = "CASH1", CardType = "CASH", CardTypePT = "CASH", HostCardType = "CASH", ResponseCode = "0", TransId = "CASH1" };
                         string paid = Ask(Request(90, "<Server>21</Server><Table>32</Table><Check>2002</Check>" + TablePayTests.Payment(1500, 0, "CASH1") + "<PaymentResponseCollection>" + cash.SerializeResponse() + "</PaymentResponseCollection>"), 15000);
                         Assert.True("0" == Tag(paid, "ResponseCode"), paid);
+                        // a gift payment (card code GIFT for this POS) is closed out as a gift card, CardType 9, not as debit
+                        DBServer.ExecuteNonQuery("INSERT INTO [tblPayLToClientCardType] ([payl_card_code], [payl_card_desc], [client_card_code]) VALUES ('GIFT', 'GIFT', 'GIFT')");
+                        Assert.Equal("0", Tag(Ask(Request(90, "<Server>22</Server><Table>31</Table><Check>2004</Check>" + TablePayTests.Payment(6900, 0, "G1").Replace("VISA", "GIFT").Replace("4242", "4321")), 15000), "ResponseCode"));
+                        Assert.True(ServiceFixture.WaitFor(() => output.Any(l => l.Contains("<Function>4</Function>") && l.Contains("4321"))), string.Join("\n", output));
+                        Assert.Equal("9", Tag(output.Last(l => l.Contains("<Function>4</Function>") && l.Contains("4321")), "CardType"));
                     }
                     finally
                     {
+                        DBServer.ExecuteNonQuery("DELETE FROM [tblPayLToClientCardType] WHERE [payl_card_code]='GIFT'");
                         pos.Kill();
                     }
                 }

@@ -135,7 +135,7 @@ namespace BeldeTra
             else
             {
                 Terminal = GlobalParams.TerminalInUse.Find(x => x.TerminalID == strTermID);
-                if (Terminal.TerminalID == null)
+                if (Terminal.TerminalID == null && string.IsNullOrEmpty(CashierID) && string.IsNullOrEmpty(TableNo) && string.IsNullOrEmpty(ReceiptNo))
                 {
                     PayLLogger.WriteCommMsg("Add the terminal " + strTermID + " to in use list");
                     Terminal.TerminalID = strTermID;

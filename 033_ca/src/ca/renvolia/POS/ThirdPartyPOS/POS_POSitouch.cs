@@ -20,7 +20,8 @@ namespace ca.renvolia.POS.ThirdPartyPOS
         private const string __CARDMASK_DEBIT      = "123456xxxxxx0001";
         private const string __CARDMASK_DINERS     = "365555xxxxxx0001";
         private const string __CARDMASK_DISCOVER   = "651000xxxxxx0001";
-        private const string __CARDMASK_GIFT       = "123456xxxxxx0001";
+        // Not the debit prefix: GetCardTypeByCardPrefix tells a stored gift authorization from a debit one by it.
+        private const string __CARDMASK_GIFT       = "999999xxxxxx0001";
         private const string __CARDMASK_JCB        = "353000xxxxxx0001";
         private const string __CARDMASK_MASTERCARD = "541333xxxxxx0001";
         private const string __CARDMASK_VISA       = "476173xxxxxx0001";
@@ -189,8 +190,6 @@ namespace ca.renvolia.POS.ThirdPartyPOS
                             pdt.CardPayment.CardNumber = !string.IsNullOrWhiteSpace(creditcardAuth.CardNumber) ? creditcardAuth.CardNumber : "0000000000000000";
                             pdt.CardPayment.CardType = GetCardTypeByCardPrefix(creditcardAuth.CardNumber).ToString();
                             // DebitCard is true only when the prefix matched the debit mask.
-                            // Because the debit and gift masks share a prefix and debit is tested
-                            // first, a card with that prefix is reported as debit.
                             pdt.CardPayment.DebitCard = pdt.CardPayment.CardType.Equals(__CARDTYPE_DEBIT.ToString()) ? true : false;
                             pdt.CardPayment.DebitProcessing = "Y";
                             pdt.CardPayment.ExpirationDate = "xxxx";
@@ -340,8 +339,7 @@ namespace ca.renvolia.POS.ThirdPartyPOS
         /// <summary>
         /// Maps a card number to the POS CardType code by comparing its first six characters with
         /// the mask constants, in the order listed. Blank input gives the cash code, and anything
-        /// that matches no prefix gives the Visa code. The debit and gift masks share a prefix, so
-        /// the gift branch is never reached. The gift and cash codes share the value 9.
+        /// that matches no prefix gives the Visa code. The gift and cash codes share the value 9.
         /// </summary>
         private int GetCardTypeByCardPrefix(string cardNumber)
         {
