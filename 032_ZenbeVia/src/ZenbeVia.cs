@@ -106,8 +106,6 @@ namespace ZenbeVia
             {
                 Byte[] ServerMsgUTF;
                 byte[] ServerMsgTarget;
-                Byte[] ResponseMsg = new Byte[1024];
-                Int32 BytesRead = 0;
                 m_strResponseData = String.Empty;
                 try
                 {
@@ -126,14 +124,7 @@ namespace ZenbeVia
                 var oStream = PMTCS.GetStream();
                 oStream.Write(ServerMsgTarget, 0, ServerMsgTarget.Length);
                 oStream.Flush();
-                // The reply is read up to its end character (or until the peer closes): it may arrive in several segments.
-                System.IO.MemoryStream memStream = new System.IO.MemoryStream();
-                do
-                {
-                    BytesRead = PMTCS.Client.Receive(ResponseMsg);
-                    memStream.Write(ResponseMsg, 0, BytesRead);
-                    m_strResponseData = dstEncoding.GetString(memStream.ToArray());
-                } while (BytesRead > 0 && m_strResponseData.IndexOf(m_strMsgEndChar) < 0);
+                m_strResponseData = ReadToEndChar(oStream, dstEncoding);
                 m_strResponseData = m_strResponseData.Replace(m_strMsgStartChar, ' ').Replace(m_strMsgEndChar, ' ').Trim();
                 return true;
             }
@@ -149,8 +140,6 @@ namespace ZenbeVia
             try
             {
                 Byte[] ServerMsgUTF;
-                Byte[] ResponseMsg = new Byte[1024];
-                int BytesRead = 0;
                 m_strResponseData = String.Empty;
                 try
                 {
@@ -179,14 +168,7 @@ namespace ZenbeVia
                     var tmp = Encoding.Convert(System.Text.Encoding.UTF8, dstEncoding, ServerMsgUTF);
                     SslClient.Write(tmp, 0, tmp.Length);
                     SslClient.Flush();
-                    // The reply is read up to its end character (or until the peer closes): it may span several reads.
-                    System.IO.MemoryStream memStream = new System.IO.MemoryStream();
-                    do
-                    {
-                        BytesRead = SslClient.Read(ResponseMsg, 0, 1024);
-                        memStream.Write(ResponseMsg, 0, BytesRead);
-                        m_strResponseData = dstEncoding.GetString(memStream.ToArray());
-                    } while (BytesRead > 0 && m_strResponseData.IndexOf(m_strMsgEndChar) < 0);
+                    m_strResponseData = ReadToEndChar(SslClient, dstEncoding);
                     m_strResponseData = m_strResponseData.Replace(m_strMsgStartChar, ' ').Replace(m_strMsgEndChar, ' ').Trim();
                 }
                 return true;
@@ -195,6 +177,21 @@ namespace ZenbeVia
             {
                 PMTCS.Close();
             }
+        }
+        /// <summary>Reads a reply up to its end character (or until the peer closes): it may arrive in several reads.</summary>
+        private string ReadToEndChar(System.IO.Stream stream, Encoding encoding)
+        {
+            Byte[] ResponseMsg = new Byte[1024];
+            System.IO.MemoryStream memStream = new System.IO.MemoryStream();
+            string strResponse;
+            int BytesRead;
+            do
+            {
+                BytesRead = stream.Read(ResponseMsg, 0, ResponseMsg.Length);
+                memStream.Write(ResponseMsg, 0, BytesRead);
+                strResponse = encoding.GetString(memStream.ToArray());
+            } while (BytesRead > 0 && strResponse.IndexOf(m_strMsgEndChar) < 0);
+            return strResponse;
         }
         public Boolean SendSecureRequest(string strMsg, Encoding TargetEncoding, int intTOInMiliSec, bool boolPublicSSL, string strRespIndStart
             , string strRespIndEnd, SslProtocols sslProtocol = SslProtocols.Tls12)

@@ -26,20 +26,7 @@ namespace ZenbeVia.Tests
         public void ReplyWithoutItsEndIndicatorIsKeptAsReceivedAtTheTimeout()
         {
             const string partial = "<POSResponse><Result>0</Result>";
-            var listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            var peer = new Thread(() =>
-            {
-                using (var client = listener.AcceptTcpClient())
-                using (var ssl = new SslStream(client.GetStream(), false))
-                {
-                    ssl.AuthenticateAsServer(new X509Certificate2(Path.Combine(ProcessorProcess.Bin, "localhost.pfx"), "stand-in"), false, SslProtocols.Tls12, false);
-                    ssl.Read(new byte[1024], 0, 1024);
-                    ssl.Write(Encoding.ASCII.GetBytes(partial));
-                    Thread.Sleep(3000);
-                }
-            }) { IsBackground = true };
-            peer.Start();
+            var listener = Peer(true, partial);
             try
             {
                 var client = new MsgClient("localhost", ((IPEndPoint)listener.LocalEndpoint).Port);
